@@ -1,5 +1,205 @@
 // Stand-in for the vendor's shared web assembly (namespace Infragistics.WebUI.Shared):
-// only the members that 003 and 004 call, written from their callers.
+// only the members that the files call, written from their callers.
+using System;
+using System.ComponentModel;
+using System.ComponentModel.Design;
+using System.IO;
+using System.Text;
+using System.Web.UI;
+using System.Web.UI.WebControls;
+
 namespace Infragistics.WebUI.Shared
 {
+	/// <summary>A web style that can start tracking its view state at once and tell the designer of changes.</summary>
+	public partial class Style : System.Web.UI.WebControls.Style
+	{
+		private object designerOwner;
+		private string designerProperty;
+
+		public Style() { }
+
+		public Style(bool trackViewState)
+		{
+			if (trackViewState)
+				((IStateManager)this).TrackViewState();
+		}
+
+		/// <summary>Clears the style; with all false the width and height stay.</summary>
+		public void Reset(bool all)
+		{
+			if (all) { Reset(); return; }
+			Unit width = Width, height = Height;
+			Reset();
+			if (!width.IsEmpty) Width = width;
+			if (!height.IsEmpty) Height = height;
+		}
+
+		/// <summary>True when the style holds any setting.</summary>
+		public static bool HasData(Style style)
+		{
+			return style != null && !style.IsEmpty;
+		}
+
+		/// <summary>True when the style holds any setting; with withSize false width and height don't count.</summary>
+		public static bool HasData(Style style, bool withSize)
+		{
+			if (!HasData(style)) return false;
+			if (withSize) return true;
+			Style rest = new Style();
+			rest.CopyFrom(style);
+			rest.Width = Unit.Empty;
+			rest.Height = Unit.Empty;
+			return !rest.IsEmpty;
+		}
+
+		/// <summary>Names the component and its property that hold this style, for design-time change notices.</summary>
+		public void SetDesignerOwner(object owner, string propertyName)
+		{
+			designerOwner = owner;
+			designerProperty = propertyName;
+		}
+
+		/// <summary>Tells the designer hosting the component that the named property changed.</summary>
+		public static void UpdateDesigner(object owner, string propertyName)
+		{
+			IComponent component = owner as IComponent;
+			if (component == null || component.Site == null || !component.Site.DesignMode)
+				return;
+			IComponentChangeService changes = component.Site.GetService(typeof(IComponentChangeService)) as IComponentChangeService;
+			if (changes != null)
+				changes.OnComponentChanged(component, TypeDescriptor.GetProperties(component)[propertyName], null, null);
+		}
+	}
+
+	/// <summary>Base of a control's render properties: a view state bag and the product version.</summary>
+	public abstract partial class RenderPropsBase : IStateManager
+	{
+		/// <summary>The product version, as the assembly references state it.</summary>
+		public static readonly string VersionString = "7.1.20071.1045";
+
+		private StateBag viewState;
+		private bool isTrackingViewState;
+
+		/// <summary>The client-side name of the control.</summary>
+		public string Name { get; set; }
+
+		/// <summary>The unique id of the control on its page.</summary>
+		public string UniqueID { get; set; }
+
+		protected StateBag ViewState
+		{
+			get
+			{
+				if (viewState == null)
+				{
+					viewState = new StateBag(false);
+					if (isTrackingViewState)
+						((IStateManager)viewState).TrackViewState();
+				}
+				return viewState;
+			}
+		}
+
+		bool IStateManager.IsTrackingViewState { get { return isTrackingViewState; } }
+
+		public virtual void LoadViewState(object savedState)
+		{
+			if (savedState != null)
+				((IStateManager)ViewState).LoadViewState(savedState);
+		}
+
+		public virtual object SaveViewState()
+		{
+			return viewState == null ? null : ((IStateManager)viewState).SaveViewState();
+		}
+
+		public virtual void TrackViewState()
+		{
+			isTrackingViewState = true;
+			if (viewState != null)
+				((IStateManager)viewState).TrackViewState();
+		}
+	}
+
+	/// <summary>Base of the renderers: writes markup to a text writer.</summary>
+	public abstract partial class RendererBase
+	{
+		protected TextWriter output = new StringWriter();
+		protected string newLine = "\n";
+		protected int indent;
+
+		public abstract void VisitObjects(HtmlTextWriter o);
+
+		/// <summary>Writes text.</summary>
+		protected void w(string s) { output.Write(s); }
+
+		/// <summary>Writes text on a new, indented line.</summary>
+		protected void iw(string s)
+		{
+			output.Write(newLine);
+			output.Write(new string('\t', indent));
+			output.Write(s);
+		}
+
+		/// <summary>The CSS declarations of a font.</summary>
+		protected string WriteFont(FontInfo font, string nl)
+		{
+			StringBuilder sb = new StringBuilder();
+			if (font == null) return "";
+			if (font.Names.Length > 0) sb.Append("font-family:" + string.Join(",", font.Names) + ";" + nl);
+			if (!font.Size.IsEmpty) sb.Append("font-size:" + font.Size.ToString() + ";" + nl);
+			if (font.Bold) sb.Append("font-weight:bold;" + nl);
+			if (font.Italic) sb.Append("font-style:italic;" + nl);
+			if (font.Underline || font.Strikeout || font.Overline)
+				sb.Append("text-decoration:" + ((font.Underline ? "underline " : "") + (font.Overline ? "overline " : "") + (font.Strikeout ? "line-through" : "")).TrimEnd() + ";" + nl);
+			return sb.ToString();
+		}
+	}
+
+	/// <summary>Kind of runtime a product is licensed for.</summary>
+	public enum ProductType
+	{
+		CLR1x,
+		CLR2x
+	}
+
+	/// <summary>Describes a product that a component can be licensed with.</summary>
+	public abstract partial class UltraProductInfoBase
+	{
+	}
+
+	/// <summary>A product that a component can be licensed with: its name, registry key, key prefix, id and version.</summary>
+	public partial class UltraProductInfo : UltraProductInfoBase
+	{
+		private readonly string name, registryKey, keyPrefix;
+		private readonly Guid productId;
+		private readonly bool registered;
+		private readonly ProductType productType;
+		private readonly byte major, minor;
+
+		public UltraProductInfo(string name, string registryKey, string keyPrefix, Guid productId, bool registered, ProductType productType, byte major, byte minor)
+		{
+			this.name = name;
+			this.registryKey = registryKey;
+			this.keyPrefix = keyPrefix;
+			this.productId = productId;
+			this.registered = registered;
+			this.productType = productType;
+			this.major = major;
+			this.minor = minor;
+		}
+	}
+
+	/// <summary>Names the component a licence is for and the products it is licensed with.</summary>
+	[AttributeUsage(AttributeTargets.Class)]
+	public abstract partial class UltraLicenseAttributeBase : Attribute
+	{
+		private readonly string componentName;
+
+		protected UltraLicenseAttributeBase(string componentName) { this.componentName = componentName; }
+
+		public string ComponentName { get { return componentName; } }
+
+		public abstract UltraProductInfoBase[] LicensedWithProducts { get; }
+	}
 }
