@@ -86,6 +86,27 @@ namespace Infragistics.WebUI.Shared
 		/// <summary>The unique id of the control on its page.</summary>
 		public string UniqueID { get; set; }
 
+		/// <summary>The path and name of the control's script file.</summary>
+		public string JavaScriptFileName
+		{
+			get { object o = ViewState["JavaScriptFileName"]; return o is string ? (string)o : ""; }
+			set { ViewState["JavaScriptFileName"] = value; }
+		}
+
+		/// <summary>The path and name of the script file common to the controls.</summary>
+		public string JavaScriptFileNameCommon
+		{
+			get { object o = ViewState["JavaScriptFileNameCommon"]; return o is string ? (string)o : ""; }
+			set { ViewState["JavaScriptFileNameCommon"] = value; }
+		}
+
+		/// <summary>Whether the control renders in compact form.</summary>
+		public bool CompactRendering
+		{
+			get { object o = ViewState["CompactRendering"]; return o is bool ? (bool)o : true; }
+			set { ViewState["CompactRendering"] = value; }
+		}
+
 		protected StateBag ViewState
 		{
 			get
