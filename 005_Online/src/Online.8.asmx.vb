@@ -4,9 +4,6 @@ Imports System.Web.Services
 Partial Public Class [Online]
     Inherits System.Web.Services.WebService
 
-    Private CustomerDisc As String
-    Private CRefPrice As Double
-    Private dbPwd As String
 
     <WebMethod()> Public Function GetProductPriceDX(ByVal SrchSQL As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal SearchRecords As Integer, ByVal CustCode As String) As String
         Dim dbJW As New System.Data.DataSet
