@@ -78,7 +78,7 @@ CREATE TABLE VelvatixTrans (
   UnPaid CURRENCY,
   UserID TEXT(20),
   VelvatixTime DATETIME,
-  Weight DOUBLE,
+  Weight TEXT(20),
   Year LONG
 );
 CREATE INDEX "VelvatixTrans_ID" ON VelvatixTrans (ID);

@@ -393,7 +393,6 @@ CREATE TABLE Pbstrans (
   DelAd3 TEXT(50),
   DelNme TEXT(50),
   DueDate DATETIME,
-  Email TEXT(255),
   Freight CURRENCY,
   GST CURRENCY,
   ID TEXT(20),
@@ -416,7 +415,7 @@ CREATE TABLE Pbstrans (
   TrnType TEXT(20),
   UID COUNTER,
   UnPaid CURRENCY,
-  Weight DOUBLE
+  Weight TEXT(20)
 );
 
 CREATE TABLE InvPmt (
