@@ -65,6 +65,40 @@ namespace Infragistics.WebUI.WebDropDown
 		}
 		#endregion
 
+		#region CreateChildControls() Override
+		protected override void CreateChildControls()
+		{
+			this._panel = new DropDownPanel();
+			if ( this._panelTemplate != null )
+				this._panelTemplate.InstantiateIn( this._panel );
+			this.Controls.Add( this._panel );
+		}
+		#endregion
+
+		#region ViewState
+		protected override void TrackViewState()
+		{
+			base.TrackViewState();
+			this.rp.TrackViewState();
+		}
+
+		protected override object SaveViewState()
+		{
+			object baseState = base.SaveViewState();
+			object rpState = this.rp.SaveViewState();
+			return baseState == null && rpState == null ? null : new Pair( baseState, rpState );
+		}
+
+		protected override void LoadViewState( object savedState )
+		{
+			Pair pair = savedState as Pair;
+			if ( pair == null )
+				return;
+			base.LoadViewState( pair.First );
+			this.rp.LoadViewState( pair.Second );
+		}
+		#endregion
+
 		#region CreateControlStyle() Override
 		protected override System.Web.UI.WebControls.Style CreateControlStyle()
 		{

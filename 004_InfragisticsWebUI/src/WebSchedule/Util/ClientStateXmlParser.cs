@@ -102,7 +102,7 @@ namespace Infragistics.WebUI.WebSchedule.Util
 
 					if ( pd != null )
 					{
-						ProcessXmlData( control, xn, pd.GetValue( currentObj ) );
+						ProcessXmlData( control, xn, pd.GetValue( currentObj ), ignoreCase );
 					}
 				}
 			}
