@@ -1,0 +1,1 @@
+<%@ Page Inherits="Online.PDARequest" %>

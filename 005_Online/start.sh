@@ -1,0 +1,30 @@
+#!/usr/bin/env bash
+# Builds 005_Online and serves its site root (src/: the .asmx/.aspx markup, Web.config, bin/) on
+# http://127.0.0.1:$PORT (default 8080) through fastcgi-mono-server4 behind nginx (nginx.conf).
+# The host runs with MONO_IOMAP=all in the folder $RUN_DIR (default 005_Online/run), where the
+# code's default database folder c:\pbsvb maps to c:/pbsvb; missing databases are created there
+# from src/App_Data/*.sql (Progress.mdb in the site root, where the code opens it). Ctrl-C stops.
+set -e
+here="$(cd "$(dirname "$0")" && pwd)"
+site="$here/src"
+run="${RUN_DIR:-$here/run}"
+port="${PORT:-8080}"
+fcgi="${FCGI_PORT:-9000}"
+dotnet build "$site/Online.vbproj"
+mkdir -p "$run/c:/pbsvb" "$run/nginx"
+for sql in "$site"/App_Data/*.sql; do
+  name="$(basename "$sql" .sql)"
+  case "$name" in
+    Progress) db="$site/Progress.mdb" ;;
+    *.*) db="$run/c:/pbsvb/$name" ;;
+    *) db="$run/c:/pbsvb/$name.Mdb" ;;
+  esac
+  [ -e "$db" ] || sqlite3 "$db" < "$sql"
+done
+sed -e "s#@SITE@#$site#g" -e "s#@RUN@#$run#g" -e "s#@PORT@#$port#g" -e "s#@FCGI@#$fcgi#g" \
+  "$here/nginx.conf" > "$run/nginx/nginx.conf"
+cd "$run"
+export MONO_IOMAP=all
+fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:"$fcgi" & host=$!
+trap 'kill $host 2>/dev/null' EXIT
+nginx -c "$run/nginx/nginx.conf"
