@@ -23,7 +23,7 @@ Partial Public Class PeachDB
     Private Function fnPad(ByVal fld As String) As String
         Dim temp As String
         If IsDBNull(fld) Then fld = ""
-        temp = Trim(fld)
+        temp = Strings.Trim(fld)
         ' Tests fld before trimming, so whitespace-only text comes back empty rather than as one
         ' space.
         If fld = "" Then temp = " "

@@ -86,7 +86,7 @@ Partial Public Class PeachDB
             ' elapsed days. For example, ApplyDate 31 Jan and VelvatixDate 1 Feb give 1, so the amount
             ' comes off ThirtyDays. An ApplyDate after VelvatixDate gives a negative value and is
             ' treated as Current.
-            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, ps.Fields("ApplyDate").Value, si.Fields("VelvatixDate").Value, 1, 1)
+            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(si.Fields("VelvatixDate").Value))
             If m <= 0 Then
                 s.Fields("Current").Value = Val(s.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 1 Then
@@ -197,7 +197,7 @@ Partial Public Class PeachDB
             s.Fields("PaidYtd").Value = Val(s.Fields("PaidYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' Uses the same month-boundary aging as receipts: 0 or less goes to Current, 1 to
             ' ThirtyDays, 2 to SixtyDays, and 3 or more to NinetyDays.
-            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, ps.Fields("ApplyDate").Value, si.Fields("VelvatixDate").Value, 1, 1)
+            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(si.Fields("VelvatixDate").Value))
             If m <= 0 Then
                 s.Fields("Current").Value = Val(s.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 1 Then
