@@ -119,7 +119,7 @@ namespace DevExpress.XtraRichEdit.Localization {
 namespace DevExpress.XtraRichEdit.Design {
     using DevExpress.XtraEditors.Repository;
 
-    // Editors of the font size and style boxes; they keep the control whose sizes and styles they offer.
+    // Editors of the font size and style boxes; they keep their control, and the style box offers its styles.
     public class RepositoryItemRichEditFontSizeEdit : RepositoryItem {
         public RichEditControl Control { get; set; }
     }

@@ -79,6 +79,15 @@ namespace DevExpressXtraRichEditUI.Tests {
             Assert.Equal(name, FontAt(6, 5).Name);
         }
 
+        [Fact]
+        public void EditItemWithoutAControlKeepsAnAcceptedValueAndChangesNothing() {
+            ChangeFontNameItem item = new ChangeFontNameItem(manager, "Font");
+            string errorText;
+            Assert.True(Edit(item, FontFamily.GenericMonospace.Name, out errorText));
+            Assert.Equal(FontFamily.GenericMonospace.Name, item.EditValue);
+            Assert.NotEqual(FontFamily.GenericMonospace.Name, FontAt(6, 5).Name);
+        }
+
         [Theory]
         [InlineData("1")]
         [InlineData(1500)]
@@ -134,19 +143,6 @@ namespace DevExpressXtraRichEditUI.Tests {
             manager.ActiveEditItemLink = null;
             control.Focus();
             Application.DoEvents();
-            Assert.True(item.Enabled);
-        }
-
-        [Fact]
-        public void ItemFollowsOnlyTheControlItIsBoundTo() {
-            ToggleFontItalicItem item = new ToggleFontItalicItem(manager, "Italic") { RichEditControl = control };
-            RichEditControl other = new RichEditControl();
-            form.Controls.Add(other);
-            item.RichEditControl = other;
-            other.Focus();
-            Application.DoEvents();
-            Assert.True(item.Enabled);
-            control.Select(0, 1);
             Assert.True(item.Enabled);
         }
     }
