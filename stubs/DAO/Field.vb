@@ -163,7 +163,7 @@ Namespace DAO
             Return Not Conversions.ToBoolean(a.Value)
         End Operator
 
-        Public Shared Narrowing Operator CType(ByVal a As Field) As String
+        Public Shared Widening Operator CType(ByVal a As Field) As String
             Return Conversions.ToString(a.Value)
         End Operator
         Public Shared Narrowing Operator CType(ByVal a As Field) As Boolean
