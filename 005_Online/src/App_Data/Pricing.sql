@@ -1,3 +1,13 @@
--- Pricing.mdb: outside suppliers' price lists (GetJALVOLIAPartsDX, GetSCAPartsDX).
-CREATE TABLE Pricing (Part TEXT(30), "Desc" TEXT(50), Brand TEXT(20), Supplier TEXT(30), RefPrice CURRENCY, Price CURRENCY, SPCode TEXT(10), BarCode TEXT(20));
+-- Schema of the outside suppliers' price list Pricing.mdb (GetJALVOLIAPartsDX, GetSCAPartsDX),
+-- created with: sqlite3 Pricing.mdb < Pricing.sql
+CREATE TABLE Pricing (
+  Part TEXT(25),
+  [Desc] TEXT(50),
+  Brand TEXT(20),
+  Supplier TEXT(20),
+  RefPrice CURRENCY,
+  Price CURRENCY,
+  SPCode TEXT(20),
+  BarCode TEXT(25)
+);
 CREATE INDEX "Pricing_Part" ON Pricing (Part, Brand);
