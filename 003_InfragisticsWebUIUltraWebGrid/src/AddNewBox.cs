@@ -92,7 +92,8 @@ namespace Infragistics.WebUI.UltraWebGrid
 				{
 					this.buttonStyle = new GridItemStyle(this.IsTrackingViewState);
 
-					lo.AppStylingParticipant.PreRegisterStyle(this.buttonStyle, null, GridStyleRole.AddNewBtn, GridStyleReservedOn.ItemSpecial);
+					if ( lo != null )
+						lo.AppStylingParticipant.PreRegisterStyle(this.buttonStyle, null, GridStyleRole.AddNewBtn, GridStyleReservedOn.ItemSpecial);
 				}
 
 				return this.buttonStyle;

@@ -1,0 +1,144 @@
+using System;
+
+namespace Infragistics.WebUI.UltraWebGrid
+{
+	/// <summary>How far the grid's data can be changed on the client.</summary>
+	public enum ReadOnly { NotSet, PrintingFriendly, LevelZero, LevelOne, LevelTwo, DisplayOnly, Total }
+
+	/// <summary>How the grid's rows are loaded.</summary>
+	public enum LoadOnDemand { NotSet, Automatic, Manual, Xml }
+
+	/// <summary>Where columns can be moved.</summary>
+	public enum AllowColumnMoving { NotSet, None, OnClient, OnServer }
+
+	/// <summary>How the bands are shown.</summary>
+	public enum ViewType { NotSet, Flat, Hierarchical, OutlookGroupBy }
+
+	/// <summary>Which band labels the group-by box shows.</summary>
+	public enum ShowBandLabels { NotSet, All, AllWithGroupByColumnsOnly, IntermediateBandsOnly, None }
+
+	/// <summary>Which rows a column filter applies to.</summary>
+	public enum RowFilterMode { NotSet, AllRowsInBand, SiblingRowsOnly }
+
+	/// <summary>The browser that the markup is rendered for.</summary>
+	public enum BrowserTarget { Auto, UpLevel, IE5, IE6, DownLevel, Netscape, Mozilla }
+
+	/// <summary>The browser level the grid renders for.</summary>
+	public enum BrowserLevel { Auto, UpLevel, DownLevel, Xml }
+
+	/// <summary>The document type that the page declares.</summary>
+	public enum RenderDtdType { NotSet, Unknown, DefaultMissing, Other, Html40Transitional, Html40Frameset, Html40Strict, Xhtml10Transitional, Xhtml11Strict }
+
+	/// <summary>The kind of an XML HTTP request from the client.</summary>
+	public enum XmlHTTPRequestType { NotSet, Page, Sort, Filter, ChildRows, MoreRows }
+
+	/// <summary>How the grid is bound to its data.</summary>
+	public enum BindingOption { NotSet, DataSet, DataSourceControl }
+
+	/// <summary>How the pager renders its page links.</summary>
+	public enum PagerStyleMode { Numeric, PrevNext, CustomLabels, QuickPages, ComboBox }
+
+	/// <summary>Where the pager is shown.</summary>
+	public enum PagerAppearance { Bottom, Top, Both }
+
+	/// <summary>The horizontal alignment of the pager.</summary>
+	public enum PagerAlignment { Left, Center, Right }
+
+	/// <summary>Where a special box is shown.</summary>
+	public enum BoxLocation { Top, Bottom }
+
+	/// <summary>How the add-new box shows its buttons.</summary>
+	public enum AddNewBoxView { Full, Compact }
+
+	public enum AllowAddNew { NotSet, Yes, No }
+	public enum AllowSizing { NotSet, Fixed, Free }
+	public enum AllowDelete { NotSet, Yes, No }
+	public enum AllowSorting { NotSet, No, OnClient, Yes }
+	public enum AllowUpdate { NotSet, Yes, No, RowTemplateOnly }
+	public enum CellClickAction { NotSet, Edit, CellSelect, RowSelect }
+	public enum Expandable { NotSet, Yes, No }
+	public enum HeaderClickAction { NotSet, Select, SortSingle, SortMulti }
+	public enum SelectType { NotSet, None, Single, Extended }
+	public enum RowSelectors { NotSet, Yes, No }
+	public enum StationaryMargins { No, Header, Footer, HeaderAndFooter }
+	public enum TabDirection { NotSet, LeftToRight, TopToBottom }
+	public enum FixedHeaderIndicator { NotSet, Button, None }
+	public enum FixedColumnScrollType { NotSet, Simple, Complex }
+	public enum TableLayout { Auto, Fixed }
+	public enum RowNumbering { NotSet, None, ByDataIsland, ByBandLevel, Continuous }
+	public enum XmlLoadOnDemandType { NotSet, Virtual, Synchronous, Accumulative }
+	public enum CellTitleMode { NotSet, Always, Never, OnOverflow }
+	public enum SortingAlgorithm { NotSet, Default, CustomQuickSort, CustomBubbleSort, CustomInsertionSort }
+
+	/// <summary>The comparison a filter condition makes; the numbers are those the client sends.</summary>
+	public enum FilterComparisionOperator
+	{
+		Equals, NotEquals, Like, NotLike, LessThan, LessThanOrEqual, GreaterThan, GreaterThanOrEqual,
+		StartsWith, DoesNotStartWith, EndsWith, DoesNotEndWith, Contains, DoesNotContain, Empty, NotEmpty
+	}
+
+	/// <summary>The filter conditions that the client shows in column headers.</summary>
+	public static class AppliedFilters
+	{
+		public enum Condition
+		{
+			Equals, NotEquals, Like, NotLike, LessThan, LessThanEquals, GreaterThan, GreaterThanEquals,
+			StartsWith, NotStartsWith, EndsWith, NotEndsWith, Contains, NotContains
+		}
+	}
+
+	/// <summary>The roles that the application styling gives CSS classes to.</summary>
+	public enum GridStyleRole
+	{
+		Item, Alt, Edit, Footer, Header, Label, ExpArea, GrpItem, Sel, SelGrp, SelHeader,
+		ActiveBorderTopBottom, ActiveBorderLeft, ActiveBorderRight, AddNewBtn, PagerArea, DropDown, PageLink, PageCurrent,
+		FilterDropDown, FilterHighlightRow, FilterRow, FilterOperandDropDown, FilterOperandItem, FilterOperandItemHover, FilterOperandButton
+	}
+
+	/// <summary>The priorities at which styles are registered with the application styling.</summary>
+	internal static class GridStyleReservedOn
+	{
+		internal const int ItemSpecial = 100;
+	}
+
+	public delegate void FilterPopulatingEventHandler(object sender, EventArgs e);
+	public delegate void FilterPopulatedEventHandler(object sender, EventArgs e);
+	public delegate void RowFilterApplyingEventHandler(object sender, EventArgs e);
+	public delegate void RowFilterAppliedEventHandler(object sender, EventArgs e);
+	public delegate void ActiveCellChangeEventHandler(object sender, EventArgs e);
+	public delegate void ActiveRowChangeEventHandler(object sender, EventArgs e);
+	public delegate void AddRowEventHandler(object sender, EventArgs e);
+	public delegate void AddRowBatchEventHandler(object sender, EventArgs e);
+	public delegate void ClickCellButtonEventHandler(object sender, EventArgs e);
+	public delegate void ClickEventHandler(object sender, EventArgs e);
+	public delegate void CollapseRowEventHandler(object sender, EventArgs e);
+	public delegate void ColumnMoveEventHandler(object sender, EventArgs e);
+	public delegate void ColumnSizeChangeEventHandler(object sender, EventArgs e);
+	public delegate void DeleteRowEventHandler(object sender, EventArgs e);
+	public delegate void DeleteRowBatchEventHandler(object sender, EventArgs e);
+	public delegate void ExpandRowEventHandler(object sender, EventArgs e);
+	public delegate void GroupColumnEventHandler(object sender, EventArgs e);
+	public delegate void InitializeBandEventHandler(object sender, EventArgs e);
+	public delegate void InitializeDataSourceEventHandler(object sender, EventArgs e);
+	public delegate void XmlHTTPRequestEventHandler(object sender, EventArgs e);
+	public delegate void InitializeFooterEventHandler(object sender, EventArgs e);
+	public delegate void InitializeLayoutEventHandler(object sender, EventArgs e);
+	public delegate void InitializeRowEventHandler(object sender, EventArgs e);
+	public delegate void InitializeGroupByRowEventHandler(object sender, EventArgs e);
+	public delegate void MoveRowEventHandler(object sender, EventArgs e);
+	public delegate void PageIndexChangedEventHandler(object sender, EventArgs e);
+	public delegate void RowSizeChangeEventHandler(object sender, EventArgs e);
+	public delegate void SelectedCellsChangeEventHandler(object sender, EventArgs e);
+	public delegate void SelectedColumnsChangeEventHandler(object sender, EventArgs e);
+	public delegate void SelectedRowsChangeEventHandler(object sender, EventArgs e);
+	public delegate void SortColumnEventHandler(object sender, EventArgs e);
+	public delegate void UnGroupColumnEventHandler(object sender, EventArgs e);
+	public delegate void UpdateGridEventHandler(object sender, EventArgs e);
+	public delegate void UpdateCellEventHandler(object sender, EventArgs e);
+	public delegate void UpdateCellBatchEventHandler(object sender, EventArgs e);
+	public delegate void UpdateRowEventHandler(object sender, EventArgs e);
+	public delegate void UpdateRowBatchEventHandler(object sender, EventArgs e);
+	public delegate void DemandLoadEventHandler(object sender, EventArgs e);
+	public delegate void TemplatedColumnRestoredEventHandler(object sender, EventArgs e);
+	public delegate void ItemCommandEventHandler(object sender, EventArgs e);
+}
