@@ -52,7 +52,6 @@ Public Class UpdateGoodsin
                 stk.Fields("PartsLabour").Value = "P"
                 stk.Fields("Source").Value = area
                 stk.Fields("BatchNo").Value = batch
-                stk.Fields("SuppCode").Value = Column(hd, "SuppCode")
                 stk.Fields("Part").Value = part
                 stk.Fields("Desc").Value = Left(Column(ln, "Description"), stk.Fields("Desc").Size)
                 stk.Fields("Supp").Value = qty
