@@ -5,7 +5,6 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ' Run under an X display with a window manager (run-tests.sh starts Xvfb and openbox) and MONO_IOMAP=all.
-' One class: the OK test types keys into whatever window has the focus, so nothing runs beside it.
 Public Class SetupTests
 
     ' A working folder where Mono's root drive "/" (no letter) holds \pbsvb\velvatix.mdb: ":\pbsvb\velvatix.mdb".
@@ -32,7 +31,7 @@ Public Class SetupTests
         End Using
     End Sub
 
-    <DllImport("libX11.so.6")> Private Shared Function XOpenDisplay(ByVal name As IntPtr) As IntPtr
+    <DllImport("libX11.so.6")> Private Shared Function XOpenDisplay(ByVal name As String) As IntPtr
     End Function
     <DllImport("libX11.so.6")> Private Shared Function XKeysymToKeycode(ByVal display As IntPtr, ByVal keysym As IntPtr) As Byte
     End Function
@@ -41,8 +40,9 @@ Public Class SetupTests
     <DllImport("libXtst.so.6")> Private Shared Function XTestFakeKeyEvent(ByVal display As IntPtr, ByVal keycode As Integer, ByVal down As Boolean, ByVal delay As IntPtr) As Integer
     End Function
 
-    ' OK ends the program with End, so the program runs as its own process; Return, typed until it
-    ' ends, presses OK once the scan has given it the focus and then closes the completion message.
+    ' OK ends the program with End, so the program runs as its own process, on a display of its own;
+    ' Return, typed until it ends, presses OK once the scan has given it the focus and then closes
+    ' the completion message.
     <Fact>
     Public Sub OkImportsRegistryCopiesDllsSetsTrustAndWritesTheDate()
         Dim sBase = AppDomain.CurrentDomain.BaseDirectory
@@ -67,9 +67,16 @@ Public Class SetupTests
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(sBase, "SetupVELVATIX.exe") & """") With {
             .UseShellExecute = False, .WorkingDirectory = sWork}
         psi.EnvironmentVariables("PATH") = sBase & ":" & Environment.GetEnvironmentVariable("PATH")
+        Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        psi.EnvironmentVariables("DISPLAY") = ":" & xvfb.StandardOutput.ReadLine()
+        Dim psiWm As New ProcessStartInfo("openbox") With {.UseShellExecute = False}
+        psiWm.EnvironmentVariables("DISPLAY") = psi.EnvironmentVariables("DISPLAY")
+        Dim wm = Process.Start(psiWm)
+        Threading.Thread.Sleep(1000)
         Try
             Using p = Process.Start(psi)
-                Dim display = XOpenDisplay(IntPtr.Zero)
+                Dim display = XOpenDisplay(psi.EnvironmentVariables("DISPLAY"))
                 Dim key = XKeysymToKeycode(display, New IntPtr(&HFF0D))
                 Dim dStop = Now.AddSeconds(60)
                 Do Until p.WaitForExit(1500) OrElse Now > dStop
@@ -95,6 +102,8 @@ Public Class SetupTests
             Assert.Equal({"http://www.vendorportal.example", LCase(Environment.MachineName)}, File.ReadAllLines(sLog).OrderBy(Function(s) s))
             Assert.Equal(Today.ToString("dd/MMM/yyyy") & Environment.NewLine, File.ReadAllText(Path.Combine(sInstall, "NetSetup.velvatix")))
         Finally
+            wm.Kill()
+            xvfb.Kill()
             File.Delete("/velvatix")
         End Try
     End Sub
