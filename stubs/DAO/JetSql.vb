@@ -99,7 +99,7 @@ Namespace DAO
                 If t = ")" Then depth -= 1
                 ' Jet sorts text without regard to case: each ORDER BY term that ends in a name.
                 If inOrderBy AndAlso depth = 0 AndAlso (t = "," OrElse t = ";" OrElse u = "ASC" OrElse u = "DESC" OrElse u = "LIMIT") AndAlso IsName(prev) Then
-                    sb.Append(" COLLATE NOCASE")
+                    sb.Append(" COLLATE NOCASE ")
                 End If
                 If depth = 0 AndAlso u = "BY" AndAlso prevWord = "ORDER" Then inOrderBy = True
                 If t = ";" Then

@@ -48,7 +48,8 @@ Namespace DAO
 
         ' A stored value as DAO gives it.
         Public Function FromStorage(ByVal v As Object) As Object
-            If v Is Nothing OrElse TypeOf v Is DBNull Then Return DBNull.Value
+            ' A Yes/No field is never null in Jet.
+            If v Is Nothing OrElse TypeOf v Is DBNull Then Return If(Type = DataTypeEnum.dbBoolean, CObj(False), DBNull.Value)
             Try
                 Select Case Type
                     Case DataTypeEnum.dbBoolean : Return CBool(v)
@@ -87,6 +88,9 @@ Namespace DAO
                 Case DataTypeEnum.dbSingle : Return CSng(v)
                 Case DataTypeEnum.dbDouble : Return CDbl(v)
                 Case DataTypeEnum.dbDate : Return CDate(v)
+                Case DataTypeEnum.dbText
+                    If Len(CStr(v)) > Size Then Throw New ArgumentException("The field is too small to accept the amount of data you attempted to add.")
+                    Return CStr(v)
                 Case Else : Return CStr(v)
             End Select
         End Function
@@ -283,7 +287,7 @@ Namespace DAO
             ReDim buffer(cols.Count - 1)
             ReDim changed(cols.Count - 1)
             For i As Integer = 0 To cols.Count - 1
-                buffer(i) = cols(i).DefaultValue
+                buffer(i) = cols(i).FromStorage(cols(i).DefaultValue)
                 If cols(i).Counter Then
                     Using cmd As SqliteCommand = conn.CreateCommand()
                         cmd.CommandText = "SELECT IFNULL(MAX([" & cols(i).Name & "]), 0) + 1 FROM [" & table & "]"
