@@ -33,13 +33,13 @@ Namespace OleDb
 
         ' Jet opens its data source. SQLOLEDB opens the file named after its Initial Catalog (with
         ' ".mdf") in the folder that the environment variable SQLOLEDB_FOLDER names, by default the
-        ' application's App_Data folder; the server's address is not used.
+        ' code's database folder c:\pbsvb; the server's address is not used.
         Friend Shared Function DatabasePath(ByVal connectionString As String) As String
             Dim b As New DbConnectionStringBuilder() With {.ConnectionString = connectionString}
             Dim provider As String = If(b.ContainsKey("Provider"), CStr(b("Provider")), "")
             If provider.StartsWith("SQLOLEDB", StringComparison.OrdinalIgnoreCase) Then
                 Dim folder As String = Environment.GetEnvironmentVariable("SQLOLEDB_FOLDER")
-                If String.IsNullOrEmpty(folder) Then folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data")
+                If String.IsNullOrEmpty(folder) Then folder = "c:\pbsvb"
                 Return Path.Combine(folder, CStr(b("Initial Catalog")) & ".mdf")
             End If
             If provider.StartsWith("Microsoft.Jet.OLEDB", StringComparison.OrdinalIgnoreCase) Then Return CStr(b("Data Source"))
