@@ -102,6 +102,7 @@ Public Class OutsideDataJobs
             ' (the host's base folder ends in a separator, the test runner's does not).
             File.Copy(Path.Combine(dir, "005_Online", "src", "SupplierRemittance.rpt"), AppDomain.CurrentDomain.BaseDirectory & "SupplierRemittance.rpt", True)
 
+            Assert.Equal("! Not found - 8", New Online.Online().SendEmailRemittance(Location(t), 8))
             Dim listener As New TcpListener(IPAddress.Loopback, 25)
             listener.Start()
             Try
