@@ -171,6 +171,7 @@ CREATE TABLE Product (
   BkOrdQty DOUBLE,
   BkOrdVal CURRENCY,
   CodeField TEXT(20),
+  CompressedPart TEXT(25),
   CurrCost CURRENCY,
   CustOrdQty DOUBLE,
   CustOrdVal CURRENCY,
