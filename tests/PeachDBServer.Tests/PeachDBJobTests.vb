@@ -12,11 +12,13 @@ Public Class PeachDBJobTests
         dbs.Exec(v, "INSERT INTO VELVATIXInfo (PriceBySupplier, GSTIncPrice, RefpriceB, CurrentCostAsBase, POS, PriceDecimal, TaxRateG, TaxRateF) VALUES (0, 0, 0, 0, 0, 0, 10, 0)")
         dbs.Exec(v, "INSERT INTO Customer (CustCode, Name, Address1, PriceLvl, Rebate, NoPromo, GSTExempt) VALUES ('C1', 'First Customer', '1 Main St', 'B', 0, 0, 0), ('C2', 'Second', '', 'A', 10, 0, 0)")
         dbs.Exec(v, "INSERT INTO Product (UID, Part, BarCode, Descr, Price1, Price2, GrpCode, InStkQty, CustOrdQty, BkOrdQty, AveCost, Location, FixPrice, TaxCode) VALUES (1, 'P1', '9300001', 'Brake pad', 100, 90, 'G1', 50, 5, 0, 40, 'A1', 0, 'G')")
-        dbs.Exec(v, "INSERT INTO Product (UID, Part, Descr, Price1, Price2, GrpCode, InStkQty, CustOrdQty, BkOrdQty, Location, FixPrice, Promo1, ProStDate, ProFinDate) VALUES (2, 'P2', 'Oil filter', 50, 45, 'G2', 8, 0, 1, 'B2', 0, 42, '2026-06-01 00:00:00', '2026-06-30 00:00:00')")
+        dbs.Exec(v, "INSERT INTO Product (UID, Part, Descr, Price1, Price2, GrpCode, InStkQty, CustOrdQty, BkOrdQty, Location, FixPrice, TaxCode, Promo1, ProStDate, ProFinDate) VALUES (2, 'P2', 'Oil filter', 50, 45, 'G2', 8, 0, 1, 'B2', 0, 'G', 42, '2026-06-01 00:00:00', '2026-06-30 00:00:00')")
         dbs.Exec(v, "INSERT INTO ProdCsgn (Part, Area, InStkQty, Location) VALUES ('P1', 'MAIN', 20, 'M-01'), ('P1', 'WEST', 7, '')")
         dbs.Exec(v, "INSERT INTO CsgnArea (Area) VALUES ('MAIN')")
         dbs.Exec(v, "INSERT INTO CustPrce (CustCode, Part, QtyPrice, Price) VALUES ('C1', 'P1', 10, 70)")
         dbs.Exec(v, "INSERT INTO CustPrce (CustCode, [Group], Disc) VALUES ('C1', 'G2', 'A20')")
+        ' An earlier packing slip: a posting reads the invoice's ordered quantity from a PBO StkTrans recordset no seek has positioned.
+        dbs.Exec("PBO.Mdb", "INSERT INTO StkTrans (UID, ID, Lne, Part, Ord, Supp, Price) VALUES (5, 'CO50', 1, 'P2', 1, 1, 45)")
         Return dbs
     End Function
 
@@ -88,7 +90,8 @@ Public Class PeachDBJobTests
         End Using
     End Sub
 
-    Private Shared Function Order(ByVal custCode As String, ByVal packSlip As String) As DataSet
+    ' Lines are UID, Part, Ord and Supp (both the same), Price.
+    Private Shared Function Order(ByVal custCode As String, ByVal packSlip As String, ByVal ParamArray lines()() As String) As DataSet
         Dim ds As New DataSet()
         Dim h As DataTable = ds.Tables.Add("Pbstrans")
         For Each c As String In New String() {"CustCode", "BillTo", "OrderNo", "PackSlip", "Status", "DueDate", "Area", "Name", "Address1", "Address2", "Address3", "DelName", "DelAd1", "DelAd2", "DelAd3", "SalesMan", "UserID", "Courier", "ConNote", "Cartons", "Weight", "Message", "Freight", "Paid", "Tendered", "Change", "InvoicedBy", "PackedBy", "CheckedBy", "GLCode", "DeptCode", "PayDays", "PayDate", "CommRate", "CommAmount", "CashDiscRate", "CashDiscAmount"}
@@ -101,8 +104,9 @@ Public Class PeachDBJobTests
         For Each c As String In New String() {"UID", "Part", "Description", "RefPart", "Ord", "Supp", "Price", "RefPrice", "Disc"}
             l.Columns.Add(c).DefaultValue = ""
         Next
-        l.Rows.Add("0", "P1", "Brake pad", "", "3", "3", "70", "100", "")
-        l.Rows.Add("0", "P2", "Oil filter", "", "0", "0", "40", "50", "")
+        For Each x As String() In lines
+            l.Rows.Add(x(0), x(1), x(1) & " item", "", x(2), x(2), x(3), "", "")
+        Next
         Return ds
     End Function
 
@@ -110,8 +114,7 @@ Public Class PeachDBJobTests
     Public Sub WebOrderCapture()
         Using dbs As TestDatabases = Shop()
             Directory.CreateDirectory(Path.Combine(dbs.Folder, "Store"))
-            dbs.Exec("PBO.Mdb", "INSERT INTO StkTrans (UID, ID, Lne, Part, Ord, Supp, Price) VALUES (5, 'CO50', 1, 'P2', 1, 1, 45)")
-            Assert.Equal("101", New PeachDB().UpdateCustomerOrderDS(Order("C1", ""), Location(dbs)))
+            Assert.Equal("101", New PeachDB().UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "0", "40"}), Location(dbs)))
 
             Assert.Equal(101L, dbs.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))
             Assert.Equal("C1 CO First Customer FINAL 210 21 231 1", dbs.Scalar("PBO.Mdb", "SELECT printf('%s %s %s %s %g %g %g %g', CustCode, TrnType, DelNme, Reference, SubTotal, GST, Total, Items) FROM VelvatixTrans WHERE ID = 'CO101'"))
@@ -121,7 +124,7 @@ Public Class PeachDBJobTests
             Assert.Equal("8 210 12", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g %g', CustOrdQty, CustOrdVal, LocalQty) FROM Product WHERE Part = 'P1'"))
             Assert.Equal("3 17", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g', CustOrdQty, LocalQty) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
             Assert.Equal("C1 101 P1 3 210", dbs.Scalar("Online.Mdb", "SELECT group_concat(printf('%s %s %s %g %g', CustCode, PackSlip, Part, Ord, Nett)) FROM Orders"))
-            Assert.Equal("P1 3 70 Brake pad*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %s', Part, QtySupplied, PriceSupplied, Description)) FROM COInv"))
+            Assert.Equal("P1 3 70 P1 item*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %s', Part, QtySupplied, PriceSupplied, Description)) FROM COInv"))
             Assert.True(File.Exists(Path.Combine(dbs.Folder, "Store", "C1.XCO")))
         End Using
     End Sub
@@ -130,12 +133,27 @@ Public Class PeachDBJobTests
     Public Sub WebOrderRollsBackOnUnknownCustomerOrSlip()
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
-            Assert.Equal("Error - No Matching Customer - NOBODY", peach.UpdateCustomerOrderDS(Order("NOBODY", ""), Location(dbs)))
+            Assert.Equal("Error - No Matching Customer - NOBODY", peach.UpdateCustomerOrderDS(Order("NOBODY", "", {"0", "P1", "1", "70"}), Location(dbs)))
             ' The packing slip number taken before the customer check is given back.
             Assert.Equal(100L, dbs.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))
-            Assert.Equal("Error - No Matching Packing Slip - 999", peach.UpdateCustomerOrderDS(Order("C1", "999"), Location(dbs)))
+            Assert.Equal("Error - No Matching Packing Slip - 999", peach.UpdateCustomerOrderDS(Order("C1", "999", {"0", "P1", "1", "70"}), Location(dbs)))
             Assert.Equal(0L, dbs.Scalar("PBO.Mdb", "SELECT Count(*) FROM VelvatixTrans"))
             Assert.StartsWith("!", peach.UpdateCustomerOrderDS(New DataSet(), Location(dbs)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebOrderResentSlipReplacesItsLines()
+        Using dbs As TestDatabases = Shop()
+            Dim peach As New PeachDB()
+            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "1", "40"}), Location(dbs)))
+            Dim uid As String = CStr(dbs.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'CO101' AND Part = 'P1'"))
+            ' Re-sent with P1's line at 5 and without P2's: the old quantities are reversed, P2's line is deleted.
+            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "101", {uid, "P1", "5", "70"}), Location(dbs)))
+            Assert.Equal("P1 5", dbs.Scalar("PBO.Mdb", "SELECT group_concat(printf('%s %g', Part, Supp)) FROM StkTrans WHERE ID = 'CO101'"))
+            Assert.Equal("10 0", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%g', CustOrdQty), ' ') FROM Product ORDER BY Part"))
+            Assert.Equal("1 350 41", dbs.Scalar("PBO.Mdb", "SELECT printf('%d %g %g', Count(*), SubTotal, BatchNo) FROM VelvatixTrans"))
+            Assert.Equal("Error - No Matching Packing Slip UID - 999", peach.UpdateCustomerOrderDS(Order("C1", "101", {"999", "P1", "1", "70"}), Location(dbs)))
         End Using
     End Sub
 
