@@ -101,6 +101,7 @@ Namespace DAO
         Private cols As List(Of ColumnInfo)
         Private ReadOnly table As String           ' table written to; Nothing when read-only
         Private ReadOnly tableType As Boolean
+        Private ReadOnly _name As String           ' the table's name, or the SQL
         Private _fields As Fields
         ' Table type: the current index's key columns and the current position.
         Private indexCols As New List(Of String)
@@ -124,6 +125,7 @@ Namespace DAO
         Friend Sub New(ByVal conn As SqliteConnection, ByVal table As String)
             Me.conn = conn
             Me.table = table
+            _name = table
             tableType = True
             cols = TableColumns(conn, table)
             MoveFirst()
@@ -132,6 +134,7 @@ Namespace DAO
         ' Dynaset or snapshot of an SQL query (already translated).
         Friend Sub New(ByVal conn As SqliteConnection, ByVal sql As String, ByVal params As Dictionary(Of String, Object), ByVal snapshot As Boolean)
             Me.conn = conn
+            _name = sql
             Dim m As Match = Regex.Match(sql, "^\s*SELECT\s+(?!DISTINCT\b)(.*?)\bFROM\s+(\[[^\]]+\]|\w+)\s*(WHERE\b|ORDER\s+BY\b|LIMIT\b|;|$)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not snapshot AndAlso m.Success AndAlso Not Regex.IsMatch(sql, "\b(JOIN|GROUP\s+BY|UNION)\b", RegexOptions.IgnoreCase) Then
                 table = m.Groups(2).Value.Trim("["c, "]"c)
@@ -196,7 +199,7 @@ Namespace DAO
 
         Public ReadOnly Property Name As String
             Get
-                Return table
+                Return _name
             End Get
         End Property
 
