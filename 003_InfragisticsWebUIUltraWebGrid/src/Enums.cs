@@ -3,25 +3,25 @@ using System;
 namespace Infragistics.WebUI.UltraWebGrid
 {
 	/// <summary>How far the grid's data can be changed on the client.</summary>
-	public enum ReadOnly { NotSet, PrintingFriendly, LevelZero, LevelOne, LevelTwo, DisplayOnly, Total }
+	public enum ReadOnly { NotSet, DisplayOnly, Total }
 
 	/// <summary>How the grid's rows are loaded.</summary>
-	public enum LoadOnDemand { NotSet, Automatic, Manual, Xml }
+	public enum LoadOnDemand { NotSet, Xml }
 
 	/// <summary>Where columns can be moved.</summary>
-	public enum AllowColumnMoving { NotSet, None, OnClient, OnServer }
+	public enum AllowColumnMoving { NotSet, OnClient, OnServer }
 
 	/// <summary>How the bands are shown.</summary>
-	public enum ViewType { NotSet, Flat, Hierarchical, OutlookGroupBy }
+	public enum ViewType { NotSet, OutlookGroupBy }
 
 	/// <summary>Which band labels the group-by box shows.</summary>
-	public enum ShowBandLabels { NotSet, All, AllWithGroupByColumnsOnly, IntermediateBandsOnly, None }
+	public enum ShowBandLabels { All, AllWithGroupByColumnsOnly, IntermediateBandsOnly, None }
 
 	/// <summary>Which rows a column filter applies to.</summary>
 	public enum RowFilterMode { NotSet, AllRowsInBand, SiblingRowsOnly }
 
 	/// <summary>The browser that the markup is rendered for.</summary>
-	public enum BrowserTarget { Auto, UpLevel, IE5, IE6, DownLevel, Netscape, Mozilla }
+	public enum BrowserTarget { Auto, IE5, IE6, Netscape }
 
 	/// <summary>The browser level the grid renders for.</summary>
 	public enum BrowserLevel { Auto, UpLevel, DownLevel, Xml }
@@ -30,10 +30,10 @@ namespace Infragistics.WebUI.UltraWebGrid
 	public enum RenderDtdType { NotSet, Unknown, DefaultMissing, Other, Html40Transitional, Html40Frameset, Html40Strict, Xhtml10Transitional, Xhtml11Strict }
 
 	/// <summary>The kind of an XML HTTP request from the client.</summary>
-	public enum XmlHTTPRequestType { NotSet, Page, Sort, Filter, ChildRows, MoreRows }
+	public enum XmlHTTPRequestType { NotSet }
 
 	/// <summary>How the grid is bound to its data.</summary>
-	public enum BindingOption { NotSet, DataSet, DataSourceControl }
+	public enum BindingOption { NotSet }
 
 	/// <summary>How the pager renders its page links.</summary>
 	public enum PagerStyleMode { Numeric, PrevNext, CustomLabels, QuickPages, ComboBox }
@@ -54,21 +54,21 @@ namespace Infragistics.WebUI.UltraWebGrid
 	public enum AllowSizing { NotSet, Fixed, Free }
 	public enum AllowDelete { NotSet, Yes, No }
 	public enum AllowSorting { NotSet, No, OnClient, Yes }
-	public enum AllowUpdate { NotSet, Yes, No, RowTemplateOnly }
+	public enum AllowUpdate { NotSet, Yes, No }
 	public enum CellClickAction { NotSet, Edit, CellSelect, RowSelect }
 	public enum Expandable { NotSet, Yes, No }
-	public enum HeaderClickAction { NotSet, Select, SortSingle, SortMulti }
+	public enum HeaderClickAction { NotSet, Select, Sort }
 	public enum SelectType { NotSet, None, Single, Extended }
 	public enum RowSelectors { NotSet, Yes, No }
 	public enum StationaryMargins { No, Header, Footer, HeaderAndFooter }
 	public enum TabDirection { NotSet, LeftToRight, TopToBottom }
 	public enum FixedHeaderIndicator { NotSet, Button, None }
-	public enum FixedColumnScrollType { NotSet, Simple, Complex }
+	public enum FixedColumnScrollType { NotSet, Simple }
 	public enum TableLayout { Auto, Fixed }
-	public enum RowNumbering { NotSet, None, ByDataIsland, ByBandLevel, Continuous }
-	public enum XmlLoadOnDemandType { NotSet, Virtual, Synchronous, Accumulative }
+	public enum RowNumbering { NotSet, None, Continuous }
+	public enum XmlLoadOnDemandType { NotSet, Virtual }
 	public enum CellTitleMode { NotSet, Always, Never, OnOverflow }
-	public enum SortingAlgorithm { NotSet, Default, CustomQuickSort, CustomBubbleSort, CustomInsertionSort }
+	public enum SortingAlgorithm { NotSet, Default }
 
 	/// <summary>The comparison a filter condition makes; the numbers are those the client sends.</summary>
 	public enum FilterComparisionOperator

@@ -257,10 +257,10 @@ namespace Infragistics.WebUI.UltraWebGrid
 			get { return CellTitleModeDefault == CellTitleMode.NotSet ? CellTitleMode.Never : CellTitleModeDefault; }
 		}
 
-		/// <summary>True when the target browser is an up-level Netscape or Mozilla one.</summary>
+		/// <summary>True when the target browser is an up-level Netscape one.</summary>
 		public bool IsNetscapeUpLevelBrowser()
 		{
-			return Browser == BrowserTarget.Netscape || Browser == BrowserTarget.Mozilla;
+			return Browser == BrowserTarget.Netscape;
 		}
 	}
 
