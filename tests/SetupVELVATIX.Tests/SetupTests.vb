@@ -99,7 +99,8 @@ Public Class SetupTests
             Do Until (File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length = 2) OrElse Now > dLog
                 Threading.Thread.Sleep(100)
             Loop
-            Assert.Equal({"http://www.vendorportal.example", LCase(Environment.MachineName)}, File.ReadAllLines(sLog).OrderBy(Function(s) s))
+            Assert.Equal({"http://www.vendorportal.example", LCase(Environment.MachineName)}.OrderBy(Function(s) s),
+                         File.ReadAllLines(sLog).OrderBy(Function(s) s))
             Assert.Equal(Today.ToString("dd/MMM/yyyy") & Environment.NewLine, File.ReadAllText(Path.Combine(sInstall, "NetSetup.velvatix")))
         Finally
             wm.Kill()
