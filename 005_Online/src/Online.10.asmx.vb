@@ -136,7 +136,7 @@ Partial Public Class Online
             ProductT = PandDB.OpenRecordset("Product")
             VelvatixInfoTable = StoreDB.OpenRecordset("VelvatixTrans")
             Stktrans2T = StoreDB.OpenRecordset("StkTrans")
-            SuppgrphT = PandDB.OpenRecordset("SupptGrph")
+            SuppgrphT = PandDB.OpenRecordset("SuppGrph")
             ProdgrphT = PandDB.OpenRecordset("ProdGrph")
             CsgnT = PandDB.OpenRecordset("ProdCsgn")
             SOTrnT = PandDB.OpenRecordset("SOInv")
