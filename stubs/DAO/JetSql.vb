@@ -3,6 +3,7 @@
 ' stand-ins on the same files (OLE DB, SQL Server Compact) use the same engine.
 Imports System.IO
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace DAO
@@ -117,7 +118,22 @@ Namespace DAO
             End While
             If inOrderBy AndAlso IsName(prev) Then sb.Append(" COLLATE NOCASE")
             If limit IsNot Nothing Then sb.Append(" LIMIT " & limit)
-            Return sb.ToString()
+            Return DropRepeatedTables(sb.ToString())
+        End Function
+
+        ' Jet takes `FROM A, B, A INNER JOIN B ON …` as the join of A and B: a table of the comma
+        ' list that the join names again is the same table, not another instance of it.
+        Private Shared Function DropRepeatedTables(ByVal sql As String) As String
+            Dim m As Match = Regex.Match(sql, "\bFROM\s+((?:[\w\[\]]+\s*,\s*)+)(.*?\bJOIN\b.*?)(?=\bWHERE\b|\bORDER\s+BY\b|\bGROUP\s+BY\b|\bLIMIT\b|;|$)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If Not m.Success Then Return sql
+            Dim rest As String = m.Groups(2).Value
+            Dim kept As New List(Of String)
+            For Each t As String In m.Groups(1).Value.Split(","c)
+                Dim name As String = t.Trim()
+                If name <> "" AndAlso Not Regex.IsMatch(rest, "(?<![\w.\[])\[?" & Regex.Escape(name.Trim("["c, "]"c)) & "\]?(?![\w.\]])", RegexOptions.IgnoreCase) Then kept.Add(name)
+            Next
+            If kept.Count > 0 Then kept.Add("")
+            Return sql.Substring(0, m.Groups(1).Index) & String.Join(", ", kept) & sql.Substring(m.Groups(2).Index)
         End Function
 
         Private Shared Function FirstWord(ByVal toks As List(Of String)) As String

@@ -172,7 +172,7 @@ Namespace DAO
                             row(i) = cols(i).FromStorage(vals(i + first))
                         Next
                         rows.Add(row)
-                        If first = 1 Then rowids.Add(CLng(vals(0)))
+                        If first = 1 Then rowids.Add(If(TypeOf vals(0) Is DBNull, -1L, CLng(vals(0))))
                     Next
                 End Using
             End Using
