@@ -121,8 +121,8 @@ Namespace DAO
             Return DropRepeatedTables(sb.ToString())
         End Function
 
-        ' Jet takes `FROM A, B, A INNER JOIN B ON …` as the join of A and B: a table of the comma
-        ' list that the join names again is the same table, not another instance of it.
+        ' The code's `FROM A, B, A INNER JOIN B ON …` means the join of A and B: a table of the
+        ' comma list that the join names again is taken as that same table.
         Private Shared Function DropRepeatedTables(ByVal sql As String) As String
             Dim m As Match = Regex.Match(sql, "\bFROM\s+((?:[\w\[\]]+\s*,\s*)+)(.*?\bJOIN\b.*?)(?=\bWHERE\b|\bORDER\s+BY\b|\bGROUP\s+BY\b|\bLIMIT\b|;|$)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If Not m.Success Then Return sql
