@@ -1,0 +1,43 @@
+Imports Xunit
+
+Public Class Job01Pricing
+    ''' <summary>Customer C1 buys at level B10 (Price2 less 10%); P1 has 9 in stock, 2 on order.</summary>
+    Private Shared Sub Seed(ByVal t As TestDb)
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, PriceLvl, PrntRetail, BaseCost) VALUES ('2026-03-01 00:00:00', 0, 0, 0, 0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GSTIncPrice, PriceBySupplier, RefpriceB, CurrentCostAsBase, TaxRateG) VALUES (0, 0, 0, 0, 10)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (ShowSODate) VALUES (0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, PriceLvl, Rebate, GSTExempt) VALUES ('C1', 'B10', 0, 0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, GrpCode, Price1, Price2, InStkQty, CustOrdQty, BkOrdQty, FixPrice) VALUES ('P1', 'Nut', 'G', 20, 15, 9, 2, 0, 0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO ProdSrch (Part, RefPart) VALUES ('P1', 'R1')")
+    End Sub
+
+    <Fact>
+    Public Sub CustomerPriceAndStock()
+        Using t As New TestDb
+            Seed(t)
+            Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C1").Split({"~|"}, StringSplitOptions.None)
+            Assert.Equal(2, rows.Length)
+            Dim f() As String = rows(1).Split({"~_"}, StringSplitOptions.None)
+            Assert.Equal({"P1", "Nut", "15.00", "13.50", "9", "7", "Y"}, {f(1), f(2), f(6), f(8), f(10), f(11), f(12)})
+            ' The search text is logged as the customer's enquiry.
+            Assert.Equal("C1 P1", t.Scalar("Online.Mdb", "SELECT CustCode || ' ' || PartSearch FROM Enquiries"))
+
+            ' GetProductStatus fills the fields of each ~| line in place: description, stock, price.
+            f = New Online.Online().GetProductStatus("h~|0~_P1~_~_~_~_1~_~_~_~_~_~_~_", "", "C1", t.Folder).Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+            Assert.Equal({"P1", "Nut", "9", "13.50", "7"}, {f(1), f(3), f(4), f(9), f(11)})
+
+            Dim json As String = New Online.CentralService().GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 10, "C1")
+            Assert.Contains("""part"":""P1"",""descr"":""Nut""", json)
+            Assert.Contains("""refprice"":""20.00"",""priceexgst"":""13.50"",""price"":""13.50"",""instkqty"":""9"",""available"":""7""", json)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingCustomerAnswersBang()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("!Customer Not Found...", New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C9"))
+            Assert.Equal("! Customer Not Found...", New Online.Online().GetProductStatus("h~|0~_P1", "", "C9", t.Folder))
+        End Using
+    End Sub
+End Class

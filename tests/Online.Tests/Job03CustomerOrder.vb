@@ -1,0 +1,53 @@
+Imports System.IO
+Imports Xunit
+
+Public Class Job03CustomerOrder
+    Private Const Head As String = "UID~_CustCode~_BillTo~_Name~_Address1~_Address2~_Address3~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_SubTotal~_Freight~_GST~_Total~_Area~_Status~_UserID~_Paid~_PmtMethod~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode~|"
+    Private Const Lines As String = "~~RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID~|0~_P1~_ ~_Nut~_ORD~_3~_3~_ ~_ ~_4.00~_12.00~_ "
+
+    ''' <summary>The order header for customer cust, a new packing slip, final.</summary>
+    Private Shared Function Order(ByVal cust As String) As String
+        Return Head & "0~_" & cust & "~_~_~_~_~_~_~_~_~_~_~_PO7~_2026-03-15~_~_~_~_~_~_~_~_12.00~_0~_1.20~_13.20~_~_Final~_WEB~_0~_~_0~_0~_~_~_~_~_~_~_~_~_~_~_" & Lines
+    End Function
+
+    Private Shared Sub Seed(ByVal t As TestDb)
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, PackSlipNo, RecBatchNo) VALUES ('2026-03-01 00:00:00', 0, 40, 7)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GSTIncPrice, TaxRateG) VALUES (0, 10)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'Main St Garage')")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, TaxCode, InStkQty, CustOrdQty, AveCost) VALUES ('P1', 'G', 9, 1, 2)")
+        Directory.CreateDirectory(Path.Combine(t.Folder, "POLData"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsBookedOnAPackingSlip()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1"), t.Folder))
+            Assert.Equal("C1|CO|Main St Garage|PO7", t.Scalar("PBO.Mdb", "SELECT CustCode || '|' || TrnType || '|' || DelNme || '|' || OrderNo FROM VelvatixTrans WHERE ID = 'CO41'"))
+            Assert.Equal("P1|3|12", t.Scalar("PBO.Mdb", "SELECT printf('%s|%g|%g', Part, Supp, Nett) FROM StkTrans WHERE ID = 'CO41'"))
+            ' The order is held against stock: 1 + 3 on order, 9 - 4 left.
+            Assert.Equal("4|5", t.Scalar("VELVATIX.Mdb", "SELECT printf('%g|%g', CustOrdQty, LocalQty) FROM Product"))
+            Assert.Equal("C1 P1", t.Scalar("Online.Mdb", "SELECT CustCode || ' ' || Part FROM Orders"))
+            Assert.Contains("C1^", File.ReadAllText(Path.Combine(t.Folder, "POLData", "CO_41.txt")))
+
+            ' The same order as a DataSet, on a second slip.
+            Dim ds As New DataSet
+            ds.Tables.Add(New Online.Online().fnCreateDataTable(Order("C1").Split({"~~"}, StringSplitOptions.None)(0)))
+            ds.Tables(0).TableName = "Pbstrans"
+            ds.Tables.Add(New Online.Online().fnCreateDataTable(Lines.Substring(2)))
+            ds.Tables(1).TableName = "Stktrans"
+            Assert.Equal("42", New Online.Online().UpdateCustomerOrderDS(ds, t.Folder))
+            Assert.Equal(7.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingCustomerRollsBack()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("!Error - No Matching Customer - C9", New Online.Online().UpdateCustomerOrderDX(Order("C9"), t.Folder))
+            Assert.Equal(40L, t.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))
+            Assert.Equal(0L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM VelvatixTrans"))
+        End Using
+    End Sub
+End Class
