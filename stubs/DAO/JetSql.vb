@@ -73,8 +73,8 @@ Namespace DAO
                 Dim outTok As String = t
                 If t.StartsWith("""") Then
                     outTok = "'" & t.Substring(1, t.Length - 2).Replace("""""", """").Replace("'", "''") & "'"
-                ElseIf t.StartsWith("#") AndAlso t.Length > 2 AndAlso IsDate(t.Substring(1, t.Length - 2)) Then
-                    outTok = "'" & CDate(t.Substring(1, t.Length - 2)).ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                ElseIf t.StartsWith("#") AndAlso t.Length > 2 AndAlso JetDate(t.Substring(1, t.Length - 2)) IsNot Nothing Then
+                    outTok = "'" & JetDate(t.Substring(1, t.Length - 2)) & "'"
                 ElseIf parameterNames IsNot Nothing AndAlso IsParameter(t, parameterNames) AndAlso prev <> "." Then
                     outTok = "@" & t.Trim("["c, "]"c)
                 ElseIf u = "DISTINCTROW" Then
@@ -93,9 +93,8 @@ Namespace DAO
                         i = j + 1
                         Continue While
                     End If
-                ElseIf t.StartsWith("'") AndAlso prevWord = "LIKE" Then
-                    outTok = t.Replace("*", "%")
                 End If
+                If outTok.StartsWith("'") AndAlso prevWord = "LIKE" Then outTok = outTok.Replace("*", "%")
                 If t = "(" Then depth += 1
                 If t = ")" Then depth -= 1
                 ' Jet sorts text without regard to case: each ORDER BY term that ends in a name.
@@ -134,6 +133,13 @@ Namespace DAO
             Next
             If kept.Count > 0 Then kept.Add("")
             Return sql.Substring(0, m.Groups(1).Index) & String.Join(", ", kept) & sql.Substring(m.Groups(2).Index)
+        End Function
+
+        ' A #date# literal's text (always month/day/year) as stored: 'yyyy-MM-dd HH:mm:ss'; or Nothing.
+        Private Shared Function JetDate(ByVal text As String) As String
+            Dim d As DateTime
+            If Not DateTime.TryParse(text, New Globalization.CultureInfo("en-US"), Globalization.DateTimeStyles.None, d) Then Return Nothing
+            Return d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         End Function
 
         Private Shared Function FirstWord(ByVal toks As List(Of String)) As String
@@ -190,7 +196,7 @@ Namespace DAO
                     j = If(k < 0, sql.Length, k + 1)
                 ElseIf c = "#"c Then
                     Dim k As Integer = sql.IndexOf("#"c, i + 1)
-                    If k > 0 AndAlso IsDate(sql.Substring(i + 1, k - i - 1)) Then j = k + 1
+                    If k > 0 AndAlso JetDate(sql.Substring(i + 1, k - i - 1)) IsNot Nothing Then j = k + 1
                 ElseIf Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "$"c OrElse c = ":"c Then
                     While j < sql.Length AndAlso (Char.IsLetterOrDigit(sql(j)) OrElse sql(j) = "_"c OrElse (Char.IsDigit(c) AndAlso sql(j) = "."c))
                         j += 1

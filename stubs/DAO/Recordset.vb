@@ -278,7 +278,7 @@ Namespace DAO
             If _eof Then Throw New InvalidOperationException("No current record.")
             If tableType Then
                 Dim ps As New List(Of Object)
-                Fetch(After(New List(Of Object)(posKeys), ps, False, True), ps, False)
+                Fetch(After(New List(Of Object)(posKeys), ps, False), ps, False)
             Else
                 pos += 1 : SetCurrentFromRows()
             End If
@@ -422,24 +422,25 @@ Namespace DAO
             Return String.Join(" AND ", parts)
         End Function
 
-        ' Rows after the given keys in index order (or at them, orEqual); with rowid, the last key.
-        Private Function After(ByVal keys As List(Of Object), ByVal ps As List(Of Object), ByVal orEqual As Boolean, Optional ByVal withRowid As Boolean = False) As String
+        ' Rows after the given keys in index order (or at them, orEqual); a key past the index's
+        ' key fields is the rowid.
+        Private Function After(ByVal keys As List(Of Object), ByVal ps As List(Of Object), ByVal orEqual As Boolean) As String
             Dim ors As New List(Of String)
             Dim n As Integer = keys.Count
             For i As Integer = 0 To n - 1
                 Dim ands As New List(Of String)
                 For j As Integer = 0 To i - 1
-                    ands.Add(Compare(KeyName(j, withRowid AndAlso j = n - 1), "=", keys(j), ps))
+                    ands.Add(Compare(KeyName(j), "=", keys(j), ps))
                 Next
-                ands.Add(Compare(KeyName(i, withRowid AndAlso i = n - 1), ">", keys(i), ps))
+                ands.Add(Compare(KeyName(i), ">", keys(i), ps))
                 ors.Add("(" & String.Join(" AND ", ands) & ")")
             Next
             If orEqual Then ors.Add("(" & EqualTo(keys, ps) & ")")
             Return String.Join(" OR ", ors)
         End Function
 
-        Private Function KeyName(ByVal i As Integer, Optional ByVal rowid As Boolean = False) As String
-            If rowid OrElse i >= indexCols.Count Then Return "rowid"
+        Private Function KeyName(ByVal i As Integer) As String
+            If i >= indexCols.Count Then Return "rowid"
             Return "[" & indexCols(i) & "]"
         End Function
 
