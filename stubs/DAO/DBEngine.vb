@@ -17,8 +17,6 @@ Namespace DAO
     End Enum
 
     Public Enum RecordsetTypeEnum
-        dbOpenTable = 1
-        dbOpenDynaset = 2
         dbOpenSnapshot = 4
     End Enum
 
@@ -250,17 +248,15 @@ Namespace DAO
 
         Public ReadOnly Property Indexes(ByVal Name As String) As Index
             Get
-                Return New Index(Name, Recordset.IndexKeys(conn, table, Name))
+                Return New Index(Recordset.IndexKeys(conn, table, Name))
             End Get
         End Property
     End Class
 
     Public Class Index
-        Public ReadOnly Property Name As String
         Public ReadOnly Property Fields As IndexFields
 
-        Friend Sub New(ByVal name As String, ByVal keys As List(Of String))
-            Me.Name = name
+        Friend Sub New(ByVal keys As List(Of String))
             Fields = New IndexFields(keys)
         End Sub
     End Class
