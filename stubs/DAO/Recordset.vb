@@ -29,8 +29,8 @@ Namespace DAO
                 Case "SHORT", "SMALLINT" : Type = DataTypeEnum.dbInteger : Size = 2
                 Case "LONG", "INTEGER", "INT" : Type = DataTypeEnum.dbLong : Size = 4
                 Case "COUNTER", "AUTOINCREMENT" : Type = DataTypeEnum.dbLong : Size = 4 : Counter = True
-                Case "SINGLE", "REAL" : Type = DataTypeEnum.dbSingle : Size = 4
-                Case "DOUBLE", "FLOAT" : Type = DataTypeEnum.dbDouble : Size = 8
+                Case "SINGLE" : Type = DataTypeEnum.dbSingle : Size = 4
+                Case "DOUBLE", "FLOAT", "REAL" : Type = DataTypeEnum.dbDouble : Size = 8
                 Case "CURRENCY", "MONEY" : Type = DataTypeEnum.dbCurrency : Size = 8
                 Case "DATETIME", "DATE" : Type = DataTypeEnum.dbDate : Size = 8
                 Case "YESNO", "BIT", "BOOLEAN" : Type = DataTypeEnum.dbBoolean : Size = 1
