@@ -83,6 +83,47 @@ CREATE TABLE VelvatixTrans (
 );
 CREATE INDEX "VelvatixTrans_ID" ON VelvatixTrans (ID);
 
+CREATE TABLE Pbstrans (
+  Address1 TEXT(50),
+  Address2 TEXT(50),
+  Address3 TEXT(50),
+  Area TEXT(20),
+  BatchNo LONG,
+  BillTo TEXT(20),
+  Cartons TEXT(20),
+  ConNote TEXT(20),
+  Courier TEXT(20),
+  CustCode TEXT(20),
+  DelAd1 TEXT(50),
+  DelAd2 TEXT(50),
+  DelAd3 TEXT(50),
+  DelNme TEXT(50),
+  DueDate DATETIME,
+  Freight CURRENCY,
+  GST CURRENCY,
+  ID TEXT(20),
+  InvNo TEXT(20),
+  LastPaid DATETIME,
+  Message TEXT(255),
+  Name TEXT(50),
+  OrderNo TEXT(20),
+  PackSlip TEXT(20),
+  Paid CURRENCY,
+  Profit CURRENCY,
+  Received CURRENCY,
+  Reference TEXT(20),
+  SalesMan TEXT(20),
+  Source TEXT(20),
+  Status TEXT(20),
+  SubTotal CURRENCY,
+  SuppCode TEXT(20),
+  Total CURRENCY,
+  TrnType TEXT(20),
+  UID COUNTER,
+  UnPaid CURRENCY,
+  Weight TEXT(20)
+);
+
 CREATE TABLE StkTrans (
   UID COUNTER,
   ID TEXT(20),
