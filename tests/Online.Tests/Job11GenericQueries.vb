@@ -22,9 +22,16 @@ Public Class Job11GenericQueries
             ' GetLDX takes InStkQty from the consignment warehouse that Info names.
             Assert.Equal("2~_Part~_Descr~_InStkQty~_Price1~_LastModified~_FixPrice~|1~_P1~_Nut_M6|x~_7~_2.50~_02/03/2024~_True~|2~_P2~_ ~_0~_0.00~_ ~_False",
                          svc.GetLDX(Q, t.Folder, "VELVATIX.Mdb"))
-            ' GetPDX adds PicYN (no pics\P1.jpg) and cleans the delimiters out of text.
-            Assert.Equal("2~_Part~_Descr~_InStkQty~_Price1~_LastModified~_FixPrice~_PicYN~|1~_P1~_Nut-M6:x~_5~_2.5~_02/03/24~_-1~_N~|2~_P2~_~_0~_0~_~_0~_N",
-                         svc.GetPDX(Q, t.Folder, "VELVATIX.Mdb"))
+            ' GetPDX adds PicYN (whether pics\<Part>.jpg is in the site root) and cleans the delimiters out of text.
+            Dim pics As String = AppDomain.CurrentDomain.BaseDirectory & "/pics"
+            Directory.CreateDirectory(pics)
+            File.WriteAllText(pics & "/P1.jpg", "")
+            Try
+                Assert.Equal("2~_Part~_Descr~_InStkQty~_Price1~_LastModified~_FixPrice~_PicYN~|1~_P1~_Nut-M6:x~_5~_2.5~_02/03/24~_-1~_Y~|2~_P2~_~_0~_0~_~_0~_N",
+                             svc.GetPDX(Q, t.Folder, "VELVATIX.Mdb"))
+            Finally
+                Directory.Delete(pics, True)
+            End Try
             ' GetDSX: names, then the DAO types, then the rows.
             Assert.Equal("RecordCount~_Part~_InStkQty~_FixPrice~|2~_10~_7~_1~|1~_P1~_5~_True~|2~_P2~_~_False",
                          svc.GetDSX("Select Part, InStkQty, FixPrice from Product Order By Part", t.Folder, "VELVATIX.Mdb"))
