@@ -58,7 +58,7 @@ Namespace DAO
                     Case DataTypeEnum.dbLong
                         If TypeOf v Is Long AndAlso (CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue) Then Return v
                         Return CInt(v)
-                    Case DataTypeEnum.dbCurrency : Return CDec(v)
+                    Case DataTypeEnum.dbCurrency : Return Math.Round(CDec(v), 4)
                     Case DataTypeEnum.dbSingle : Return CSng(v)
                     Case DataTypeEnum.dbDouble : Return CDbl(v)
                     Case DataTypeEnum.dbDate
@@ -84,7 +84,8 @@ Namespace DAO
                 Case DataTypeEnum.dbByte : Return CByte(v)
                 Case DataTypeEnum.dbInteger : Return CShort(v)
                 Case DataTypeEnum.dbLong : Return CInt(v)
-                Case DataTypeEnum.dbCurrency : Return CDec(v)
+                ' Currency is a scaled integer: four decimal places.
+                Case DataTypeEnum.dbCurrency : Return Math.Round(CDec(v), 4)
                 Case DataTypeEnum.dbSingle : Return CSng(v)
                 Case DataTypeEnum.dbDouble : Return CDbl(v)
                 Case DataTypeEnum.dbDate : Return CDate(v)
