@@ -123,6 +123,7 @@ CREATE TABLE Pbstrans (
   UnPaid CURRENCY,
   Weight TEXT(20)
 );
+CREATE INDEX "Pbstrans_ID" ON Pbstrans (ID);
 
 CREATE TABLE StkTrans (
   UID COUNTER,

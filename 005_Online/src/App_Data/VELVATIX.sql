@@ -500,6 +500,7 @@ CREATE TABLE Pbstrans (
   UnPaid CURRENCY,
   Weight TEXT(20)
 );
+CREATE INDEX "Pbstrans_ID" ON Pbstrans (ID);
 
 CREATE TABLE InvPmt (
   Amount CURRENCY,
@@ -510,6 +511,7 @@ CREATE TABLE InvPmt (
   Reference TEXT(20),
   TrnDate DATETIME
 );
+CREATE INDEX "InvPmt_Reference" ON InvPmt (Reference, InvNo);
 
 CREATE TABLE StkTrans (
   UID COUNTER,

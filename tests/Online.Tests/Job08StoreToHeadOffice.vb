@@ -1,0 +1,45 @@
+Imports Xunit
+
+''' <summary>A store's transactions and master data sent to head office (UpdateDX and the other posting methods).</summary>
+Public Class Job08StoreToHeadOffice
+    Private Shared Sub Seed(ByVal t As TestDb)
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, VelvatixDate, CsgnYN, CsgnWH, AutoKit, PackSlipNo, RecBatchNo) VALUES ('2026-03-01 00:00:00', '2026-03-20 00:00:00', 1, 'WH', 0, 30, 7)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'Jo Smith')")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name) VALUES ('S1', 'Bolts Ltd')")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, InStkQty, AveCost, LastCost) VALUES ('P1', 'Nut', 10, 5, 5)")
+        ' Head office keeps each store's stock as a consignment area of the product.
+        t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('P1', 'ST1', 6, 5), ('P1', 'WH', 4, 5)")
+    End Sub
+
+    Private Shared Function Dx(ByVal t As TestDb, ByVal rows As String, ByVal table As String, ByVal index As String, ByVal keys As Integer) As String
+        Return New Online.Online().UpdateDX(rows, table, index, keys, "ST1", t.Folder)
+    End Function
+
+    <Fact>
+    Public Sub StoreSaleAndReceiptPostCustomerAndProductStats()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_Source~_CustCode~_BillTo~_Name~_DueDate~_SubTotal~_Profit~_Total~_UnPaid" &
+                "~|1~_IE55~_IE~_STAT~_C1~_C1~_Jo~_2026-03-15~_20~_8~_22~_22", "Pbstrans", "ID", 1))
+            Assert.Equal("IE|ST1|ST1|22", t.Scalar("VELVATIX.Mdb", "SELECT TrnType||'|'||Source||'|'||Area||'|'||UnPaid FROM Pbstrans WHERE ID = 'IE55'"))
+            Assert.Equal("20|8|1|22|22", t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd||'|'||PftValMtd||'|'||TransMtd||'|'||[Current]||'|'||Total FROM Customer"))
+            Assert.Equal("20|8|20|1", t.Scalar("VELVATIX.Mdb", "SELECT SalesVal||'|'||ProfitVal||'|'||Balance||'|'||Trans FROM CustGrph WHERE CustCode = 'C1' AND Year = 2026 AND Month = 3"))
+
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_Nett~_SalesTax~_Profit~_DueDate" &
+                "~|1~_IE55~_1~_IE~_STAT~_P~_P1~_2~_22~_2~_8~_2026-03-15", "StkTrans", "IDLine", 2))
+            Assert.Equal("8.0|4.0|2.0|20|8", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||SalQtyMtd||'|'||SalValMtd||'|'||PftValMtd FROM Product"))
+            Assert.Equal(4L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'ST1'"))
+            Assert.Equal("8.0|4.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||WHQty FROM StkTrans WHERE ID = 'IE55'"))
+            Assert.Equal("2.0|20|8", t.Scalar("VELVATIX.Mdb", "SELECT SalesQty||'|'||SalesVal||'|'||ProfitVal FROM ProdGrph WHERE Part = 'P1' AND Year = 2026 AND Month = 3"))
+            Assert.Equal(2L, t.Scalar("VELVATIX.Mdb", "SELECT SalesQty FROM CsgnGrph WHERE Area = 'ST1' AND Year = 2026 AND Month = 3"))
+
+            ' A receipt pays the invoice and comes off the customer's balance.
+            Assert.Equal("Success", Dx(t, "RecordCount~_Reference~_InvNo~_CustSupp~_Amount~_TrnDate~_ApplyDate~_Batch" &
+                "~|1~_CR9~_55~_C1~_12~_2026-03-20~_2026-03-15~_3", "InvPmt", "Reference", 2))
+            Assert.Equal("12|10", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans WHERE ID = 'IE55'"))
+            Assert.Equal("12|10|10", t.Scalar("VELVATIX.Mdb", "SELECT RecMtd||'|'||[Current]||'|'||Total FROM Customer"))
+            Assert.Equal(12L, t.Scalar("VELVATIX.Mdb", "SELECT RcptVal FROM CustGrph"))
+            Assert.Equal(1L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM InvPmt"))
+        End Using
+    End Sub
+End Class
