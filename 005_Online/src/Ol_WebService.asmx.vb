@@ -108,13 +108,13 @@ Partial Public Class Online
                         ProdcsgnBin.Fields("InStkVal").Value = Val(ProdcsgnBin.Fields("InStkQty").Value & "") * Val(ProdcsgnBin.Fields("AveCost").Value & "")
                         ProdcsgnBin.Fields("LocalQty").Value = Val(ProdcsgnBin.Fields("InStkQty").Value & "") - Val(ProdRS.Fields("CustOrdQty").Value & "")
                         ProdcsgnBin.Fields("LocalVal").Value = Val(ProdcsgnBin.Fields("LocalQty").Value & "") * Val(ProdRS.Fields("AveCost").Value & "")
-                        ProdRS.fields("InStkQty").Value = addCsgn(ProdRS.fields("Part").Value, sysdb)
                         If tb.Rows(k).Item("Location") > "." Then
                             ProdcsgnBin.Fields("Location").Value = tb.Rows(k).Item("Location")
                         Else
                             ProdcsgnBin.Fields("Location").Value = " "
                         End If
                         UpdateRec(ProdcsgnBin)
+                        ProdRS.fields("InStkQty").Value = addCsgn(ProdRS.fields("Part").Value, sysdb)
                     Else
                         WHInstkQty = Val(ProdRS.Fields("InStkQty").Value & "")
                         If AddCount = False Then

@@ -1,1 +1,1 @@
-<%@ Page Inherits="Online.PDARequest" %>
+<%@ Page Inherits="Online.PDARequest" AutoEventWireup="false" %>

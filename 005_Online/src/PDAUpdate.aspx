@@ -1,1 +1,1 @@
-<%@ Page Inherits="Online.PDAUpdate" %>
+<%@ Page Inherits="Online.PDAUpdate" AutoEventWireup="false" %>

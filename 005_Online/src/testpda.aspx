@@ -1,4 +1,4 @@
-<%@ Page Inherits="Online.testpda" %>
+<%@ Page Inherits="Online.testpda" AutoEventWireup="false" %>
 <html>
 <head>
   <title>PDA parts</title>
