@@ -164,7 +164,9 @@ Namespace DAO
                         Dim c As ColumnInfo = Nothing
                         Dim colName As String = r.GetName(i)
                         If tableCols IsNot Nothing Then c = tableCols.Find(Function(x) String.Equals(x.Name, colName, StringComparison.OrdinalIgnoreCase))
-                        If c Is Nothing Then c = New ColumnInfo(r.GetName(i), DeclaredType(r, i), If(raw.Count > 0, raw(0)(i), Nothing))
+                        ' Jet names a computed column without an alias ExprN, N being 1000 + its position.
+                        If c Is Nothing AndAlso DeclaredType(r, i) = "" AndAlso Not Regex.IsMatch(sql, "\bAS\s+[\[""'`]?" & Regex.Escape(colName) & "(?!\w)", RegexOptions.IgnoreCase) Then colName = "Expr" & (1000 + i - first)
+                        If c Is Nothing Then c = New ColumnInfo(colName, DeclaredType(r, i), If(raw.Count > 0, raw(0)(i), Nothing))
                         cols.Add(c)
                     Next
                     For Each vals In raw
