@@ -42,4 +42,51 @@ Public Class Job08StoreToHeadOffice
             Assert.Equal(1L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM InvPmt"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub StoreGoodsInAndPaymentPostSupplierAndProductStats()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_Source~_SuppCode~_InvNo~_DueDate~_SubTotal~_Total~_UnPaid" &
+                "~|1~_GI7~_GI~_STAT~_S1~_INV3~_2026-03-15~_32~_35~_35", "Pbstrans", "ID", 1))
+            Assert.Equal("32|35|35", t.Scalar("VELVATIX.Mdb", "SELECT PurValMtd||'|'||[Current]||'|'||Total FROM Supplier"))
+            Assert.Equal(32L, t.Scalar("VELVATIX.Mdb", "SELECT PurchVal FROM SuppGrph WHERE SuppCode = 'S1' AND Year = 2026 AND Month = 3"))
+
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_Price~_Nett~_DueDate" &
+                "~|1~_GI7~_1~_GI~_STAT~_P~_P1~_4~_8~_32~_2026-03-15", "StkTrans", "IDLine", 2))
+            ' (6 before * 5 + 4 received * 8) / 10
+            Assert.Equal("14.0|4.0|6.2|8|5.0|4.0|32", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||LastCost||'|'||AllocQty||'|'||PurQtyMtd||'|'||PurValMtd FROM Product"))
+            Assert.Equal(10L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'ST1'"))
+
+            ' A payment two months after the invoice's date comes off the sixty days balance.
+            Assert.Equal("Success", Dx(t, "RecordCount~_Reference~_InvNo~_CustSupp~_Amount~_TrnDate~_ApplyDate~_Batch" &
+                "~|1~_SP4~_INV3~_S1~_20~_2026-03-20~_2026-01-15~_4", "InvPmt", "Reference", 2))
+            Assert.Equal("20|15", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans WHERE ID = 'GI7'"))
+            Assert.Equal("20|35|-20|15", t.Scalar("VELVATIX.Mdb", "SELECT PaidMtd||'|'||[Current]||'|'||SixtyDays||'|'||Total FROM Supplier"))
+            Assert.Equal(20L, t.Scalar("VELVATIX.Mdb", "SELECT PaidVal FROM SuppGrph"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptWithoutItsInvoiceIsNotKept()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("Success", Dx(t, "RecordCount~_Reference~_InvNo~_CustSupp~_Amount~_TrnDate~_ApplyDate~_Batch" &
+                "~|1~_CR9~_56~_C1~_12~_2026-03-20~_2026-03-15~_3", "InvPmt", "Reference", 2))
+            Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM InvPmt"))
+            Assert.Equal(DBNull.Value, t.Scalar("VELVATIX.Mdb", "SELECT RecMtd FROM Customer"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedPostingAnswersBangAndRollsBack()
+        Using t As New TestDb
+            Seed(t)
+            ' Without a due date the customer graph has no month: the customer totals already posted are undone.
+            Assert.Equal("!Error in Customer Stats Update", Dx(t, "RecordCount~_ID~_TrnType~_Source~_CustCode~_SubTotal" &
+                "~|1~_IE55~_IE~_STAT~_C1~_20", "Pbstrans", "ID", 1))
+            Assert.Equal(DBNull.Value, t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd FROM Customer"))
+            Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Pbstrans"))
+        End Using
+    End Sub
 End Class
