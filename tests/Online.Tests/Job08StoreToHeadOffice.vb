@@ -89,4 +89,25 @@ Public Class Job08StoreToHeadOffice
             Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Pbstrans"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub StoreStockMovesPostToItsConsignmentAreaAndKits()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET AutoKit = 1")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (SupressKitTrn) VALUES (0)")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET ZeroStock = 0")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, ZeroStock) VALUES ('K1', 0)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Kit (KitCode, KitPart, KitQty) VALUES ('K1', 'P1', 2)")
+            ' 2 returned to the warehouse, a stocktake finds 1 less, 3 kits of 2 each are sold.
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_DueDate~_BatchNo" &
+                "~|1~_CG3~_1~_CG~_STAT~_P~_P1~_2~_2026-03-15~_4~|2~_ST4~_1~_ST~_X~_P~_P1~_-1~_2026-03-15~_4~|3~_IE5~_1~_IE~_STAT~_P~_K1~_3~_2026-03-15~_4", "StkTrans", "IDLine", 2))
+            Assert.Equal("-3.0|6.0", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(InStkQty, '|') FROM (SELECT InStkQty FROM ProdCsgn WHERE Part = 'P1' ORDER BY Area)"))
+            Assert.Equal("3.0|6.0|6.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||UseQtyMtd FROM Product WHERE Part = 'P1'"))
+            Assert.Equal(6L, t.Scalar("VELVATIX.Mdb", "SELECT UsageQty FROM ProdGrph WHERE Part = 'P1' AND Year = 2026 AND Month = 3"))
+            ' The kit's parts go out of stock and the kit comes in, each with its stock move.
+            Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Part = 'K1'"))
+            Assert.Equal("CG|ST|IE|KM|KM", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(TrnType, '|') FROM (SELECT TrnType FROM StkTrans ORDER BY UID)"))
+        End Using
+    End Sub
 End Class
