@@ -38,6 +38,16 @@ Public Class Job03CustomerOrder
             ds.Tables(1).TableName = "Stktrans"
             Assert.Equal("42", New Online.Online().UpdateCustomerOrderDS(ds, t.Folder))
             Assert.Equal(7.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
+
+            ' CentralService writes dates as dd/MM/yyyy text, read in the host's culture (Web.config).
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-AU")
+            ' It takes the lines as date_part_alt_desc_com_ord_supp_refprice_nett_price_priceex_uid_..., one per |.
+            Dim answer As String = New Online.CentralService().UpdateCustomerOrder("h|0_P1__Nut__2_2_0_0_5_5_0_G__1", "", "C1", "PO8", "WEB", "", "ROAD|9", "Final", t.Folder)
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            Assert.Equal("43", answer)
+            Assert.Equal("C1|10|1|9|20", t.Scalar("PBO.Mdb", "SELECT printf('%s|%g|%g|%g|%g', CustCode, SubTotal, GST, Freight, Total) FROM VelvatixTrans WHERE ID = 'CO43'"))
+            Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
         End Using
     End Sub
 
