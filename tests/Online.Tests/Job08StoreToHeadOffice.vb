@@ -68,13 +68,16 @@ Public Class Job08StoreToHeadOffice
     End Sub
 
     <Fact>
-    Public Sub ReceiptWithoutItsInvoiceIsNotKept()
+    Public Sub ReceiptWithoutItsInvoiceOrLinesIsNotKept()
         Using t As New TestDb
             Seed(t)
             Assert.Equal("Success", Dx(t, "RecordCount~_Reference~_InvNo~_CustSupp~_Amount~_TrnDate~_ApplyDate~_Batch" &
                 "~|1~_CR9~_56~_C1~_12~_2026-03-20~_2026-03-15~_3", "InvPmt", "Reference", 2))
             Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM InvPmt"))
             Assert.Equal(DBNull.Value, t.Scalar("VELVATIX.Mdb", "SELECT RecMtd FROM Customer"))
+            ' Nor is a receipt's header whose batch brought no receipt lines.
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_CustCode~_BatchNo~|1~_CR9~_CR~_C1~_3", "Pbstrans", "ID", 1))
+            Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Pbstrans"))
         End Using
     End Sub
 
@@ -108,6 +111,58 @@ Public Class Job08StoreToHeadOffice
             ' The kit's parts go out of stock and the kit comes in, each with its stock move.
             Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Part = 'K1'"))
             Assert.Equal("CG|ST|IE|KM|KM", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(TrnType, '|') FROM (SELECT TrnType FROM StkTrans ORDER BY UID)"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StoreOrderGoesToTheOrdersDatabaseOnANewPackingSlip()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_CustCode~_Total~|1~_CO5~_CO~_C1~_22", "Pbstrans", "ID", 1))
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Part~_Ord~|1~_CO5~_1~_CO~_P1~_2", "StkTrans", "IDLine", 2))
+            Assert.Equal("31|8", t.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo||'|'||RecBatchNo FROM Info"))
+            Assert.Equal("CO31|31|8|F|ONLINE|ST1|22", t.Scalar("PBO.Mdb", "SELECT ID||'|'||PackSlip||'|'||BatchNo||'|'||Status||'|'||Source||'|'||Area||'|'||Total FROM Pbstrans"))
+            Assert.Equal("CO31|31|8|ONLINE|2.0|2.0", t.Scalar("PBO.Mdb", "SELECT ID||'|'||PackSlip||'|'||BatchNo||'|'||Source||'|'||Ord||'|'||Supp FROM StkTrans"))
+            Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Pbstrans"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MasterDataUpdatesAndAdds()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET UID = 1")
+            Dim svc As New Online.Online
+            Dim db As String = t.Folder & "/VELVATIX.Mdb"
+            ' A row marked A only adds a product: an existing one keeps its own.
+            Assert.Equal("Success", Dx(t, "RecordCount~_Part~_PriceLvl~_Descr~|1~_P1~_A~_Changed~|2~_P2~_A~_Washer", "Product", "Part", 1))
+            Assert.Equal("Nut|Washer", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(Descr, '|') FROM (SELECT Descr FROM Product ORDER BY Part)"))
+
+            Dim table As New Data.DataTable("Product")
+            table.Columns.Add("UID") : table.Columns.Add("Descr") : table.Columns.Add("Price1")
+            table.Rows.Add("1", "Hex nut", "2.5")
+            table.Rows.Add("99", "Pin", "")
+            Dim ds As New Data.DataSet
+            ds.Tables.Add(table)
+            Assert.Equal("Success", svc.UpdateVELVATIXData(ds, db))
+            Assert.Equal("Hex nut|2.5", t.Scalar("VELVATIX.Mdb", "SELECT Descr||'|'||Price1 FROM Product WHERE UID = 1"))
+            Assert.Equal(1L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Product WHERE Descr = 'Pin' AND UID <> 99"))
+
+            Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "Price1", "12.5"))
+            Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "ZeroStock", "true"))
+            Assert.Equal("12.5|1", t.Scalar("VELVATIX.Mdb", "SELECT Price1||'|'||ZeroStock FROM Product WHERE UID = 1"))
+
+            Assert.Equal("Success", svc.AddCustomer("C2", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("!Customer already exists...", svc.AddCustomer("C2", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("Success", svc.AddProduct("P3", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("!Part Number already exists...", svc.AddProduct("P1", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("Success", svc.AddSupplier("S2", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("!Supplier Code already exists...", svc.AddSupplier("S1", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("2|4|2", t.Scalar("VELVATIX.Mdb", "SELECT (SELECT Count(*) FROM Customer)||'|'||(SELECT Count(*) FROM Product)||'|'||(SELECT Count(*) FROM Supplier)"))
+
+            Assert.Equal("Success", svc.UpdatePBSSQL("Update Product set Descr = 'Bolt' where Part = 'P3'", db))
+            Assert.Equal("Bolt", t.Scalar("VELVATIX.Mdb", "SELECT Descr FROM Product WHERE Part = 'P3'"))
+            Assert.StartsWith("!", svc.UpdatePBSSQL("Update Nothing set X = 1", db))
         End Using
     End Sub
 End Class
