@@ -7,6 +7,7 @@ Public Class Job10PdaStocktake
     Private Shared Sub Seed(ByVal t As TestDb)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Name, CsgnYN, CsgnWH, RecBatchNo, VelvatixDate) VALUES ('Shop', 1, 'WH', 3, '2026-03-01 00:00:00')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GLSalesYN) VALUES (0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (SyncLocationQty) VALUES (1)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO CsgnArea (Area) VALUES ('NSW')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (UID, Part, Descr, Location, InStkQty, CustOrdQty, AveCost, Price1) VALUES (5, 'P1', 'Nut', 'A1', 10, 0, 2, 3)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, Location) VALUES ('P1', 'NSW', 6, 'B2'), ('P1', 'WH', 4, '')")
@@ -70,6 +71,24 @@ Public Class Job10PdaStocktake
             Assert.Equal("C1 3,C2 2", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g', Location, InStkQty)) FROM (SELECT * FROM ProdLcn ORDER BY Location)"))
             Assert.Equal(5.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
             Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM Product")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BinCountsThroughTheServices()
+        Using t As New TestDb
+            Seed(t)
+            Dim svc As New Online.Online
+            ' Lines are: line, new bin, new count, old bin, old count. NSW now holds 3 + 2.
+            Assert.Equal("Success", svc.UpdateProdLcnDX(t.Folder & "/VELVATIX.Mdb", "h~|1~_C1~_3~_~_0~|2~_C2~_2~_~_0", "P1", "", "", "", "NSW"))
+            Assert.Equal(5.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
+            Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM Product")))
+
+            ' A count of bin B9 lands in the warehouse's bins and is read back for that bin.
+            Assert.Equal("Success", svc.UpdateLocationStocktake("<r><p><UID>5</UID><Part>P1</Part><InStkQty>7</InStkQty></p></r>", "Product", t.Folder, "B9"))
+            Assert.Equal(7.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdLcn WHERE CsgnArea = 'WH' AND Location = 'B9'")))
+            Dim xml As String = svc.GetLocationStocktake("Select Part, InStkQty from Product", "Product", t.Folder, "B9", 10)
+            Assert.Contains("<Part>P1</Part><InStkQty>7</InStkQty>", xml.Replace(vbCr, "").Replace(vbLf, "").Replace(" ", ""))
         End Using
     End Sub
 End Class
