@@ -33,4 +33,14 @@ Public Class Job07PartList
             Assert.Equal(0L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM PartList"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CentralServiceTakesTheListWithSingleSeparators()
+        Using t As New TestDb
+            Seed(t)
+            Assert.Equal("5", New Online.CentralService().UpdatePartList("Hdr|0_JOB1_1_AB1_Pad_BRB_S1_2_10_20_111_6_PC1", t.Folder))
+            Assert.Equal("5|JOB1|1|AB1|2.0|PC1", t.Scalar("VELVATIX.Mdb", "SELECT PartListNo||'|'||Reference||'|'||Lne||'|'||Part||'|'||Qty||'|'||ComputerName FROM PartList"))
+            Assert.Equal(5L, t.Scalar("VELVATIX.Mdb", "SELECT PartListNo FROM BusInfo"))
+        End Using
+    End Sub
 End Class
