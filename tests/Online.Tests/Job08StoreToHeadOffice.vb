@@ -165,4 +165,27 @@ Public Class Job08StoreToHeadOffice
             Assert.StartsWith("!", svc.UpdatePBSSQL("Update Nothing set X = 1", db))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CentralServicePostsAStoreSaleAndMasterData()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET UID = 1")
+            Dim svc As New Online.CentralService
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_ID_TrnType_Source_CustCode_BillTo_DueDate_SubTotal_Profit_Total_UnPaid" &
+                "|1_IE55_IE_STAT_C1_C1_2026-03-15_20_8_22_22", "Pbstrans", "ID", 1, "ST1", t.Folder))
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_ID_Lne_TrnType_Source_PartsLabour_Part_Supp_Nett_SalesTax_Profit_DueDate" &
+                "|1_IE55_1_IE_STAT_P_P1_2_22_2_8_2026-03-15", "StkTrans", "IDLine", 2, "ST1", t.Folder))
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_Reference_InvNo_CustSupp_Amount_TrnDate_ApplyDate_Batch" &
+                "|1_CR9_55_C1_12_2026-03-20_2026-03-15_3", "InvPmt", "Reference", 2, "ST1", t.Folder))
+            Assert.Equal("20|12|10", t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd||'|'||RecMtd||'|'||[Current] FROM Customer"))
+            Assert.Equal("8.0|2.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||SalQtyMtd FROM Product"))
+            Assert.Equal("12|10", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans WHERE ID = 'IE55'"))
+
+            Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "Price1", "12.5"))
+            Assert.Equal(12.5, t.Scalar("VELVATIX.Mdb", "SELECT Price1 FROM Product"))
+            Assert.Equal("C2", svc.AddCustomer("C2", t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("!Customer already exists...", svc.AddCustomer("C2", t.Folder, "VELVATIX.Mdb"))
+        End Using
+    End Sub
 End Class
