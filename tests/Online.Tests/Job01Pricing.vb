@@ -9,6 +9,8 @@ Public Class Job01Pricing
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, PriceLvl, Rebate, GSTExempt) VALUES ('C1', 'B10', 0, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, GrpCode, Price1, Price2, InStkQty, CustOrdQty, BkOrdQty, FixPrice) VALUES ('P1', 'Nut', 'G', 20, 15, 9, 2, 0, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdSrch (Part, RefPart) VALUES ('P1', 'R1')")
+        ' From 10 on, C1 pays 11.
+        t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, Part, QtyPrice, Price) VALUES ('C1', 'P1', 10, 11)")
     End Sub
 
     <Fact>
@@ -25,6 +27,12 @@ Public Class Job01Pricing
             ' GetProductStatus fills the fields of each ~| line in place: description, stock, price.
             f = New Online.Online().GetProductStatus("h~|0~_P1~_~_~_~_1~_~_~_~_~_~_~_", "", "C1", t.Folder).Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
             Assert.Equal({"P1", "Nut", "9", "13.50", "7"}, {f(1), f(3), f(4), f(9), f(11)})
+
+            ' The quantity break applies from its quantity on.
+            Dim qty As String = New Online.Online().GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 10, "C1", 10)
+            Assert.Equal("11.00", qty.Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)(8))
+            Dim row As DataRow = New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)
+            Assert.Equal({"P1", "R1", "13.50", "7"}, {row("Part"), row("RefPart"), row("PriceExGST"), row("Available")})
 
             Dim json As String = New Online.CentralService().GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 10, "C1")
             Assert.Contains("""part"":""P1"",""descr"":""Nut""", json)
