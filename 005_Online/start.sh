@@ -12,6 +12,8 @@ port="${PORT:-8080}"
 fcgi="${FCGI_PORT:-9000}"
 dotnet build "$site/Online.vbproj"
 mkdir -p "$run/c:/pbsvb" "$run/nginx"
+# The code spells the drive both c: and C:; MONO_IOMAP=all keeps the letter as written.
+ln -sfn c: "$run/C:"
 for sql in "$site"/App_Data/*.sql; do
   name="$(basename "$sql" .sql)"
   case "$name" in
