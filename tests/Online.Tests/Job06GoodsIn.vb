@@ -32,6 +32,20 @@ Public Class Job06GoodsIn
     End Sub
 
     <Fact>
+    Public Sub WithoutConsignmentTheItemHoldsTheStock()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 0")
+            ' P2 is new: the posting creates it.
+            Dim dx As String = "RecordCount~_SuppCode~|0~_S1~~RecordCount~_Part~_Supp~_Price~|0~_P1~_4~_8~|1~_P2~_3~_2"
+            Assert.Equal("Success GI8", New Online.Online().dxUpdateGI(dx, t.Folder))
+            Assert.Equal("P1 14,P2 3", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g', Part, InStkQty)) FROM (SELECT * FROM Product ORDER BY Part)"))
+            Assert.Equal(6.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
+            Assert.Equal(38.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT Total FROM Pbstrans")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DxUpdateGIAnswersBang()
         Using t As New TestDb
             Assert.Equal("! dxTransaction empty ...", New Online.Online().dxUpdateGI("", t.Folder))
