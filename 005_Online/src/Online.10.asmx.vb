@@ -246,7 +246,6 @@ Partial Public Class Online
                                         CsgnT.Fields("Area").Value = Area
 
                                     End If
-                                    If EditRec(CsgnT) = False Then Throw New Exception("Error-Edit " & CsgnT.Name & "-" & errorMessage)
 
                                     If Val(CStr(CsgnT.Fields("AveCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("AveCost").Value & "")) > 0 Then
                                         CsgnT.Fields("AveCost").Value = Val(CStr(ProductT.Fields("AveCost").Value & ""))
@@ -256,7 +255,7 @@ Partial Public Class Online
                                     End If
 
                                     CsgnT.Fields("SuppOrdQty").Value = Val(CStr(CsgnT.Fields("SuppOrdQty").Value & "")) - toSupp
-                                    CsgnT.Fields("SuppOrdVal").Value = Val(CStr(ProductT.Fields("SuppOrdVal").Value & "")) - toSupp * Val(CStr(Ac.Fields("Price").Value & ""))
+                                    CsgnT.Fields("SuppOrdVal").Value = Val(CStr(CsgnT.Fields("SuppOrdVal").Value & "")) - toSupp * Val(CStr(Ac.Fields("Price").Value & ""))
 
                                     If UpdateRec(CsgnT) = False Then Throw New Exception("Error-Update " & CsgnT.Name & "-" & errorMessage)
 
@@ -467,7 +466,6 @@ Partial Public Class Online
                                 CsgnT.Fields("Part").Value = XPart
                                 CsgnT.Fields("Area").Value = Area
                             End If
-                            If EditRec(CsgnT) = False Then Throw New Exception("Error-Edit " & CsgnT.Name & "-" & errorMessage)
                             If Val(CStr(CsgnT.Fields("AveCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("AveCost").Value & "")) > 0 Then
                                 CsgnT.Fields("AveCost").Value = Val(CStr(ProductT.Fields("AveCost").Value & ""))
                             End If
@@ -475,7 +473,7 @@ Partial Public Class Online
                                 CsgnT.Fields("LastCost").Value = Val(CStr(ProductT.Fields("LastCost").Value & ""))
                             End If
                             CsgnT.Fields("SuppOrdQty").Value = Val(CStr(CsgnT.Fields("SuppOrdQty").Value & "")) + Val(CStr(Stktrans2T.Fields("supp").Value & ""))
-                            CsgnT.Fields("SuppOrdVal").Value = Val(CStr(ProductT.Fields("SuppOrdVal").Value & "")) + Val(CStr(Stktrans2T.Fields("Supp").Value & "")) * Val(CStr(Stktrans2T.Fields("Price").Value & ""))
+                            CsgnT.Fields("SuppOrdVal").Value = Val(CStr(CsgnT.Fields("SuppOrdVal").Value & "")) + Val(CStr(Stktrans2T.Fields("Supp").Value & "")) * Val(CStr(Stktrans2T.Fields("Price").Value & ""))
                             If UpdateRec(CsgnT) = False Then Throw New Exception("Error-Update " & CsgnT.Name & "-" & errorMessage)
 
                         End If

@@ -50,4 +50,18 @@ Public Class Job05SupplierOrder
             Assert.Equal(1L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM StkTrans"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ConsignmentAreaGetsTheOrderedQuantity()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 1, CsgnWH = 'WH'")
+            Dim svc As New Online.Online
+            Assert.Equal("42", svc.UpdateSupplierOrderDX(Order("S1", "0", "0", 4), t.Folder))
+            Assert.Equal("4.0|32|5", t.Scalar("VELVATIX.Mdb", "SELECT SuppOrdQty||'|'||SuppOrdVal||'|'||AveCost FROM ProdCsgn WHERE Part = 'P1' AND Area = 'NSW'"))
+            Dim uid As String = t.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'SO42'").ToString()
+            Assert.Equal("42", svc.UpdateSupplierOrderDX(Order("S1", "42", uid, 6), t.Folder))
+            Assert.Equal("6.0|48", t.Scalar("VELVATIX.Mdb", "SELECT SuppOrdQty||'|'||SuppOrdVal FROM ProdCsgn WHERE Part = 'P1' AND Area = 'NSW'"))
+        End Using
+    End Sub
 End Class
