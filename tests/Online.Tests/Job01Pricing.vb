@@ -7,7 +7,7 @@ Public Class Job01Pricing
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GSTIncPrice, PriceBySupplier, RefpriceB, CurrentCostAsBase, TaxRateG) VALUES (0, 0, 0, 0, 10)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (ShowSODate) VALUES (0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, PriceLvl, Rebate, GSTExempt) VALUES ('C1', 'B10', 0, 0)")
-        t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, GrpCode, Price1, Price2, InStkQty, CustOrdQty, BkOrdQty, FixPrice) VALUES ('P1', 'Nut', 'G', 20, 15, 9, 2, 0, 0)")
+        t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, BarCode, Descr, GrpCode, Price1, Price2, InStkQty, CustOrdQty, BkOrdQty, FixPrice) VALUES ('P1', '9300', 'Nut', 'G', 20, 15, 9, 2, 0, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdSrch (Part, RefPart) VALUES ('P1', 'R1')")
         ' From 10 on, C1 pays 11.
         t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, Part, QtyPrice, Price) VALUES ('C1', 'P1', 10, 11)")
@@ -31,6 +31,17 @@ Public Class Job01Pricing
             ' The quantity break applies from its quantity on.
             Dim qty As String = New Online.Online().GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 10, "C1", 10)
             Assert.Equal("11.00", qty.Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)(8))
+            ' GetProductStatusDS finds a line by its barcode and prices it at the line's quantity.
+            Dim lines As New DataTable("Lines")
+            For Each c As String In {"Barcode", "Part", "Ord", "Description", "RefPrice", "Disc", "Price", "InStkQty", "Available"}
+                lines.Columns.Add(c)
+            Next
+            lines.Rows.Add("9300", "", "10")
+            lines.Rows.Add("", "P9", "1")
+            Dim status As New DataSet
+            status.Tables.Add(lines)
+            lines = New Online.Online().GetProductStatusDS(status, "", "C1", t.Folder).Tables(0)
+            Assert.Equal({"P1", "11.00", "7", "Not Found"}, {lines.Rows(0)("Part"), lines.Rows(0)("Price"), lines.Rows(0)("Available"), lines.Rows(1)("Description")})
             Dim row As DataRow = New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)
             Assert.Equal({"P1", "R1", "13.50", "7"}, {row("Part"), row("RefPart"), row("PriceExGST"), row("Available")})
 
