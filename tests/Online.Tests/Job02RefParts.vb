@@ -3,7 +3,7 @@ Imports Xunit
 Public Class Job02RefParts
     Private Shared Sub Seed(ByVal t As TestDb)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, CompressedPart, Descr, CodeField, PrefSupp, Price1, Price2, LastCost, CurrCost, BarCode, OEM, InStkQty, CustOrdQty, PackSize, GrpCode) VALUES " &
-               "('AB1', 'AB1', 'Brake pad', 'BRB', 'S1', 20, 18, 10, 11, '111', 'O1', 3, 1, '1', 'BRK'), ('AB10', 'AB10', 'Disc', 'BRB', 'S1', 5, 5, 2, 2, '', '', 0, 0, '1', '')")
+               "('AB1', 'AB1', 'Brake pad', 'BRB', 'S1', 20, 18, 10, 11, '111', 'O1', 3, 1, '1', 'BRK'), ('AB10', 'AB10', 'Disc', 'PERMATEX', 'S1', 5, 5, 2, 2, '', '', 0, 0, '1', '')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdAlt (SuppPart, SuppProd) VALUES ('ALT7', 'AB1')")
         t.Exec("PBSREF.Mdb", "INSERT INTO RefPart (Part, CompressedPart, [Desc], Brand, MfgCode, PriceA, Cost, Status, PackSize, [Group]) VALUES " &
                "('AB1-R', 'AB1R', 'Ref pad', 'BRB', 'M1', 30, 15, '', '2', 'G1'), ('AB12', 'AB12', 'Ref disc', 'BRB', 'M1', 1, 1, '', '', ''), ('CD5', 'CD5', 'Clip', 'AUT', 'AUTBRA', 2, 1, 'ORD', '', '')")
@@ -41,6 +41,9 @@ Public Class Job02RefParts
             Assert.Equal({"3~_AB1~_Brake pad~_BRB~_S1~_20.00~_11.00~_O1~_111~_2~_1~_20.00~_18.00~_.00~_.00~_BRK~_~_",
                           "2~_AB1-R~_Ref pad~_BRB~_M1~_30.00~_15.00~_~_~_REF~_2~_30.00~_.00~_.00~_.00~_G1~_~_",
                           "3~_AB12~_Ref disc~_BRB~_M1~_1.00~_1.00~_~_~_REF~_~_1.00~_.00~_.00~_.00~_~_~_"}, both.Skip(1).ToArray())
+            ' Without queries it lists the PERMATEX brand.
+            Assert.Equal("1~_AB10~_Disc~_PERMATEX~_S1~_5.00~_2.00~_~_~_0~_1~_5.00~_5.00~_.00~_.00~_~_~_",
+                         svc.GetPartAndRefDX("", "", t.Folder, 10).Split({"~|"}, StringSplitOptions.None)(1))
         End Using
     End Sub
 

@@ -57,4 +57,18 @@ Public Class Job04CustomerInvoice
             Assert.Equal("101|3.0|2.0|10", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNumber||'|'||QtyOrdered||'|'||QtySupplied||'|'||PriceOrdered FROM COInv"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ConsignmentStoreSellsFromItsArea()
+        Using t As New TestDb
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 1, CsgnWH = 'WH'")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('P1', 'NSW', 6, 5), ('P1', 'WH', 4, 5)")
+            Assert.Equal("101", New Online.Online().UpdateCustomerInvoiceDX(Invoice("C1", "", "0"), t.Folder))
+            Assert.Equal("4.0|2.0|20", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||SalQtyMtd||'|'||SalValMtd FROM ProdCsgn WHERE Area = 'NSW'"))
+            ' The warehouse's 4 less the 3 on customer order are free here; stock is the sum of the areas.
+            Assert.Equal("8.0|1.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty FROM Product"))
+            Assert.Equal(2L, t.Scalar("VELVATIX.Mdb", "SELECT SalesQty FROM CsgnGrph WHERE Part = 'P1' AND Area = 'NSW' AND Year = 2026 AND Month = 3"))
+        End Using
+    End Sub
 End Class
