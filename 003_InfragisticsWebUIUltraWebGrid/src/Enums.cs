@@ -24,7 +24,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 	public enum BrowserTarget { Auto, IE5, IE6, Netscape }
 
 	/// <summary>The browser level the grid renders for.</summary>
-	public enum BrowserLevel { Auto, UpLevel, DownLevel, Xml }
+	public enum BrowserLevel { Auto, Xml }
 
 	/// <summary>The document type that the page declares.</summary>
 	public enum RenderDtdType { NotSet, Unknown, DefaultMissing, Other, Html40Transitional, Html40Frameset, Html40Strict, Xhtml10Transitional, Xhtml11Strict }
@@ -50,25 +50,25 @@ namespace Infragistics.WebUI.UltraWebGrid
 	/// <summary>How the add-new box shows its buttons.</summary>
 	public enum AddNewBoxView { Full, Compact }
 
-	public enum AllowAddNew { NotSet, Yes, No }
-	public enum AllowSizing { NotSet, Fixed, Free }
-	public enum AllowDelete { NotSet, Yes, No }
-	public enum AllowSorting { NotSet, No, OnClient, Yes }
-	public enum AllowUpdate { NotSet, Yes, No }
-	public enum CellClickAction { NotSet, Edit, CellSelect, RowSelect }
-	public enum Expandable { NotSet, Yes, No }
-	public enum HeaderClickAction { NotSet, Select, Sort }
-	public enum SelectType { NotSet, None, Single, Extended }
-	public enum RowSelectors { NotSet, Yes, No }
-	public enum StationaryMargins { No, Header, Footer, HeaderAndFooter }
-	public enum TabDirection { NotSet, LeftToRight, TopToBottom }
-	public enum FixedHeaderIndicator { NotSet, Button, None }
-	public enum FixedColumnScrollType { NotSet, Simple }
-	public enum TableLayout { Auto, Fixed }
-	public enum RowNumbering { NotSet, None, Continuous }
-	public enum XmlLoadOnDemandType { NotSet, Virtual }
-	public enum CellTitleMode { NotSet, Always, Never, OnOverflow }
-	public enum SortingAlgorithm { NotSet, Default }
+	public enum AllowAddNew { NotSet }
+	public enum AllowSizing { NotSet }
+	public enum AllowDelete { NotSet }
+	public enum AllowSorting { NotSet }
+	public enum AllowUpdate { NotSet }
+	public enum CellClickAction { NotSet }
+	public enum Expandable { NotSet }
+	public enum HeaderClickAction { NotSet }
+	public enum SelectType { NotSet }
+	public enum RowSelectors { NotSet }
+	public enum StationaryMargins { No }
+	public enum TabDirection { NotSet }
+	public enum FixedHeaderIndicator { NotSet }
+	public enum FixedColumnScrollType { NotSet }
+	public enum TableLayout { Auto }
+	public enum RowNumbering { NotSet }
+	public enum XmlLoadOnDemandType { NotSet }
+	public enum CellTitleMode { NotSet, Never }
+	public enum SortingAlgorithm { NotSet }
 
 	/// <summary>The comparison a filter condition makes; the numbers are those the client sends.</summary>
 	public enum FilterComparisionOperator
