@@ -89,12 +89,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 		private ListItemCollection validators;
 		private ColumnsCollection primaryCollection;
 
-		public UltraGridColumn() { }
-
-		public UltraGridColumn(string key) { Key = key; }
-
-		public string Key { get; set; }
-
 		/// <summary>The name of the column's .NET data type, such as System.Int32.</summary>
 		public string DataType { get; set; }
 
@@ -194,10 +188,8 @@ namespace Infragistics.WebUI.UltraWebGrid
 		public UltraGridCell GetCell(UltraGridColumn column)
 		{
 			while (cells.Count <= column.Index)
-				cells.Add(new UltraGridCell(this));
-			UltraGridCell cell = cells[column.Index];
-			cell.Column = column;
-			return cell;
+				cells.Add(new UltraGridCell());
+			return cells[column.Index];
 		}
 	}
 
@@ -205,12 +197,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 	public class UltraGridCell
 	{
 		private object cellValue;
-
-		public UltraGridCell(UltraGridRow row) { Row = row; }
-
-		public UltraGridRow Row { get; private set; }
-
-		public UltraGridColumn Column { get; internal set; }
 
 		/// <summary>The value; setting it marks the cell as changed.</summary>
 		public object Value

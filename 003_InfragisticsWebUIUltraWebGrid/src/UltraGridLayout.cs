@@ -20,7 +20,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 		private ActivationObject activationObject;
 		private ClientSideEvents clientSideEvents;
 		private GridItemStyle frameStyle;
-		private GridItemStyle headerStyle;
 		private GridItemStyle headerStyleMerged;
 		private GridImageUrls imageUrls;
 		private GridImages images;
@@ -138,18 +137,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 			}
 		}
 
-		/// <summary>The default style of the column headers.</summary>
-		public GridItemStyle HeaderStyleDefault
-		{
-			get
-			{
-				if (headerStyle == null)
-					headerStyle = new GridItemStyle();
-				return headerStyle;
-			}
-		}
-
-		/// <summary>The header style with the frame style merged in.</summary>
+		/// <summary>The headers' style: the frame style's settings that headers take.</summary>
 		internal GridItemStyle HeaderStyleMerged
 		{
 			get
@@ -157,7 +145,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 				if (headerStyleMerged == null)
 				{
 					headerStyleMerged = new GridItemStyle();
-					headerStyleMerged.CopyFrom(HeaderStyleDefault);
 					if (MergeStyles)
 						headerStyleMerged.MergeWith(FrameStyle, "background;font;color;cursor;text-align;vertical-align;white-space;text-overflow");
 				}
@@ -290,26 +277,18 @@ namespace Infragistics.WebUI.UltraWebGrid
 		private string Resolve(string name)
 		{
 			string url = Get(name);
-			if (url.Length > 0)
-				return url;
+			return url.Length > 0 ? url : DefaultUrl(lo, name);
+		}
+
+		/// <summary>The default file of an image in the grid's image folder.</summary>
+		internal static string DefaultUrl(UltraGridLayout lo, string name)
+		{
 			string directory = lo.Grid == null || string.IsNullOrEmpty(lo.Grid.imageDirectory) ? DefaultImageDirectory : lo.Grid.imageDirectory;
 			return directory.TrimEnd('/') + "/ig_" + char.ToLowerInvariant(name[0]) + name.Substring(1) + ".gif";
 		}
 
 		public string CollapseImage { get { return Get("CollapseImage"); } set { urls["CollapseImage"] = value; } }
-		public string ExpandImage { get { return Get("ExpandImage"); } set { urls["ExpandImage"] = value; } }
-		public string CurrentRowImage { get { return Get("CurrentRowImage"); } set { urls["CurrentRowImage"] = value; } }
-		public string CurrentEditRowImage { get { return Get("CurrentEditRowImage"); } set { urls["CurrentEditRowImage"] = value; } }
-		public string NewRowImage { get { return Get("NewRowImage"); } set { urls["NewRowImage"] = value; } }
-		public string BlankImage { get { return Get("BlankImage"); } set { urls["BlankImage"] = value; } }
-		public string SortAscending { get { return Get("SortAscending"); } set { urls["SortAscending"] = value; } }
-		public string SortDescending { get { return Get("SortDescending"); } set { urls["SortDescending"] = value; } }
 		public string RowLabelBlankImage { get { return Get("RowLabelBlankImage"); } set { urls["RowLabelBlankImage"] = value; } }
-		public string FixedHeaderOnImage { get { return Get("FixedHeaderOnImage"); } set { urls["FixedHeaderOnImage"] = value; } }
-		public string FixedHeaderOffImage { get { return Get("FixedHeaderOffImage"); } set { urls["FixedHeaderOffImage"] = value; } }
-		public string FilterImage { get { return Get("FilterImage"); } set { urls["FilterImage"] = value; } }
-		public string FilterAppliedImage { get { return Get("FilterAppliedImage"); } set { urls["FilterAppliedImage"] = value; } }
-		public string GridCornerImage { get { return Get("GridCornerImage"); } set { urls["GridCornerImage"] = value; } }
 
 		internal string CollapseImageResolved { get { return Resolve("CollapseImage"); } }
 		internal string ExpandImageResolved { get { return Resolve("ExpandImage"); } }
@@ -356,10 +335,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 		private string Resolve(string name, string alternateText)
 		{
 			string url = Get(name, alternateText).Url;
-			if (url.Length > 0)
-				return url;
-			string directory = lo.Grid == null || string.IsNullOrEmpty(lo.Grid.imageDirectory) ? GridImageUrls.DefaultImageDirectory : lo.Grid.imageDirectory;
-			return directory.TrimEnd('/') + "/ig_" + char.ToLowerInvariant(name[0]) + name.Substring(1) + ".gif";
+			return url.Length > 0 ? url : GridImageUrls.DefaultUrl(lo, name);
 		}
 
 		public GridImage SortAscendingImage { get { return Get("SortAscendingImage", "Sorted ascending"); } }
