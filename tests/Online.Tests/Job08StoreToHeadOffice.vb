@@ -188,4 +188,23 @@ Public Class Job08StoreToHeadOffice
             Assert.Equal("!Customer already exists...", svc.AddCustomer("C2", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CentralServicePostsGoodsInPaymentAndStockMoves()
+        Using t As New TestDb
+            Seed(t)
+            Dim svc As New Online.CentralService
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_ID_TrnType_Source_SuppCode_InvNo_DueDate_SubTotal_Total_UnPaid" &
+                "|1_GI7_GI_STAT_S1_INV3_2026-03-15_32_35_35", "Pbstrans", "ID", 1, "ST1", t.Folder))
+            ' 4 received, 2 returned to the warehouse, a stocktake finds 1 less.
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_ID_Lne_TrnType_Source_PartsLabour_Part_Supp_Price_Nett_DueDate" &
+                "|1_GI7_1_GI_STAT_P_P1_4_8_32_2026-03-15|2_CG3_1_CG_STAT_P_P1_2_0_0_2026-03-15|3_ST4_1_ST_X_P_P1_-1_0_0_2026-03-15", "StkTrans", "IDLine", 2, "ST1", t.Folder))
+            Assert.Equal("Success", svc.UpdateDX("RecordCount_Reference_InvNo_CustSupp_Amount_TrnDate_ApplyDate_Batch" &
+                "|1_SP4_INV3_S1_20_2026-03-20_2026-03-15_4", "InvPmt", "Reference", 2, "ST1", t.Folder))
+            Assert.Equal("32|20|15|15", t.Scalar("VELVATIX.Mdb", "SELECT PurValMtd||'|'||PaidMtd||'|'||[Current]||'|'||Total FROM Supplier"))
+            Assert.Equal("13.0|6.0|6.2|4.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||PurQtyMtd FROM Product"))
+            Assert.Equal("7.0|6.0", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(InStkQty, '|') FROM (SELECT InStkQty FROM ProdCsgn ORDER BY Area)"))
+            Assert.Equal("20|15", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans"))
+        End Using
+    End Sub
 End Class
