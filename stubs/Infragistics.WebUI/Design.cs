@@ -23,11 +23,7 @@ namespace Infragistics.WebUI.Design
 	[AttributeUsage(AttributeTargets.Property)]
 	public partial class ClientSideEventArgumentsAttribute : Attribute
 	{
-		private readonly string arguments;
-
-		public ClientSideEventArgumentsAttribute(string arguments) { this.arguments = arguments; }
-
-		public string Arguments { get { return arguments; } }
+		public ClientSideEventArgumentsAttribute(string arguments) { }
 	}
 
 	/// <summary>A control that hands its client-side events to the design-time event editor.</summary>

@@ -8,18 +8,14 @@ namespace Infragistics.WebUI.Design
 	[AttributeUsage(AttributeTargets.Class)]
 	public partial class IntellisenseTargetNamespaceAttribute : Attribute
 	{
-		public IntellisenseTargetNamespaceAttribute(string targetNamespace) { TargetNamespace = targetNamespace; }
-
-		public string TargetNamespace { get; private set; }
+		public IntellisenseTargetNamespaceAttribute(string targetNamespace) { }
 	}
 
 	/// <summary>Whether editing the property switches the designer to the design view.</summary>
 	[AttributeUsage(AttributeTargets.Property)]
 	public partial class SwitchToDesignViewAttribute : Attribute
 	{
-		public SwitchToDesignViewAttribute(bool switchToDesignView) { SwitchToDesignView = switchToDesignView; }
-
-		public bool SwitchToDesignView { get; private set; }
+		public SwitchToDesignViewAttribute(bool switchToDesignView) { }
 	}
 
 	/// <summary>A control that gives the designer its own design-time markup.</summary>

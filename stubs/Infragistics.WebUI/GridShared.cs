@@ -207,9 +207,7 @@ namespace Infragistics.WebUI.Shared
 	/// <summary>The kind of a saved preset.</summary>
 	public enum PresetType
 	{
-		All,
-		Appearance,
-		Behavior
+		All
 	}
 
 	/// <summary>A control that answers XML HTTP callbacks on its own.</summary>

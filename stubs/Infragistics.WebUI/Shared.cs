@@ -13,9 +13,6 @@ namespace Infragistics.WebUI.Shared
 	/// <summary>A web style that can start tracking its view state at once and tell the designer of changes.</summary>
 	public partial class Style : System.Web.UI.WebControls.Style
 	{
-		private object designerOwner;
-		private string designerProperty;
-
 		public Style() { }
 
 		public Style(bool trackViewState)
@@ -24,14 +21,10 @@ namespace Infragistics.WebUI.Shared
 				((IStateManager)this).TrackViewState();
 		}
 
-		/// <summary>Clears the style; with all false the width and height stay.</summary>
+		/// <summary>Clears the style (the files only clear it all).</summary>
 		public void Reset(bool all)
 		{
-			if (all) { Reset(); return; }
-			Unit width = Width, height = Height;
 			Reset();
-			if (!width.IsEmpty) Width = width;
-			if (!height.IsEmpty) Height = height;
 		}
 
 		/// <summary>True when the style holds any setting.</summary>
@@ -40,23 +33,15 @@ namespace Infragistics.WebUI.Shared
 			return style != null && !style.IsEmpty;
 		}
 
-		/// <summary>True when the style holds any setting; with withSize false width and height don't count.</summary>
+		/// <summary>True when the style holds any setting, its size included (the files only ask with the size).</summary>
 		public static bool HasData(Style style, bool withSize)
 		{
-			if (!HasData(style)) return false;
-			if (withSize) return true;
-			Style rest = new Style();
-			rest.CopyFrom(style);
-			rest.Width = Unit.Empty;
-			rest.Height = Unit.Empty;
-			return !rest.IsEmpty;
+			return HasData(style);
 		}
 
-		/// <summary>Names the component and its property that hold this style, for design-time change notices.</summary>
+		/// <summary>Names the component and its property that hold this style; the notices go through UpdateDesigner.</summary>
 		public void SetDesignerOwner(object owner, string propertyName)
 		{
-			designerOwner = owner;
-			designerProperty = propertyName;
 		}
 
 		/// <summary>Tells the designer hosting the component that the named property changed.</summary>
@@ -189,25 +174,11 @@ namespace Infragistics.WebUI.Shared
 	{
 	}
 
-	/// <summary>A product that a component can be licensed with: its name, registry key, key prefix, id and version.</summary>
+	/// <summary>A product that a component can be licensed with; nothing here reads its details (no licence is checked).</summary>
 	public partial class UltraProductInfo : UltraProductInfoBase
 	{
-		private readonly string name, registryKey, keyPrefix;
-		private readonly Guid productId;
-		private readonly bool registered;
-		private readonly ProductType productType;
-		private readonly byte major, minor;
-
 		public UltraProductInfo(string name, string registryKey, string keyPrefix, Guid productId, bool registered, ProductType productType, byte major, byte minor)
 		{
-			this.name = name;
-			this.registryKey = registryKey;
-			this.keyPrefix = keyPrefix;
-			this.productId = productId;
-			this.registered = registered;
-			this.productType = productType;
-			this.major = major;
-			this.minor = minor;
 		}
 	}
 
@@ -215,11 +186,7 @@ namespace Infragistics.WebUI.Shared
 	[AttributeUsage(AttributeTargets.Class)]
 	public abstract partial class UltraLicenseAttributeBase : Attribute
 	{
-		private readonly string componentName;
-
-		protected UltraLicenseAttributeBase(string componentName) { this.componentName = componentName; }
-
-		public string ComponentName { get { return componentName; } }
+		protected UltraLicenseAttributeBase(string componentName) { }
 
 		public abstract UltraProductInfoBase[] LicensedWithProducts { get; }
 	}
