@@ -1,5 +1,5 @@
 ' Stand-in for the Windows registry editor, run as "RegEdit /s file.reg": it imports the .reg file's
-' keys and string, dword and hex values into the registry that Mono keeps.
+' keys and string and dword values (what the setup's DAO2535.reg holds) into the registry that Mono keeps.
 Imports System.Text.RegularExpressions
 Imports Microsoft.Win32
 
@@ -15,26 +15,21 @@ Module RegEdit
             Console.Error.WriteLine("Cannot import " & sFile & ": the file does not exist.")
             Return 1
         End If
-        ' A trailing backslash carries a long hex value onto the next line.
-        Dim sText = Regex.Replace(IO.File.ReadAllText(sFile), "\\\r?\n\s*", "")
         Dim oKey As RegistryKey = Nothing
-        For Each sLine In sText.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        For Each sLine In IO.File.ReadAllLines(sFile)
             Dim m = Regex.Match(sLine, "^\[(\w+)\\(.+)\]$")
             If m.Success Then
                 If oKey IsNot Nothing Then oKey.Close()
                 oKey = RegistryKey.OpenBaseKey(Hives(m.Groups(1).Value), RegistryView.Default).CreateSubKey(m.Groups(2).Value)
                 Continue For
             End If
-            m = Regex.Match(sLine, "^(@|""((?:[^""\\]|\\.)*)"")=(""((?:[^""\\]|\\.)*)""|dword:([0-9a-fA-F]{1,8})|hex:([0-9a-fA-F,]*))$")
+            m = Regex.Match(sLine, "^(@|""((?:[^""\\]|\\.)*)"")=(""((?:[^""\\]|\\.)*)""|dword:([0-9a-fA-F]{1,8}))$")
             If Not m.Success OrElse oKey Is Nothing Then Continue For
             Dim sName = Unescape(m.Groups(2).Value)
             If m.Groups(4).Success Then
                 oKey.SetValue(sName, Unescape(m.Groups(4).Value), RegistryValueKind.String)
-            ElseIf m.Groups(5).Success Then
-                oKey.SetValue(sName, Convert.ToInt32(m.Groups(5).Value, 16), RegistryValueKind.DWord)
             Else
-                Dim bytes = m.Groups(6).Value.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(h) Convert.ToByte(h, 16)).ToArray()
-                oKey.SetValue(sName, bytes, RegistryValueKind.Binary)
+                oKey.SetValue(sName, Convert.ToInt32(m.Groups(5).Value, 16), RegistryValueKind.DWord)
             End If
         Next
         If oKey IsNot Nothing Then oKey.Close()

@@ -8,8 +8,8 @@ Namespace Scripting
         End Function
     End Class
 
+    ' The setup program only declares a variable of this type.
     Public Class Drives
-        Inherits List(Of Drive)
     End Class
 
     Public Class Drive
