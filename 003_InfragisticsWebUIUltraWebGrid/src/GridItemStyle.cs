@@ -63,12 +63,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 				borderDetails.Reset();
 		}
 
-		/// <summary>Takes every setting of another style that this one leaves unset.</summary>
-		public void MergeWith(System.Web.UI.WebControls.Style s)
-		{
-			base.MergeWith(s);
-		}
-
 		/// <summary>
 		/// Takes the settings of another style that this one leaves unset, only those of the listed
 		/// groups (background, font, color, cursor, text-align, vertical-align, white-space, text-overflow).
