@@ -56,14 +56,11 @@ namespace Infragistics.WebUI.Shared
 		}
 	}
 
-	/// <summary>Base of a control's render properties: a view state bag and the product version.</summary>
-	public abstract partial class RenderPropsBase : IStateManager
+	/// <summary>Base of a control's render properties: the settings objects' view state bag and the product version.</summary>
+	public abstract partial class RenderPropsBase : WebComponentBase
 	{
 		/// <summary>The product version, as the assembly references state it.</summary>
 		public static readonly string VersionString = "7.1.20071.1045";
-
-		private StateBag viewState;
-		private bool isTrackingViewState;
 
 		/// <summary>The client-side name of the control.</summary>
 		public string Name { get; set; }
@@ -90,40 +87,6 @@ namespace Infragistics.WebUI.Shared
 		{
 			get { object o = ViewState["CompactRendering"]; return o is bool ? (bool)o : true; }
 			set { ViewState["CompactRendering"] = value; }
-		}
-
-		protected StateBag ViewState
-		{
-			get
-			{
-				if (viewState == null)
-				{
-					viewState = new StateBag(false);
-					if (isTrackingViewState)
-						((IStateManager)viewState).TrackViewState();
-				}
-				return viewState;
-			}
-		}
-
-		bool IStateManager.IsTrackingViewState { get { return isTrackingViewState; } }
-
-		public virtual void LoadViewState(object savedState)
-		{
-			if (savedState != null)
-				((IStateManager)ViewState).LoadViewState(savedState);
-		}
-
-		public virtual object SaveViewState()
-		{
-			return viewState == null ? null : ((IStateManager)viewState).SaveViewState();
-		}
-
-		public virtual void TrackViewState()
-		{
-			isTrackingViewState = true;
-			if (viewState != null)
-				((IStateManager)viewState).TrackViewState();
 		}
 	}
 
