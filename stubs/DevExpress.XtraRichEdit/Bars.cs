@@ -20,11 +20,10 @@ namespace DevExpress.XtraBars {
         protected virtual void OnClick() {
         }
     }
+    // The link of an item on a bar; the items only ask whether one is being edited.
     public class BarItemLink {
         public BarItemLink(BarItem item) {
-            Item = item;
         }
-        public BarItem Item { get; private set; }
     }
     public class BarManager : Component {
         // The link whose editor has the keyboard, or null; the host sets it while an edit item is edited.

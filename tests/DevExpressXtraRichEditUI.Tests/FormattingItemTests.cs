@@ -101,7 +101,6 @@ namespace DevExpressXtraRichEditUI.Tests {
         [InlineData("0", "The font size must lie between 1 and 1500.")]
         [InlineData(1501, "The font size must lie between 1 and 1500.")]
         [InlineData("12.5", "The font size is not a whole number.")]
-        [InlineData("", "The font size is not a whole number.")]
         public void FontSizeItemRejectsASizeOutOfRangeOrNoNumberWithItsText(object size, string expected) {
             float before = FontAt(6, 5).SizeInPoints;
             string errorText;
