@@ -2,7 +2,7 @@ Imports Xunit
 
 Public Class Job01Pricing
     ''' <summary>Customer C1 buys at level B10 (Price2 less 10%); P1 has 9 in stock, 2 on order.</summary>
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, PriceLvl, PrntRetail, BaseCost) VALUES ('2026-03-01 00:00:00', 0, 0, 0, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GSTIncPrice, PriceBySupplier, RefpriceB, CurrentCostAsBase, TaxRateG) VALUES (0, 0, 0, 0, 10)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (ShowSODate) VALUES (0)")
@@ -15,7 +15,7 @@ Public Class Job01Pricing
 
     <Fact>
     Public Sub CustomerPriceAndStock()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C1").Split({"~|"}, StringSplitOptions.None)
             Assert.Equal(2, rows.Length)
@@ -53,7 +53,7 @@ Public Class Job01Pricing
 
     <Fact>
     Public Sub MissingCustomerAnswersBang()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("!Customer Not Found...", New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C9"))
             Assert.Equal("! Customer Not Found...", New Online.Online().GetProductStatus("h~|0~_P1", "", "C9", t.Folder))

@@ -1,7 +1,7 @@
 Imports Xunit
 
 Public Class Job02RefParts
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, CompressedPart, Descr, CodeField, PrefSupp, Price1, Price2, LastCost, CurrCost, BarCode, OEM, InStkQty, CustOrdQty, PackSize, GrpCode) VALUES " &
                "('AB1', 'AB1', 'Brake pad', 'BRB', 'S1', 20, 18, 10, 11, '111', 'O1', 3, 1, '1', 'BRK'), ('AB10', 'AB10', 'Disc', 'PERMATEX', 'S1', 5, 5, 2, 2, '', '', 0, 0, '1', '')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdAlt (SuppPart, SuppProd) VALUES ('ALT7', 'AB1')")
@@ -13,7 +13,7 @@ Public Class Job02RefParts
 
     <Fact>
     Public Sub ReferencePartsAndAvailability()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             Dim blank As String = "~_~_~_~_~_~_~_~_~_~_"
@@ -49,7 +49,7 @@ Public Class Job02RefParts
 
     <Fact>
     Public Sub MissingDatabaseAnswersBang()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Dim svc As New Online.Online
             Assert.StartsWith("!", svc.GetRefPartsDX("AB1", "", "", t.Folder & "/none", 10))
             Assert.StartsWith("! ", svc.GetProductRefStatus("Hdr", "", "", t.Folder & "/none"))
@@ -58,7 +58,7 @@ Public Class Job02RefParts
 
     <Fact>
     Public Sub CentralServiceReferencePartsAndAvailability()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.CentralService
             ' Fields joined with _, rows with |; reference parts of the one brand asked for.

@@ -10,7 +10,7 @@ Public Class Job03CustomerOrder
         Return Head & "0~_" & cust & "~_~_~_~_~_~_~_~_~_~_~_PO7~_2026-03-15~_~_~_~_~_~_~_~_12.00~_0~_1.20~_13.20~_~_Final~_WEB~_0~_~_0~_0~_~_~_~_~_~_~_~_~_~_~_" & Lines
     End Function
 
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, PackSlipNo, RecBatchNo) VALUES ('2026-03-01 00:00:00', 0, 40, 7)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GSTIncPrice, TaxRateG) VALUES (0, 10)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'Main St Garage')")
@@ -20,7 +20,7 @@ Public Class Job03CustomerOrder
 
     <Fact>
     Public Sub OrderIsBookedOnAPackingSlip()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1"), t.Folder))
             Assert.Equal("C1|CO|Main St Garage|PO7", t.Scalar("PBO.Mdb", "SELECT CustCode || '|' || TrnType || '|' || DelNme || '|' || OrderNo FROM VelvatixTrans WHERE ID = 'CO41'"))
@@ -53,7 +53,7 @@ Public Class Job03CustomerOrder
 
     <Fact>
     Public Sub MissingCustomerRollsBack()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("!Error - No Matching Customer - C9", New Online.Online().UpdateCustomerOrderDX(Order("C9"), t.Folder))
             Assert.Equal(40L, t.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))

@@ -8,7 +8,7 @@ Public Class Job04CustomerInvoice
             "~~RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID~|0~_P1~_CP1~_Nut~_0~_3~_2~_11~_~_10~_20~_" & uid
     End Function
 
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (TaxRateG, GSTIncPrice, GLSalesYN) VALUES (10, 0, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, InvoiceNo, RecBatchNo, CsgnYN, BOSystem, PeriodNo, YearNo) VALUES ('2026-03-01 00:00:00', 100, 7, 0, 0, 3, 2026)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name, Address1, BkOrd, Terms) VALUES ('C1', 'Jo Smith', '2 High St', 0, '30D')")
@@ -17,7 +17,7 @@ Public Class Job04CustomerInvoice
 
     <Fact>
     Public Sub InvoiceIsNumberedAndPostsStockSalesAndBalance()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("101", New Online.Online().UpdateCustomerInvoiceDX(Invoice("C1", "", "0"), t.Folder))
             Assert.Equal("101|8", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNo||'|'||RecBatchNo FROM Info"))
@@ -34,7 +34,7 @@ Public Class Job04CustomerInvoice
 
     <Fact>
     Public Sub UnknownCustomerIsRefusedAndNothingKept()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             Assert.Equal("Error - No Matching Customer - C9", svc.UpdateCustomerInvoiceDX(Invoice("C9", "", "0"), t.Folder))
@@ -46,7 +46,7 @@ Public Class Job04CustomerInvoice
 
     <Fact>
     Public Sub InvoiceOfAPackingSlipClosesItsOrderLines()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             ' The order that the packing slip was printed from, in PBO.Mdb and the customer invoice file.
             t.Exec("PBO.Mdb", "INSERT INTO StkTrans (UID, ID, Part, Ord, Supp, Price) VALUES (5, 'CO9', 'P1', 3, 3, 10)")
@@ -60,7 +60,7 @@ Public Class Job04CustomerInvoice
 
     <Fact>
     Public Sub ConsignmentStoreSellsFromItsArea()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 1, CsgnWH = 'WH'")
             t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('P1', 'NSW', 6, 5), ('P1', 'WH', 4, 5)")

@@ -8,7 +8,7 @@ Public Class Job05SupplierOrder
             "~~RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID~|0~_P1~_SP1~_Nut~_0~_" & qty & "~_" & qty & "~_9~_~_8~_" & qty * 8 & "~_" & uid
     End Function
 
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (TaxRateG, GSTIncPrice) VALUES (10, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, OrderNo, RecBatchNo, PeriodNo, YearNo) VALUES ('2026-03-01 00:00:00', 0, 41, 7, 3, 2026)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name, Address1) VALUES ('S1', 'Bolts Ltd', '1 Main St')")
@@ -19,7 +19,7 @@ Public Class Job05SupplierOrder
 
     <Fact>
     Public Sub NewOrderIsNumberedAndPostedThenAResendReplacesIt()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             Assert.Equal("42", svc.UpdateSupplierOrderDX(Order("S1", "0", "0", 4), t.Folder))
@@ -40,7 +40,7 @@ Public Class Job05SupplierOrder
 
     <Fact>
     Public Sub UnknownSupplierOrOrderIsRefusedAndNothingKept()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             Assert.Equal("Error - No Matching Supplier - S9", svc.UpdateSupplierOrderDX(Order("S9", "0", "0", 4), t.Folder))
@@ -53,7 +53,7 @@ Public Class Job05SupplierOrder
 
     <Fact>
     Public Sub ConsignmentAreaGetsTheOrderedQuantity()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 1, CsgnWH = 'WH'")
             Dim svc As New Online.Online

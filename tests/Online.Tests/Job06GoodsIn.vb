@@ -1,7 +1,7 @@
 Imports Xunit
 
 Public Class Job06GoodsIn
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (CsgnYN, CsgnWH, RecBatchNo, VelvatixDate) VALUES (1, 'WH', 7, '2026-03-01 00:00:00')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, InStkQty, AveCost, LastCost) VALUES ('P1', 'Nut', 10, 5, 5)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('P1', 'NSW', 6, 5), ('P1', 'WH', 4, 5)")
@@ -10,7 +10,7 @@ Public Class Job06GoodsIn
 
     <Fact>
     Public Sub DxUpdateGIPostsStockCostAndGraphs()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim dx As String = "RecordCount~_SuppCode~_Area~_InvNo~_DueDate~|0~_S1~_NSW~_INV9~_2026-03-15" &
                 "~~RecordCount~_Part~_Description~_Supp~_Price~|0~_P1~_Nut~_4~_8"
@@ -33,7 +33,7 @@ Public Class Job06GoodsIn
 
     <Fact>
     Public Sub WithoutConsignmentTheItemHoldsTheStock()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 0")
             ' P2 is new: the posting creates it.
@@ -47,7 +47,7 @@ Public Class Job06GoodsIn
 
     <Fact>
     Public Sub DxUpdateGIAnswersBang()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Assert.Equal("! dxTransaction empty ...", New Online.Online().dxUpdateGI("", t.Folder))
             Dim dx As String = "RecordCount~_SuppCode~|0~_S1~~RecordCount~_Part~_Supp~_Price~|0~_P1~_4~_8"
             Assert.StartsWith("!", New Online.Online().dxUpdateGI(dx, t.Folder & "/missing"))

@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>A store's transactions and master data sent to head office (UpdateDX and the other posting methods).</summary>
 Public Class Job08StoreToHeadOffice
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, VelvatixDate, CsgnYN, CsgnWH, AutoKit, PackSlipNo, RecBatchNo) VALUES ('2026-03-01 00:00:00', '2026-03-20 00:00:00', 1, 'WH', 0, 30, 7)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'Jo Smith')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name) VALUES ('S1', 'Bolts Ltd')")
@@ -11,13 +11,13 @@ Public Class Job08StoreToHeadOffice
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('P1', 'ST1', 6, 5), ('P1', 'WH', 4, 5)")
     End Sub
 
-    Private Shared Function Dx(ByVal t As TestDb, ByVal rows As String, ByVal table As String, ByVal index As String, ByVal keys As Integer) As String
+    Private Shared Function Dx(ByVal t As TestDatabases, ByVal rows As String, ByVal table As String, ByVal index As String, ByVal keys As Integer) As String
         Return New Online.Online().UpdateDX(rows, table, index, keys, "ST1", t.Folder)
     End Function
 
     <Fact>
     Public Sub StoreSaleAndReceiptPostCustomerAndProductStats()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_Source~_CustCode~_BillTo~_Name~_DueDate~_SubTotal~_Profit~_Total~_UnPaid" &
                 "~|1~_IE55~_IE~_STAT~_C1~_C1~_Jo~_2026-03-15~_20~_8~_22~_22", "Pbstrans", "ID", 1))
@@ -45,7 +45,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub StoreGoodsInAndPaymentPostSupplierAndProductStats()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_Source~_SuppCode~_InvNo~_DueDate~_SubTotal~_Total~_UnPaid" &
                 "~|1~_GI7~_GI~_STAT~_S1~_INV3~_2026-03-15~_32~_35~_35", "Pbstrans", "ID", 1))
@@ -69,7 +69,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub ReceiptWithoutItsInvoiceOrLinesIsNotKept()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("Success", Dx(t, "RecordCount~_Reference~_InvNo~_CustSupp~_Amount~_TrnDate~_ApplyDate~_Batch" &
                 "~|1~_CR9~_56~_C1~_12~_2026-03-20~_2026-03-15~_3", "InvPmt", "Reference", 2))
@@ -83,7 +83,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub FailedPostingAnswersBangAndRollsBack()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             ' Without a due date the customer graph has no month: the customer totals already posted are undone.
             Assert.Equal("!Error in Customer Stats Update", Dx(t, "RecordCount~_ID~_TrnType~_Source~_CustCode~_SubTotal" &
@@ -95,7 +95,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub StoreStockMovesPostToItsConsignmentAreaAndKits()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Info SET AutoKit = 1")
             t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (SupressKitTrn) VALUES (0)")
@@ -116,7 +116,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub StoreOrderGoesToTheOrdersDatabaseOnANewPackingSlip()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_TrnType~_CustCode~_Total~|1~_CO5~_CO~_C1~_22", "Pbstrans", "ID", 1))
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Part~_Ord~|1~_CO5~_1~_CO~_P1~_2", "StkTrans", "IDLine", 2))
@@ -129,7 +129,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub MasterDataUpdatesAndAdds()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Product SET UID = 1")
             Dim svc As New Online.Online
@@ -168,7 +168,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub CentralServicePostsAStoreSaleAndMasterData()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Product SET UID = 1")
             Dim svc As New Online.CentralService
@@ -191,7 +191,7 @@ Public Class Job08StoreToHeadOffice
 
     <Fact>
     Public Sub CentralServicePostsGoodsInPaymentAndStockMoves()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.CentralService
             Assert.Equal("Success", svc.UpdateDX("RecordCount_ID_TrnType_Source_SuppCode_InvNo_DueDate_SubTotal_Total_UnPaid" &

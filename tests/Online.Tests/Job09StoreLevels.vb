@@ -2,8 +2,8 @@ Imports Xunit
 
 Public Class Job09StoreLevels
     ''' <summary>A shop with Info dates and products P1 (stocked in store S1) and P2 (not yet in S1).</summary>
-    Private Shared Function Shop() As TestDb
-        Dim t As New TestDb
+    Private Shared Function Shop() As TestDatabases
+        Dim t As New TestDatabases
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, VelvatixDate) VALUES ('2024-03-01 00:00:00', '2024-03-02 00:00:00')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, UID) VALUES ('P1', 1), ('P2', 2)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, MinLvlQty, MaxLvlQty) VALUES ('P1', 'S1', 1, 1, 1)")

@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class Job10PdaStocktake
     ''' <summary>Stock of P1 is held in store NSW (6, bin B2) and the warehouse WH (4).</summary>
-    Private Shared Sub Seed(ByVal t As TestDb)
+    Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Name, CsgnYN, CsgnWH, RecBatchNo, VelvatixDate) VALUES ('Shop', 1, 'WH', 3, '2026-03-01 00:00:00')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (GLSalesYN) VALUES (0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (SyncLocationQty) VALUES (1)")
@@ -42,7 +42,7 @@ Public Class Job10PdaStocktake
 
     <Fact>
     Public Sub StocktakeFromThePda()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             Dim ds As DataSet = svc.GetPDAStocktake("Select UID, Part, Location, InStkQty from Product", t.Folder, 10, "NSW")
@@ -59,7 +59,7 @@ Public Class Job10PdaStocktake
 
     <Fact>
     Public Sub PdaPagesReadAndCountBins()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim answer As String = Run(New RequestPage, "sql=Select Part, Descr from Product&loc=" & t.Folder & "&db=VELVATIX.Mdb&area=")
             Assert.Equal("1~_Part~_Descr~|1~_P1~_Nut", answer)
@@ -76,7 +76,7 @@ Public Class Job10PdaStocktake
 
     <Fact>
     Public Sub BinCountsThroughTheServices()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Seed(t)
             Dim svc As New Online.Online
             ' Lines are: line, new bin, new count, old bin, old count. NSW now holds 3 + 2.

@@ -5,8 +5,8 @@ Public Class Job11GenericQueries
     Private Const Q As String = "Select Part, Descr, InStkQty, Price1, LastModified, FixPrice from Product Order By Part"
 
     ''' <summary>Shop Acme with P1 (a text holding the dx delimiters, 7 in the consignment store WH) and P2 (all nulls).</summary>
-    Private Shared Function Shop() As TestDb
-        Dim t As New TestDb
+    Private Shared Function Shop() As TestDatabases
+        Dim t As New TestDatabases
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Name, CsgnWH) VALUES ('Acme', 'WH')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, UID, Descr, InStkQty, Price1, LastModified, FixPrice) VALUES ('P1', 1, 'Nut_M6|x', 5, 2.5, '2024-03-02 00:00:00', 1), ('P2', 2, NULL, NULL, NULL, NULL, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty) VALUES ('P1', 'WH', 7)")
@@ -110,7 +110,7 @@ Public Class Job11GenericQueries
 
     <Fact>
     Public Sub CatalogListNamesEachCatalogButTheList()
-        Using t As New TestDb
+        Using t As New TestDatabases
             File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Brakes.mdb"))
             Dim size As Long = New FileInfo(Path.Combine(t.Folder, "Brakes.mdb")).Length
             Assert.Equal("1~_Catalog~_Lines~|1~_Brakes~_" & size, New Online.Online().GetCatalogListDX(t.Folder))

@@ -3,20 +3,20 @@ Imports Xunit
 
 Public Class Job12ProductImport
     ''' <summary>A reference database with a category and a part that the import will update.</summary>
-    Private Shared Function RefDb() As TestDb
-        Dim t As New TestDb
+    Private Shared Function RefDb() As TestDatabases
+        Dim t As New TestDatabases
         t.Exec("VELVATIXRef.Mdb", "INSERT INTO Category (GroupCode, SubCategoryName) VALUES ('BRAK', 'Pads')")
         t.Exec("VELVATIXRef.Mdb", "INSERT INTO RefPart (OEM, Part, Status) VALUES ('OEM0000002', 'OLDP', 'OLD')")
         Return t
     End Function
 
-    Private Shared Function Lines(ByVal t As TestDb, ParamArray recs() As String) As String
+    Private Shared Function Lines(ByVal t As TestDatabases, ParamArray recs() As String) As String
         Dim f As String = Path.Combine(t.Folder, "import.txt")
         File.WriteAllLines(f, {"header"}.Concat(recs))
         Return f
     End Function
 
-    Private Shared Function Row(ByVal t As TestDb, ByVal db As String, ByVal oem As String) As String
+    Private Shared Function Row(ByVal t As TestDatabases, ByVal db As String, ByVal oem As String) As String
         Return CStr(t.Scalar(db, "SELECT Part || '|' || BarCode || '|' || IFNULL([Desc], '') || '|' || IFNULL(Brand, '') || '|' || Status || '|' || IFNULL(Cost, '') || '|' || IFNULL(PriceA, '') || '|' || IFNULL(PackSize, '') || '|' || IFNULL(Category, '') || '|' || IFNULL(SubCategory, '') || '|' || IFNULL(MfgCode, '') FROM RefPart WHERE OEM = '" & oem & "'"))
     End Function
 

@@ -6,7 +6,7 @@ Imports Xunit
 Public Class Job13Version
     <Fact>
     Public Sub AVersionAndCreateCsv()
-        Using t As New TestDb
+        Using t As New TestDatabases
             Dim svc As New Online.Online
             Assert.Equal("Online Version is 12.6", svc.AVersion())
             ' Each record ends with ~|, each field with ~_; commas inside a field become spaces.

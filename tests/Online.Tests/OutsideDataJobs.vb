@@ -11,13 +11,13 @@ Imports Xunit
 Public Class OutsideDataJobs
 
     ''' <summary>The folder as a Windows client names it (MONO_IOMAP maps it back).</summary>
-    Private Shared Function Location(ByVal t As TestDb) As String
+    Private Shared Function Location(ByVal t As TestDatabases) As String
         Return t.Folder.Replace("/"c, "\"c)
     End Function
 
     <Fact>
     Public Sub CatalogListAndItemCount()
-        Using t As New TestDb
+        Using t As New TestDatabases
             t.Exec("icat.Mdb", "INSERT INTO Catalogs VALUES ('Ford', 0), ('Holden', 0), ('Ute+Van', 0)")
             File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Ford.mdb"))
             t.Exec("Ford.mdb", "INSERT INTO Items VALUES ('FORD', 'FALCON'), ('FORD', 'FALCON'), ('FORD', 'FOCUS')")
@@ -30,7 +30,7 @@ Public Class OutsideDataJobs
 
     <Fact>
     Public Sub CatalogQueryAndUpdate()
-        Using t As New TestDb
+        Using t As New TestDatabases
             File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Ford.mdb"))
             t.Exec("Ford.mdb", "INSERT INTO Items VALUES ('FORD', 'FALCON'), ('FORD', 'FOCUS'), ('MAZDA', '626')")
             Dim online As New Online.Online(), central As New Online.CentralService()
@@ -49,7 +49,7 @@ Public Class OutsideDataJobs
 
     <Fact>
     Public Sub OutsideStockLookupWithPrices()
-        Using t As New TestDb
+        Using t As New TestDatabases
             t.Exec("store.mdf", "INSERT INTO R1POS_PRODUCT_DETAILS VALUES ('P1', 'ABC12', 'BRAKE PAD', 'ACME'), ('P2', 'ABC123', 'DISC', 'ACME'), ('P3', 'ABD1', 'DRUM', 'ACME')")
             t.Exec("store.mdf", "INSERT INTO R1POS_INVENTORY_DETAILS VALUES ('P1', 4, 10), ('P2', 1, 0), ('P3', 2, 2)")
             t.Exec("store.mdf", "INSERT INTO R1POS_PRICING_DETAILS VALUES ('P1', 12.5), ('P2', 3), ('P3', 7)")
@@ -72,7 +72,7 @@ Public Class OutsideDataJobs
 
     <Fact>
     Public Sub ReferencePartSearchOnTheSdf()
-        Using t As New TestDb
+        Using t As New TestDatabases
             t.Exec("velvatix.sdf", "INSERT INTO RefPart (Part, CompressedPart, [Desc], Brand, MfgCode, PriceA, PriceB, PriceC, PriceD, Cost, BarCode, OEM, Status, PackSize) VALUES " &
                    "('WA-12', 'WA12', 'Wiper', 'BOSCH', 'B1', 10, 9, 8, 7.5, 5, '111', 'O1', '', '1'), " &
                    "('WA-123', 'WA123', 'Wiper long', 'BOSCH', 'B2', 1, 1, 1, 1, 1, '112', 'O2', '', '1'), " &
@@ -88,7 +88,7 @@ Public Class OutsideDataJobs
 
     <Fact>
     Public Sub RemittanceEmailWithItsPdf()
-        Using t As New TestDb
+        Using t As New TestDatabases
             t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Name) VALUES ('Velvatix Store')")
             t.Exec("VELVATIX.Mdb", "INSERT INTO BusInfo (EmailFrom, EmailHost, EmailUserID, EmailPassword) VALUES ('office@store.example', '127.0.0.1', '', '')")
             t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name, Email) VALUES ('ACME', 'Acme Parts', 'accounts@acme.example')")

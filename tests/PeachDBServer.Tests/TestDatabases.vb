@@ -4,7 +4,7 @@ Imports Mono.Data.Sqlite
 ''' <summary>
 ''' A fresh temp folder holding the shop's databases, each created from the schema shipped in
 ''' 005_Online/src/App_Data (X.sql gives X.Mdb, X.y.sql gives X.y), and the rows a test writes into them. Folder is
-''' what a caller hands PeachDB as its DBLocation.
+''' what a caller hands PeachDB or the web methods of 005 as their DBLocation (Online.Tests links this file).
 ''' </summary>
 Public Class TestDatabases
     Implements IDisposable
