@@ -96,14 +96,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 
 		internal string WriteFont(FontInfo font, string nl)
 		{
-			StringBuilder sb = new StringBuilder();
-			if (font.Names.Length > 0) sb.Append("font-family:" + string.Join(",", font.Names) + ";" + nl);
-			if (!font.Size.IsEmpty) sb.Append("font-size:" + font.Size.ToString() + ";" + nl);
-			if (font.Bold) sb.Append("font-weight:bold;" + nl);
-			if (font.Italic) sb.Append("font-style:italic;" + nl);
-			if (font.Underline || font.Overline || font.Strikeout)
-				sb.Append("text-decoration:" + ((font.Underline ? "underline " : "") + (font.Overline ? "overline " : "") + (font.Strikeout ? "line-through" : "")).TrimEnd() + ";" + nl);
-			return sb.ToString();
+			return RendererBase.WriteFont(font, nl);
 		}
 
 		/// <summary>The CSS declarations of a style; only those named in the ';' list, or all when it is empty.</summary>

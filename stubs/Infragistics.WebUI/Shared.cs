@@ -110,8 +110,8 @@ namespace Infragistics.WebUI.Shared
 			output.Write(s);
 		}
 
-		/// <summary>The CSS declarations of a font.</summary>
-		protected string WriteFont(FontInfo font, string nl)
+		/// <summary>The CSS declarations of a font (the grid's renderer writes fonts with it too).</summary>
+		public static string WriteFont(FontInfo font, string nl)
 		{
 			StringBuilder sb = new StringBuilder();
 			if (font == null) return "";
