@@ -11,19 +11,16 @@ Imports Mono.Data.Sqlite
 Namespace OleDb
 
     Public Class OleDbConnection
-        Public Property ConnectionString As String
-        Friend Sqlite As SqliteConnection
-
-        Public Sub New()
-        End Sub
+        Private ReadOnly mConnectionString As String
+        Protected Friend Sqlite As SqliteConnection
 
         Public Sub New(ByVal connectionString As String)
-            Me.ConnectionString = connectionString
+            mConnectionString = connectionString
         End Sub
 
         Public Sub Open()
             If Sqlite IsNot Nothing Then Throw New InvalidOperationException("The connection is already open.")
-            Sqlite = DAO.JetSql.OpenConnection(DatabasePath(ConnectionString))
+            Sqlite = DAO.JetSql.OpenConnection(DatabasePath(mConnectionString))
         End Sub
 
         Public Sub Close()
@@ -48,25 +45,31 @@ Namespace OleDb
     End Class
 
     Public Class OleDbParameterCollection
-        Friend ReadOnly Values As New List(Of Object)
+        Protected Friend ReadOnly Values As New List(Of SqliteParameter)
 
         ' OLE DB binds parameters by position, to the `?` marks of the SQL.
-        Public Sub AddWithValue(ByVal parameterName As String, ByVal value As Object)
-            Values.Add(value)
+        Public Overridable Sub AddWithValue(ByVal parameterName As String, ByVal value As Object)
+            Values.Add(New SqliteParameter() With {.Value = value})
         End Sub
     End Class
 
     Public Class OleDbCommand
         Public Property CommandText As String
         Public Property Connection As OleDbConnection
-        Public ReadOnly Property Parameters As New OleDbParameterCollection()
+        Public ReadOnly Property Parameters As OleDbParameterCollection
 
         Public Sub New()
+            Parameters = New OleDbParameterCollection()
         End Sub
 
         Public Sub New(ByVal cmdText As String, ByVal connection As OleDbConnection)
+            Me.New(cmdText, connection, New OleDbParameterCollection())
+        End Sub
+
+        Protected Sub New(ByVal cmdText As String, ByVal connection As OleDbConnection, ByVal parameters As OleDbParameterCollection)
             CommandText = cmdText
             Me.Connection = connection
+            Me.Parameters = parameters
         End Sub
 
         Public Function ExecuteNonQuery() As Integer
@@ -79,8 +82,8 @@ Namespace OleDb
             If Connection Is Nothing OrElse Connection.Sqlite Is Nothing Then Throw New InvalidOperationException("The command needs an open connection.")
             Dim cmd As SqliteCommand = Connection.Sqlite.CreateCommand()
             cmd.CommandText = DAO.JetSql.Translate(CommandText)
-            For Each v As Object In Parameters.Values
-                cmd.Parameters.Add(New SqliteParameter() With {.Value = v})
+            For Each p As SqliteParameter In Parameters.Values
+                cmd.Parameters.Add(p)
             Next
             Return cmd
         End Function
@@ -90,7 +93,11 @@ Namespace OleDb
         Public ReadOnly Property SelectCommand As OleDbCommand
 
         Public Sub New(ByVal selectCommandText As String, ByVal selectConnection As OleDbConnection)
-            SelectCommand = New OleDbCommand(selectCommandText, selectConnection)
+            Me.New(New OleDbCommand(selectCommandText, selectConnection))
+        End Sub
+
+        Protected Sub New(ByVal selectCommand As OleDbCommand)
+            Me.SelectCommand = selectCommand
         End Sub
 
         ' As in ADO.NET: a closed connection is opened for the fill and closed again.
@@ -112,9 +119,6 @@ End Namespace
 
 Public Class OleDbConnection
     Inherits OleDb.OleDbConnection
-
-    Public Sub New()
-    End Sub
 
     Public Sub New(ByVal connectionString As String)
         MyBase.New(connectionString)
