@@ -9,23 +9,17 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     Public Class ReportDocument
         Private mPath As String
-        Private ReadOnly mDatabase As New ReportDatabase()
+        Public ReadOnly Property Database As New ReportDatabase()
 
         Public Sub Load(ByVal filename As String)
             If Not File.Exists(filename) Then Throw New FileNotFoundException("Load report failed: " & filename, filename)
             mPath = filename
         End Sub
 
-        Public ReadOnly Property Database As ReportDatabase
-            Get
-                Return mDatabase
-            End Get
-        End Property
-
         Public Function ExportToStream(ByVal formatType As ExportFormatType) As Stream
             If mPath Is Nothing Then Throw New InvalidOperationException("No report is loaded.")
             Dim lines As New List(Of String) From {Path.GetFileNameWithoutExtension(mPath), ""}
-            For Each t As ReportTable In mDatabase.Tables.List
+            For Each t As ReportTable In Database.Tables.List
                 lines.Add(t.Name)
                 If t.Data IsNot Nothing Then
                     lines.Add(String.Join("  ", t.Data.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))
@@ -49,7 +43,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
             For Each pg In pages
                 Dim text As New StringBuilder("BT /F1 9 Tf 11 TL 36 806 Td")
                 For Each l In pg
-                    text.Append(" (").Append(Escape(l)).Append(") Tj T*")
+                    text.Append(" (").Append(l.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)")).Append(") Tj T*")
                 Next
                 text.Append(" ET")
                 kids.Add((objs.Count + 1) & " 0 R")
@@ -70,15 +64,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Next
             sb.Append("trailer" & vbLf & "<< /Size ").Append(objs.Count + 1).Append(" /Root 1 0 R >>" & vbLf & "startxref" & vbLf).Append(xref).Append(vbLf & "%%EOF" & vbLf)
             Return Encoding.ASCII.GetBytes(sb.ToString())
-        End Function
-
-        Private Shared Function Escape(ByVal s As String) As String
-            Dim sb As New StringBuilder()
-            For Each ch In s
-                If ch = "("c OrElse ch = ")"c OrElse ch = "\"c Then sb.Append("\"c)
-                sb.Append(If(AscW(ch) < 32 OrElse AscW(ch) > 126, "?"c, ch))
-            Next
-            Return sb.ToString()
         End Function
     End Class
 
@@ -104,7 +89,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
     End Class
 
     Public Class ReportTable
-        Public ReadOnly Property Name As String
+        Friend ReadOnly Name As String
         Friend Data As DataTable
 
         Friend Sub New(ByVal name As String)
