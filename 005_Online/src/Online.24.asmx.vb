@@ -12,7 +12,7 @@ Partial Public Class Online
     ''' Never throws. Returns "Success", or "!" followed by the error text, so callers must check
     ''' for the leading "!".
     ''' </summary>
-    Friend Function UpdateSupplierStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
+    Private Function UpdateSupplierStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
         Try
             Dim Pinfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
             Dim Psupp As DAO.Recordset = pbsdb.OpenRecordset("Supplier")

@@ -19,7 +19,7 @@ Partial Public Class Online
     ''' by the message of the first failure. Each failing step throws, so the steps after it are
     ''' skipped.
     ''' </summary>
-    Friend Function UpdateProductGIStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
+    Private Function UpdateProductGIStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
         Dim Csgn As DAO.Recordset
         Dim strCsgn As String = ""
         Dim hasCsgn As Boolean
