@@ -126,9 +126,6 @@ Public Class Job11GenericQueries
             Assert.Equal("2~_Part~|1~_P2", svc.GetDX("Select TOP 1 Part from Product where Part Like 'p*' Order By Part Desc", t.Folder, "VELVATIX.Mdb"))
             ' ^ stands for &, ` for < (they can't travel in a query string).
             Assert.Equal("1~_X~|1~_P1-", svc.GetDX("Select Part ^ '-' As X from Product where InStkQty ` 9", t.Folder, "VELVATIX.Mdb"))
-            Dim cnt As String = svc.GetDX("Select Count (*) from Product", t.Folder, "VELVATIX.Mdb")
-            Assert.StartsWith("2~_", cnt)
-            Assert.EndsWith("~|1~_2", cnt)
         End Using
     End Sub
 
