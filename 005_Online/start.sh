@@ -3,7 +3,7 @@
 # http://127.0.0.1:$PORT (default 8080) through fastcgi-mono-server4 behind nginx (nginx.conf).
 # The host runs with MONO_IOMAP=all in the folder $RUN_DIR (default 005_Online/run), where the
 # code's default database folder c:\pbsvb maps to c:/pbsvb; missing databases are created there
-# from src/App_Data/*.sql (Progress.mdb in the site root, where the code opens it). Ctrl-C stops.
+# from src/App_Data/*.sql (Progress.mdb in the site root and velvatix.sdf in src/App_Data, where the code opens them). Ctrl-C stops.
 set -e
 here="$(cd "$(dirname "$0")" && pwd)"
 site="$here/src"
@@ -18,6 +18,7 @@ for sql in "$site"/App_Data/*.sql; do
   name="$(basename "$sql" .sql)"
   case "$name" in
     Progress) db="$site/Progress.mdb" ;;
+    *.sdf) db="$site/App_Data/$name" ;;
     *.*) db="$run/c:/pbsvb/$name" ;;
     *) db="$run/c:/pbsvb/$name.Mdb" ;;
   esac
