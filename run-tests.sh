@@ -12,4 +12,12 @@ if [ -z "${DISPLAY:-}" ]; then
   trap 'kill $wm $xvfb 2>/dev/null || true' EXIT
 fi
 dotnet build Backend.sln
-dotnet test Backend.sln --no-build
+log=$(mktemp)
+set +e
+dotnet test Backend.sln --no-build 2>&1 | tee "$log"
+rc=${PIPESTATUS[0]}
+set -e
+# One closing line over all test projects.
+awk -F'[:,]' '/(Passed|Failed)! +- Failed:/ { f += $2; p += $4 } END { printf "Tests: %d passed, %d failed\n", p, f }' "$log"
+rm -f "$log"
+exit $rc
