@@ -170,13 +170,10 @@ Partial Public Class Online
                                         tbauusps.Fields("Part").Value = OldPart
                                         tbauusps.Fields("Area").Value = area
                                     End If
-                                    If EditRec(tbauusps) = False Then
-                                        Throw New Exception("Error-Edit " & tbauusps.Name & "-" & errorMessage)
-                                    End If
                                     If Val((tbauusps.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then tbauusps.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
                                     If Val((tbauusps.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then tbauusps.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
                                     tbauusps.Fields("CustOrdQty").Value = Val((tbauusps.Fields("CustOrdQty").Value & "")) - OldQty
-                                    tbauusps.Fields("CustOrdVal").Value = Val((tbpr.Fields("CustOrdVal").Value & "")) - (OldQty * Val((rsX.Fields("Price").Value & "")))
+                                    tbauusps.Fields("CustOrdVal").Value = Val((tbauusps.Fields("CustOrdVal").Value & "")) - (OldQty * Val((rsX.Fields("Price").Value & "")))
                                     tbauusps.Fields("LocalQty").Value = Val((tbauusps.Fields("InStkQty").Value & "")) - Val((tbauusps.Fields("CustOrdQty").Value & ""))
                                     tbauusps.Fields("LocalVal").Value = Val((tbauusps.Fields("InStkQty").Value & "")) * Val((tbauusps.Fields("AveCost").Value & ""))
                                     If UpdateRec(tbauusps) = False Then
@@ -366,7 +363,7 @@ Partial Public Class Online
                                 If Val((tbauusps.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then tbauusps.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
                                 If Val((tbauusps.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then tbauusps.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
                                 tbauusps.Fields("CustOrdQty").Value = Val((tbauusps.Fields("CustOrdQty").Value & "")) + Val((tbs.Fields("supp").Value & ""))
-                                tbauusps.Fields("CustOrdVal").Value = Val((tbpr.Fields("CustOrdVal").Value & "")) + Val((tbs.Fields("Supp").Value & "")) * Val((tbs.Fields("Price").Value & ""))
+                                tbauusps.Fields("CustOrdVal").Value = Val((tbauusps.Fields("CustOrdVal").Value & "")) + Val((tbs.Fields("Supp").Value & "")) * Val((tbs.Fields("Price").Value & ""))
                                 tbauusps.Fields("LocalQty").Value = Val((tbauusps.Fields("InStkQty").Value & "")) - Val((tbauusps.Fields("CustOrdQty").Value & ""))
                                 tbauusps.Fields("LocalVal").Value = Val((tbauusps.Fields("InStkQty").Value & "")) * Val((tbauusps.Fields("AveCost").Value & ""))
                                 If UpdateRec(tbauusps) = False Then

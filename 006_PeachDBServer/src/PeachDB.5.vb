@@ -194,7 +194,6 @@ Partial Public Class PeachDB
                                         PrdCsgn.Fields("Part").Value = delPart
                                         PrdCsgn.Fields("Area").Value = curArea
                                     End If
-                                    If EditRec(PrdCsgn) = False Then Throw New System.Exception("Error-Edit " & PrdCsgn.Name & "-" & errorMessage)
 
                                     If Val(PrdCsgn.Fields("AveCost").Value & "") = 0 And Val(product.Fields("AveCost").Value & "") > 0 Then
                                         PrdCsgn.Fields("AveCost").Value = Val(product.Fields("AveCost").Value & "")
@@ -203,7 +202,7 @@ Partial Public Class PeachDB
                                         PrdCsgn.Fields("LastCost").Value = Val(product.Fields("LastCost").Value & "")
                                     End If
                                     PrdCsgn.Fields("CustOrdQty").Value = Val(PrdCsgn.Fields("CustOrdQty").Value & "") - delSupp
-                                    PrdCsgn.Fields("CustOrdVal").Value = Val(product.Fields("CustOrdVal").Value & "") - delSupp * Val(rst("Price").Value & "")
+                                    PrdCsgn.Fields("CustOrdVal").Value = Val(PrdCsgn.Fields("CustOrdVal").Value & "") - delSupp * Val(rst("Price").Value & "")
                                     PrdCsgn.Fields("LocalQty").Value = Val(PrdCsgn.Fields("InStkQty").Value & "") - Val(PrdCsgn.Fields("CustOrdQty").Value & "")
                                     PrdCsgn.Fields("LocalVal").Value = Val(PrdCsgn.Fields("InStkQty").Value & "") * Val(PrdCsgn.Fields("AveCost").Value & "")
                                     If UpdateRec(PrdCsgn) = False Then Throw New System.Exception("Error-Update " & PrdCsgn.Name & "-" & errorMessage)
@@ -462,7 +461,7 @@ Partial Public Class PeachDB
                                     PrdCsgn.Fields("LastCost").Value = Val(product.Fields("LastCost").Value & "")
                                 End If
                                 PrdCsgn.Fields("CustOrdQty").Value = Val(PrdCsgn.Fields("CustOrdQty").Value & "") + Val(stktrans("supp").Value & "")
-                                PrdCsgn.Fields("CustOrdVal").Value = Val(product.Fields("CustOrdVal").Value & "") + (Val(stktrans("Supp").Value & "") * Val(stktrans("Price").Value & ""))
+                                PrdCsgn.Fields("CustOrdVal").Value = Val(PrdCsgn.Fields("CustOrdVal").Value & "") + (Val(stktrans("Supp").Value & "") * Val(stktrans("Price").Value & ""))
                                 PrdCsgn.Fields("LocalQty").Value = Val(PrdCsgn.Fields("InStkQty").Value & "") - Val(PrdCsgn.Fields("CustOrdQty").Value & "")
                                 PrdCsgn.Fields("LocalVal").Value = Val(PrdCsgn.Fields("InStkQty").Value & "") * Val(PrdCsgn.Fields("AveCost").Value & "")
                                 If UpdateRec(PrdCsgn) = False Then Throw New System.Exception("Error-Update" & PrdCsgn.Name & "-" & errorMessage)

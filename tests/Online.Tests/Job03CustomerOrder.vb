@@ -48,6 +48,13 @@ Public Class Job03CustomerOrder
             Assert.Equal("43", answer)
             Assert.Equal("C1|10|1|9|20", t.Scalar("PBO.Mdb", "SELECT printf('%s|%g|%g|%g|%g', CustCode, SubTotal, GST, Freight, Total) FROM VelvatixTrans WHERE ID = 'CO43'"))
             Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
+
+            ' Consignment turns on (warehouse MAIN, no area row yet) and slip 42 is re-sent: its old line
+            ' is taken off a new MAIN row and the new line put back on it.
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET CsgnYN = 1, CsgnWH = 'MAIN'")
+            ds.Tables(0).Rows(0)("PackSlip") = "42"
+            Assert.Equal("42", New Online.Online().UpdateCustomerOrderDS(ds, t.Folder))
+            Assert.Equal("MAIN|0|0", t.Scalar("VELVATIX.Mdb", "SELECT printf('%s|%g|%g', Area, CustOrdQty, CustOrdVal) FROM ProdCsgn"))
         End Using
     End Sub
 

@@ -122,7 +122,7 @@ Public Class PeachDBJobTests
             Assert.Equal("P1 3 210 41 12", dbs.Scalar("PBO.Mdb", "SELECT group_concat(printf('%s %g %g %g %g', Part, Supp, Nett, BatchNo, InStkQty)) FROM StkTrans WHERE ID = 'CO101'"))
             ' Committed stock on the product and in warehouse MAIN.
             Assert.Equal("8 210 12", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g %g', CustOrdQty, CustOrdVal, LocalQty) FROM Product WHERE Part = 'P1'"))
-            Assert.Equal("3 17", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g', CustOrdQty, LocalQty) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
+            Assert.Equal("3 210 17", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g %g', CustOrdQty, CustOrdVal, LocalQty) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
             Assert.Equal("C1 101 P1 3 210", dbs.Scalar("Online.Mdb", "SELECT group_concat(printf('%s %s %s %g %g', CustCode, PackSlip, Part, Ord, Nett)) FROM Orders"))
             Assert.Equal("P1 3 70 P1 item*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %s', Part, QtySupplied, PriceSupplied, Description)) FROM COInv"))
             Assert.True(File.Exists(Path.Combine(dbs.Folder, "Store", "C1.XCO")))
@@ -149,7 +149,10 @@ Public Class PeachDBJobTests
             Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "1", "40"}), Location(dbs)))
             Dim uid As String = CStr(dbs.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'CO101' AND Part = 'P1'"))
             ' Re-sent with P1's line at 5 and without P2's: the old quantities are reversed, P2's line is deleted.
+            ' P2 has lost its row in MAIN meanwhile: the reversal adds one.
+            dbs.Exec("VELVATIX.Mdb", "DELETE FROM ProdCsgn WHERE Part = 'P2'")
             Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "101", {uid, "P1", "5", "70"}), Location(dbs)))
+            Assert.Equal("5 350", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g', CustOrdQty, CustOrdVal) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
             Assert.Equal("P1 5", dbs.Scalar("PBO.Mdb", "SELECT group_concat(printf('%s %g', Part, Supp)) FROM StkTrans WHERE ID = 'CO101'"))
             Assert.Equal("10 0", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%g', CustOrdQty), ' ') FROM Product ORDER BY Part"))
             Assert.Equal("1 350 41", dbs.Scalar("PBO.Mdb", "SELECT printf('%d %g %g', Count(*), SubTotal, BatchNo) FROM VelvatixTrans"))
