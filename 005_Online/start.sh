@@ -14,16 +14,20 @@ dotnet build "$site/Online.vbproj"
 mkdir -p "$run/c:/pbsvb" "$run/nginx"
 # The code spells the drive both c: and C:; MONO_IOMAP=all keeps the letter as written.
 ln -sfn c: "$run/C:"
+# new_db FILE SQL...: creates the database FILE, if it is missing, from the SQL files.
+new_db() { [ -e "$1" ] || cat "${@:2}" | sqlite3 "$1"; }
 for sql in "$site"/App_Data/*.sql; do
   name="$(basename "$sql" .sql)"
   case "$name" in
-    Progress) db="$site/Progress.mdb" ;;
-    *.sdf) db="$site/App_Data/$name" ;;
-    *.*) db="$run/c:/pbsvb/$name" ;;
-    *) db="$run/c:/pbsvb/$name.Mdb" ;;
+    Progress) new_db "$site/Progress.mdb" "$sql" ;;
+    # VELVATIX.Mdb also holds PBO.Mdb's tables.
+    VELVATIX) new_db "$run/c:/pbsvb/$name.Mdb" "$sql" "$site/App_Data/PBO.sql" ;;
+    *.sdf) new_db "$site/App_Data/$name" "$sql" ;;
+    *.*) new_db "$run/c:/pbsvb/$name" "$sql" ;;
+    *) new_db "$run/c:/pbsvb/$name.Mdb" "$sql" ;;
   esac
-  [ -e "$db" ] || sqlite3 "$db" < "$sql"
 done
+new_db "$run/c:/pbsvb/PBSREF.Mdb" "$site/App_Data/VELVATIXRef.sql"
 sed -e "s#@SITE@#$site#g" -e "s#@RUN@#$run#g" -e "s#@PORT@#$port#g" -e "s#@FCGI@#$fcgi#g" \
   "$here/nginx.conf" > "$run/nginx/nginx.conf"
 cd "$run"

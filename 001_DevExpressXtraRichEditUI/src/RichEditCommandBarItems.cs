@@ -15,9 +15,38 @@ namespace DevExpress.XtraRichEdit.UI {
     public interface IRichEditControlStylesBarItem {
     }
 
-    // A bar button bound to a rich edit control: a click executes the command that CommandId names on it.
-    public abstract class RichEditCommandBarButtonItem : DevExpress.XtraBars.BarItem {
+    // A bar item bound to a rich edit control: it follows the control's events and is enabled while it has one.
+    public abstract class RichEditControlBarItem : DevExpress.XtraBars.BarItem {
         RichEditControl richEditControl;
+        public RichEditControl RichEditControl {
+            get { return richEditControl; }
+            set {
+                if (richEditControl == value)
+                    return;
+                if (richEditControl != null)
+                    UnsubscribeControlEvents();
+                richEditControl = value;
+                if (richEditControl != null)
+                    SubscribeControlEvents();
+                OnRichEditChanged();
+                UpdateItemGroupIndex();
+                UpdateItemVisibility();
+            }
+        }
+        protected virtual void OnRichEditChanged() {
+        }
+        protected internal virtual void SubscribeControlEvents() {
+        }
+        protected internal virtual void UnsubscribeControlEvents() {
+        }
+        protected virtual void UpdateItemGroupIndex() {
+        }
+        protected virtual void UpdateItemVisibility() {
+            Enabled = RichEditControl != null;
+        }
+    }
+    // A bar button bound to a rich edit control: a click executes the command that CommandId names on it.
+    public abstract class RichEditCommandBarButtonItem : RichEditControlBarItem {
         protected RichEditCommandBarButtonItem() {
         }
         protected RichEditCommandBarButtonItem(string caption) {
@@ -30,30 +59,7 @@ namespace DevExpress.XtraRichEdit.UI {
             Manager = manager;
             Caption = caption;
         }
-        public RichEditControl RichEditControl {
-            get { return richEditControl; }
-            set {
-                if (richEditControl == value)
-                    return;
-                if (richEditControl != null)
-                    UnsubscribeControlEvents();
-                richEditControl = value;
-                if (richEditControl != null)
-                    SubscribeControlEvents();
-                UpdateItemGroupIndex();
-                UpdateItemVisibility();
-            }
-        }
         protected internal abstract RichEditCommandId CommandId { get; }
-        protected internal virtual void SubscribeControlEvents() {
-        }
-        protected internal virtual void UnsubscribeControlEvents() {
-        }
-        protected virtual void UpdateItemGroupIndex() {
-        }
-        protected virtual void UpdateItemVisibility() {
-            Enabled = RichEditControl != null;
-        }
         protected override void OnClick() {
             InvokeCommand();
         }
@@ -78,8 +84,7 @@ namespace DevExpress.XtraRichEdit.UI {
     }
     // A bar edit item bound to a rich edit control: a value that passes OnEditValidating becomes EditValue
     // and the command made from it is executed on the control.
-    public abstract class RichEditCommandBarEditItem<T> : DevExpress.XtraBars.BarItem {
-        RichEditControl richEditControl;
+    public abstract class RichEditCommandBarEditItem<T> : RichEditControlBarItem {
         DevExpress.XtraEditors.Repository.RepositoryItem edit;
         protected RichEditCommandBarEditItem() {
             ItemShortcut = GetDefaultShortcutKeys();
@@ -95,21 +100,6 @@ namespace DevExpress.XtraRichEdit.UI {
         protected RichEditCommandBarEditItem(DevExpress.XtraBars.BarManager manager, string caption)
             : this(manager) {
             Caption = caption;
-        }
-        public RichEditControl RichEditControl {
-            get { return richEditControl; }
-            set {
-                if (richEditControl == value)
-                    return;
-                if (richEditControl != null)
-                    UnsubscribeControlEvents();
-                richEditControl = value;
-                if (richEditControl != null)
-                    SubscribeControlEvents();
-                OnRichEditChanged();
-                UpdateItemGroupIndex();
-                UpdateItemVisibility();
-            }
         }
         public object EditValue { get; set; }
         public DevExpress.XtraEditors.Repository.RepositoryItem Edit {
@@ -127,22 +117,11 @@ namespace DevExpress.XtraRichEdit.UI {
         protected virtual System.Windows.Forms.Keys GetDefaultShortcutKeys() {
             return System.Windows.Forms.Keys.None;
         }
-        protected virtual void OnRichEditChanged() {
-        }
         protected virtual void OnEditValidating(object sender, CancelEventArgs e) {
         }
         void OnEditValidated(object sender, EventArgs e) {
             EditValue = ((DevExpress.XtraEditors.ComboBoxEdit)sender).EditValue;
             InvokeCommand();
-        }
-        protected internal virtual void SubscribeControlEvents() {
-        }
-        protected internal virtual void UnsubscribeControlEvents() {
-        }
-        protected virtual void UpdateItemGroupIndex() {
-        }
-        protected virtual void UpdateItemVisibility() {
-            Enabled = RichEditControl != null;
         }
         protected virtual void InvokeCommand() {
             DevExpress.Utils.Commands.Command command = CreateCommand();

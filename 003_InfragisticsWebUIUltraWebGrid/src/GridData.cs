@@ -11,11 +11,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 		private ColumnsCollection columns;
 		private ColumnFiltersCollection columnFilters;
 
-		public UltraGridBand()
-		{
-			AllowColumnMoving = AllowColumnMoving.NotSet;
-		}
-
 		/// <summary>The layout the band belongs to.</summary>
 		public UltraGridLayout Layout { get; set; }
 
@@ -272,13 +267,9 @@ namespace Infragistics.WebUI.UltraWebGrid
 	}
 
 	/// <summary>The filters of a set of rows, one per column.</summary>
-	public class ColumnFiltersCollection : IEnumerable
+	public class ColumnFiltersCollection
 	{
 		private readonly ArrayList items = new ArrayList();
-
-		public int Count { get { return items.Count; } }
-
-		public ColumnFilter this[int index] { get { return (ColumnFilter)items[index]; } }
 
 		/// <summary>The filter of a column, or null when the column has none.</summary>
 		public ColumnFilter GetFilterByColumn(UltraGridColumn column)
@@ -296,8 +287,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 			items.Add(filter);
 			return filter;
 		}
-
-		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 	}
 
 	/// <summary>The filter of a column: its conditions.</summary>
@@ -313,11 +302,9 @@ namespace Infragistics.WebUI.UltraWebGrid
 	}
 
 	/// <summary>The conditions of a column filter.</summary>
-	public class FilterConditionsCollection : IEnumerable
+	public class FilterConditionsCollection
 	{
 		private readonly ArrayList items = new ArrayList();
-
-		public int Count { get { return items.Count; } }
 
 		public FilterCondition this[int index] { get { return (FilterCondition)items[index]; } }
 
@@ -327,8 +314,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 			items.Add(condition);
 			return condition;
 		}
-
-		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 	}
 
 	/// <summary>A comparison that a row's cell must pass.</summary>

@@ -30,10 +30,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 	/// <summary>The grid's agent for the application styling: whether it is on, and the CSS classes it gives.</summary>
 	internal class GridWebAgent
 	{
-		private readonly UltraWebGrid grid;
-
-		internal GridWebAgent(UltraWebGrid grid) { this.grid = grid; }
-
 		/// <summary>Whether the application styling is on; no style set ships here, so it is off unless set.</summary>
 		internal bool EnableAppStylingResolved { get; set; }
 
@@ -62,9 +58,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 	/// <summary>Resolves the styles of the layout's elements.</summary>
 	internal class StyleResolver
 	{
-		private readonly UltraGridLayout lo;
-
-		internal StyleResolver(UltraGridLayout lo) { this.lo = lo; }
+		internal StyleResolver(UltraGridLayout lo) { }
 	}
 
 	/// <summary>Hands the grid's markup to the renderer plug-ins; none is plugged in here.</summary>
@@ -73,9 +67,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 	/// <summary>Binds the grid to its data source.</summary>
 	internal class DBBinding
 	{
-		private readonly UltraWebGrid grid;
-
-		internal DBBinding(UltraWebGrid grid) { this.grid = grid; }
+		internal DBBinding(UltraWebGrid grid) { }
 	}
 
 	/// <summary>What the grid returns to the client for an XML HTTP request.</summary>

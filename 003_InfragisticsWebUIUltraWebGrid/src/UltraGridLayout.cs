@@ -287,7 +287,6 @@ namespace Infragistics.WebUI.UltraWebGrid
 			return directory.TrimEnd('/') + "/ig_" + char.ToLowerInvariant(name[0]) + name.Substring(1) + ".gif";
 		}
 
-		public string CollapseImage { get { return Get("CollapseImage"); } set { urls["CollapseImage"] = value; } }
 		public string RowLabelBlankImage { get { return Get("RowLabelBlankImage"); } set { urls["RowLabelBlankImage"] = value; } }
 
 		internal string CollapseImageResolved { get { return Resolve("CollapseImage"); } }
@@ -332,10 +331,10 @@ namespace Infragistics.WebUI.UltraWebGrid
 			return image;
 		}
 
-		private string Resolve(string name, string alternateText)
+		private string Resolve(string name)
 		{
-			string url = Get(name, alternateText).Url;
-			return url.Length > 0 ? url : GridImageUrls.DefaultUrl(lo, name);
+			GridImage image = (GridImage)images[name];
+			return image != null && image.Url.Length > 0 ? image.Url : GridImageUrls.DefaultUrl(lo, name);
 		}
 
 		public GridImage SortAscendingImage { get { return Get("SortAscendingImage", "Sorted ascending"); } }
@@ -362,20 +361,20 @@ namespace Infragistics.WebUI.UltraWebGrid
 		public GridImage FilterContainsImage { get { return Get("FilterContainsImage", "Contains"); } }
 		public GridImage FilterDoesNotContainImage { get { return Get("FilterDoesNotContainImage", "Does not contain"); } }
 
-		internal string FilterEqualsImageResolved { get { return Resolve("FilterEqualsImage", "Equals"); } }
-		internal string FilterNotEqualsImageResolved { get { return Resolve("FilterNotEqualsImage", "Does not equal"); } }
-		internal string FilterLikeImageResolved { get { return Resolve("FilterLikeImage", "Like"); } }
-		internal string FilterNotLikeImageResolved { get { return Resolve("FilterNotLikeImage", "Not like"); } }
-		internal string FilterLessThanImageResolved { get { return Resolve("FilterLessThanImage", "Less than"); } }
-		internal string FilterLessThanEqualsImageResolved { get { return Resolve("FilterLessThanEqualsImage", "Less than or equal to"); } }
-		internal string FilterGreaterThanImageResolved { get { return Resolve("FilterGreaterThanImage", "Greater than"); } }
-		internal string FilterGreaterThanEqualsImageResolved { get { return Resolve("FilterGreaterThanEqualsImage", "Greater than or equal to"); } }
-		internal string FilterStartsWithImageResolved { get { return Resolve("FilterStartsWithImage", "Starts with"); } }
-		internal string FilterDoesNotStartWithImageResolved { get { return Resolve("FilterDoesNotStartWithImage", "Does not start with"); } }
-		internal string FilterEndsWithImageResolved { get { return Resolve("FilterEndsWithImage", "Ends with"); } }
-		internal string FilterDoesNotEndWithImageResolved { get { return Resolve("FilterDoesNotEndWithImage", "Does not end with"); } }
-		internal string FilterContainsImageResolved { get { return Resolve("FilterContainsImage", "Contains"); } }
-		internal string FilterDoesNotContainImageResolved { get { return Resolve("FilterDoesNotContainImage", "Does not contain"); } }
+		internal string FilterEqualsImageResolved { get { return Resolve("FilterEqualsImage"); } }
+		internal string FilterNotEqualsImageResolved { get { return Resolve("FilterNotEqualsImage"); } }
+		internal string FilterLikeImageResolved { get { return Resolve("FilterLikeImage"); } }
+		internal string FilterNotLikeImageResolved { get { return Resolve("FilterNotLikeImage"); } }
+		internal string FilterLessThanImageResolved { get { return Resolve("FilterLessThanImage"); } }
+		internal string FilterLessThanEqualsImageResolved { get { return Resolve("FilterLessThanEqualsImage"); } }
+		internal string FilterGreaterThanImageResolved { get { return Resolve("FilterGreaterThanImage"); } }
+		internal string FilterGreaterThanEqualsImageResolved { get { return Resolve("FilterGreaterThanEqualsImage"); } }
+		internal string FilterStartsWithImageResolved { get { return Resolve("FilterStartsWithImage"); } }
+		internal string FilterDoesNotStartWithImageResolved { get { return Resolve("FilterDoesNotStartWithImage"); } }
+		internal string FilterEndsWithImageResolved { get { return Resolve("FilterEndsWithImage"); } }
+		internal string FilterDoesNotEndWithImageResolved { get { return Resolve("FilterDoesNotEndWithImage"); } }
+		internal string FilterContainsImageResolved { get { return Resolve("FilterContainsImage"); } }
+		internal string FilterDoesNotContainImageResolved { get { return Resolve("FilterDoesNotContainImage"); } }
 	}
 
 	/// <summary>The texts of the filter conditions and the CSS classes of the filter elements.</summary>

@@ -26,7 +26,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 			get
 			{
 				if (webAgent == null)
-					webAgent = new GridWebAgent(this);
+					webAgent = new GridWebAgent();
 				return webAgent;
 			}
 		}

@@ -1,6 +1,5 @@
 ' A caller of the PeachDB library: looks up a customer's price and stock for one part, then posts
 ' a web order for it. Usage: PeachDBExample <database folder> <customer code> <part> <quantity>
-Imports System.Data
 Imports PeachDBServer
 
 Module Program

@@ -37,7 +37,7 @@ Namespace DAO
                 conn = JetSql.OpenConnection(Name)
                 conns(key) = conn
                 users(key) = 0
-                If transLevel > 0 Then Exec(conn, "BEGIN")
+                If transLevel > 0 Then Database.Exec(conn, "BEGIN")
             End If
             users(key) += 1
             Return New Database(Me, key, conn)
@@ -47,7 +47,7 @@ Namespace DAO
             transLevel += 1
             If transLevel = 1 Then
                 For Each c As SqliteConnection In conns.Values
-                    Exec(c, "BEGIN")
+                    Database.Exec(c, "BEGIN")
                 Next
             End If
         End Sub
@@ -66,7 +66,7 @@ Namespace DAO
 
         Private Sub EndTrans(ByVal sql As String)
             For Each c As SqliteConnection In conns.Values
-                Exec(c, sql)
+                Database.Exec(c, sql)
             Next
             For Each k As String In New List(Of String)(users.Keys)
                 If users(k) = 0 Then Release(k)
@@ -83,10 +83,6 @@ Namespace DAO
             conns(key).Dispose()
             conns.Remove(key)
             users.Remove(key)
-        End Sub
-
-        Private Shared Sub Exec(ByVal conn As SqliteConnection, ByVal sql As String)
-            Database.Exec(conn, sql)
         End Sub
     End Class
 
@@ -140,16 +136,22 @@ Namespace DAO
         End Sub
 
         Friend Shared Sub Exec(ByVal conn As SqliteConnection, ByVal sql As String, Optional ByVal params As Dictionary(Of String, Object) = Nothing)
-            Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = sql
-                If params IsNot Nothing Then
-                    For Each p In params
-                        cmd.Parameters.AddWithValue("@" & p.Key, Recordset.ToStorage(p.Value))
-                    Next
-                End If
+            Using cmd As SqliteCommand = Command(conn, sql, params)
                 cmd.ExecuteNonQuery()
             End Using
         End Sub
+
+        ' A command whose @name parameters take the given values as SQLite stores them.
+        Friend Shared Function Command(ByVal conn As SqliteConnection, ByVal sql As String, ByVal params As Dictionary(Of String, Object)) As SqliteCommand
+            Dim cmd As SqliteCommand = conn.CreateCommand()
+            cmd.CommandText = sql
+            If params IsNot Nothing Then
+                For Each p In params
+                    cmd.Parameters.AddWithValue("@" & p.Key, Recordset.ToStorage(p.Value))
+                Next
+            End If
+            Return cmd
+        End Function
     End Class
 
     Public Class QueryDef
@@ -160,14 +162,6 @@ Namespace DAO
         Friend Sub New(ByVal db As Database, ByVal sql As String)
             Me.db = db
             sqlText = sql
-            ' The names a PARAMETERS clause declares are parameters even before they are set.
-            Dim m = System.Text.RegularExpressions.Regex.Match(sql, "^\s*PARAMETERS\s+([^;]*);", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            If m.Success Then
-                For Each decl As String In m.Groups(1).Value.Split(","c)
-                    Dim n As String = decl.Trim().Split(" "c)(0).Trim("["c, "]"c)
-                    If n <> "" Then Parameters(n).Value = DBNull.Value
-                Next
-            End If
         End Sub
 
         Private Function Sql() As String

@@ -78,9 +78,6 @@ Namespace DAO
         Public Shared Operator -(ByVal a As Field, ByVal b As Field) As Object
             Return Operators.SubtractObject(a.Value, b.Value)
         End Operator
-        Public Shared Operator -(ByVal a As Field) As Object
-            Return Operators.NegateObject(a.Value)
-        End Operator
         Public Shared Operator *(ByVal a As Field, ByVal b As Object) As Object
             Return Operators.MultiplyObject(a.Value, Recordset.Unwrap(b))
         End Operator
@@ -153,42 +150,10 @@ Namespace DAO
         Public Shared Operator >=(ByVal a As Field, ByVal b As Field) As Object
             Return Operators.CompareObjectGreaterEqual(a.Value, b.Value, False)
         End Operator
-        Public Shared Operator Not(ByVal a As Field) As Object
-            Return Operators.NotObject(a.Value)
-        End Operator
-        Public Shared Operator IsTrue(ByVal a As Field) As Boolean
-            Return Conversions.ToBoolean(a.Value)
-        End Operator
-        Public Shared Operator IsFalse(ByVal a As Field) As Boolean
-            Return Not Conversions.ToBoolean(a.Value)
-        End Operator
 
+        ' Late-bound UCase(rs!Y), LCase, Asc find their String overload through this conversion.
         Public Shared Widening Operator CType(ByVal a As Field) As String
             Return Conversions.ToString(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Boolean
-            Return Conversions.ToBoolean(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Short
-            Return Conversions.ToShort(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Integer
-            Return Conversions.ToInteger(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Long
-            Return Conversions.ToLong(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Single
-            Return Conversions.ToSingle(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Double
-            Return Conversions.ToDouble(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Decimal
-            Return Conversions.ToDecimal(a.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(ByVal a As Field) As Date
-            Return Conversions.ToDate(a.Value)
         End Operator
 
         ' --- IConvertible: conversions of a field held as Object ---

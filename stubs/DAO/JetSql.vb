@@ -14,7 +14,7 @@ Namespace DAO
         ''' <summary>Maps a Windows path the way Mono does under MONO_IOMAP=all (backslashes as '/',
         ''' a drive letter stays a folder under the working directory), each part matched without
         ''' regard to case. Returns the full path, or the mapped path as given when nothing matches.</summary>
-        Public Shared Function MapPath(ByVal jetPath As String) As String
+        Friend Shared Function MapPath(ByVal jetPath As String) As String
             Dim p As String = Path.GetFullPath(jetPath.Trim().Replace("\"c, "/"c))
             If File.Exists(p) OrElse Directory.Exists(p) Then Return p
             Dim parts() As String = p.Split("/"c)
@@ -159,7 +159,7 @@ Namespace DAO
         End Function
 
         Private Shared Function IsComparison(ByVal t As String) As Boolean
-            Return t = "=" OrElse t = "<>" OrElse t = "<" OrElse t = ">" OrElse t = "<=" OrElse t = ">=" OrElse t = "!="
+            Return t = "=" OrElse t = "<>" OrElse t = "<" OrElse t = ">" OrElse t = "<=" OrElse t = ">="
         End Function
 
         Private Shared Function IsName(ByVal t As String) As Boolean
@@ -197,11 +197,11 @@ Namespace DAO
                 ElseIf c = "#"c Then
                     Dim k As Integer = sql.IndexOf("#"c, i + 1)
                     If k > 0 AndAlso JetDate(sql.Substring(i + 1, k - i - 1)) IsNot Nothing Then j = k + 1
-                ElseIf Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "@"c OrElse c = "$"c OrElse c = ":"c Then
+                ElseIf Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "@"c Then
                     While j < sql.Length AndAlso (Char.IsLetterOrDigit(sql(j)) OrElse sql(j) = "_"c OrElse (Char.IsDigit(c) AndAlso sql(j) = "."c))
                         j += 1
                     End While
-                ElseIf (c = "<"c OrElse c = ">"c OrElse c = "!"c) AndAlso j < sql.Length AndAlso (sql(j) = "="c OrElse (c = "<"c AndAlso sql(j) = ">"c)) Then
+                ElseIf (c = "<"c OrElse c = ">"c) AndAlso j < sql.Length AndAlso (sql(j) = "="c OrElse (c = "<"c AndAlso sql(j) = ">"c)) Then
                     j += 1
                 End If
                 toks.Add(sql.Substring(i, j - i))

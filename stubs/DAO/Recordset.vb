@@ -12,7 +12,6 @@ Namespace DAO
         Public Type As DataTypeEnum
         Public Size As Integer
         Public Counter As Boolean
-        Public DefaultValue As Object = DBNull.Value
 
         ' Declared types as the schema writes them: TEXT(n), LONGTEXT, BYTE, SHORT, LONG, COUNTER,
         ' SINGLE, DOUBLE, CURRENCY, DATETIME, YESNO.
@@ -22,18 +21,18 @@ Namespace DAO
             Dim m As Match = Regex.Match(d, "^(\w+)\s*(?:\(\s*(\d+)\s*\))?")
             Dim baseType As String = If(m.Success, m.Groups(1).Value, "")
             Select Case baseType
-                Case "TEXT", "VARCHAR", "CHAR"
+                Case "TEXT"
                     Type = DataTypeEnum.dbText : Size = If(m.Groups(2).Success, CInt(m.Groups(2).Value), 255)
-                Case "LONGTEXT", "MEMO" : Type = DataTypeEnum.dbMemo
+                Case "LONGTEXT" : Type = DataTypeEnum.dbMemo
                 Case "BYTE" : Type = DataTypeEnum.dbByte : Size = 1
-                Case "SHORT", "SMALLINT" : Type = DataTypeEnum.dbInteger : Size = 2
-                Case "LONG", "INTEGER", "INT" : Type = DataTypeEnum.dbLong : Size = 4
-                Case "COUNTER", "AUTOINCREMENT" : Type = DataTypeEnum.dbLong : Size = 4 : Counter = True
+                Case "SHORT" : Type = DataTypeEnum.dbInteger : Size = 2
+                Case "LONG" : Type = DataTypeEnum.dbLong : Size = 4
+                Case "COUNTER" : Type = DataTypeEnum.dbLong : Size = 4 : Counter = True
                 Case "SINGLE" : Type = DataTypeEnum.dbSingle : Size = 4
-                Case "DOUBLE", "FLOAT", "REAL" : Type = DataTypeEnum.dbDouble : Size = 8
-                Case "CURRENCY", "MONEY" : Type = DataTypeEnum.dbCurrency : Size = 8
-                Case "DATETIME", "DATE" : Type = DataTypeEnum.dbDate : Size = 8
-                Case "YESNO", "BIT", "BOOLEAN" : Type = DataTypeEnum.dbBoolean : Size = 1
+                Case "DOUBLE" : Type = DataTypeEnum.dbDouble : Size = 8
+                Case "CURRENCY" : Type = DataTypeEnum.dbCurrency : Size = 8
+                Case "DATETIME" : Type = DataTypeEnum.dbDate : Size = 8
+                Case "YESNO" : Type = DataTypeEnum.dbBoolean : Size = 1
                 Case Else
                     ' An expression: typed by its value.
                     If TypeOf sample Is Long OrElse TypeOf sample Is Integer Then
@@ -116,7 +115,6 @@ Namespace DAO
         Private cur() As Object
         Private curRowid As Long
         Private _eof As Boolean
-        Private _bof As Boolean
         Private editMode As Integer                ' 0 none, 1 Edit, 2 AddNew
         Private buffer() As Object
         Private changed() As Boolean
@@ -141,13 +139,7 @@ Namespace DAO
                 table = m.Groups(2).Value.Trim("["c, "]"c)
                 sql = sql.Substring(0, m.Groups(1).Index) & "[" & table & "].rowid AS ""__rowid"", " & sql.Substring(m.Groups(1).Index)
             End If
-            Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = sql
-                If params IsNot Nothing Then
-                    For Each p In params
-                        cmd.Parameters.AddWithValue("@" & p.Key, ToStorage(p.Value))
-                    Next
-                End If
+            Using cmd As SqliteCommand = Database.Command(conn, sql, params)
                 Using r As SqliteDataReader = cmd.ExecuteReader()
                     Dim first As Integer = If(table Is Nothing, 0, 1)
                     Dim raw As New List(Of Object())
@@ -255,7 +247,6 @@ Namespace DAO
             Select Case Comparison.Trim()
                 Case "=" : where = EqualTo(keys, ps)
                 Case ">=" : where = After(keys, ps, True)
-                Case ">" : where = After(keys, ps, False)
                 Case Else : Throw New ArgumentException("Invalid argument.")
             End Select
             _noMatch = Not Fetch(where, ps, False)
@@ -293,7 +284,7 @@ Namespace DAO
             ReDim buffer(cols.Count - 1)
             ReDim changed(cols.Count - 1)
             For i As Integer = 0 To cols.Count - 1
-                buffer(i) = cols(i).FromStorage(cols(i).DefaultValue)
+                buffer(i) = cols(i).FromStorage(DBNull.Value)
                 If cols(i).Counter Then
                     Using cmd As SqliteCommand = conn.CreateCommand()
                         cmd.CommandText = "SELECT IFNULL(MAX([" & cols(i).Name & "]), 0) + 1 FROM [" & table & "]"
@@ -397,9 +388,8 @@ Namespace DAO
 
         Private Sub SetCurrentFromRows()
             editMode = 0
-            _bof = pos < 0
             _eof = pos >= rows.Count OrElse rows.Count = 0
-            If _bof OrElse _eof Then
+            If pos < 0 OrElse _eof Then
                 cur = Nothing
             Else
                 cur = rows(pos) : curRowid = If(rowids.Count > pos, rowids(pos), -1)
@@ -461,13 +451,7 @@ Namespace DAO
             editMode = 0
             Dim sql As String = "SELECT rowid AS ""__rowid"", * FROM [" & table & "]" &
                 If(where Is Nothing, "", " WHERE " & where) & " ORDER BY " & OrderBy(desc) & " LIMIT 1"
-            Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = sql
-                If ps IsNot Nothing Then
-                    For Each p As Object In ps
-                        cmd.Parameters.Add(New SqliteParameter With {.Value = ToStorage(p)})
-                    Next
-                End If
+            Using cmd As SqliteCommand = Command(sql, ps)
                 Using r As SqliteDataReader = cmd.ExecuteReader()
                     If Not r.Read() Then
                         cur = Nothing
@@ -493,16 +477,24 @@ Namespace DAO
 
         ' Runs a statement with positional parameters; gives the last inserted rowid.
         Private Function Run(ByVal sql As String, ByVal ps As List(Of Object)) As Long
-            Using cmd As SqliteCommand = conn.CreateCommand()
-                cmd.CommandText = sql
-                For Each p As Object In ps
-                    cmd.Parameters.Add(New SqliteParameter With {.Value = ToStorage(p)})
-                Next
+            Using cmd As SqliteCommand = Command(sql, ps)
                 cmd.ExecuteNonQuery()
                 cmd.CommandText = "SELECT last_insert_rowid()"
                 cmd.Parameters.Clear()
                 Return CLng(cmd.ExecuteScalar())
             End Using
+        End Function
+
+        ' A command whose ? parameters take the given values, in order, as SQLite stores them.
+        Private Function Command(ByVal sql As String, ByVal ps As List(Of Object)) As SqliteCommand
+            Dim cmd As SqliteCommand = conn.CreateCommand()
+            cmd.CommandText = sql
+            If ps IsNot Nothing Then
+                For Each p As Object In ps
+                    cmd.Parameters.Add(New SqliteParameter With {.Value = ToStorage(p)})
+                Next
+            End If
+            Return cmd
         End Function
 
         Private Shared Function ReadValue(ByVal r As SqliteDataReader, ByVal i As Integer) As Object
@@ -553,24 +545,11 @@ Namespace DAO
                 cmd.CommandText = "PRAGMA table_info([" & table & "])"
                 Using r As SqliteDataReader = cmd.ExecuteReader()
                     While r.Read()
-                        Dim c As New ColumnInfo(CStr(r("name")), If(TypeOf r("type") Is DBNull, "", CStr(r("type"))), Nothing)
-                        If Not TypeOf r("dflt_value") Is DBNull Then c.DefaultValue = ParseDefault(c, CStr(r("dflt_value")))
-                        list.Add(c)
+                        list.Add(New ColumnInfo(CStr(r("name")), If(TypeOf r("type") Is DBNull, "", CStr(r("type"))), Nothing))
                     End While
                 End Using
             End Using
             Return list
-        End Function
-
-        Private Shared Function ParseDefault(ByVal c As ColumnInfo, ByVal text As String) As Object
-            text = text.Trim()
-            If text.StartsWith("'") Then text = text.Substring(1, text.Length - 2).Replace("''", "'")
-            If text.ToUpperInvariant() = "NULL" Then Return DBNull.Value
-            Try
-                Return c.FromStorage(If(c.Type = DataTypeEnum.dbText OrElse c.Type = DataTypeEnum.dbMemo, CObj(text), CObj(Val(text))))
-            Catch ex As Exception
-                Return DBNull.Value
-            End Try
         End Function
 
         ''' <summary>The key columns, in order, of the index that Jet names indexName on table:

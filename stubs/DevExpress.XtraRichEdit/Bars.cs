@@ -22,8 +22,6 @@ namespace DevExpress.XtraBars {
     }
     // The link of an item on a bar; the items only ask whether one is being edited.
     public class BarItemLink {
-        public BarItemLink(BarItem item) {
-        }
     }
     public class BarManager : Component {
         // The link whose editor has the keyboard, or null; the host sets it while an edit item is edited.

@@ -1,6 +1,7 @@
 // Stand-in for the outside command layer of the rich text editor that part 001's items create: a
-// command executes on the control's selection; a formatting is a paragraph style out of a small fixed
-// table (Normal, Heading 1, Heading 2) applied to the selected paragraphs.
+// command executes on the control's selection; a formatting is a paragraph style, by its index in a
+// small fixed table (Normal, Heading 1, Heading 2), applied to the selected paragraphs.
+using System;
 using System.Drawing;
 
 namespace DevExpress.Utils.Commands {
@@ -26,51 +27,32 @@ namespace DevExpress.XtraRichEdit.Commands {
         ToggleNumberingListItem, ToggleMultilevelListItem, ToggleBulletedListItem, IncreaseIndent, DecreaseIndent,
         CopySelection, PasteSelection, CutSelection, InsertPageBreak
     }
-    class RichEditIdCommand : Command {
+    // A command that does its work on the control and then lets the items bound to the control update.
+    public class RichEditControlCommand : Command {
         readonly RichEditControl control;
-        readonly RichEditCommandId id;
-        public RichEditIdCommand(RichEditControl control, RichEditCommandId id) {
+        readonly Action<RichEditControl> change;
+        internal RichEditControlCommand(RichEditControl control, Action<RichEditControl> change) {
             this.control = control;
-            this.id = id;
+            this.change = change;
         }
         public override void Execute() {
-            control.Execute(id);
-        }
-    }
-    public class ChangeFontNameCommand : Command {
-        readonly RichEditControl control;
-        readonly string fontName;
-        public ChangeFontNameCommand(RichEditControl control, string fontName) {
-            this.control = control;
-            this.fontName = fontName;
-        }
-        public override void Execute() {
-            control.ApplyFont(fontName, null, null);
+            change(control);
             control.RaiseUpdateUI();
         }
     }
-    public class ChangeFontSizeCommand : Command {
-        readonly RichEditControl control;
-        readonly int fontSize;
-        public ChangeFontSizeCommand(RichEditControl control, int fontSize) {
-            this.control = control;
-            this.fontSize = fontSize;
-        }
-        public override void Execute() {
-            control.ApplyFont(null, fontSize, null);
-            control.RaiseUpdateUI();
+    public class ChangeFontNameCommand : RichEditControlCommand {
+        public ChangeFontNameCommand(RichEditControl control, string fontName)
+            : base(control, c => c.ApplyFont(fontName, null, null)) {
         }
     }
-    public class ChangeFormattingCommand : Command {
-        readonly RichEditControl control;
-        readonly IXtraRichEditFormatting formatting;
-        public ChangeFormattingCommand(RichEditControl control, IXtraRichEditFormatting formatting) {
-            this.control = control;
-            this.formatting = formatting;
+    public class ChangeFontSizeCommand : RichEditControlCommand {
+        public ChangeFontSizeCommand(RichEditControl control, int fontSize)
+            : base(control, c => c.ApplyFont(null, fontSize, null)) {
         }
-        public override void Execute() {
-            formatting.Apply(control);
-            control.RaiseUpdateUI();
+    }
+    public class ChangeFormattingCommand : RichEditControlCommand {
+        public ChangeFormattingCommand(RichEditControl control, IXtraRichEditFormatting formatting)
+            : base(control, c => formatting.Apply(c)) {
         }
     }
 }
@@ -79,15 +61,11 @@ namespace DevExpress.XtraRichEdit {
         void Apply(RichEditControl control);
     }
     public class ParagraphStyleFormatting : IXtraRichEditFormatting {
-        static readonly string[] Names = { "Normal", "Heading 1", "Heading 2" };
         static readonly float[] Sizes = { 0, 16, 13 };
         readonly Font font;
-        internal static int StyleCount { get { return Names.Length; } }
         public ParagraphStyleFormatting(RichEditControl control, int styleIndex) {
-            Name = Names[styleIndex];
             font = styleIndex == 0 ? control.Font : new Font(control.Font.FontFamily, Sizes[styleIndex], FontStyle.Bold);
         }
-        public string Name { get; private set; }
         public void Apply(RichEditControl control) {
             int start = control.SelectionStart, length = control.SelectionLength;
             string text = control.Text;
@@ -96,9 +74,6 @@ namespace DevExpress.XtraRichEdit {
             control.Select(first, (last < 0 ? text.Length : last) - first);
             control.SelectionFont = font;
             control.Select(start, length);
-        }
-        public override string ToString() {
-            return Name;
         }
     }
 }
@@ -119,17 +94,11 @@ namespace DevExpress.XtraRichEdit.Localization {
 namespace DevExpress.XtraRichEdit.Design {
     using DevExpress.XtraEditors.Repository;
 
-    // Editors of the font size and style boxes; they keep their control, and the style box offers its styles.
+    // Editors of the font size and style boxes; they keep their control.
     public class RepositoryItemRichEditFontSizeEdit : RepositoryItem {
         public RichEditControl Control { get; set; }
     }
     public class RepositoryItemRichEditStyleEdit : RepositoryItem {
         public RichEditControl Control { get; set; }
-        public override DevExpress.XtraEditors.ComboBoxEdit CreateEditor() {
-            DevExpress.XtraEditors.ComboBoxEdit editor = base.CreateEditor();
-            for (int i = 0; i < ParagraphStyleFormatting.StyleCount && Control != null; i++)
-                editor.Items.Add(new ParagraphStyleFormatting(Control, i));
-            return editor;
-        }
     }
 }

@@ -8,7 +8,7 @@ namespace DevExpress.XtraEditors.Repository {
     public class RepositoryItem {
         public event CancelEventHandler Validating;
         public event EventHandler Validated;
-        public virtual ComboBoxEdit CreateEditor() {
+        public ComboBoxEdit CreateEditor() {
             return new ComboBoxEdit(this);
         }
         internal void RaiseValidating(ComboBoxEdit editor, CancelEventArgs e) {
@@ -36,16 +36,6 @@ namespace DevExpress.XtraEditors {
         public object EditValue {
             get { return editValue; }
             set { editValue = value; Text = Convert.ToString(value); }
-        }
-        protected override void OnTextChanged(EventArgs e) {
-            base.OnTextChanged(e);
-            if (Text != Convert.ToString(editValue))
-                editValue = Text;
-        }
-        protected override void OnSelectedIndexChanged(EventArgs e) {
-            base.OnSelectedIndexChanged(e);
-            if (SelectedItem != null)
-                editValue = SelectedItem;
         }
         protected override void OnValidating(CancelEventArgs e) {
             base.OnValidating(e);

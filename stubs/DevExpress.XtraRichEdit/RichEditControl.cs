@@ -1,7 +1,7 @@
 // Stand-in for the outside rich text editor control that part 001's items drive. It is not the editor
 // engine: a plain Windows Forms RichTextBox that carries out each command id on its selection. What a
 // RichTextBox cannot hold is done in the plainest way: double underline and double strikeout are single,
-// justify aligns left, indents are leading tabs, list marks are text, show-whitespace is only a flag,
+// justify aligns left, indents are leading tabs, list marks are text, show-whitespace does nothing,
 // a page break is a form feed, and super/subscript use SelectionCharOffset (which Mono ignores).
 using System;
 using System.Collections.Generic;
@@ -16,10 +16,9 @@ namespace DevExpress.XtraRichEdit {
         static readonly Regex ParagraphStart = new Regex(@"^(\t*)(• |\d+(\.\d+)*\. )?");
         string fileName;
         public event EventHandler UpdateUI;
-        public bool ShowWhitespace { get; private set; }
 
         public Command CreateCommand(RichEditCommandId id) {
-            return new RichEditIdCommand(this, id);
+            return new RichEditControlCommand(this, c => c.Execute(id));
         }
         protected override void OnSelectionChanged(EventArgs e) {
             base.OnSelectionChanged(e);
@@ -41,9 +40,9 @@ namespace DevExpress.XtraRichEdit {
         internal void Execute(RichEditCommandId id) {
             switch (id) {
                 case RichEditCommandId.FileNew: Clear(); fileName = null; break;
-                case RichEditCommandId.FileOpen: OpenFile(); break;
-                case RichEditCommandId.FileSave: if (fileName == null) SaveFileAs(); else SaveFile(fileName, StreamTypeOf(fileName)); break;
-                case RichEditCommandId.FileSaveAs: SaveFileAs(); break;
+                case RichEditCommandId.FileOpen: UseFileFromDialog(new OpenFileDialog(), LoadFile); break;
+                case RichEditCommandId.FileSave: if (fileName == null) UseFileFromDialog(new SaveFileDialog(), SaveFile); else SaveFile(fileName, StreamTypeOf(fileName)); break;
+                case RichEditCommandId.FileSaveAs: UseFileFromDialog(new SaveFileDialog(), SaveFile); break;
                 case RichEditCommandId.ToggleFontBold: ToggleFontStyle(FontStyle.Bold); break;
                 case RichEditCommandId.ToggleFontItalic: ToggleFontStyle(FontStyle.Italic); break;
                 case RichEditCommandId.ToggleFontUnderline:
@@ -58,7 +57,6 @@ namespace DevExpress.XtraRichEdit {
                 case RichEditCommandId.ToggleParagraphAlignmentJustify: SelectionAlignment = HorizontalAlignment.Left; break;
                 case RichEditCommandId.ToggleParagraphAlignmentCenter: ToggleAlignment(HorizontalAlignment.Center); break;
                 case RichEditCommandId.ToggleParagraphAlignmentRight: ToggleAlignment(HorizontalAlignment.Right); break;
-                case RichEditCommandId.ToggleShowWhitespace: ShowWhitespace = !ShowWhitespace; break;
                 case RichEditCommandId.ToggleNumberingListItem:
                 case RichEditCommandId.ToggleMultilevelListItem:
                 case RichEditCommandId.ToggleBulletedListItem: ToggleListMarks(id); break;
@@ -69,7 +67,6 @@ namespace DevExpress.XtraRichEdit {
                 case RichEditCommandId.CutSelection: Cut(); break;
                 case RichEditCommandId.InsertPageBreak: SelectedText = "\f"; break;
             }
-            RaiseUpdateUI();
         }
 
         Font CurrentFont { get { return SelectionFont ?? Font; } }
@@ -129,21 +126,13 @@ namespace DevExpress.XtraRichEdit {
             }
             Select(starts[0], Math.Max(end + delta - starts[0], 0));
         }
-        void OpenFile() {
-            using (OpenFileDialog dialog = new OpenFileDialog()) {
+        // Asks for a rich text or text file; when one is chosen, loads or saves it and keeps its name.
+        void UseFileFromDialog(FileDialog dialog, Action<string, RichTextBoxStreamType> use) {
+            using (dialog) {
                 dialog.Filter = "Rich text (*.rtf)|*.rtf|Text (*.txt)|*.txt";
                 if (dialog.ShowDialog(FindForm()) != DialogResult.OK)
                     return;
-                LoadFile(dialog.FileName, StreamTypeOf(dialog.FileName));
-                fileName = dialog.FileName;
-            }
-        }
-        void SaveFileAs() {
-            using (SaveFileDialog dialog = new SaveFileDialog()) {
-                dialog.Filter = "Rich text (*.rtf)|*.rtf|Text (*.txt)|*.txt";
-                if (dialog.ShowDialog(FindForm()) != DialogResult.OK)
-                    return;
-                SaveFile(dialog.FileName, StreamTypeOf(dialog.FileName));
+                use(dialog.FileName, StreamTypeOf(dialog.FileName));
                 fileName = dialog.FileName;
             }
         }

@@ -9,7 +9,7 @@ using System.Web.UI.WebControls;
 
 namespace Infragistics.WebUI.Shared
 {
-	/// <summary>Base of the grid's settings objects: a view state bag with backup, commit and rollback.</summary>
+	/// <summary>Base of the settings objects (the grid's, the render properties, the calendar's client events): a view state bag with backup, commit and rollback.</summary>
 	public abstract partial class WebComponentBase : IStateManager
 	{
 		private StateBag viewState;
@@ -159,16 +159,9 @@ namespace Infragistics.WebUI.Shared
 		void IStateManager.LoadViewState(object state) { ((IStateManager)viewState).LoadViewState(state); }
 	}
 
-	/// <summary>A licence granted to a component.</summary>
-	public partial class UltraLicense : License
+	/// <summary>A licence granted to a component; the provider below grants none, so none is ever made.</summary>
+	public abstract partial class UltraLicense : License
 	{
-		private readonly string key;
-
-		public UltraLicense(string key) { this.key = key; }
-
-		public override string LicenseKey { get { return key; } }
-
-		public override void Dispose() { }
 	}
 
 	/// <summary>

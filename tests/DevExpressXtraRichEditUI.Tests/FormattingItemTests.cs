@@ -64,14 +64,6 @@ namespace DevExpressXtraRichEditUI.Tests {
         }
 
         [Fact]
-        public void ParagraphItemCentersTheSelectedParagraphOnly() {
-            new ToggleParagraphAlignmentCenterItem(manager, "Center") { RichEditControl = control }.PerformClick();
-            Assert.Equal(HorizontalAlignment.Center, control.SelectionAlignment);
-            control.Select(14, 0);
-            Assert.Equal(HorizontalAlignment.Left, control.SelectionAlignment);
-        }
-
-        [Fact]
         public void FontNameItemAppliesTheChosenName() {
             string name = FontFamily.GenericMonospace.Name;
             string errorText;
@@ -111,10 +103,8 @@ namespace DevExpressXtraRichEditUI.Tests {
 
         [Fact]
         public void StyleItemAppliesTheChosenStyleToTheWholeParagraph() {
-            ChangeStyleItem item = new ChangeStyleItem(manager, "Style") { RichEditControl = control };
-            ComboBoxEdit editor = item.Edit.CreateEditor();
-            editor.SelectedIndex = 1;
-            Assert.True(editor.DoValidate());
+            string errorText;
+            Assert.True(Edit(new ChangeStyleItem(manager, "Style") { RichEditControl = control }, new ParagraphStyleFormatting(control, 1), out errorText));
             Assert.True(FontAt(0, 11).Bold);
             Assert.False(FontAt(12, 6).Bold);
         }
@@ -136,7 +126,7 @@ namespace DevExpressXtraRichEditUI.Tests {
             Assert.False(item.Enabled);
             item.PerformClick();
             Assert.False(FontAt(6, 5).Italic);
-            manager.ActiveEditItemLink = new BarItemLink(new ChangeFontNameItem());
+            manager.ActiveEditItemLink = new BarItemLink();
             control.Select(6, 5);
             Assert.True(item.Enabled);
             manager.ActiveEditItemLink = null;

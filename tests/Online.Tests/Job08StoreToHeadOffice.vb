@@ -133,7 +133,7 @@ Public Class Job08StoreToHeadOffice
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Product SET UID = 1")
             Dim svc As New Online.Online
-            Dim db As String = t.Folder & "/VELVATIX.Mdb"
+            Dim db As String = t.PathOf("VELVATIX.Mdb")
             ' A row marked A only adds a product: an existing one keeps its own.
             Assert.Equal("Success", Dx(t, "RecordCount~_Part~_PriceLvl~_Descr~|1~_P1~_A~_Changed~|2~_P2~_A~_Washer", "Product", "Part", 1))
             Assert.Equal("Nut|Washer", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(Descr, '|') FROM (SELECT Descr FROM Product ORDER BY Part)"))

@@ -66,7 +66,7 @@ Public Class Job10PdaStocktake
 
             ' Bins C1 (3) and C2 (2) of P1 in NSW replace its count there.
             Dim dx As String = "0~_UID~_Part~_Location~_InStkQty~|1~_5~_P1~_C1~_3~|2~_5~_P1~_C2~_2"
-            answer = Run(New UpdatePage, "db=" & t.Folder & "/VELVATIX.Mdb&dx=" & HttpUtility.UrlEncode(dx) & "&code=P1&descr=&barcode=&lcn=&area=NSW")
+            answer = Run(New UpdatePage, "db=" & t.PathOf("VELVATIX.Mdb") & "&dx=" & HttpUtility.UrlEncode(dx) & "&code=P1&descr=&barcode=&lcn=&area=NSW")
             Assert.Equal("Success", answer)
             Assert.Equal("C1 3,C2 2", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g', Location, InStkQty)) FROM (SELECT * FROM ProdLcn ORDER BY Location)"))
             Assert.Equal(5.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
@@ -80,7 +80,7 @@ Public Class Job10PdaStocktake
             Seed(t)
             Dim svc As New Online.Online
             ' Lines are: line, new bin, new count, old bin, old count. NSW now holds 3 + 2.
-            Assert.Equal("Success", svc.UpdateProdLcnDX(t.Folder & "/VELVATIX.Mdb", "h~|1~_C1~_3~_~_0~|2~_C2~_2~_~_0", "P1", "", "", "", "NSW"))
+            Assert.Equal("Success", svc.UpdateProdLcnDX(t.PathOf("VELVATIX.Mdb"), "h~|1~_C1~_3~_~_0~|2~_C2~_2~_~_0", "P1", "", "", "", "NSW"))
             Assert.Equal(5.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
             Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM Product")))
 

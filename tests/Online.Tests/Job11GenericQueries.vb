@@ -83,7 +83,7 @@ Public Class Job11GenericQueries
                 Dim r = ds.Tables("Product").Rows.Cast(Of DataRow).Single()
                 Assert.Equal({"P1", "Nut_M6|x", 5.0, 2.5, #3/2/2024#, True, "Acme"}, r.ItemArray)
             Next
-            Dim all = o.GetPBSSQL(Q, Path.Combine(t.Folder, "VELVATIX.Mdb"))
+            Dim all = o.GetPBSSQL(Q, t.PathOf("VELVATIX.Mdb"))
             Assert.Equal("dsVELVATIX2", all.DataSetName)
             Assert.Equal({"P2", DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, False}, all.Tables(0).Rows(1).ItemArray)
             ' The health check lists the first parts with the company name.
@@ -111,8 +111,8 @@ Public Class Job11GenericQueries
     <Fact>
     Public Sub CatalogListNamesEachCatalogButTheList()
         Using t As New TestDatabases
-            File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Brakes.mdb"))
-            Dim size As Long = New FileInfo(Path.Combine(t.Folder, "Brakes.mdb")).Length
+            File.Copy(t.PathOf("Catalog.Mdb"), t.PathOf("Brakes.mdb"))
+            Dim size As Long = New FileInfo(t.PathOf("Brakes.mdb")).Length
             Assert.Equal("1~_Catalog~_Lines~|1~_Brakes~_" & size, New Online.Online().GetCatalogListDX(t.Folder))
             Assert.Equal("1_Catalog_Lines|1_Brakes_" & size, New Online.CentralService().GetCatalogListDX(t.Folder))
         End Using
@@ -135,7 +135,7 @@ Public Class Job11GenericQueries
             Dim svc As New Online.Online
             Assert.StartsWith("!Could not find file", svc.GetDX(Q, t.Folder, "None.Mdb"))
             Assert.StartsWith("!", New Online.CentralService().GetFieldsDX("Select Nothing from Product", t.Folder, "VELVATIX.Mdb"))
-            Assert.StartsWith("!", svc.GetPBSSQL("Select Part from NoTable", Path.Combine(t.Folder, "VELVATIX.Mdb")).DataSetName)
+            Assert.StartsWith("!", svc.GetPBSSQL("Select Part from NoTable", t.PathOf("VELVATIX.Mdb")).DataSetName)
             ' No rows: GetDSX says so, the other dx methods answer an empty string.
             Assert.Equal("!Not Found...", svc.GetDSX("Select Part from Product where Part = 'Q'", t.Folder, "VELVATIX.Mdb"))
             Assert.Equal("", svc.GetPDX("Select Part from Product where Part = 'Q'", t.Folder, "VELVATIX.Mdb"))

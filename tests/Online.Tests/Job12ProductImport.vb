@@ -27,7 +27,7 @@ Public Class Job12ProductImport
             Dim f As String = Lines(t, "1|""OEM0000001""|P1|Brake pad|BRAK01|Bosch|N|10.5|4|BR|BRK|19.75",
                                        "1|OEM0000002|.|.|ZZZZ|.|O|1|1|.|.|2",
                                        "1|123456789|P3|Short|BRAK|B|N|1|1|B|B|1")
-            Dim db As String = Path.Combine(t.Folder, "VELVATIXRef.Mdb")
+            Dim db As String = t.PathOf("VELVATIXRef.Mdb")
             Assert.Equal("Success", New Online.Online().ImportProducts(db, f, False))
             Assert.Equal("P1|OEM0000001|Brake pad|Bosch|STK|10.5|19.75|4|BRK|Pads|AUTBRA", Row(t, "VELVATIXRef.Mdb", "OEM0000001"))
             Assert.Equal("OLDP|OEM0000002|||ORD|1|2||||AUTBRA", Row(t, "VELVATIXRef.Mdb", "OEM0000002"))
@@ -40,11 +40,11 @@ Public Class Job12ProductImport
     Public Sub ImportDtsProductsFillsANewDatabaseFromTheTemplate()
         Using t = RefDb()
             ' CreateNew copies the template (the name with pbz for velvatix) over the database first.
-            File.Copy(Path.Combine(t.Folder, "VELVATIXRef.Mdb"), Path.Combine(t.Folder, "pbzref.mdb"))
+            File.Copy(t.PathOf("VELVATIXRef.Mdb"), t.PathOf("pbzref.mdb"))
             t.Exec("pbzref.mdb", "DELETE FROM RefPart")
             ' OEM|Part|Desc|Brand|Cost|Price|Code|Category|Code|MfgCode
             Dim f As String = Lines(t, "OEM0000001|P1|Brake pad|Bosch|10.5|19.75|X|BRK|X|MFG")
-            Assert.Equal("Success", New Online.Online().ImportDTSProducts(Path.Combine(t.Folder, "velvatixref.mdb"), f, True))
+            Assert.Equal("Success", New Online.Online().ImportDTSProducts(t.PathOf("velvatixref.mdb"), f, True))
             Assert.Equal("P1|OEM0000001|Brake pad|Bosch|DTS|10.5|19.75||BRK||MFG", Row(t, "velvatixref.mdb", "OEM0000001"))
             Assert.Equal(1L, t.Scalar("velvatixref.mdb", "SELECT COUNT(*) FROM RefPart"))
         End Using
@@ -55,7 +55,7 @@ Public Class Job12ProductImport
         ' Where the service looks for it (the test host's base directory has no trailing slash).
         Dim progress As String = AppDomain.CurrentDomain.BaseDirectory & "Progress.mdb"
         Using t = RefDb()
-            File.Copy(Path.Combine(t.Folder, "Progress.Mdb"), progress, True)
+            File.Copy(t.PathOf("Progress.Mdb"), progress, True)
             Try
                 ' Every 1000th line records its count under task FileUpdate; line 1001 comes after that.
                 Dim recs As New List(Of String)
@@ -63,7 +63,7 @@ Public Class Job12ProductImport
                 recs.AddRange(Enumerable.Repeat("1|x|x|x|x|x|N|1|1|x|x|1", 999))
                 recs.Add("1|OEM0000003|P3|D|S|B|N|1|1|C|C|1")
                 Dim f As String = Lines(t, recs.ToArray())
-                Dim db As String = Path.Combine(t.Folder, "VELVATIXRef.Mdb")
+                Dim db As String = t.PathOf("VELVATIXRef.Mdb")
                 Dim svc As New Online.Online
                 Assert.Equal("Success", svc.ImportProducts(db, f, False))
                 Assert.Equal(3L, t.Scalar("VELVATIXRef.Mdb", "SELECT COUNT(*) FROM RefPart"))

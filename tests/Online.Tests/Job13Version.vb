@@ -19,7 +19,7 @@ Public Class Job13Version
     ''' <summary>The page class with its grid created, as the markup in testpda.aspx does.</summary>
     Private Class Page
         Inherits Online.testpda
-        Public Function Render() As String
+        Public Function RenderGrid() As String
             gvParts = New GridView
             Page_Load(Me, EventArgs.Empty)
             Dim sw As New StringWriter
@@ -30,7 +30,7 @@ Public Class Job13Version
 
     <Fact>
     Public Sub TestPdaRendersItsGrid()
-        Dim html As String = New Page().Render()
+        Dim html As String = New Page().RenderGrid()
         Assert.Contains("<th scope=""col"">Part</th><th scope=""col"">Description</th><th scope=""col"">InStkQty</th>", html)
         Assert.Equal(21, html.Split({"onclick=""gridClick(this);"""}, StringSplitOptions.None).Length - 1)
         Assert.Contains("onmouseover=""setMouseOverColor(this);"" onmouseout=""setMouseOutColor(this);"" onkeypress=""gridKeyPress(this);""", html)

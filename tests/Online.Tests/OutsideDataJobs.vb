@@ -10,40 +10,35 @@ Imports Xunit
 ''' </summary>
 Public Class OutsideDataJobs
 
-    ''' <summary>The folder as a Windows client names it (MONO_IOMAP maps it back).</summary>
-    Private Shared Function Location(ByVal t As TestDatabases) As String
-        Return t.Folder.Replace("/"c, "\"c)
-    End Function
-
     <Fact>
     Public Sub CatalogListAndItemCount()
         Using t As New TestDatabases
             t.Exec("icat.Mdb", "INSERT INTO Catalogs VALUES ('Ford', 0), ('Holden', 0), ('Ute+Van', 0)")
-            File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Ford.mdb"))
+            File.Copy(t.PathOf("Catalog.Mdb"), t.PathOf("Ford.mdb"))
             t.Exec("Ford.mdb", "INSERT INTO Items VALUES ('FORD', 'FALCON'), ('FORD', 'FALCON'), ('FORD', 'FOCUS')")
             Dim sql As String = "Select Catalog, Lines from Catalogs Order By Catalog"
             ' Holden has no catalog file and Ute+Van names several: both count 0 lines.
-            Assert.Equal("3~_Catalog~_Lines~|3~_Ford~_2~|3~_Holden~_0~|3~_Ute+Van~_0", New Online.Online().GetCatalogs(sql, "", Location(t), "icat.mdb", "Ford", "Falcon"))
-            Assert.Equal("3_Catalog_Lines|3_Ford_2|3_Holden_0|3_Ute+Van_0", New Online.CentralService().GetCatalogs(sql, "", Location(t), "icat.mdb", "Ford", "Falcon"))
+            Assert.Equal("3~_Catalog~_Lines~|3~_Ford~_2~|3~_Holden~_0~|3~_Ute+Van~_0", New Online.Online().GetCatalogs(sql, "", t.Location, "icat.mdb", "Ford", "Falcon"))
+            Assert.Equal("3_Catalog_Lines|3_Ford_2|3_Holden_0|3_Ute+Van_0", New Online.CentralService().GetCatalogs(sql, "", t.Location, "icat.mdb", "Ford", "Falcon"))
         End Using
     End Sub
 
     <Fact>
     Public Sub CatalogQueryAndUpdate()
         Using t As New TestDatabases
-            File.Copy(Path.Combine(t.Folder, "Catalog.Mdb"), Path.Combine(t.Folder, "Ford.mdb"))
+            File.Copy(t.PathOf("Catalog.Mdb"), t.PathOf("Ford.mdb"))
             t.Exec("Ford.mdb", "INSERT INTO Items VALUES ('FORD', 'FALCON'), ('FORD', 'FOCUS'), ('MAZDA', '626')")
             Dim online As New Online.Online(), central As New Online.CentralService()
-            Assert.Equal("Success", online.UpdateCDX("Update Items Set Model = ""FALCON XR"" where Make = 'ford' and Model = 'falcon'", Location(t), "Ford.mdb"))
-            Assert.Equal("Success", central.UpdateCDX("Delete * from Items where Make = 'Mazda'", Location(t), "Ford.mdb"))
+            Assert.Equal("Success", online.UpdateCDX("Update Items Set Model = ""FALCON XR"" where Make = 'ford' and Model = 'falcon'", t.Location, "Ford.mdb"))
+            Assert.Equal("Success", central.UpdateCDX("Delete * from Items where Make = 'Mazda'", t.Location, "Ford.mdb"))
 
             ' The count of a CountSQL goes in the first row's Make.
-            Dim ds As DataSet = central.GetCData("Select Make, Model from Items where Model Like 'F*' Order By Model", "Select Count (*) from Items", "Items", "Ford", Location(t))
+            Dim ds As DataSet = central.GetCData("Select Make, Model from Items where Model Like 'F*' Order By Model", "Select Count (*) from Items", "Items", "Ford", t.Location)
             Assert.Equal({" 2", "FALCON XR"}, ds.Tables("Items").Rows(0).ItemArray)
             Assert.Equal({"FORD", "FOCUS"}, ds.Tables("Items").Rows(1).ItemArray)
-            Assert.Equal("2_Make_Model|2_FORD_FALCON XR|2_FORD_FOCUS", central.GetCDX("Select Make, Model from Items Order By Model", "", Location(t), "Ford.mdb"))
-            Assert.Equal("1~_Make~_Model~|1~_FORD~_FOCUS", online.GetCDX("Select Top 1 Make, Model from Items Order By Model Desc", "", Location(t), "Ford.mdb"))
-            Assert.StartsWith("!", online.UpdateCDX("Update Items Set Model = 'X'", Location(t), "Holden.mdb"))
+            Assert.Equal("2_Make_Model|2_FORD_FALCON XR|2_FORD_FOCUS", central.GetCDX("Select Make, Model from Items Order By Model", "", t.Location, "Ford.mdb"))
+            Assert.Equal("1~_Make~_Model~|1~_FORD~_FOCUS", online.GetCDX("Select Top 1 Make, Model from Items Order By Model Desc", "", t.Location, "Ford.mdb"))
+            Assert.StartsWith("!", online.UpdateCDX("Update Items Set Model = 'X'", t.Location, "Holden.mdb"))
         End Using
     End Sub
 
@@ -60,10 +55,10 @@ Public Class OutsideDataJobs
                 Assert.Equal("2~_Part~_Desc~_Brand~_Supplier~_Price~_Cost~_OEM~_BarCode~_Status~_" &
                              "~|1~_ABC12~_BRAKE PAD~_JALVOLIA~_ACME~_12.50~_ ~_P1~_10~_4~_" &
                              "~|2~_ABC12-X~_Pad set~_BENDIX~_BENDIXCO~_20.00~_30.50~_BR~_9300~_ ~_",
-                             New Online.Online().GetJALVOLIAPartsDX("abc12", "", "bendix", Location(t), "192.0.2.1", 10))
+                             New Online.Online().GetJALVOLIAPartsDX("abc12", "", "bendix", t.Location, "192.0.2.1", 10))
                 Assert.Equal("1_Part_Desc_Brand_Supplier_Price_Cost_OEM_BarCode_Status_" &
                              "|1_ABC12_BRAKE PAD_SCA_ACME_12.50_ _P1_10_4_",
-                             New Online.CentralService().GetSCAPartsDX("abc12", "", "OTHER", Location(t), "192.0.2.1", 1))
+                             New Online.CentralService().GetSCAPartsDX("abc12", "", "OTHER", t.Location, "192.0.2.1", 1))
             Finally
                 Environment.SetEnvironmentVariable("SQLOLEDB_FOLDER", Nothing)
             End Try
@@ -82,7 +77,7 @@ Public Class OutsideDataJobs
             Assert.Equal("RecordCount~_Part~_Desc~_Brand~_Supplier~_Price~_Cost~_OEM~_BarCode~_Status~_PackSize~_Price1~_Price2~_Price3~_Price4~_" &
                          "~|1~_WA-12~_Wiper~_BOSCH~_B1~_10.00~_5.00~_O1~_111~_REF~_1~_10.00~_9.00~_8.00~_7.50~_" &
                          "~|2~_WA12B~_Wiper blade~_BOSCH~_B3~_2.00~_1.00~_O3~_113~_NEW~_2~_2.00~_2.00~_2.00~_2.00~_",
-                         New Online.Online().GetRefPartsSQLDX("wa-12", "", "bosch", Location(t), 10, "velvatix.sdf"))
+                         New Online.Online().GetRefPartsSQLDX("wa-12", "", "bosch", t.Location, 10, "velvatix.sdf"))
         End Using
     End Sub
 
@@ -94,20 +89,16 @@ Public Class OutsideDataJobs
             t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name, Email) VALUES ('ACME', 'Acme Parts', 'accounts@acme.example')")
             t.Exec("VELVATIX.Mdb", "INSERT INTO Pbstrans (ID, SuppCode, BatchNo, DueDate, Received) VALUES ('R100', 'ACME', 7, '2026-12-01 00:00:00', 150)")
             t.Exec("VELVATIX.Mdb", "INSERT INTO InvPmt (Batch, InvNo, Amount) VALUES (7, 'INV-55', 150)")
-            Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
-            Do Until File.Exists(Path.Combine(dir, "005_Online", "src", "SupplierRemittance.rpt"))
-                dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
-            Loop
             ' The report goes where the code looks: the base folder and its name, joined as they are
             ' (the host's base folder ends in a separator, the test runner's does not).
-            File.Copy(Path.Combine(dir, "005_Online", "src", "SupplierRemittance.rpt"), AppDomain.CurrentDomain.BaseDirectory & "SupplierRemittance.rpt", True)
+            File.Copy(Path.Combine(t.Site, "SupplierRemittance.rpt"), AppDomain.CurrentDomain.BaseDirectory & "SupplierRemittance.rpt", True)
 
-            Assert.Equal("! Not found - 8", New Online.Online().SendEmailRemittance(Location(t), 8))
+            Assert.Equal("! Not found - 8", New Online.Online().SendEmailRemittance(t.Location, 8))
             Dim listener As New TcpListener(IPAddress.Loopback, 25)
             listener.Start()
             Try
                 Dim mail = Task.Run(Function() ReceiveMail(listener))
-                Dim sent As String = New Online.Online().SendEmailRemittance(Location(t), 7)
+                Dim sent As String = New Online.Online().SendEmailRemittance(t.Location, 7)
                 Assert.True(sent = "Sent - accounts@acme.example", sent)
                 Dim message As String = mail.Result
                 Assert.Contains("RCPT TO:<accounts@acme.example>", message)

@@ -22,10 +22,6 @@ Public Class PeachDBJobTests
         Return dbs
     End Function
 
-    Private Shared Function Location(ByVal dbs As TestDatabases) As String
-        Return dbs.Folder.Replace("/", "\")
-    End Function
-
     Private Shared Function Lookup(ByVal ParamArray rows()() As String) As DataSet
         Dim ds As New DataSet()
         Dim t As DataTable = ds.Tables.Add("Items")
@@ -42,7 +38,7 @@ Public Class PeachDBJobTests
     Public Sub CustomerPricingAndStock()
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
-            Dim ds As DataSet = peach.GetProductStatusDS(Lookup({"", "P1", "12"}, {"", "P2", "1"}, {"9300001", "", "1"}, {"", "NOPE", "1"}), "", "C1", Location(dbs))
+            Dim ds As DataSet = peach.GetProductStatusDS(Lookup({"", "P1", "12"}, {"", "P2", "1"}, {"9300001", "", "1"}, {"", "NOPE", "1"}), "", "C1", dbs.Location)
             Dim t As DataTable = ds.Tables(0)
             ' Quantity break reached: fixed part price, warehouse MAIN's stock less what customers hold.
             Assert.Equal({"Brake pad", "70.00", "100.00", "0", "20", "15"}, {t.Rows(0)("Description"), t.Rows(0)("Price"), t.Rows(0)("RefPrice"), t.Rows(0)("Disc"), t.Rows(0)("InStkQty"), t.Rows(0)("Available")})
@@ -52,7 +48,7 @@ Public Class PeachDBJobTests
             Assert.Equal({"P1", "90.00", ""}, {t.Rows(2)("Part"), t.Rows(2)("Price"), t.Rows(2)("Disc")})
             Assert.Equal("Not Found", t.Rows(3)("Description"))
 
-            Dim prices As DataSet = peach.GetProductPriceDS("Select Part, Descr, Price1 from Product Order By Part", "Prices", Location(dbs), "C1", 10)
+            Dim prices As DataSet = peach.GetProductPriceDS("Select Part, Descr, Price1 from Product Order By Part", "Prices", dbs.Location, "C1", 10)
             Assert.Equal("dsVELVATIX2", prices.DataSetName)
             Assert.Equal({90.0, 40.0}, {prices.Tables("Prices").Rows(0)("CustomerPrice"), prices.Tables("Prices").Rows(1)("CustomerPrice")})
         End Using
@@ -63,13 +59,13 @@ Public Class PeachDBJobTests
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
             ' C2: level A less a 10% rebate; P2's promotion (42, running today) beats its list price 50 (not C1's group price 40).
-            Dim t As DataTable = peach.GetProductStatusDS(Lookup({"", "P1", "1"}, {"", "P2", "1"}), "", "C2", Location(dbs)).Tables(0)
+            Dim t As DataTable = peach.GetProductStatusDS(Lookup({"", "P1", "1"}, {"", "P2", "1"}), "", "C2", dbs.Location).Tables(0)
             Assert.Equal({"90.00", "37.80"}, {t.Rows(0)("Price"), t.Rows(1)("Price")})
             dbs.Exec("VELVATIX.Mdb", "UPDATE Customer SET NoPromo = 1 WHERE CustCode = 'C2'")
-            Assert.Equal("45.00", peach.GetProductStatusDS(Lookup({"", "P2", "1"}), "", "C2", Location(dbs)).Tables(0).Rows(0)("Price"))
+            Assert.Equal("45.00", peach.GetProductStatusDS(Lookup({"", "P2", "1"}), "", "C2", dbs.Location).Tables(0).Rows(0)("Price"))
 
-            Assert.Equal("!CustomerNotFound", peach.GetProductStatusDS(Lookup({"", "P1", "1"}), "", "NOBODY", Location(dbs)).DataSetName)
-            Assert.Equal(0, peach.GetProductPriceDS("Select Part from Product", "Prices", Location(dbs), "NOBODY", 10).Tables.Count)
+            Assert.Equal("!CustomerNotFound", peach.GetProductStatusDS(Lookup({"", "P1", "1"}), "", "NOBODY", dbs.Location).DataSetName)
+            Assert.Equal(0, peach.GetProductPriceDS("Select Part from Product", "Prices", dbs.Location, "NOBODY", 10).Tables.Count)
         End Using
     End Sub
 
@@ -78,15 +74,15 @@ Public Class PeachDBJobTests
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
             Dim sql As String = "Select Part, Descr, InStkQty, Location from Product where Part Like 'P*' Order By Part"
-            Dim ds As DataSet = peach.GetPDAStocktake(sql, Location(dbs), 10, "MAIN")
+            Dim ds As DataSet = peach.GetPDAStocktake(sql, dbs.Location, 10, "MAIN")
             Assert.Equal("dsVELVATIX2", ds.DataSetName)
             Dim t As DataTable = ds.Tables("Product")
             ' Stock and bin come from the area's row; without one, the main warehouse falls back to the product's bin.
             Assert.Equal({20.0, 0.0}, {t.Rows(0)("InStkQty"), t.Rows(1)("InStkQty")})
             Assert.Equal({"M-01", "B2"}, {t.Rows(0)("Location"), t.Rows(1)("Location")})
 
-            Assert.Equal("InvalidArea", peach.GetPDAStocktake(sql, Location(dbs), 10, "NOWHERE").DataSetName)
-            Assert.Equal("SelectArea", peach.GetPDAStocktake(sql, Location(dbs), 10, "").DataSetName)
+            Assert.Equal("InvalidArea", peach.GetPDAStocktake(sql, dbs.Location, 10, "NOWHERE").DataSetName)
+            Assert.Equal("SelectArea", peach.GetPDAStocktake(sql, dbs.Location, 10, "").DataSetName)
         End Using
     End Sub
 
@@ -114,7 +110,7 @@ Public Class PeachDBJobTests
     Public Sub WebOrderCapture()
         Using dbs As TestDatabases = Shop()
             Directory.CreateDirectory(Path.Combine(dbs.Folder, "Store"))
-            Assert.Equal("101", New PeachDB().UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "0", "40"}), Location(dbs)))
+            Assert.Equal("101", New PeachDB().UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "0", "40"}), dbs.Location))
 
             Assert.Equal(101L, dbs.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))
             Assert.Equal("C1 CO First Customer FINAL 210 21 231 1", dbs.Scalar("PBO.Mdb", "SELECT printf('%s %s %s %s %g %g %g %g', CustCode, TrnType, DelNme, Reference, SubTotal, GST, Total, Items) FROM VelvatixTrans WHERE ID = 'CO101'"))
@@ -133,12 +129,12 @@ Public Class PeachDBJobTests
     Public Sub WebOrderRollsBackOnUnknownCustomerOrSlip()
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
-            Assert.Equal("Error - No Matching Customer - NOBODY", peach.UpdateCustomerOrderDS(Order("NOBODY", "", {"0", "P1", "1", "70"}), Location(dbs)))
+            Assert.Equal("Error - No Matching Customer - NOBODY", peach.UpdateCustomerOrderDS(Order("NOBODY", "", {"0", "P1", "1", "70"}), dbs.Location))
             ' The packing slip number taken before the customer check is given back.
             Assert.Equal(100L, dbs.Scalar("VELVATIX.Mdb", "SELECT PackSlipNo FROM Info"))
-            Assert.Equal("Error - No Matching Packing Slip - 999", peach.UpdateCustomerOrderDS(Order("C1", "999", {"0", "P1", "1", "70"}), Location(dbs)))
+            Assert.Equal("Error - No Matching Packing Slip - 999", peach.UpdateCustomerOrderDS(Order("C1", "999", {"0", "P1", "1", "70"}), dbs.Location))
             Assert.Equal(0L, dbs.Scalar("PBO.Mdb", "SELECT Count(*) FROM VelvatixTrans"))
-            Assert.StartsWith("!", peach.UpdateCustomerOrderDS(New DataSet(), Location(dbs)))
+            Assert.StartsWith("!", peach.UpdateCustomerOrderDS(New DataSet(), dbs.Location))
         End Using
     End Sub
 
@@ -146,17 +142,17 @@ Public Class PeachDBJobTests
     Public Sub WebOrderResentSlipReplacesItsLines()
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
-            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "1", "40"}), Location(dbs)))
+            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "", {"0", "P1", "3", "70"}, {"0", "P2", "1", "40"}), dbs.Location))
             Dim uid As String = CStr(dbs.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'CO101' AND Part = 'P1'"))
             ' Re-sent with P1's line at 5 and without P2's: the old quantities are reversed, P2's line is deleted.
             ' P2 has lost its row in MAIN meanwhile: the reversal adds one.
             dbs.Exec("VELVATIX.Mdb", "DELETE FROM ProdCsgn WHERE Part = 'P2'")
-            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "101", {uid, "P1", "5", "70"}), Location(dbs)))
+            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "101", {uid, "P1", "5", "70"}), dbs.Location))
             Assert.Equal("5 350", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g', CustOrdQty, CustOrdVal) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
             Assert.Equal("P1 5", dbs.Scalar("PBO.Mdb", "SELECT group_concat(printf('%s %g', Part, Supp)) FROM StkTrans WHERE ID = 'CO101'"))
             Assert.Equal("10 0", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%g', CustOrdQty), ' ') FROM Product ORDER BY Part"))
             Assert.Equal("1 350 41", dbs.Scalar("PBO.Mdb", "SELECT printf('%d %g %g', Count(*), SubTotal, BatchNo) FROM VelvatixTrans"))
-            Assert.Equal("Error - No Matching Packing Slip UID - 999", peach.UpdateCustomerOrderDS(Order("C1", "101", {"999", "P1", "1", "70"}), Location(dbs)))
+            Assert.Equal("Error - No Matching Packing Slip UID - 999", peach.UpdateCustomerOrderDS(Order("C1", "101", {"999", "P1", "1", "70"}), dbs.Location))
         End Using
     End Sub
 

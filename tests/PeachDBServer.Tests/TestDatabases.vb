@@ -10,17 +10,26 @@ Public Class TestDatabases
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "peachdb" & Guid.NewGuid().ToString("N"))
+    ''' <summary>Folder as a Windows caller names it (MONO_IOMAP=all maps the backslashes back).</summary>
+    Public ReadOnly Location As String = Folder.Replace("/"c, "\"c)
+    ''' <summary>The site root 005_Online/src, found above the test's base folder.</summary>
+    Public ReadOnly Site As String
 
     Public Sub New()
         Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(dir, "005_Online", "src", "App_Data"))
             dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
         Loop
+        Site = Path.Combine(dir, "005_Online", "src")
         Directory.CreateDirectory(Folder)
-        For Each sql As String In Directory.GetFiles(Path.Combine(dir, "005_Online", "src", "App_Data"), "*.sql")
+        Dim schema As String = Path.Combine(Site, "App_Data")
+        For Each sql As String In Directory.GetFiles(schema, "*.sql")
             Dim name As String = Path.GetFileNameWithoutExtension(sql)
             Exec(If(name.Contains("."), name, name & ".Mdb"), File.ReadAllText(sql))
         Next
+        ' VELVATIX.Mdb also holds PBO.Mdb's tables; PBSREF.Mdb has the schema of VELVATIXRef.Mdb.
+        Exec("VELVATIX.Mdb", File.ReadAllText(Path.Combine(schema, "PBO.sql")))
+        Exec("PBSREF.Mdb", File.ReadAllText(Path.Combine(schema, "VELVATIXRef.sql")))
     End Sub
 
     ''' <summary>The full path of database file db (e.g. "VELVATIX.Mdb") in the folder.</summary>

@@ -1,17 +1,15 @@
 using System;
 using System.ComponentModel;
-using System.Web.UI;
+using Infragistics.WebUI.Shared;
 
 namespace Infragistics.WebUI.WebSchedule
 {
 	/// <summary>
-	/// The names of the client-side script functions that handle the calendar's events.
+	/// The names of the client-side script functions that handle the calendar's events,
+	/// kept in the view state of the shared settings base.
 	/// </summary>
-	public class CalendarClientSideEvents : IStateManager
+	public class CalendarClientSideEvents : WebComponentBase
 	{
-		private bool isTrackingViewState;
-		private StateBag viewState;
-
 		/// <summary>Occurs when a day is clicked.</summary>
 		[ DefaultValue( "" ), NotifyParentProperty( true ) ]
 		public string DateClicked
@@ -68,45 +66,8 @@ namespace Infragistics.WebUI.WebSchedule
 
 		private string Get( string name )
 		{
-			object o = this.viewState == null ? null : this.viewState[ name ];
+			object o = this.ViewState[ name ];
 			return o is string ? ( string )o : "";
-		}
-
-		private StateBag ViewState
-		{
-			get
-			{
-				if ( this.viewState == null )
-				{
-					this.viewState = new StateBag( false );
-					if ( this.isTrackingViewState )
-						( ( IStateManager )this.viewState ).TrackViewState();
-				}
-				return this.viewState;
-			}
-		}
-
-		bool IStateManager.IsTrackingViewState
-		{
-			get { return this.isTrackingViewState; }
-		}
-
-		void IStateManager.LoadViewState( object state )
-		{
-			if ( state != null )
-				( ( IStateManager )this.ViewState ).LoadViewState( state );
-		}
-
-		object IStateManager.SaveViewState()
-		{
-			return this.viewState == null ? null : ( ( IStateManager )this.viewState ).SaveViewState();
-		}
-
-		void IStateManager.TrackViewState()
-		{
-			this.isTrackingViewState = true;
-			if ( this.viewState != null )
-				( ( IStateManager )this.viewState ).TrackViewState();
 		}
 	}
 }

@@ -15,8 +15,8 @@ namespace Infragistics.WebUI.WebSchedule
 	{
 		internal WebDateChooser owner;
 		private CalendarLayout layout;
-		private CalendarClientSideEvents clientSideEvents;
-		private CalendarAutoPostBack autoPostBack;
+		private readonly CalendarClientSideEvents clientSideEvents = new CalendarClientSideEvents();
+		private readonly CalendarAutoPostBack autoPostBack = new CalendarAutoPostBack();
 
 		/// <summary>
 		/// Initializes a new instance of the WebCalendar class.
@@ -51,12 +51,7 @@ namespace Infragistics.WebUI.WebSchedule
 		[ PersistenceMode( PersistenceMode.InnerProperty ) ]
 		public CalendarClientSideEvents ClientSideEvents
 		{
-			get
-			{
-				if ( this.clientSideEvents == null )
-					this.clientSideEvents = new CalendarClientSideEvents();
-				return this.clientSideEvents;
-			}
+			get { return this.clientSideEvents; }
 		}
 
 		/// <summary>
@@ -65,12 +60,7 @@ namespace Infragistics.WebUI.WebSchedule
 		[ PersistenceMode( PersistenceMode.InnerProperty ) ]
 		public CalendarAutoPostBack AutoPostBack
 		{
-			get
-			{
-				if ( this.autoPostBack == null )
-					this.autoPostBack = new CalendarAutoPostBack();
-				return this.autoPostBack;
-			}
+			get { return this.autoPostBack; }
 		}
 
 		internal bool IsDesign

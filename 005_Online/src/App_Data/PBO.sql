@@ -1,4 +1,5 @@
 -- Schema of the order database PBO.Mdb (packing slips of web orders), created with: sqlite3 PBO.Mdb < PBO.sql
+-- VELVATIX.Mdb holds the same tables (see VELVATIX.sql).
 -- Types map to DAO field types; index "T_I" is the Jet index I of table T.
 
 CREATE TABLE VelvatixTrans (

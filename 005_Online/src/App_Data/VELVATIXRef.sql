@@ -1,4 +1,5 @@
--- Schema of the reference parts database VELVATIXRef.Mdb, created with: sqlite3 VELVATIXRef.Mdb < VELVATIXRef.sql
+-- Schema of the reference parts databases VELVATIXRef.Mdb and PBSREF.Mdb, created with:
+-- sqlite3 VELVATIXRef.Mdb < VELVATIXRef.sql and sqlite3 PBSREF.Mdb < VELVATIXRef.sql
 -- Types map to DAO field types; index "T_I" is the Jet index I of table T.
 
 CREATE TABLE RefPart (
