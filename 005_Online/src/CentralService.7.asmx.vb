@@ -98,7 +98,7 @@ Partial Public Class CentralService
                     If k > SearchRecords Then
                         Exit Do
                     End If
-                    rtrn = rtrn & "{"
+                    rtrn = rtrn & IIf(k > 1, ",{", "{")
                     rtrn = rtrn & dq("part") & vq(Trim(rs.Fields("Part").Value & "")) & ","
                     rtrn = rtrn & dq("descr") & vq(Trim(rs.Fields("descr").Value & "")) & ","
                     rtrn = rtrn & dq("grpcode") & vq(Trim(rs.Fields("grpcode").Value & "")) & ","

@@ -17,7 +17,7 @@ Partial Public Class Online
         Dim strData As String = ""
 
         If SrchSQL = "" Then
-            SrchSQL = "Select top 500, CustCode,Name,Address1,Address2 from Customer Order By CustCode"
+            SrchSQL = "Select top 500 CustCode,Name,Address1,Address2 from Customer Order By CustCode"
             DBLocation = "c:\pbsvb"
             db = "velvatix.mdb"
         End If

@@ -536,9 +536,9 @@ Partial Public Class Online
                 If DT1.Rows(I1).Item("Description") > "" Then SOTrnT.Fields("Description").Value = Left(Trim(DT1.Rows(I1).Item("Description")) & "*", SOTrnT.Fields("Description").Size)
                 If DT1.Rows(I1).Item("RefPart") > "" Then SOTrnT.Fields("SupplierPart").Value = DT1.Rows(I1).Item("RefPart")
                 If IsDate(XDueDate) = True Then SOTrnT.Fields("DateOrdered").Value = XDueDate
-                SOTrnT.Fields("QtyOrdered").Value = Val(StktransT.Fields("Ord").Value & "")
+                SOTrnT.Fields("QtyOrdered").Value = Val(DT1.Rows(I1).Item("Ord") & "")
                 SOTrnT.Fields("QtySupplied").Value = Val(DT1.Rows(I1).Item("Supp") & "")
-                SOTrnT.Fields("PriceOrdered").Value = Val(StktransT.Fields("Price").Value & "")
+                SOTrnT.Fields("PriceOrdered").Value = Val(DT1.Rows(I1).Item("Price") & "")
                 SOTrnT.Fields("PriceSupplied").Value = Val(DT1.Rows(I1).Item("Price") & "")
                 SOTrnT.Fields("Lne").Value = I1
                 UpdateRec(SOTrnT)

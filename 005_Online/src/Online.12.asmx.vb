@@ -386,12 +386,6 @@ Partial Public Class Online
 
                     tbs.Fields("PartsLabour").Value = "P"
                     Prft += Val((tbs.Fields("Profit").Value & ""))
-                    If tb3.Fields("GSTIncPrice").Value = False Then
-                        T += ((Freight * TaxIncPrice) / 100)
-                    Else
-                        T += ((Freight / ((100 + TaxIncPrice) / 100)) * TaxIncPrice) / 100
-                    End If
-                    Total = (subtot) + (T) + (Freight)
                     tbs.Fields("ID").Value = "CO" & Trim(Str(NewSlipNo))
                     tbs.Fields("PackSlip").Value = Trim(Str(NewSlipNo))
                     tbs.Fields("TrnType").Value = "CO"
@@ -445,6 +439,12 @@ Partial Public Class Online
                     UpdateRec(dbi)
                 End If
             Next
+            If tb3.Fields("GSTIncPrice").Value = False Then
+                T += ((Freight * TaxIncPrice) / 100)
+            Else
+                T += ((Freight / ((100 + TaxIncPrice) / 100)) * TaxIncPrice) / 100
+            End If
+            Total = (subtot) + (T) + (Freight)
             If Val(SlipCode) > 0 Then
                 Dim DelSql As String
                 DelSql = "Select * from Stktrans where  ID='CO" & Replace(Trim(SlipCode), "'", "''") & "' and BatchNo=0 "

@@ -167,7 +167,7 @@ Partial Public Class Online
             '   Required to properly identify order to be completed
             CustCode = OneDT.Rows(0)("CustCode")
             PackSlip = Val(OneDT.Rows(0)("PackSlip"))
-            Status = Val(OneDT.Rows(0)("Status"))
+            Status = OneDT.Rows(0)("Status")
             Area = OneDT.Rows(0)("Area")
             '   Add new record to the transaction file
             If AddNewRec(Rst2) = False Then

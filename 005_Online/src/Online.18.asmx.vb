@@ -68,13 +68,13 @@ Partial Public Class Online
                     Result = "N"
 
                     If Part > "." Then
+                        Boo1 = False
+                        Stock = Mid(Part, Len(Part), 1)
+                        If Stock >= "0" And Stock <= "9" Then Boo1 = True
                         srchSQL = "Select * from Product where (Part like '" + PartSql + "*' or Part like '" + CATNo + "*')"
                         rst = db1.OpenRecordset(srchSQL)
                         If rst.RecordCount > 0 Then
                             Result = "P"
-                            Stock = Mid(Part, Len(Part), 1)
-
-                            If Stock >= "0" And Stock <= "9" Then Boo1 = True
                             rst.MoveFirst()
                             Do While Not rst.EOF
                                 Inp = True

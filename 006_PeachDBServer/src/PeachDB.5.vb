@@ -527,8 +527,7 @@ Partial Public Class PeachDB
                     If UpdateRec(stktrans) = False Then Throw New System.Exception("Error-Update " & stktrans.Name & "-" & errorMessage)
 
                     ' An invoice row is only edited when the slip is being re-sent and the line's
-                    ' UID is found in StkTrans. pbostktrans then sits on that line and gives the
-                    ' ordered quantity and price.
+                    ' UID is found in StkTrans.
                     If Val(dt.Rows(i).Item("UID")) > 0 And Val(pbstransDT.Rows(0).Item("PackSlip")) > 0 Then
                         pbostktrans.Seek("=", Val(dt.Rows(i).Item("UID")))
                         If pbostktrans.NoMatch Then
@@ -550,9 +549,9 @@ Partial Public Class PeachDB
                     If dt.Rows(i).Item("Description") > "" Then Invoice.Fields("Description").Value = Left(Trim(dt.Rows(i).Item("Description")) & "*", Invoice.Fields("Description").Size)
                     If dt.Rows(i).Item("RefPart") > "" Then Invoice.Fields("CustomerPart").Value = dt.Rows(i).Item("RefPart")
                     If IsDate(DueDate) Then Invoice.Fields("DateOrdered").Value = DueDate
-                    Invoice.Fields("QtyOrdered").Value = Val(pbostktrans.Fields("Ord").Value & "")
+                    Invoice.Fields("QtyOrdered").Value = Val(dt.Rows(i).Item("Ord") & "")
                     Invoice.Fields("QtySupplied").Value = Val(dt.Rows(i).Item("Supp") & "")
-                    Invoice.Fields("PriceOrdered").Value = Val(pbostktrans.Fields("Price").Value & "")
+                    Invoice.Fields("PriceOrdered").Value = Val(dt.Rows(i).Item("Price") & "")
                     Invoice.Fields("PriceSupplied").Value = Val(dt.Rows(i).Item("Price") & "")
                     Invoice.Fields("Lne").Value = i
                     UpdateRec(Invoice)

@@ -48,6 +48,12 @@ Public Class Job01Pricing
             Dim json As String = New Online.CentralService().GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 10, "C1")
             Assert.Contains("""part"":""P1"",""descr"":""Nut""", json)
             Assert.Contains("""refprice"":""20.00"",""priceexgst"":""13.50"",""price"":""13.50"",""instkqty"":""9"",""available"":""7""", json)
+            ' Two parts are two objects of one JSON array.
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, Price1, Price2, InStkQty, CustOrdQty, FixPrice) VALUES ('P2', 'Bolt', 4, 3, 1, 0, 0)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO ProdSrch (Part, RefPart) VALUES ('P2', 'R2')")
+            json = New Online.CentralService().GetProductPriceJX("Product.Part Like 'P*'", "", t.Folder, 10, "C1")
+            Dim items As XElement = XElement.Load(Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(Text.Encoding.UTF8.GetBytes(json), Xml.XmlDictionaryReaderQuotas.Max))
+            Assert.Equal({"P1", "P2"}, items.Elements().Select(Function(r) r.Element("part").Value).ToArray())
         End Using
     End Sub
 

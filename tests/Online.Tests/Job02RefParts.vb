@@ -33,8 +33,9 @@ Public Class Job02RefParts
                          svc.GetRefPartsDX("ALT7", "", "", t.Folder, 10).Split({"~|"}, StringSplitOptions.None)(1))
 
             ' Q in stock, P stocked at 0, ORD/STK/DTS from a reference brand's status, R another
-            ' brand's reference part, N not found.
-            Assert.Equal("Part~|1~_Q~_P~_ORD~_R~_N~_Q", svc.GetPartQty("Part~|1~_AB1~_AB10~_CD5~_AB1-R~_ZZ~_ALT7", "", t.Folder))
+            ' brand's reference part, N not found. AB, not ending in a digit, finds AB1 in stock
+            ' whatever part came before it.
+            Assert.Equal("Part~|1~_Q~_P~_ORD~_R~_N~_Q~_Q", svc.GetPartQty("Part~|1~_AB1~_AB10~_CD5~_AB1-R~_ZZ~_ALT7~_AB", "", t.Folder))
 
             Dim both As String() = svc.GetPartAndRefDX("Select * from Product where Part = 'AB1'", "Select * from RefPart where Brand = 'BRB' Order By Part", t.Folder, 10).Split({"~|"}, StringSplitOptions.None)
             ' The first row's count is the count of all rows found.

@@ -36,8 +36,12 @@ Public Class Job03CustomerOrder
             ds.Tables(0).TableName = "Pbstrans"
             ds.Tables.Add(New Online.Online().fnCreateDataTable(Lines.Substring(2)))
             ds.Tables(1).TableName = "Stktrans"
+            ' With two lines and freight 10, the freight's GST is added once.
+            ds.Tables(0).Rows(0)("Freight") = "10"
+            ds.Tables(1).ImportRow(ds.Tables(1).Rows(0))
             Assert.Equal("42", New Online.Online().UpdateCustomerOrderDS(ds, t.Folder))
-            Assert.Equal(7.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
+            Assert.Equal("24|3.4|37.4", t.Scalar("PBO.Mdb", "SELECT printf('%g|%g|%g', SubTotal, GST, Total) FROM VelvatixTrans WHERE ID = 'CO42'"))
+            Assert.Equal(10.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
 
             ' CentralService writes dates as dd/MM/yyyy text, read in the host's culture (Web.config).
             Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
@@ -47,7 +51,7 @@ Public Class Job03CustomerOrder
             Threading.Thread.CurrentThread.CurrentCulture = culture
             Assert.Equal("43", answer)
             Assert.Equal("C1|10|1|9|20", t.Scalar("PBO.Mdb", "SELECT printf('%s|%g|%g|%g|%g', CustCode, SubTotal, GST, Freight, Total) FROM VelvatixTrans WHERE ID = 'CO43'"))
-            Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
+            Assert.Equal(12.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty FROM Product")))
 
             ' Consignment turns on (warehouse MAIN, no area row yet) and slip 42 is re-sent: its old line
             ' is taken off a new MAIN row and the new line put back on it.

@@ -23,8 +23,8 @@ Public Class Job04CustomerInvoice
             Assert.Equal("101|8", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNo||'|'||RecBatchNo FROM Info"))
             Assert.Equal("IE|C1|C1|Jo Smith|2 High St|PO5|8|20|10|10|22|5|17|30D|1", t.Scalar("VELVATIX.Mdb",
                 "SELECT TrnType||'|'||CustCode||'|'||BillTo||'|'||DelNme||'|'||DelAd1||'|'||OrderNo||'|'||BatchNo||'|'||Parts||'|'||Profit||'|'||COGS||'|'||Total||'|'||Paid||'|'||UnPaid||'|'||Terms||'|'||PmtMethod FROM VelvatixTrans WHERE ID = 'IE101'"))
-            Assert.Equal("P1|CP1|3.0|2.0|20|2|10|5|G|8.0", t.Scalar("VELVATIX.Mdb",
-                "SELECT Part||'|'||AltPart||'|'||Ord||'|'||Supp||'|'||Nett||'|'||SalesTax||'|'||Profit||'|'||Cost||'|'||TaxCode||'|'||InStkQty FROM StkTrans WHERE ID = 'IE101'"))
+            Assert.Equal("P1|CP1|3.0|2.0|20|2|10|5|G|8.0|F", t.Scalar("VELVATIX.Mdb",
+                "SELECT Part||'|'||AltPart||'|'||Ord||'|'||Supp||'|'||Nett||'|'||SalesTax||'|'||Profit||'|'||Cost||'|'||TaxCode||'|'||InStkQty||'|'||Status FROM StkTrans WHERE ID = 'IE101'"))
             Assert.Equal("8.0|5.0|2.0|20", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||SalQtyMtd||'|'||SalValMtd FROM Product"))
             Assert.Equal("2.0|20|10", t.Scalar("VELVATIX.Mdb", "SELECT SalesQty||'|'||SalesVal||'|'||ProfitVal FROM ProdGrph WHERE Part = 'P1' AND Year = 2026 AND Month = 3"))
             Assert.Equal("20|10|1|17|17", t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd||'|'||PftValMtd||'|'||TransMtd||'|'||[Current]||'|'||Total FROM Customer"))

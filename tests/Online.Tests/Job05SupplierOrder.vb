@@ -12,8 +12,6 @@ Public Class Job05SupplierOrder
         t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (TaxRateG, GSTIncPrice) VALUES (10, 0)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, OrderNo, RecBatchNo, PeriodNo, YearNo) VALUES ('2026-03-01 00:00:00', 0, 41, 7, 3, 2026)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Supplier (SuppCode, Name, Address1) VALUES ('S1', 'Bolts Ltd', '1 Main St')")
-        ' An earlier order's line: the code reads the order lines table before any Seek has placed it.
-        t.Exec("PBO.Mdb", "INSERT INTO StkTrans (ID, Part, Ord) VALUES ('SO1', 'X', 9)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, TaxCode, AveCost, SuppOrdQty, SuppOrdVal) VALUES ('P1', 'G', 5, 0, 0)")
     End Sub
 
@@ -27,7 +25,7 @@ Public Class Job05SupplierOrder
             Assert.Equal("SO|S1|Bolts Ltd|1 Main St|8|35.2|32|O|OPEN", t.Scalar("PBO.Mdb", "SELECT TrnType||'|'||SuppCode||'|'||DelNme||'|'||DelAd1||'|'||BatchNo||'|'||Total||'|'||Parts||'|'||Status||'|'||Reference FROM VelvatixTrans WHERE ID = 'SO42'"))
             Assert.Equal("P1|SP1|4.0|32|G|3.2|5", t.Scalar("PBO.Mdb", "SELECT Part||'|'||AltPart||'|'||Supp||'|'||Nett||'|'||TaxCode||'|'||SalesTax||'|'||Cost FROM StkTrans WHERE ID = 'SO42'"))
             Assert.Equal("4.0|32", t.Scalar("VELVATIX.Mdb", "SELECT SuppOrdQty||'|'||SuppOrdVal FROM Product"))
-            Assert.Equal("S1|42|P1|Nut*|4.0|8", t.Scalar("VELVATIX.Mdb", "SELECT SuppCode||'|'||OrderNumber||'|'||Part||'|'||Description||'|'||QtySupplied||'|'||PriceSupplied FROM SOInv"))
+            Assert.Equal("S1|42|P1|Nut*|4.0|8|4.0|8", t.Scalar("VELVATIX.Mdb", "SELECT SuppCode||'|'||OrderNumber||'|'||Part||'|'||Description||'|'||QtyOrdered||'|'||PriceOrdered||'|'||QtySupplied||'|'||PriceSupplied FROM SOInv"))
 
             ' Sent again under its number with the line's UID: the old quantity comes off the product first.
             Dim uid As String = t.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'SO42'").ToString()
@@ -47,7 +45,7 @@ Public Class Job05SupplierOrder
             Assert.Equal(41L, t.Scalar("VELVATIX.Mdb", "SELECT OrderNo FROM Info"))
             Assert.Equal("Error - No Matching OrderNumber Slip - 77", svc.UpdateSupplierOrderDX(Order("S1", "77", "0", 4), t.Folder))
             Assert.Equal("!Error - Invalid Supplier Code - ../S1", svc.UpdateSupplierOrderDX(Order("../S1", "0", "0", 4), t.Folder))
-            Assert.Equal(1L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM StkTrans"))
+            Assert.Equal(0L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM StkTrans"))
         End Using
     End Sub
 

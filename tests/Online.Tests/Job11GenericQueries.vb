@@ -35,6 +35,17 @@ Public Class Job11GenericQueries
             ' GetDSX: names, then the DAO types, then the rows.
             Assert.Equal("RecordCount~_Part~_InStkQty~_FixPrice~|2~_10~_7~_1~|1~_P1~_5~_True~|2~_P2~_~_False",
                          svc.GetDSX("Select Part, InStkQty, FixPrice from Product Order By Part", t.Folder, "VELVATIX.Mdb"))
+            ' With an empty SrchSQL it lists the customers of c:\pbsvb\velvatix.mdb (under the working folder here).
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name, Address1) VALUES ('C1', 'Acme', '1 Main St')")
+            Directory.CreateDirectory(t.Folder & "/c:/pbsvb")
+            File.Copy(t.PathOf("VELVATIX.Mdb"), t.Folder & "/c:/pbsvb/velvatix.mdb")
+            Dim cwd As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = t.Folder
+            Try
+                Assert.Equal("RecordCount~_CustCode~_Name~_Address1~_Address2~|1~_10~_10~_10~_10~|1~_C1~_Acme~_1 Main St~_", svc.GetDSX("", "", ""))
+            Finally
+                Environment.CurrentDirectory = cwd
+            End Try
         End Using
     End Sub
 

@@ -17,8 +17,6 @@ Public Class PeachDBJobTests
         dbs.Exec(v, "INSERT INTO CsgnArea (Area) VALUES ('MAIN')")
         dbs.Exec(v, "INSERT INTO CustPrce (CustCode, Part, QtyPrice, Price) VALUES ('C1', 'P1', 10, 70)")
         dbs.Exec(v, "INSERT INTO CustPrce (CustCode, [Group], Disc) VALUES ('C1', 'G2', 'A20')")
-        ' An earlier packing slip: a posting reads the invoice's ordered quantity from a PBO StkTrans recordset no seek has positioned.
-        dbs.Exec("PBO.Mdb", "INSERT INTO StkTrans (UID, ID, Lne, Part, Ord, Supp, Price) VALUES (5, 'CO50', 1, 'P2', 1, 1, 45)")
         Return dbs
     End Function
 
@@ -120,7 +118,7 @@ Public Class PeachDBJobTests
             Assert.Equal("8 210 12", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g %g', CustOrdQty, CustOrdVal, LocalQty) FROM Product WHERE Part = 'P1'"))
             Assert.Equal("3 210 17", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%g %g %g', CustOrdQty, CustOrdVal, LocalQty) FROM ProdCsgn WHERE Part = 'P1' AND Area = 'MAIN'"))
             Assert.Equal("C1 101 P1 3 210", dbs.Scalar("Online.Mdb", "SELECT group_concat(printf('%s %s %s %g %g', CustCode, PackSlip, Part, Ord, Nett)) FROM Orders"))
-            Assert.Equal("P1 3 70 P1 item*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %s', Part, QtySupplied, PriceSupplied, Description)) FROM COInv"))
+            Assert.Equal("P1 3 70 3 70 P1 item*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %g %g %s', Part, QtyOrdered, PriceOrdered, QtySupplied, PriceSupplied, Description)) FROM COInv"))
             Assert.True(File.Exists(Path.Combine(dbs.Folder, "Store", "C1.XCO")))
         End Using
     End Sub
