@@ -161,7 +161,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 			set
 			{	
 				if (this.lo == null ||
-					this.lo.ReadOnly == ReadOnly.DisplayOnly ||
+					this.lo.ReadOnly != ReadOnly.DisplayOnly ||
 					value == true)
 				{
 					this.ViewState["Hidden"] = value;
