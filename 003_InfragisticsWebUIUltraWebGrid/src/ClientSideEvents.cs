@@ -1651,6 +1651,24 @@ namespace Infragistics.WebUI.UltraWebGrid
 			TemplateUpdateControlsHandler = passin.TemplateUpdateControlsHandler;
 			ValueListSelChangeHandler = passin.ValueListSelChangeHandler;
 			XmlHTTPResponseHandler = passin.XmlHTTPResponseHandler;
+			AfterXmlHttpResponseProcessed = passin.AfterXmlHttpResponseProcessed;
+			BeforeXmlHttpRequest = passin.BeforeXmlHttpRequest;
+			BeforeFilterDroppedDown = passin.BeforeFilterDroppedDown;
+			AfterFilterDroppedDown = passin.AfterFilterDroppedDown;
+			BeforeFilterPopulated = passin.BeforeFilterPopulated;
+			AfterFilterPopulated = passin.AfterFilterPopulated;
+			BeforeFilterClosed = passin.BeforeFilterClosed;
+			AfterFilterClosed = passin.AfterFilterClosed;
+			AfterRowFilterApplied = passin.AfterRowFilterApplied;
+			BeforeRowFilterApplied = passin.BeforeRowFilterApplied;
+			AfterRowUpdateHandler = passin.AfterRowUpdateHandler;
+			BeforeRowUpdateHandler = passin.BeforeRowUpdateHandler;
+			AfterSortColumnHandler = passin.AfterSortColumnHandler;
+			BeforeSortColumnHandler = passin.BeforeSortColumnHandler;
+			XmlVirtualScrollHandler = passin.XmlVirtualScrollHandler;
+			BeforeClipboardOperation = passin.BeforeClipboardOperation;
+			AfterClipboardOperation = passin.AfterClipboardOperation;
+			ClipboardError = passin.ClipboardError;
 
 			return this;
 		}
