@@ -50,6 +50,7 @@ namespace Infragistics.WebUI.Design
 
 			c.DateSelected += new DateRangeEventHandler( DateSelected );
 			c.MaxSelectionCount = 1;
+			selectedDate = DateTime.MinValue;
 			edSvc.DropDownControl(c);
 
 			if ( selectedDate != DateTime.MinValue )
