@@ -32,7 +32,10 @@ namespace Infragistics.WebUI.WebDropDown
 				
 				if ( o == null )
 				{
-					return new Infragistics.WebUI.Shared.Style();
+					Infragistics.WebUI.Shared.Style style = new Infragistics.WebUI.Shared.Style();
+					this.ViewState[ "Style" ] = style;
+					this.ViewState.SetItemDirty( "Style", false );
+					return style;
 				}
 				else
 				{
