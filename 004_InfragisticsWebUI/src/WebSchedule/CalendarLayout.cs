@@ -1939,7 +1939,7 @@ namespace Infragistics.WebUI.WebSchedule
 					// If it is at design time we should set it to null and preserver the empty string
 					// in ViewState so that
 					// the ShouldSerializeCulture and ResetCulture should work properly.
-					if ( this.calendar.IsDesign && value.EnglishName.StartsWith( "Invariant" ) )
+					if ( this.calendar != null && this.calendar.IsDesign && value.EnglishName.StartsWith( "Invariant" ) )
 					{
 						value = null;
 					}
@@ -1947,7 +1947,7 @@ namespace Infragistics.WebUI.WebSchedule
 
 				this.culture = value;
 
-                if ( this.calendar.IsDesign && value == null )
+                if ( this.calendar != null && this.calendar.IsDesign && value == null )
                 {
                     ViewState.Remove( CalendarLayout.CultureID );
                     return;
@@ -2077,18 +2077,13 @@ namespace Infragistics.WebUI.WebSchedule
 
 		private void Reset( bool all )
 		{
-            if ( this.viewState == null )
-            {
-                return;
-            }
-
             // Reset all.
-            if ( all )
+            if ( this.viewState != null && all )
             {
                 this.viewState.Clear();
             }
             // Reset some.
-            else
+            else if ( this.viewState != null )
             {
                 char begin = 'A';
                 char end = 'F';
@@ -2423,12 +2418,10 @@ namespace Infragistics.WebUI.WebSchedule
 		{
 			this.isTrackingViewState = true;
 
-            if ( this.viewState == null )
+            if ( this.viewState != null )
             {
-                return;
+                ( ( IStateManager )this.viewState).TrackViewState();
             }
-
-			( ( IStateManager )this.viewState).TrackViewState();
 
 			// CalendarStyle.
 			if ( this.calendarStyle != null ) ( ( IStateManager )this.calendarStyle).TrackViewState();
