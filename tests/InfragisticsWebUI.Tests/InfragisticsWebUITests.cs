@@ -102,6 +102,33 @@ namespace InfragisticsWebUI.Tests
 		}
 
 		[Fact]
+		public void Layout_on_its_own_takes_and_resets_a_culture()
+		{
+			CalendarLayout layout = new CalendarLayout();
+			layout.Culture = new CultureInfo("de-DE");
+			Assert.Equal("de-DE", layout.Culture.Name);
+			layout.ResetCulture();
+			Assert.Null(layout.Culture);
+		}
+
+		[Fact]
+		public void Layout_styles_made_before_its_view_state_are_tracked_and_reset()
+		{
+			CalendarLayout layout = new CalendarLayout();
+			layout.DayStyle.BackColor = Color.Yellow;
+			((IStateManager)layout).TrackViewState();
+			layout.DayStyle.ForeColor = Color.Red;
+			CalendarLayout copy = new CalendarLayout();
+			((IStateManager)copy).LoadViewState(RoundTrip(((IStateManager)layout).SaveViewState()));
+			Assert.Equal(Color.Red, copy.DayStyle.ForeColor);
+
+			CalendarLayout untracked = new CalendarLayout();
+			untracked.DayStyle.BackColor = Color.Yellow;
+			untracked.ResetAppearance();
+			Assert.True(untracked.DayStyle.BackColor.IsEmpty);
+		}
+
+		[Fact]
 		public void Layout_refuses_a_neutral_culture()
 		{
 			CalendarLayout layout = new WebCalendar().Layout;
@@ -210,6 +237,14 @@ namespace InfragisticsWebUI.Tests
 			Assert.Contains("height:22px", html);
 			Assert.Contains("border-style:Inset", html);
 			Assert.Contains("<b>calendar</b>", html);
+		}
+
+		[Fact]
+		public void Drop_down_panel_keeps_its_style()
+		{
+			DropDownPanel panel = new DropDownPanel();
+			panel.Style.BackColor = Color.Blue;
+			Assert.Equal(Color.Blue, panel.Style.BackColor);
 		}
 
 		[Fact]
@@ -343,6 +378,8 @@ namespace InfragisticsWebUI.Tests
 		public void Designer_closing_without_a_date_gives_no_date()
 		{
 			DateValueEditor editor = new DateValueEditor();
+			Assert.Equal(DBNull.Value, editor.EditValue(DesignerContext(), new EditorService(), new DateTime(2020, 1, 1)));
+			editor.EditValue(DesignerContext(), new EditorService { Picked = new DateTime(2024, 3, 15) }, null);
 			Assert.Equal(DBNull.Value, editor.EditValue(DesignerContext(), new EditorService(), new DateTime(2020, 1, 1)));
 			Assert.Equal("unchanged", editor.EditValue(null, new EditorService(), "unchanged"));
 			Assert.Equal(System.Drawing.Design.UITypeEditorEditStyle.None, editor.GetEditStyle(null));
