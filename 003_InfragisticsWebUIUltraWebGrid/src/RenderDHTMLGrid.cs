@@ -15,6 +15,8 @@ namespace Infragistics.WebUI.UltraWebGrid
 	/// </summary>
 	internal partial class RenderDHTMLGrid : GridRendererBase
     {
+		internal RenderDHTMLGrid(UltraGridLayout lo) : base(lo) { }
+
         #region RenderGridPropertiesArray
         internal override string RenderGridPropertiesArray()
 		{
