@@ -1,6 +1,6 @@
 Imports PeachDBServer
 
-''' <summary>Issue 3: PeachDB reads and posts through the DAO stand-in on databases made from the shipped schema.</summary>
+''' <summary>PeachDB reads and posts through the DAO stand-in on databases made from the shipped schema.</summary>
 Public Class DaoReadAndPostingTests
     <Fact>
     Public Sub GetDSReadsRowsAndUpdateUIDPostsAField()

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports PeachDBServer
 
-''' <summary>Issue 6: each job of PeachDB as a caller uses it, on databases made from the shipped schema.</summary>
+''' <summary>Each job of PeachDB as a caller uses it, on databases made from the shipped schema.</summary>
 Public Class PeachDBJobTests
     ' A shop with consignment stock in warehouse MAIN, today 15 June 2026, prices without GST at 10%.
     ' C1 buys at level B, with a quantity break on P1 (70 from 10 up) and 20% off level A for group G2.

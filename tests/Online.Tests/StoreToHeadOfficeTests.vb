@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>A store's transactions and master data sent to head office (UpdateDX and the other posting methods).</summary>
-Public Class Job08StoreToHeadOffice
+Public Class StoreToHeadOfficeTests
     Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, VelvatixDate, CsgnYN, CsgnWH, AutoKit, PackSlipNo, RecBatchNo) VALUES ('2026-03-01 00:00:00', '2026-03-20 00:00:00', 1, 'WH', 0, 30, 7)")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'Jo Smith')")

@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job04CustomerInvoice
+Public Class CustomerInvoiceTests
     ''' <summary>The invoice as the store sends it: header table ~~ lines table, each a header row and data rows.</summary>
     Private Shared Function Invoice(ByVal cust As String, ByVal packSlip As String, ByVal uid As String) As String
         Return "UID~_CustCode~_BillTo~_Name~_Address1~_Address2~_Address3~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_SubTotal~_Freight~_GST~_Total~_Area~_Status~_UserID~_Paid~_PmtMethod~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode" &

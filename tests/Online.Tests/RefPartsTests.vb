@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job02RefParts
+Public Class RefPartsTests
     Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, CompressedPart, Descr, CodeField, PrefSupp, Price1, Price2, LastCost, CurrCost, BarCode, OEM, InStkQty, CustOrdQty, PackSize, GrpCode) VALUES " &
                "('AB1', 'AB1', 'Brake pad', 'BRB', 'S1', 20, 18, 10, 11, '111', 'O1', 3, 1, '1', 'BRK'), ('AB10', 'AB10', 'Disc', 'PERMATEX', 'S1', 5, 5, 2, 2, '', '', 0, 0, '1', '')")

@@ -3,7 +3,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports Xunit
 
-Public Class Job13Version
+Public Class VersionTests
     <Fact>
     Public Sub AVersionAndCreateCsv()
         Using t As New TestDatabases

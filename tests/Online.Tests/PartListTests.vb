@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job07PartList
+Public Class PartListTests
     Private Const Line1 As String = "~|0~_JOB1~_1~_AB1~_Pad~_BRB~_S1~_2~_10~_20~_111~_6~_PC1"
 
     Private Shared Sub Seed(ByVal t As TestDatabases)

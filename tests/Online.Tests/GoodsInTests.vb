@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job06GoodsIn
+Public Class GoodsInTests
     Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (CsgnYN, CsgnWH, RecBatchNo, VelvatixDate) VALUES (1, 'WH', 7, '2026-03-01 00:00:00')")
         t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, Descr, InStkQty, AveCost, LastCost) VALUES ('P1', 'Nut', 10, 5, 5)")

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-Public Class Job12ProductImport
+Public Class ProductImportTests
     ''' <summary>A reference database with a category and a part that the import will update.</summary>
     Private Shared Function RefDb() As TestDatabases
         Dim t As New TestDatabases

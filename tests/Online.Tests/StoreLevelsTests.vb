@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job09StoreLevels
+Public Class StoreLevelsTests
     ''' <summary>A shop with Info dates and products P1 (stocked in store S1) and P2 (not yet in S1).</summary>
     Private Shared Function Shop() As TestDatabases
         Dim t As New TestDatabases

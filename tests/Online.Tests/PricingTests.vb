@@ -1,6 +1,6 @@
 Imports Xunit
 
-Public Class Job01Pricing
+Public Class PricingTests
     ''' <summary>Customer C1 buys at level B10 (Price2 less 10%); P1 has 9 in stock, 2 on order.</summary>
     Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Pbsdate, CsgnYN, PriceLvl, PrntRetail, BaseCost) VALUES ('2026-03-01 00:00:00', 0, 0, 0, 0)")

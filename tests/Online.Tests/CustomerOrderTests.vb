@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-Public Class Job03CustomerOrder
+Public Class CustomerOrderTests
     Private Const Head As String = "UID~_CustCode~_BillTo~_Name~_Address1~_Address2~_Address3~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_SubTotal~_Freight~_GST~_Total~_Area~_Status~_UserID~_Paid~_PmtMethod~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode~|"
     Private Const Lines As String = "~~RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID~|0~_P1~_ ~_Nut~_ORD~_3~_3~_ ~_ ~_4.00~_12.00~_ "
 

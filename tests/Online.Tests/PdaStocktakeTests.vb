@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Web
 Imports Xunit
 
-Public Class Job10PdaStocktake
+Public Class PdaStocktakeTests
     ''' <summary>Stock of P1 is held in store NSW (6, bin B2) and the warehouse WH (4).</summary>
     Private Shared Sub Seed(ByVal t As TestDatabases)
         t.Exec("VELVATIX.Mdb", "INSERT INTO Info (Name, CsgnYN, CsgnWH, RecBatchNo, VelvatixDate) VALUES ('Shop', 1, 'WH', 3, '2026-03-01 00:00:00')")

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-Public Class Job11GenericQueries
+Public Class GenericQueriesTests
     Private Const Q As String = "Select Part, Descr, InStkQty, Price1, LastModified, FixPrice from Product Order By Part"
 
     ''' <summary>Shop Acme with P1 (a text holding the dx delimiters, 7 in the consignment store WH) and P2 (all nulls).</summary>
