@@ -55,7 +55,7 @@ Partial Public Class [Online]
             InfoRs = tmpds.OpenRecordset("Info")
             csgnrs = tmpds.OpenRecordset("ProdCsgn")
             csgnrs.Index = "Part"
-            CsgnWH = Trim(CType(InfoRs.Fields("CsgnWH").Value & "", String))
+            CsgnWH = Trim(InfoRs.Fields("CsgnWH").Value & "")
             fromidx = InStr(LCase(SrchSQL), "from ")
             orderidx = InStr(LCase(SrchSQL), "order by")
             If orderidx > 0 Then
@@ -94,40 +94,40 @@ Partial Public Class [Online]
                         If InfoRs.Fields(prt.Name).Value Is System.DBNull.Value Then
                             strfld(incnt) = " "
                         Else
-                            strfld(incnt) = Trim(CType(InfoRs.Fields(prt.Name).Value & "", String))
-                            If Trim(CType(InfoRs.Fields(prt.Name).Value & "", String)) = "" Or Asc(InfoRs.Fields(prt.Name).Value & " ") = 0 Then
+                            strfld(incnt) = Trim(InfoRs.Fields(prt.Name).Value & "")
+                            If Trim(InfoRs.Fields(prt.Name).Value & "") = "" Or Asc(InfoRs.Fields(prt.Name).Value & " ") = 0 Then
                                 strfld(incnt) = " "
                             End If
                         End If
-                        If InfoRs.Fields(prt.Name).Type = 8 Then
+                        If InfoRs.Fields(prt.Name).Type = DAO.DataTypeEnum.dbDate Then
                             If IsDate(InfoRs.Fields(prt.Name).Value) Then
                                 strfld(incnt) = Format(InfoRs.Fields(prt.Name).Value, "dd/MM/yyyy")
                             Else
                                 strfld(incnt) = " "
                             End If
                         Else
-                            If InfoRs.Fields(prt.Name).Type = 7 Then
+                            If InfoRs.Fields(prt.Name).Type = DAO.DataTypeEnum.dbDouble Then
                                 If InfoRs.Fields(prt.Name).Value Is System.DBNull.Value Then
                                     strfld(incnt) = "0"
                                 Else
                                     strfld(incnt) = Format(Val(InfoRs.Fields(prt.Name).Value), "########0")
                                 End If
                             Else
-                                If InfoRs.Fields(prt.Name).Type = 6 Then
+                                If InfoRs.Fields(prt.Name).Type = DAO.DataTypeEnum.dbSingle Then
                                     If InfoRs.Fields(prt.Name).Value Is System.DBNull.Value Then
                                         strfld(incnt) = "0.00"
                                     Else
                                         strfld(incnt) = Format(Val(InfoRs.Fields(prt.Name).Value), "#########.#0")
                                     End If
                                 Else
-                                    If InfoRs.Fields(prt.Name).Type = 4 Then
+                                    If InfoRs.Fields(prt.Name).Type = DAO.DataTypeEnum.dbLong Then
                                         If InfoRs.Fields(prt.Name).Value Is System.DBNull.Value Then
                                             strfld(incnt) = "0"
                                         Else
                                             strfld(incnt) = Format(Val(InfoRs.Fields(prt.Name).Value), "########0")
                                         End If
                                     Else
-                                        If InfoRs.Fields(prt.Name).Type = 5 Then
+                                        If InfoRs.Fields(prt.Name).Type = DAO.DataTypeEnum.dbCurrency Then
                                             If InfoRs.Fields(prt.Name).Value Is System.DBNull.Value Then
                                                 strfld(incnt) = "0.00"
                                             Else
@@ -139,7 +139,7 @@ Partial Public Class [Online]
                             End If
                         End If
                         If LCase(prt.Name) = "instkqty" Then
-                            part = Trim(CType(InfoRs.Fields("Part").Value & "", String))
+                            part = Trim(InfoRs.Fields("Part").Value & "")
                             csgnrs.Seek("=", part, CsgnWH)
                             If csgnrs.NoMatch = False Then
                                 instkqty = Val(csgnrs.Fields("InStkqty").Value & "")
@@ -159,22 +159,20 @@ Partial Public Class [Online]
             tmpds.Close()
             GetLDX = rslt
         Catch LDX_Error As Exception
-            Dim LDXExc As String
-            LDXExc = "!" & LDX_Error.Message
-            GetLDX = LDXExc
+            GetLDX = "!" & LDX_Error.Message
         End Try
     End Function
     Public Function UpdateCustomerOrderAsFile(ByVal customerorderds As DataSet, ByVal DBLocation As String, ByVal PackSlipNo As String) As String
-        Dim sPONo As String
+        Dim custCode As String
         Dim sPOrd As String
         Dim sPkLine As String
-        Dim sPkp As String
-        Dim sPkI As Object
-        Dim sLOK As String
+        Dim refPart As String
+        Dim custEmail As Object
+        Dim detailLine As String
         Dim dDue As Date
         Dim sNOW As String
         Dim sHour As String
-        Dim sSTY As String
+        Dim fieldSep As String
         Dim sFNAME As String
         Dim swFile As FileStream
         Dim sPACK As String
@@ -184,47 +182,47 @@ Partial Public Class [Online]
         Dim sOrd As String
         Dim sPart As String()
         Dim sPartNo As String
-        Dim soTS01 As DataTable
+        Dim headerTable As DataTable
         Dim sORDLIN As Long
-        Dim sTS01 As DataTable
+        Dim lineTable As DataTable
         Dim sr As IO.StreamWriter
-        Dim sMHGT0 As String
+        Dim headerLine As String
         Try
-            soTS01 = customerorderds.Tables("Pbstrans")
-            sTS01 = customerorderds.Tables("Stktrans")
-            sMHGT0 = ""
-            sLOK = ""
-            sSTY = "|"
-            lCnt2 = sTS01.Rows.Count
-            dDue = soTS01.Rows(0)("DueDate")
+            headerTable = customerorderds.Tables("Pbstrans")
+            lineTable = customerorderds.Tables("Stktrans")
+            headerLine = ""
+            detailLine = ""
+            fieldSep = "|"
+            lCnt2 = lineTable.Rows.Count
+            dDue = headerTable.Rows(0)("DueDate")
             sNOW = Now.ToString("ddMMyy")
             sHour = Now.ToString("hhmmss")
-            sPONo = soTS01.Rows(0)("CustCode")
-            sPOrd = soTS01.Rows(0)("OrderNo")
-            sPkLine = soTS01.Rows(0)("Courier")
-            sPkI = soTS01.Rows(0)("Email")
+            custCode = headerTable.Rows(0)("CustCode")
+            sPOrd = headerTable.Rows(0)("OrderNo")
+            sPkLine = headerTable.Rows(0)("Courier")
+            custEmail = headerTable.Rows(0)("Email")
             sORDLIN = CLng(10000000 + Val(PackSlipNo))
             sFNAME = Trim(Str(sORDLIN))
             Mid(sFNAME, 1, 1) = "0"
-            ReDim sPart(sTS01.Rows.Count)
+            ReDim sPart(lineTable.Rows.Count)
             lCnt = 0
-            For lCnt2 = 0 To sTS01.Rows.Count - 1
-                sPart(lCnt2) = sTS01.Rows(lCnt2)("Part")
+            For lCnt2 = 0 To lineTable.Rows.Count - 1
+                sPart(lCnt2) = lineTable.Rows(lCnt2)("Part")
             Next
-            For lCnt = 0 To sTS01.Rows.Count - 1
-                sPartNo = sTS01.Rows(lCnt)("Part")
-                For lCnt2 = lCnt + 1 To sTS01.Rows.Count - 1
+            For lCnt = 0 To lineTable.Rows.Count - 1
+                sPartNo = lineTable.Rows(lCnt)("Part")
+                For lCnt2 = lCnt + 1 To lineTable.Rows.Count - 1
                     If lCnt2 <> lCnt Then
                         If sPart(lCnt2) = sPartNo Then
-                            sTS01.Rows(lCnt)("Ord") = Val(sTS01.Rows(lCnt)("Ord")) + Val(sTS01.Rows(lCnt2)("Ord"))
-                            sTS01.Rows(lCnt2)("Ord") = 0
+                            lineTable.Rows(lCnt)("Ord") = Val(lineTable.Rows(lCnt)("Ord")) + Val(lineTable.Rows(lCnt2)("Ord"))
+                            lineTable.Rows(lCnt2)("Ord") = 0
                         End If
                     End If
                 Next
             Next
             lCnt = 0
-            For lCnt2 = 0 To sTS01.Rows.Count - 1
-                If sTS01.Rows(lCnt2)("Status") <> "DTS" And sTS01.Rows(lCnt2)("Status") <> "X" And Val(sTS01.Rows(lCnt2)("Ord")) > 0 Then
+            For lCnt2 = 0 To lineTable.Rows.Count - 1
+                If lineTable.Rows(lCnt2)("Status") <> "DTS" And lineTable.Rows(lCnt2)("Status") <> "X" And Val(lineTable.Rows(lCnt2)("Ord")) > 0 Then
                     lCnt = lCnt + 1
                 End If
             Next
@@ -233,43 +231,43 @@ Partial Public Class [Online]
 
             swFile = New FileStream("d:\expdata\" + sPACK, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
             sr = New IO.StreamWriter(swFile)
-            sMHGT0 = sMHGT0 & "0" & sSTY
-            sMHGT0 = sMHGT0 & Trim(Str(lCnt)) & sSTY
-            sMHGT0 = sMHGT0 & sNOW & sSTY
-            sMHGT0 = sMHGT0 & sHour & sSTY
-            sMHGT0 = sMHGT0 & sPONo & sSTY
-            sMHGT0 = sMHGT0 & sFNAME & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & sPkLine & sSTY
-            sMHGT0 = sMHGT0 & "EDI Order" & sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 + sPkI + sSTY
-            sMHGT0 = sMHGT0 & "" & sSTY
-            sMHGT0 = sMHGT0 & "101270"
-            sr.WriteLine(sMHGT0)
+            headerLine = headerLine & "0" & fieldSep
+            headerLine = headerLine & Trim(Str(lCnt)) & fieldSep
+            headerLine = headerLine & sNOW & fieldSep
+            headerLine = headerLine & sHour & fieldSep
+            headerLine = headerLine & custCode & fieldSep
+            headerLine = headerLine & sFNAME & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & sPkLine & fieldSep
+            headerLine = headerLine & "EDI Order" & fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine + custEmail + fieldSep
+            headerLine = headerLine & "" & fieldSep
+            headerLine = headerLine & "101270"
+            sr.WriteLine(headerLine)
             lCnt = 0
-            For lCnt2 = 0 To sTS01.Rows.Count - 1
-                If sTS01.Rows(lCnt2)("Status") <> "DTS" And sTS01.Rows(lCnt2)("Status") <> "X" And Val(sTS01.Rows(lCnt2)("Ord")) > 0 Then
-                    sLOK = ""
+            For lCnt2 = 0 To lineTable.Rows.Count - 1
+                If lineTable.Rows(lCnt2)("Status") <> "DTS" And lineTable.Rows(lCnt2)("Status") <> "X" And Val(lineTable.Rows(lCnt2)("Ord")) > 0 Then
+                    detailLine = ""
                     lCnt = lCnt + 1
-                    sPkp = sTS01.Rows(lCnt2)("RefPart")
-                    sPartNo = sTS01.Rows(lCnt2)("Part")
-                    sQty = Trim(Str(sTS01.Rows(lCnt2)("Ord")))
-                    sOrd = Trim(Str(sTS01.Rows(lCnt2)("Price")))
-                    sLOK = sLOK & "1" & sSTY
-                    sLOK = sLOK & Trim(Str(lCnt)) & sSTY
-                    sLOK = sLOK & sPkp & sSTY
-                    sLOK = sLOK & sPartNo & sSTY
-                    sLOK = sLOK & "" & sSTY
-                    sLOK = sLOK & sQty & sSTY
-                    sLOK = sLOK & "" & sSTY
-                    sLOK = sLOK & ""
-                    sr.WriteLine(sLOK)
+                    refPart = lineTable.Rows(lCnt2)("RefPart")
+                    sPartNo = lineTable.Rows(lCnt2)("Part")
+                    sQty = Trim(Str(lineTable.Rows(lCnt2)("Ord")))
+                    sOrd = Trim(Str(lineTable.Rows(lCnt2)("Price")))
+                    detailLine = detailLine & "1" & fieldSep
+                    detailLine = detailLine & Trim(Str(lCnt)) & fieldSep
+                    detailLine = detailLine & refPart & fieldSep
+                    detailLine = detailLine & sPartNo & fieldSep
+                    detailLine = detailLine & "" & fieldSep
+                    detailLine = detailLine & sQty & fieldSep
+                    detailLine = detailLine & "" & fieldSep
+                    detailLine = detailLine & ""
+                    sr.WriteLine(detailLine)
                 End If
             Next
             sr.Flush()
@@ -277,9 +275,7 @@ Partial Public Class [Online]
             swFile.Close()
             UpdateCustomerOrderAsFile = PackSlipNo
         Catch SOPDC_Error As Exception
-            Dim SOPDCExc As String
-            SOPDCExc = "!" & SOPDC_Error.Message
-            UpdateCustomerOrderAsFile = SOPDCExc
+            UpdateCustomerOrderAsFile = "!" & SOPDC_Error.Message
         End Try
     End Function
     Private Function sortTable(ByVal dt As DataTable) As DataView
@@ -297,7 +293,7 @@ Partial Public Class [Online]
     <WebMethod()> Public Function ImportDTSProducts(ByVal db As String, ByVal fle As String, ByVal CreateNew As Boolean)
         Dim dbs As DAO.DBEngine = New DAO.DBEngine
         Dim ldxdb As DAO.Database
-        Dim products As String
+        Dim partCode As String
         Dim pbzdb As String
         Dim CAT As DAO.Recordset
         Dim RP As DAO.Recordset
@@ -338,7 +334,7 @@ Partial Public Class [Online]
                 End If
                 rslts = ln.Split("|")
                 oem = rslts(0).ToString.Replace("""", "")
-                products = rslts(1).ToString.Replace("""", "")
+                partCode = rslts(1).ToString.Replace("""", "")
                 desc = rslts(2).ToString.Replace("""", "")
                 brand = rslts(3).ToString.Replace("""", "")
                 cost = Val(rslts(4).ToString.Replace("""", ""))
@@ -358,8 +354,8 @@ Partial Public Class [Online]
                     If oem > "." Then
                         RP.Fields("BarCode").Value = Mid(oem, 1, RP.Fields("BarCode").Size)
                     End If
-                    If products > "." Then
-                        RP.Fields("Part").Value = Mid(products, 1, RP.Fields("Part").Size)
+                    If partCode > "." Then
+                        RP.Fields("Part").Value = Mid(partCode, 1, RP.Fields("Part").Size)
                     End If
                     If desc > "." Then
                         RP.Fields("Desc").Value = Mid(desc, 1, RP.Fields("Desc").Size)
@@ -394,9 +390,7 @@ Partial Public Class [Online]
             ldxdb.Close()
             ImportDTSProducts = "Success"
         Catch cICDTS As Exception
-            Dim cICDTSe_Error As String
-            cICDTSe_Error = "!" & cICDTS.Message
-            ImportDTSProducts = cICDTSe_Error
+            ImportDTSProducts = "!" & cICDTS.Message
         End Try
     End Function
 
