@@ -24,18 +24,18 @@ Partial Public Class Online
     <WebMethod()> Public Function GetProductStatus(ByVal dx As String, ByVal WHArea As String, _
     ByVal CustCode As String, ByVal DBLocation As String) As String
         Const CsgnWH = 0
-        Const Pri = 1
-        Const CsgnQty = 2
-        Const Price = 3
+        Const PartCol = 1
+        Const AltPartCol = 2
+        Const DescCol = 3
         Const InStk = 4
-        Const PAvl = 5
+        Const QtyCol = 5
         Const Ordered = 6
-        Const BordQty = 7
+        Const ListPriceCol = 7
         Const CustCdQty = 8
-        Const Description = 9
+        Const PriceCol = 9
         Const CustDisc = 10
-        Const RefPrice = 11
-        Const PromoPrice = 12
+        Const AvailCol = 11
+        Const DiscCol = 12
 
         Dim dbConn, ConnDB As Database
         Dim LocalWhse As String
@@ -115,29 +115,29 @@ Partial Public Class Online
 
             For I = 1 To WHSSplit.GetUpperBound(0)
                 PartSplit = WHSSplit(I).Split(delimiter1)
-                Part = PartSplit(Pri)
-                pr = PartSplit(CsgnQty)
+                Part = PartSplit(PartCol)
+                pr = PartSplit(AltPartCol)
                 rsProduct.Seek("=", Part)
 
                 ' check if user entered original part number instead of priced part number
                 If rsProduct.NoMatch And Not (Trim(LCase(pr)) = Trim(LCase(Part))) And (Trim(pr) > "") Then
                     rsProduct.Seek("=", pr)
                     If Not rsProduct.NoMatch Then
-                        PartSplit(Pri) = pr
-                        PartSplit(CsgnQty) = Part
-                        Part = PartSplit(Pri)
+                        PartSplit(PartCol) = pr
+                        PartSplit(AltPartCol) = Part
+                        Part = PartSplit(PartCol)
                     End If
                 End If
 
 
                 If rsProduct.NoMatch Then
-                    PartSplit(Price) = "Not Found"
+                    PartSplit(DescCol) = "Not Found"
                     PartSplit(InStk) = "X"
                 Else
-                    PartSplit(Pri) = fnPad(rsProduct.Fields("Part").Value & "")
-                    PartSplit(Price) = fnPad(rsProduct.Fields("Descr").Value & "")
-                    PartSplit(BordQty) = Format(Val(rsProduct.Fields("Price1").Value & ""), "#####0.00")
-                    PartSplit(PromoPrice) = ""
+                    PartSplit(PartCol) = fnPad(rsProduct.Fields("Part").Value & "")
+                    PartSplit(DescCol) = fnPad(rsProduct.Fields("Descr").Value & "")
+                    PartSplit(ListPriceCol) = Format(Val(rsProduct.Fields("Price1").Value & ""), "#####0.00")
+                    PartSplit(DiscCol) = ""
 
                     If rsCPriceCount > 20 Then
                         rsCPric.Close()
@@ -169,7 +169,7 @@ Partial Public Class Online
                         rsCPric = ConnDB.OpenRecordset(sel)
                     End If
 
-                    Dim x As Integer = CInt(Val(PartSplit(PAvl)))
+                    Dim x As Integer = CInt(Val(PartSplit(QtyCol)))
 
 
                     CRefPrice = Val(rsProduct.Fields("Price1").Value & "") ' loading original price into memory
@@ -189,21 +189,21 @@ Partial Public Class Online
                         lastPrice = Rounding(lastPrice, 0.01)
                     End If
 
-                    PartSplit(Description) = Format(lastPrice, "#####0.00")
+                    PartSplit(PriceCol) = Format(lastPrice, "#####0.00")
 
                     PartSplit(InStk) = Format(Val(rsProduct.Fields("InStkQty").Value & ""), "#####0")
-                    PartSplit(RefPrice) = Val(rsProduct.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
+                    PartSplit(AvailCol) = Val(rsProduct.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
 
-                    PartSplit(PromoPrice) = CustomerDisc
+                    PartSplit(DiscCol) = CustomerDisc
 
                     If WHsCsgn And (LocalWhse > "") And Not (UCase(LocalWhse) = "ALL") Then
                         rssCsgn.Seek("=", rsProduct.Fields("Part").Value & "", LocalWhse)
                         If Not rssCsgn.NoMatch Then
                             PartSplit(InStk) = Val(rssCsgn.Fields("Instkqty").Value & "")
-                            PartSplit(RefPrice) = Val(rssCsgn.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
+                            PartSplit(AvailCol) = Val(rssCsgn.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
                         Else
                             PartSplit(InStk) = 0
-                            PartSplit(RefPrice) = 0
+                            PartSplit(AvailCol) = 0
                         End If
                     End If
                 End If
