@@ -7,7 +7,7 @@ Partial Public Class Online
         Dim TransactionStarted As Integer = 0
         Dim area As String
         Dim StartPos As Integer
-        Dim tb1, dbi, tbd, tbauusps As DAO.Recordset
+        Dim tb1, dbi, tbd, rsProdCsgn As DAO.Recordset
         Dim RefNo, CustCode As String
         Dim tbcust As DAO.Recordset
         Dim OrderXml As String
@@ -19,8 +19,8 @@ Partial Public Class Online
         Dim Taxable As Double
         Dim OldPart As String
         Dim OldQty As Single
-        Dim dbDatausps As DAO.Database
-        Dim accq As DAO.Recordset
+        Dim dbOnline As DAO.Database
+        Dim rsOrders As DAO.Recordset
         Dim SlipNo, SlipCode As String
         Dim NewSlipNo As Long
         Dim ItemsRef As String
@@ -67,10 +67,10 @@ Partial Public Class Online
             tbs = dbDat2.OpenRecordset("StkTrans")
             tb1 = dbDat.OpenRecordset("CustGrph")
             TC = dbDat.OpenRecordset("ProdGrph")
-            tbauusps = dbDat.OpenRecordset("ProdCsgn")
+            rsProdCsgn = dbDat.OpenRecordset("ProdCsgn")
             dbi = dbDat.OpenRecordset("COInv")
             tbd = dbDat2.OpenRecordset("StkTrans") 'For Reading only
-            tbauusps.Index = "Part"
+            rsProdCsgn.Index = "Part"
             tbcust.Index = "CustCode"
             tbpr.Index = "Part"
             tbt_Ledger.Index = "ID"
@@ -78,8 +78,8 @@ Partial Public Class Online
             tbd.Index = "UID"
             tb1.Index = "CustCode"
             TC.Index = "Part"
-            dbDatausps = ws.OpenDatabase(DBLocation & "\Online.Mdb", False, False, ";pwd=" & dbPwd)
-            accq = dbDatausps.OpenRecordset("Orders")
+            dbOnline = ws.OpenDatabase(DBLocation & "\Online.Mdb", False, False, ";pwd=" & dbPwd)
+            rsOrders = dbOnline.OpenRecordset("Orders")
 
             ws.BeginTrans() : TransactionStarted = -1
             tb3.MoveFirst()
@@ -151,33 +151,33 @@ Partial Public Class Online
                                 End If
                                 tbpr.Fields("CustOrdQty").Value = Val((tbpr.Fields("CustOrdQty").Value & "")) - OldQty
                                 tbpr.Fields("CustOrdVal").Value = Val((tbpr.Fields("CustOrdVal").Value & "")) - (OldQty * Val((rsX.Fields("Price").Value & "")))
-                                tbpr.Fields("LocalQty").Value = ((calcLocalQty(OldPart, tbpr, tbi, tbauusps)) - Val((tbpr.Fields("CustOrdQty").Value & "")))
+                                tbpr.Fields("LocalQty").Value = ((calcLocalQty(OldPart, tbpr, tbi, rsProdCsgn)) - Val((tbpr.Fields("CustOrdQty").Value & "")))
                                 tbpr.Fields("LocalVal").Value = Val((tbpr.Fields("InStkQty").Value & "")) * Val((tbpr.Fields("AveCost").Value & ""))
                                 If UpdateRec(tbpr) = False Then
                                     Throw New Exception("Error-Update " & tbpr.Name & "-" & errorMessage)
                                 End If
                                 If RefNo > "" Then
                                     If Trim(area) = "" Then area = RefNo
-                                    tbauusps.Seek("=", OldPart, area)
-                                    If tbauusps.NoMatch = False Then
-                                        If EditRec(tbauusps) = False Then
-                                            Throw New Exception("Error-Edit " & tbauusps.Name & "-" & errorMessage)
+                                    rsProdCsgn.Seek("=", OldPart, area)
+                                    If rsProdCsgn.NoMatch = False Then
+                                        If EditRec(rsProdCsgn) = False Then
+                                            Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
                                         End If
                                     Else
-                                        If AddNewRec(tbauusps) = False Then
-                                            Throw New Exception("Error-AddNew " & tbauusps.Name & "-" & errorMessage)
+                                        If AddNewRec(rsProdCsgn) = False Then
+                                            Throw New Exception("Error-AddNew " & rsProdCsgn.Name & "-" & errorMessage)
                                         End If
-                                        tbauusps.Fields("Part").Value = OldPart
-                                        tbauusps.Fields("Area").Value = area
+                                        rsProdCsgn.Fields("Part").Value = OldPart
+                                        rsProdCsgn.Fields("Area").Value = area
                                     End If
-                                    If Val((tbauusps.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then tbauusps.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
-                                    If Val((tbauusps.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then tbauusps.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
-                                    tbauusps.Fields("CustOrdQty").Value = Val((tbauusps.Fields("CustOrdQty").Value & "")) - OldQty
-                                    tbauusps.Fields("CustOrdVal").Value = Val((tbauusps.Fields("CustOrdVal").Value & "")) - (OldQty * Val((rsX.Fields("Price").Value & "")))
-                                    tbauusps.Fields("LocalQty").Value = Val((tbauusps.Fields("InStkQty").Value & "")) - Val((tbauusps.Fields("CustOrdQty").Value & ""))
-                                    tbauusps.Fields("LocalVal").Value = Val((tbauusps.Fields("InStkQty").Value & "")) * Val((tbauusps.Fields("AveCost").Value & ""))
-                                    If UpdateRec(tbauusps) = False Then
-                                        Throw New Exception("Error-Update " & tbauusps.Name & "-" & errorMessage)
+                                    If Val((rsProdCsgn.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then rsProdCsgn.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
+                                    If Val((rsProdCsgn.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then rsProdCsgn.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
+                                    rsProdCsgn.Fields("CustOrdQty").Value = Val((rsProdCsgn.Fields("CustOrdQty").Value & "")) - OldQty
+                                    rsProdCsgn.Fields("CustOrdVal").Value = Val((rsProdCsgn.Fields("CustOrdVal").Value & "")) - (OldQty * Val((rsX.Fields("Price").Value & "")))
+                                    rsProdCsgn.Fields("LocalQty").Value = Val((rsProdCsgn.Fields("InStkQty").Value & "")) - Val((rsProdCsgn.Fields("CustOrdQty").Value & ""))
+                                    rsProdCsgn.Fields("LocalVal").Value = Val((rsProdCsgn.Fields("InStkQty").Value & "")) * Val((rsProdCsgn.Fields("AveCost").Value & ""))
+                                    If UpdateRec(rsProdCsgn) = False Then
+                                        Throw New Exception("Error-Update " & rsProdCsgn.Name & "-" & errorMessage)
                                     End If
                                 End If
                             End If
@@ -339,7 +339,7 @@ Partial Public Class Online
 
                             tbpr.Fields("CustOrdVal").Value = Val((tbpr.Fields("CustOrdVal").Value & "")) + (Val((tbs.Fields("Supp").Value & "")) * Val((tbs.Fields("Price").Value & "")))
 
-                            tbpr.Fields("LocalQty").Value = ((calcLocalQty(ItemsRef, tbpr, tbi, tbauusps)) - Val((tbpr.Fields("CustOrdQty").Value & "")))
+                            tbpr.Fields("LocalQty").Value = ((calcLocalQty(ItemsRef, tbpr, tbi, rsProdCsgn)) - Val((tbpr.Fields("CustOrdQty").Value & "")))
                             tbpr.Fields("LocalVal").Value = Val((tbpr.Fields("InStkQty").Value & "")) * Val((tbpr.Fields("AveCost").Value & ""))
                             tbs.Fields("InStkQty").Value = Val((tbpr.Fields("LocalQty").Value & ""))
                             If UpdateRec(tbpr) = False Then
@@ -348,26 +348,26 @@ Partial Public Class Online
 
                             If RefNo > "" Then
                                 If Trim(area) = "" Then area = RefNo
-                                tbauusps.Seek("=", ItemsRef, area)
-                                If tbauusps.NoMatch = False Then
-                                    If EditRec(tbauusps) = False Then
-                                        Throw New Exception("Error-Edit " & tbauusps.Name & "-" & errorMessage)
+                                rsProdCsgn.Seek("=", ItemsRef, area)
+                                If rsProdCsgn.NoMatch = False Then
+                                    If EditRec(rsProdCsgn) = False Then
+                                        Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
                                     End If
                                 Else
-                                    If AddNewRec(tbauusps) = False Then
-                                        Throw New Exception("Error-AddNew " & tbauusps.Name & "-" & errorMessage)
+                                    If AddNewRec(rsProdCsgn) = False Then
+                                        Throw New Exception("Error-AddNew " & rsProdCsgn.Name & "-" & errorMessage)
                                     End If
-                                    tbauusps.Fields("Part").Value = ItemsRef
-                                    tbauusps.Fields("Area").Value = area
+                                    rsProdCsgn.Fields("Part").Value = ItemsRef
+                                    rsProdCsgn.Fields("Area").Value = area
                                 End If
-                                If Val((tbauusps.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then tbauusps.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
-                                If Val((tbauusps.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then tbauusps.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
-                                tbauusps.Fields("CustOrdQty").Value = Val((tbauusps.Fields("CustOrdQty").Value & "")) + Val((tbs.Fields("supp").Value & ""))
-                                tbauusps.Fields("CustOrdVal").Value = Val((tbauusps.Fields("CustOrdVal").Value & "")) + Val((tbs.Fields("Supp").Value & "")) * Val((tbs.Fields("Price").Value & ""))
-                                tbauusps.Fields("LocalQty").Value = Val((tbauusps.Fields("InStkQty").Value & "")) - Val((tbauusps.Fields("CustOrdQty").Value & ""))
-                                tbauusps.Fields("LocalVal").Value = Val((tbauusps.Fields("InStkQty").Value & "")) * Val((tbauusps.Fields("AveCost").Value & ""))
-                                If UpdateRec(tbauusps) = False Then
-                                    Throw New Exception("Error-Update" & tbauusps.Name & "-" & errorMessage)
+                                If Val((rsProdCsgn.Fields("AveCost").Value & "")) = 0 And Val((tbpr.Fields("AveCost").Value & "")) > 0 Then rsProdCsgn.Fields("AveCost").Value = Val((tbpr.Fields("AveCost").Value & ""))
+                                If Val((rsProdCsgn.Fields("LastCost").Value & "")) = 0 And Val((tbpr.Fields("LastCost").Value & "")) > 0 Then rsProdCsgn.Fields("LastCost").Value = Val((tbpr.Fields("LastCost").Value & ""))
+                                rsProdCsgn.Fields("CustOrdQty").Value = Val((rsProdCsgn.Fields("CustOrdQty").Value & "")) + Val((tbs.Fields("supp").Value & ""))
+                                rsProdCsgn.Fields("CustOrdVal").Value = Val((rsProdCsgn.Fields("CustOrdVal").Value & "")) + Val((tbs.Fields("Supp").Value & "")) * Val((tbs.Fields("Price").Value & ""))
+                                rsProdCsgn.Fields("LocalQty").Value = Val((rsProdCsgn.Fields("InStkQty").Value & "")) - Val((rsProdCsgn.Fields("CustOrdQty").Value & ""))
+                                rsProdCsgn.Fields("LocalVal").Value = Val((rsProdCsgn.Fields("InStkQty").Value & "")) * Val((rsProdCsgn.Fields("AveCost").Value & ""))
+                                If UpdateRec(rsProdCsgn) = False Then
+                                    Throw New Exception("Error-Update" & rsProdCsgn.Name & "-" & errorMessage)
                                 End If
                             End If
                         End If
@@ -396,21 +396,21 @@ Partial Public Class Online
                     If VelvatixDs.Rows(0).Item("Area") > "" Then tbs.Fields("FromArea").Value = Left(VelvatixDs.Rows(0).Item("Area"), tbs.Fields("FromArea").Size)
                     'UPDATE ACQ HERE note this is movementfor customer
                     If LCase(Status) <> "open" Then
-                        If AddNewRec(accq) = False Then
-                            Throw New Exception("Error-Update " & accq.Name & "-" & errorMessage)
+                        If AddNewRec(rsOrders) = False Then
+                            Throw New Exception("Error-Update " & rsOrders.Name & "-" & errorMessage)
                         End If
-                        accq.Fields("CustCode").Value = CustCode
-                        If SlipNo > "" Then accq.Fields("OrderNo").Value = Trim(SlipNo)
+                        rsOrders.Fields("CustCode").Value = CustCode
+                        If SlipNo > "" Then rsOrders.Fields("OrderNo").Value = Trim(SlipNo)
                         Ref = Trim(Str(NewSlipNo))
-                        accq.Fields("PackSlip").Value = Ref
-                        accq.Fields("Date").Value = Now().Date
-                        If ItemsRef > "" Then accq.Fields("Part").Value = ItemsRef
-                        If Trim(tbs.Fields("Desc").Value & " ") >= "!" Then accq.Fields("Description").Value = Left(Trim(tbs.Fields("Desc").Value & " "), 120)
-                        accq.Fields("Ord").Value = Val((tbs.Fields("Ord").Value & ""))
-                        accq.Fields("Price").Value = Val((tbs.Fields("Price").Value & ""))
-                        accq.Fields("Nett").Value = Val((tbs.Fields("Nett").Value & ""))
-                        If UpdateRec(accq) = False Then
-                            Throw New Exception("Error-Update " & accq.Name & "-" & errorMessage)
+                        rsOrders.Fields("PackSlip").Value = Ref
+                        rsOrders.Fields("Date").Value = Now().Date
+                        If ItemsRef > "" Then rsOrders.Fields("Part").Value = ItemsRef
+                        If Trim(tbs.Fields("Desc").Value & " ") >= "!" Then rsOrders.Fields("Description").Value = Left(Trim(tbs.Fields("Desc").Value & " "), 120)
+                        rsOrders.Fields("Ord").Value = Val((tbs.Fields("Ord").Value & ""))
+                        rsOrders.Fields("Price").Value = Val((tbs.Fields("Price").Value & ""))
+                        rsOrders.Fields("Nett").Value = Val((tbs.Fields("Nett").Value & ""))
+                        If UpdateRec(rsOrders) = False Then
+                            Throw New Exception("Error-Update " & rsOrders.Name & "-" & errorMessage)
                         End If
                     End If
                     If UpdateRec(tbs) = False Then
@@ -501,8 +501,8 @@ Partial Public Class Online
             ws.CommitTrans()
             tb3.Close() : tbi.Close() : tbcust.Close() : tbpr.Close()
             tbt_Ledger.Close() : tbs.Close() : tb1.Close() : TC.Close()
-            tbauusps.Close() : dbi.Close() : tbd.Close() : dbDat.Close()
-            dbDat2.Close() : accq.Close() : dbDatausps.Close()
+            rsProdCsgn.Close() : dbi.Close() : tbd.Close() : dbDat.Close()
+            dbDat2.Close() : rsOrders.Close() : dbOnline.Close()
 
             UpdateCustomerOrder = Trim(Str(NewSlipNo))
         Catch ex As Exception
