@@ -47,14 +47,14 @@ Partial Public Class Online
         Dim df() As String
         Dim z As Integer
         Dim the_fields(0) As String
-        Dim NoMatch As Boolean
+        Dim Found As Boolean
         Dim sqlx As String
         Dim sqlxx As String
         Dim rsb As DAO.Recordset
         Dim rsc As DAO.Recordset
         Dim pn, cn As Long
         Dim no_the_fields As Integer
-        Dim SupPN, CustPN As Long
+        Dim packSlipNo, batchNo As Long
 
 
         If File.Exists("c:\dx.txt") Then
@@ -160,40 +160,40 @@ Partial Public Class Online
                     End If
 
                     If rs.NoMatch = False Then
-                        NoMatch = True
+                        Found = True
                     Else
-                        NoMatch = False
+                        Found = False
                     End If
 
-                    If NoMatch = False And LCase(dxIndexName) = "idline" And df(2) = "" And LCase(dxTable) = "stktrans" Then
+                    If Found = False And LCase(dxIndexName) = "idline" And df(2) = "" And LCase(dxTable) = "stktrans" Then
                         rs.Index = "ID"
                         rs.Seek("=", df(1))
 
                         If rs.NoMatch = False Then
-                            NoMatch = True
+                            Found = True
                         Else
-                            NoMatch = False
+                            Found = False
                         End If
 
                         rs.Index = dxIndexName
                     End If
 
                     If log_dx = True Then
-                        NoMatch = False
+                        Found = False
                     End If
 
                     ins = False
-                    If NoMatch = False Or (LCase(dxTable) <> "pbstrans" And LCase(dxTable) <> "stktrans" And LCase(dxTable) <> "invpmt") Then
+                    If Found = False Or (LCase(dxTable) <> "pbstrans" And LCase(dxTable) <> "stktrans" And LCase(dxTable) <> "invpmt") Then
                         ins = True
                     End If
 
-                    If (LCase(dxTable) = "product" Or LCase(dxTable) = "customer" Or LCase(dxTable) = "supplier") And NoMatch = True And df(2) = "A" Then
+                    If (LCase(dxTable) = "product" Or LCase(dxTable) = "customer" Or LCase(dxTable) = "supplier") And Found = True And df(2) = "A" Then
                         ins = False
                     End If
 
                     If ins = True Then
                         upd = True
-                        If NoMatch = True Then
+                        If Found = True Then
                             If EditRec(rs) = False Then
                                 Throw New Exception("Error-Edit " & rs.Name & "-" & errorMessage)
                             End If
@@ -347,13 +347,13 @@ Partial Public Class Online
                                 rs.Fields("Source").Value = "ONLINE"
                             End If
                             If LCase(dxTable) = "stktrans" And (Trim(rs.Fields("TrnType").Value & "") = "CO") Then
-                                SupPN = Val(rsInfo.Fields("PackSlipNo").Value & "")
-                                CustPN = Val(rsInfo.Fields("RecBatchNo").Value & "")
+                                packSlipNo = Val(rsInfo.Fields("PackSlipNo").Value & "")
+                                batchNo = Val(rsInfo.Fields("RecBatchNo").Value & "")
 
-                                rs.Fields("PackSlip").Value = Trim(SupPN)
-                                rs.Fields("ID").Value = "CO" & Trim(SupPN)
+                                rs.Fields("PackSlip").Value = Trim(packSlipNo)
+                                rs.Fields("ID").Value = "CO" & Trim(packSlipNo)
                                 rs.Fields("Supp").Value = Val(rs.Fields("Ord").Value & "")
-                                rs.Fields("BatchNo").Value = Trim(CustPN)
+                                rs.Fields("BatchNo").Value = Trim(batchNo)
                                 rs.Fields("Source").Value = "ONLINE"
                             End If
                         End If
@@ -383,7 +383,7 @@ Partial Public Class Online
             rs.Close()
             x4.Close()
             x3.Close()
-            UpdateDX = Trim("Success")
+            UpdateDX = "Success"
 
         Catch ex As Exception
 
