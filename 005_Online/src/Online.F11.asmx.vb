@@ -14,9 +14,9 @@ Partial Public Class Online
         Dim idxPart, idxQty, idxMin, idxMax As Integer
         Dim strArray() As String
         Dim solditems() As String
-        Dim rset1, db4, rStk As DAO.Recordset
+        Dim rsInfo, rsProduct, rStk As DAO.Recordset
         Dim DB1 As DAO.Database
-        Dim part1, TransID, TransType As String
+        Dim part1, fieldSep, recordSep As String
         Dim RecDate As Object
         Dim minlvl, maxlvl As Double
         Dim stkqty, stkinqty, stkminlvl, stkmaxlvl As Double
@@ -33,26 +33,26 @@ Partial Public Class Online
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             DB1 = DBEng1.OpenDatabase(DBLocation + "\VELVATIX.Mdb", False, False, ";pwd=" + dbPwd)
-            rset1 = DB1.OpenRecordset("Info")
-            db4 = DB1.OpenRecordset("Product")
-            db4.Index = "Part"
+            rsInfo = DB1.OpenRecordset("Info")
+            rsProduct = DB1.OpenRecordset("Product")
+            rsProduct.Index = "Part"
             rStk = DB1.OpenRecordset("ProdCsgn")
             rStk.Index = "Part"
             DBEng1.BeginTrans()
             tr = -1
 
-            rset1.MoveFirst()
-            RecDate = Format(rset1.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            rsInfo.MoveFirst()
+            RecDate = Format(rsInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
             idxPart = 1 : idxQty = 2 : idxMin = 3 : idxMax = 4
-            part1 = Chr(149) : TransID = Chr(151) : TransType = Chr(155)
+            part1 = Chr(149) : fieldSep = Chr(151) : recordSep = Chr(155)
             dx = dx.Replace("~~", part1)
-            dx = dx.Replace("~_", TransID)
-            dx = dx.Replace("~|", TransType)
+            dx = dx.Replace("~_", fieldSep)
+            dx = dx.Replace("~|", recordSep)
 
-            strArray = dx.Split(TransType)
+            strArray = dx.Split(recordSep)
 
             For i = 1 To strArray.GetUpperBound(0)
-                solditems = strArray(i).Split(TransID)
+                solditems = strArray(i).Split(fieldSep)
                 If solditems.Length < 2 Then Exit For
 
                 part1 = solditems(idxPart)
@@ -61,17 +61,17 @@ Partial Public Class Online
                 maxlvl = solditems(idxMax)
                 upb2 = strArray.GetUpperBound(0)
                 If part1 > " " Then
-                    db4.Seek("=", part1)
-                    If db4.NoMatch = False Then ' if part found
+                    rsProduct.Seek("=", part1)
+                    If rsProduct.NoMatch = False Then ' if part found
                         rStk.Seek("=", part1, StoreCode)
                         If rStk.NoMatch = False Then 'update qty
-                            If EditRec(rStk) = False Then Throw New Exception("Error-Edit " + db4.Name + "-" + errorMessage)
+                            If EditRec(rStk) = False Then Throw New Exception("Error-Edit " + rsProduct.Name + "-" + errorMessage)
                             stkqty = Val(rStk.Fields("InStkQty").Value & "") : stkminlvl = (Val(rStk.Fields("MinLvlQty").Value & "")) : stkmaxlvl = (Val(rStk.Fields("MaxLvlQty").Value & ""))
                             rStk.Fields("InStkQty").Value = stkinqty
                             rStk.Fields("MinLvlQty").Value = minlvl
                             rStk.Fields("MaxLvlQty").Value = maxlvl
                         Else ' Add new part 
-                            If AddNewRec(rStk) = False Then Throw New Exception("Error-AddNew " + db4.Name + "-" + errorMessage)
+                            If AddNewRec(rStk) = False Then Throw New Exception("Error-AddNew " + rsProduct.Name + "-" + errorMessage)
                             rStk.Fields("Part").Value = part1
                             rStk.Fields("Area").Value = StoreCode
                             stkqty = 0 : stkminlvl = 0 : stkmaxlvl = 0
@@ -79,15 +79,15 @@ Partial Public Class Online
                             rStk.Fields("MinLvlQty").Value = minlvl
                             rStk.Fields("MaxLvlQty").Value = maxlvl
                         End If
-                        If UpdateRec(rStk) = False Then Throw New Exception("Error-Update " + db4.Name + "-" + errorMessage)
+                        If UpdateRec(rStk) = False Then Throw New Exception("Error-Update " + rsProduct.Name + "-" + errorMessage)
 
                         ' update last modified
 
                         If Val(stkinqty) <> stkqty Or Val(minlvl) <> stkminlvl Or Val(maxlvl) <> stkmaxlvl Then
                             'update lstmdfd
-                            If EditRec(db4) = False Then Throw New Exception("Error-Edit " + db4.Name + "-" + errorMessage)
-                            db4.Fields("LastModified").Value = rset1.Fields("VelvatixDate").Value
-                            If UpdateRec(db4) = False Then Throw New Exception("Error-Update " + db4.Name + "-" + errorMessage)
+                            If EditRec(rsProduct) = False Then Throw New Exception("Error-Edit " + rsProduct.Name + "-" + errorMessage)
+                            rsProduct.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
+                            If UpdateRec(rsProduct) = False Then Throw New Exception("Error-Update " + rsProduct.Name + "-" + errorMessage)
                         End If
 
                     End If
@@ -96,8 +96,8 @@ Partial Public Class Online
 
             DBEng1.CommitTrans()
 
-            rset1.Close() : db4.Close() : rStk.Close() : DB1.Close()
-            UpdateF11 = Trim("Success")
+            rsInfo.Close() : rsProduct.Close() : rStk.Close() : DB1.Close()
+            UpdateF11 = "Success"
 
         Catch ex As Exception
             If tr = -1 Then DBEng1.Rollback()
