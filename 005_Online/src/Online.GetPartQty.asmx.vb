@@ -25,10 +25,10 @@ Partial Public Class Online
 
         Dim eng As New DAO.DBEngine
         Dim rst, rsp As DAO.Recordset
-        Dim srchSQL, Stock, CATNo, Part, PartSql, Result, Sep, s2, Slct As String
+        Dim srchSQL, Ch, CATNo, Part, PartSql, Result, groupSep, fieldSep, recordSep As String
         Dim s(), s1() As String
         Dim i, itm, rows, dbi As Integer
-        Dim Boo1, Inp As Boolean
+        Dim Wild, OK As Boolean
         Dim db1, db2 As DAO.Database
 
         Try
@@ -47,15 +47,15 @@ Partial Public Class Online
             db2 = eng.OpenDatabase(DBLocation & "pbsref.mdb", False, True, ";pwd=" & dbPwd)
             db1 = eng.OpenDatabase(DBLocation & "velvatix.mdb", False, True, ";pwd=" & dbPwd)
 
-            Sep = Chr(149)
-            s2 = Chr(151)  'is a _
-            Slct = Chr(155)
-            dx = dx.Replace("~~", Sep)
-            dx = dx.Replace("~_", s2)
-            dx = dx.Replace("~|", Slct)
-            s1 = dx.Split(Slct)   ' Slct=|
+            groupSep = Chr(149)
+            fieldSep = Chr(151)  'is a _
+            recordSep = Chr(155)
+            dx = dx.Replace("~~", groupSep)
+            dx = dx.Replace("~_", fieldSep)
+            dx = dx.Replace("~|", recordSep)
+            s1 = dx.Split(recordSep)   ' recordSep=|
             For rows = 0 To s1.GetUpperBound(0)
-                s = s1(rows).Split(s2)   ' s2=_
+                s = s1(rows).Split(fieldSep)   ' fieldSep=_
                 For i = 1 To s.GetUpperBound(0) ' only look at the 2nd field
                     Part = s(i)
                     PartSql = Part.Replace("'", "''")
@@ -68,22 +68,22 @@ Partial Public Class Online
                     Result = "N"
 
                     If Part > "." Then
-                        Boo1 = False
-                        Stock = Mid(Part, Len(Part), 1)
-                        If Stock >= "0" And Stock <= "9" Then Boo1 = True
+                        Wild = False
+                        Ch = Mid(Part, Len(Part), 1)
+                        If Ch >= "0" And Ch <= "9" Then Wild = True
                         srchSQL = "Select * from Product where (Part like '" + PartSql + "*' or Part like '" + CATNo + "*')"
                         rst = db1.OpenRecordset(srchSQL)
                         If rst.RecordCount > 0 Then
                             Result = "P"
                             rst.MoveFirst()
                             Do While Not rst.EOF
-                                Inp = True
-                                If Boo1 And Len(rst.Fields("Part").Value) > Len(Part) Then
-                                    Stock = Mid(rst.Fields("Part").Value, Len(Part) + 1, 1)
-                                    If Stock >= "0" And Stock <= "9" Then Inp = False
+                                OK = True
+                                If Wild And Len(rst.Fields("Part").Value) > Len(Part) Then
+                                    Ch = Mid(rst.Fields("Part").Value, Len(Part) + 1, 1)
+                                    If Ch >= "0" And Ch <= "9" Then OK = False
                                 End If
 
-                                If Val(rst.Fields("InStkQty").Value & "") > 0 And Inp Then Result = "Q" : Exit Do
+                                If Val(rst.Fields("InStkQty").Value & "") > 0 And OK Then Result = "Q" : Exit Do
                                 rst.MoveNext()
                             Loop
                         End If
@@ -115,12 +115,12 @@ Partial Public Class Online
                             If rsp.RecordCount > 0 Then
                                 rsp.MoveFirst()
                                 Do While Not rsp.EOF
-                                    Inp = True
-                                    If Boo1 And Len(rsp.Fields("Part").Value) > Len(Part) Then
-                                        Stock = Mid(rsp.Fields("Part").Value, Len(Part) + 1, 1)
-                                        If Stock >= "0" And Stock <= "9" Then Inp = False
+                                    OK = True
+                                    If Wild And Len(rsp.Fields("Part").Value) > Len(Part) Then
+                                        Ch = Mid(rsp.Fields("Part").Value, Len(Part) + 1, 1)
+                                        If Ch >= "0" And Ch <= "9" Then OK = False
                                     End If
-                                    If Inp Then
+                                    If OK Then
                                         If rsp.Fields("MfgCode").Value = "AUTBRA" Or rsp.Fields("MfgCode").Value = "ABLOG" Then
                                             If Trim(rsp.Fields("Status").Value & "") = "STK" Then Result = "STK" : Exit Do
                                             If Trim(rsp.Fields("Status").Value & "") = "ORD" Then Result = "ORD"
