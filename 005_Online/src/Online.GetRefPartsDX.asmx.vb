@@ -230,8 +230,7 @@ Partial Public Class Online
             db.Close()
 
         Catch ex As Exception
-            Dim S2 = "!" & ex.Message
-            Return (S2)
+            Return "!" & ex.Message
         End Try
 
 
