@@ -60,9 +60,9 @@ Partial Public Class [Online]
             Dim orstPBSINFO As DAO.Recordset = ODB.OpenRecordset("Select * From VELVATIXInfo")
             Dim orstBUSINFO As DAO.Recordset = ODB.OpenRecordset("Select * From BusInfo")
             Dim OrstCust As DAO.Recordset = ODB.OpenRecordset("Select * from Customer where Custcode = '" & Replace(CustCode, "'", "''") & "'")
-            Dim t3 As DAO.Recordset
-            t3 = ODB.OpenRecordset("ProdCsgn")
-            t3.Index = "Part"
+            Dim rsProdCsgn As DAO.Recordset
+            rsProdCsgn = ODB.OpenRecordset("ProdCsgn")
+            rsProdCsgn.Index = "Part"
             WH = Trim(ORSTINFO.Fields("CsgnWH").Value & "")
             If Len(Trim(WHArea)) > 1 Then WH = WHArea
             Dim CsgnYN As Boolean
@@ -79,7 +79,7 @@ Partial Public Class [Online]
                 GetProductPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
-            Dim JSON As String = ""
+            Dim result As String = ""
             Dim data(RecCount) As String
             Dim hdr(24) As String
             hdr(0) = Trim(Str(totrecs))
@@ -122,7 +122,7 @@ Partial Public Class [Online]
             End If
             sSQL = sSQL & " ORDER BY CustCode " & PA & " , [Group] ASC, QtyPrice ASC"
             Dim ODBCust As DAO.Recordset = ODB.OpenRecordset(sSQL)
-            Dim FindColl As Integer = ODBCust.RecordCount
+            Dim custPriceCount As Integer = ODBCust.RecordCount
             Dim RecsRet As Integer = 0
             If orstProd.RecordCount > 0 Then
                 orstProd.MoveFirst()
@@ -141,7 +141,7 @@ Partial Public Class [Online]
                     hdr(5) = fnPad(orstProd.Fields("RefPart").Value & "")
                     hdr(6) = Format(Val(orstProd.Fields("Price1").Value & ""), "#####0.00")
                     hdr(7) = fnPad(orstProd.Fields("BarCode").Value & "")
-                    If FindColl > 20 Then
+                    If custPriceCount > 20 Then
                         ODBCust.Close()
                         Dim CustSrch As String
                         If ORSTINFO.Fields("PriceLvl").Value = True Then
@@ -170,31 +170,31 @@ Partial Public Class [Online]
                         ODBCust = ODB.OpenRecordset(sSQL)
                     End If
                     CRefPrice = Val(orstProd.Fields("Price1").Value & "")
-                    Dim OB As Double = Val(orstProd.Fields("Price1").Value & "")
+                    Dim custPrice As Double = Val(orstProd.Fields("Price1").Value & "")
                     CustomerDisc = ""
-                    OB = CalcPrice(OrstCust.Fields("PriceLvl").Value & "", CStr(OB), ORSTINFO, orstProd, OrstCust, orstPBSINFO, ODBCust)
-                    OB = SpecPrice(OrstCust.Fields("PriceLvl").Value & "", CStr(OB), ORSTINFO, orstProd, OrstCust, orstPBSINFO, ODBCust, 0)
+                    custPrice = CalcPrice(OrstCust.Fields("PriceLvl").Value & "", CStr(custPrice), ORSTINFO, orstProd, OrstCust, orstPBSINFO, ODBCust)
+                    custPrice = SpecPrice(OrstCust.Fields("PriceLvl").Value & "", CStr(custPrice), ORSTINFO, orstProd, OrstCust, orstPBSINFO, ODBCust, 0)
                     If Val(OrstCust.Fields("Rebate").Value & "") <> 0 And Not Trim(orstProd.Fields("PriceLvl").Value & "") = "N" Then
-                        OB = OB * (100 - Val(OrstCust.Fields("Rebate").Value & "")) / 100
-                        OB = Rounding(OB, 0.01)
+                        custPrice = custPrice * (100 - Val(OrstCust.Fields("Rebate").Value & "")) / 100
+                        custPrice = Rounding(custPrice, 0.01)
                     End If
                     If Val(orstProd.Fields("Markup").Value & "") <> 0 And (Trim(orstProd.Fields("PriceLvl").Value & "") = "N" Or Trim(orstProd.Fields("PriceLvl").Value & "") = "Y") Then
-                        OB = OB * (100 + Val(orstProd.Fields("Markup").Value & "")) / 100
-                        OB = Rounding(OB, 0.01)
+                        custPrice = custPrice * (100 + Val(orstProd.Fields("Markup").Value & "")) / 100
+                        custPrice = Rounding(custPrice, 0.01)
                     End If
 
-                    If CRefPrice < OB Then CRefPrice = OB
+                    If CRefPrice < custPrice Then CRefPrice = custPrice
                     If CRefPrice > 0 Then hdr(6) = Format(CRefPrice, "#####0.00")
-                    hdr(8) = Format(OB, "#####0.00")
-                    hdr(9) = Format(OB, "#####0.00")
+                    hdr(8) = Format(custPrice, "#####0.00")
+                    hdr(9) = Format(custPrice, "#####0.00")
 
                     hdr(10) = CStr(Val(orstProd.Fields("InStkQty").Value & ""))
                     hdr(11) = CStr(Val(orstProd.Fields("InStkQty").Value & "") - Val(orstProd.Fields("CustOrdQty").Value & "") - Val(orstProd.Fields("BkOrdQty").Value & ""))
                     If CsgnYN And WH > "" And Not UCase(WH) = "ALL" Then
-                        t3.Seek("=", orstProd.Fields("Part").Value & "", WH)
-                        If Not t3.NoMatch Then
-                            hdr(10) = Format(Val(t3.Fields("Instkqty").Value & ""), "#####0")
-                            hdr(11) = Format(Val(t3.Fields("Instkqty").Value & "") - Val(orstProd.Fields("CustOrdQty").Value & "") - Val(orstProd.Fields("BkOrdQty").Value & ""), "#####0")
+                        rsProdCsgn.Seek("=", orstProd.Fields("Part").Value & "", WH)
+                        If Not rsProdCsgn.NoMatch Then
+                            hdr(10) = Format(Val(rsProdCsgn.Fields("Instkqty").Value & ""), "#####0")
+                            hdr(11) = Format(Val(rsProdCsgn.Fields("Instkqty").Value & "") - Val(orstProd.Fields("CustOrdQty").Value & "") - Val(orstProd.Fields("BkOrdQty").Value & ""), "#####0")
                         Else
                             hdr(10) = CStr(0)
                             hdr(11) = CStr(0)
@@ -218,13 +218,13 @@ Partial Public Class [Online]
                     orstProd.MoveNext()
                 Loop
             End If
-            JSON = String.Join("~|", data)
+            result = String.Join("~|", data)
             orstProd.Close()
             ORSTINFO.Close()
             orstPBSINFO.Close()
             orstBUSINFO.Close()
             OrstCust.Close()
-            t3.Close()
+            rsProdCsgn.Close()
             ODBCust.Close()
             ODB.Close()
             ODBO.Close()
@@ -251,7 +251,7 @@ Partial Public Class [Online]
                     DBS.Close()
                 End If
             End If
-            Return JSON
+            Return result
         Catch e As Exception
             Return "!" & e.Message
         End Try
