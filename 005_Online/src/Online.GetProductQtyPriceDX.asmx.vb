@@ -18,10 +18,10 @@ Partial Public Class Online
     <WebMethod()> _
     Public Function GetProductQtyPriceDX(ByVal SrchSQL As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal SearchRecords As Integer, ByVal CustCode As String, ByVal Qty As Integer) As String
         Dim dbPBO As DAO.Database, dbVELVATIX As DAO.Database, objProd As DAO.Recordset, ds As New DataSet, DBS As New DAO.DBEngine
-        Dim objRecordSet As DAO.Recordset, objINFO As DAO.Recordset, objPBSINFO As DAO.Recordset, objCust As DAO.Recordset, objcustprice As DAO.Recordset
+        Dim rsProdCsgn As DAO.Recordset, objINFO As DAO.Recordset, objPBSINFO As DAO.Recordset, objCust As DAO.Recordset, objcustprice As DAO.Recordset
         Dim ToCSgnWH As String = "", sQl As String, Csgnyn As Boolean, ProdCntRec As Integer
         Dim ProdRecordCount As Integer, MyRecord As Integer, TotalProdRec As Integer, SortGroup As String
-        Dim myrow_all As String(), MySearchRecordset As String, prodCounter As Integer, CPricettt As Double, strpath As String, MyGrpCode As String
+        Dim myrow_all As String(), MySearchRecordset As String, custPriceCount As Integer, custPrice As Double, strpath As String, MyGrpCode As String
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory + Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -70,8 +70,8 @@ Partial Public Class Online
             objINFO = dbVELVATIX.OpenRecordset("Select * From Info")
             objPBSINFO = dbVELVATIX.OpenRecordset("Select * From VELVATIXInfo")
             objCust = dbVELVATIX.OpenRecordset("Select * from Customer where Custcode = '" + Replace(CustCode, "'", "''") + "'")
-            objRecordSet = dbVELVATIX.OpenRecordset("ProdCsgn")
-            objRecordSet.Index = "Part"
+            rsProdCsgn = dbVELVATIX.OpenRecordset("ProdCsgn")
+            rsProdCsgn.Index = "Part"
             ToCSgnWH = Trim(objINFO!CsgnWH & "")
             If Len(Trim(WHArea)) > 1 Then
                 ToCSgnWH = WHArea
@@ -132,7 +132,7 @@ Partial Public Class Online
             sQl = sQl & " ORDER BY CustCode " & SortGroup & " , [Group] ASC, QtyPrice ASC"
             objcustprice = dbVELVATIX.OpenRecordset(sQl)
 
-            prodCounter = objcustprice.RecordCount
+            custPriceCount = objcustprice.RecordCount
 
             MyRecord = 0
             If objProd.RecordCount > 0 Then
@@ -149,7 +149,7 @@ Partial Public Class Online
                     myCols(5) = fnPad(objProd!RefPart & "")
                     myCols(6) = Format(Val(objProd!Price1 & ""), "#####0.00")
                     myCols(7) = fnPad(objProd!BarCode & "")
-                    If prodCounter > 20 Then
+                    If custPriceCount > 20 Then
                         objcustprice.Close()
                         If objINFO!PriceLvl = True Then
                             MyGrpCode = Trim(objProd!PriceLvl & "")
@@ -178,31 +178,31 @@ Partial Public Class Online
                     End If
                     CustomerDisc = ""
                     CRefPrice = Val(objProd!Price1 & "")
-                    CPricettt = Val(objProd!Price1 & "")
-                    CPricettt = CalcPrice(objCust!pricelvl & "", CPricettt, objINFO, objProd, objCust, objPBSINFO, objcustprice)
-                    CPricettt = SpecPrice(objCust!pricelvl & "", CPricettt, objINFO, objProd, objCust, objPBSINFO, objcustprice, Qty)
+                    custPrice = Val(objProd!Price1 & "")
+                    custPrice = CalcPrice(objCust!pricelvl & "", custPrice, objINFO, objProd, objCust, objPBSINFO, objcustprice)
+                    custPrice = SpecPrice(objCust!pricelvl & "", custPrice, objINFO, objProd, objCust, objPBSINFO, objcustprice, Qty)
                     If Val(objCust!Rebate & "") <> 0 And Trim(objProd!pricelvl & "") <> "N" Then
-                        CPricettt = CPricettt * (100 - Val(objCust!Rebate & "")) / 100
-                        CPricettt = Rounding(CPricettt, 0.01)
+                        custPrice = custPrice * (100 - Val(objCust!Rebate & "")) / 100
+                        custPrice = Rounding(custPrice, 0.01)
                     End If
                     If Val(objProd!Markup & "") <> 0 And (Trim(objProd!pricelvl & "") = "N" Or Trim(objProd!pricelvl & "") = "Y") Then
-                        CPricettt = CPricettt * (100 + Val(objProd!Markup & "")) / 100
-                        CPricettt = Rounding(CPricettt, 0.01)
+                        custPrice = custPrice * (100 + Val(objProd!Markup & "")) / 100
+                        custPrice = Rounding(custPrice, 0.01)
                     End If
-                    If CRefPrice < CPricettt Then CRefPrice = CPricettt
+                    If CRefPrice < custPrice Then CRefPrice = custPrice
                     If CRefPrice > 0 Then
                         myCols(6) = Format(CRefPrice, "#####0.00")
                     End If
 
-                    myCols(8) = Format(CPricettt, "#####0.00")
-                    myCols(9) = Format(CPricettt, "#####0.00")
+                    myCols(8) = Format(custPrice, "#####0.00")
+                    myCols(9) = Format(custPrice, "#####0.00")
                     myCols(10) = Val(objProd!InstkQty & "")
                     myCols(11) = Val(objProd!InstkQty & "") - Val(objProd!CustOrdQty & "") - Val(objProd!BkOrdQty & "")
                     If Csgnyn And ToCSgnWH > "" And UCase(ToCSgnWH) <> "ALL" Then
-                        objRecordSet.Seek("=", objProd!Part & "", ToCSgnWH)
-                        If objRecordSet.NoMatch = False Then
-                            myCols(10) = Format(Val(objRecordSet!Instkqty & ""), "#####0")
-                            myCols(11) = Format(Val(objRecordSet!Instkqty & "") - Val(objProd!CustOrdQty & "") - Val(objProd!BkOrdQty & ""), "#####0")
+                        rsProdCsgn.Seek("=", objProd!Part & "", ToCSgnWH)
+                        If rsProdCsgn.NoMatch = False Then
+                            myCols(10) = Format(Val(rsProdCsgn!Instkqty & ""), "#####0")
+                            myCols(11) = Format(Val(rsProdCsgn!Instkqty & "") - Val(objProd!CustOrdQty & "") - Val(objProd!BkOrdQty & ""), "#####0")
                         Else
                             myCols(10) = 0
                             myCols(11) = 0
@@ -236,7 +236,7 @@ Partial Public Class Online
             End If
             MySearchRecordset = String.Join("~|", myrow_all)
 
-            objINFO.Close() : objPBSINFO.Close() : objCust.Close() : objRecordSet.Close()
+            objINFO.Close() : objPBSINFO.Close() : objCust.Close() : rsProdCsgn.Close()
             objcustprice.Close() : objProd.Close() : dbVELVATIX.Close() : dbPBO.Close()
 
             GetProductQtyPriceDX = MySearchRecordset
