@@ -23,7 +23,7 @@ Partial Public Class Online
         Dim ObjDataset As New DataSet
         Dim wspace As DAO.DBEngine
         wspace = New DAO.DBEngine
-        Dim db As DAO.Database, PboDB As DAO.Database, ObjRstPbo As DAO.Recordset, ObjRstCustPrce As DAO.Recordset, SqlStr As String, ObjRstCust As DAO.Recordset, ObjRstProd As DAO.Recordset, ObjRstPriceLvl As DAO.Recordset
+        Dim db As DAO.Database, PboDB As DAO.Database, ObjRstInfo As DAO.Recordset, ObjRstCustPrce As DAO.Recordset, SqlStr As String, ObjRstCust As DAO.Recordset, ObjRstProd As DAO.Recordset, ObjRstPriceLvl As DAO.Recordset
         Dim ObjRstVelvatix As DAO.Recordset
         Dim CustPrice As Double, CustPrceGroup As String, CustSort As String
 
@@ -53,7 +53,7 @@ Partial Public Class Online
             TableName = ""
             db = wspace.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
             PboDB = wspace.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
-            ObjRstPbo = db.OpenRecordset("Info")
+            ObjRstInfo = db.OpenRecordset("Info")
             ObjRstVelvatix = db.OpenRecordset("VelvatixInfo")
             ObjRstCust = db.OpenRecordset("Customer")
             ObjRstCust.Index = "CustCode"
@@ -72,7 +72,7 @@ Partial Public Class Online
             ObjRstCust.Seek("=", CustCode)
             If ObjRstCust.NoMatch Then 'Customer does not exist
                 ObjRstCustPrce.Close()
-                ObjRstPbo.Close()
+                ObjRstInfo.Close()
                 ObjRstVelvatix.Close()
                 ObjRstCust.Close()
                 ObjRstProd.Close()
@@ -87,7 +87,7 @@ Partial Public Class Online
             Dim Fld As DAO.Field, Typ As Integer, fldStr As String
             For Each Fld In ObjRstCustPrce.Fields
                 With Fld
-                    Typ = CInt(((Fld.Type)))
+                    Typ = Fld.Type
                     fldStr = ((Fld.Name))
                 End With
                 Dim column As System.Data.DataColumn
@@ -95,11 +95,11 @@ Partial Public Class Online
                 ' ColumnName and add to DataTable.    
                 column = New System.Data.DataColumn(fldStr)
                 column.DataType = System.Type.GetType("System.String")
-                If ObjRstCustPrce.Fields(fldStr).Type = 8 Then
+                If ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbDate Then
                     column.DataType = System.Type.GetType("System.DateTime")
-                ElseIf ObjRstCustPrce.Fields(fldStr).Type = 4 Or ObjRstCustPrce.Fields(fldStr).Type = 5 Or ObjRstCustPrce.Fields(fldStr).Type = 6 Or ObjRstCustPrce.Fields(fldStr).Type = 7 Then
+                ElseIf ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbLong Or ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbCurrency Or ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbSingle Or ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbDouble Then
                     column.DataType = System.Type.GetType("System.Double")
-                ElseIf ObjRstCustPrce.Fields(fldStr).Type = 1 Then
+                ElseIf ObjRstCustPrce.Fields(fldStr).Type = DAO.DataTypeEnum.dbBoolean Then
                     column.DataType = System.Type.GetType("System.Boolean")
                 End If
                 column.ColumnName = fldStr
@@ -129,7 +129,7 @@ Partial Public Class Online
 
                     ObjRstProd.Seek("=", ObjRstCustPrce.Fields("Part").Value)
                     'Get PriceGroup
-                    If ObjRstPbo.Fields("PriceLvl").Value = True Then 'Price level is by product - NOV 2007
+                    If ObjRstInfo.Fields("PriceLvl").Value = True Then 'Price level is by product - NOV 2007
                         CustPrceGroup = Trim(ObjRstProd.Fields("PriceLvl").Value & "")
                     ElseIf ObjRstVelvatix.Fields("PriceBySupplier").Value = True Then
                         CustPrceGroup = Trim(ObjRstProd.Fields("PrefSupp").Value & "")
@@ -156,8 +156,8 @@ Partial Public Class Online
                     ObjRstPriceLvl = db.OpenRecordset(SqlStr)
                     CustPrice = Val(ObjRstProd.Fields("Price1").Value & "")
                     CustomerDisc = ""
-                    CustPrice = CalcPrice(ObjRstCust.Fields("PriceLvl").Value & "", CustPrice, ObjRstPbo, ObjRstProd, ObjRstCust, ObjRstVelvatix, ObjRstPriceLvl)
-                    CustPrice = SpecPrice(ObjRstCust.Fields("PriceLvl").Value & "", CustPrice, ObjRstPbo, ObjRstProd, ObjRstCust, ObjRstVelvatix, ObjRstPriceLvl, 0)
+                    CustPrice = CalcPrice(ObjRstCust.Fields("PriceLvl").Value & "", CustPrice, ObjRstInfo, ObjRstProd, ObjRstCust, ObjRstVelvatix, ObjRstPriceLvl)
+                    CustPrice = SpecPrice(ObjRstCust.Fields("PriceLvl").Value & "", CustPrice, ObjRstInfo, ObjRstProd, ObjRstCust, ObjRstVelvatix, ObjRstPriceLvl, 0)
 
                     If Val(ObjRstCust.Fields("Rebate").Value & "") <> 0 And Trim(ObjRstProd.Fields("PriceLvl").Value & "") <> "N" Then
                         'Apply Rebate
@@ -180,7 +180,7 @@ Partial Public Class Online
             Else 'Customer Price does not exist
             End If
             ObjRstCustPrce.Close()
-            ObjRstPbo.Close()
+            ObjRstInfo.Close()
             ObjRstVelvatix.Close()
             ObjRstCust.Close()
             ObjRstProd.Close()
@@ -188,8 +188,6 @@ Partial Public Class Online
             PboDB.Close()
             Return ObjDataset
         Catch ex As Exception
-            Dim s As String
-            s = ex.Message
             Return ObjDataset
         End Try
 
@@ -204,7 +202,7 @@ Partial Public Class Online
         Dim ObjDataset As New DataSet
         Dim wspace As DAO.DBEngine
         wspace = New DAO.DBEngine
-        Dim CompName As String, ObjRstInfo As DAO.Recordset, db As DAO.Database, PboDB As DAO.Database, Qty As Single, Location As String, ObjRstCsgn As DAO.Recordset, ObjRstProd As DAO.Recordset, ObjRstProdHazard As DAO.Recordset
+        Dim CompName As String, ObjRstInfo As DAO.Recordset, db As DAO.Database, PboDB As DAO.Database, Qty As Single, Location As String, ObjRstCsgn As DAO.Recordset, ObjRstProd As DAO.Recordset, ObjRstProdCsgn As DAO.Recordset
 
         Dim TblMsg As DataTable = New DataTable("ServerMessage")
         Dim ColSuccess As DataColumn = New DataColumn("Success", System.Type.GetType("System.Boolean"))
@@ -232,8 +230,8 @@ Partial Public Class Online
             CompName = ""
             db = wspace.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
             PboDB = wspace.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
-            ObjRstProdHazard = db.OpenRecordset("ProdCsgn")
-            ObjRstProdHazard.Index = "Part"
+            ObjRstProdCsgn = db.OpenRecordset("ProdCsgn")
+            ObjRstProdCsgn.Index = "Part"
             ObjRstInfo = db.OpenRecordset("Info")
 
             If WHArea > "" Then
@@ -272,7 +270,7 @@ Partial Public Class Online
             Dim Fld As DAO.Field, Typ As Integer, fldStr As String
             For Each Fld In ObjRstProd.Fields
                 With Fld
-                    Typ = CInt(((Fld.Type)))
+                    Typ = Fld.Type
                     fldStr = ((Fld.Name))
                 End With
                 Dim column As System.Data.DataColumn
@@ -280,11 +278,11 @@ Partial Public Class Online
                 ' ColumnName and add to DataTable.    
                 column = New System.Data.DataColumn(fldStr)
                 column.DataType = System.Type.GetType("System.String")
-                If ObjRstProd.Fields(fldStr).Type = 8 Then
+                If ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbDate Then
                     column.DataType = System.Type.GetType("System.DateTime")
-                ElseIf ObjRstProd.Fields(fldStr).Type = 4 Or ObjRstProd.Fields(fldStr).Type = 5 Or ObjRstProd.Fields(fldStr).Type = 6 Or ObjRstProd.Fields(fldStr).Type = 7 Then
+                ElseIf ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbLong Or ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbCurrency Or ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbSingle Or ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbDouble Then
                     column.DataType = System.Type.GetType("System.Double")
-                ElseIf ObjRstProd.Fields(fldStr).Type = 1 Then
+                ElseIf ObjRstProd.Fields(fldStr).Type = DAO.DataTypeEnum.dbBoolean Then
                     column.DataType = System.Type.GetType("System.Boolean")
                 End If
                 column.ColumnName = fldStr
@@ -306,10 +304,10 @@ Partial Public Class Online
                     If Count > SearchRecords Then Exit While
                     ObjRow = ObjTable.NewRow()
                     If WHArea > "" Then
-                        ObjRstProdHazard.Seek("=", ObjRstProd.Fields("Part"), WHArea)
-                        If Not ObjRstProdHazard.NoMatch Then
-                            Qty = Val(ObjRstProdHazard.Fields("InStkQty").Value & "")
-                            Location = Trim(ObjRstProdHazard.Fields("Location").Value & "")
+                        ObjRstProdCsgn.Seek("=", ObjRstProd.Fields("Part"), WHArea)
+                        If Not ObjRstProdCsgn.NoMatch Then
+                            Qty = Val(ObjRstProdCsgn.Fields("InStkQty").Value & "")
+                            Location = Trim(ObjRstProdCsgn.Fields("Location").Value & "")
                         Else
                             Qty = 0
                             Location = ""
@@ -343,13 +341,11 @@ Partial Public Class Online
 
             ObjRstProd.Close()
             ObjRstInfo.Close()
-            ObjRstProdHazard.Close()
+            ObjRstProdCsgn.Close()
             db.Close()
             PboDB.Close()
             Return ObjDataset
         Catch ex As Exception
-            Dim s As String
-            s = ex.Message
             Return ObjDataset
         End Try
 
