@@ -17,7 +17,7 @@ Partial Public Class Online
 
         Dim rs As DAO.Recordset
         Dim rs2 As DAO.Recordset
-        Dim rsVelvatixInfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
+        Dim rsInfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
         rs2 = pbsdb.OpenRecordset("customer")
         Dim ps2 As DAO.Recordset = pbsdb.OpenRecordset("Pbstrans")
         ' Seek only works once an index is set on a table-type recordset.
@@ -44,7 +44,7 @@ Partial Public Class Online
             'find corrosponding invoice - first look in pbstrans then info
             If ps2.RecordCount = 0 Then
                 Dim nocustinv As String = ps.Fields("InvNo").Value & ""
-                rsVelvatixInfo.Close()
+                rsInfo.Close()
                 rs2.Close()
                 ps2.Close()
                 rs.Close()
@@ -82,7 +82,7 @@ Partial Public Class Online
             ' DateDiff counts month boundaries crossed, not 30-day spans, so 31 Jan to 1 Feb gives
             ' 1. Zero or negative results, including a future ApplyDate, go to Current, and 3 or
             ' more go to NinetyDays.
-            Dim months As Integer = CInt(DateDiff(DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsVelvatixInfo.Fields("VelvatixDate").Value)))
+            Dim months As Integer = CInt(DateDiff(DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsInfo.Fields("VelvatixDate").Value)))
             If months <= 0 Then
                 rs2.Fields("Current").Value = Val(rs2.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf months = 1 Then
@@ -95,7 +95,7 @@ Partial Public Class Online
             ' Total is rebuilt from the four buckets after the one above is reduced, so it always
             ' equals their sum.
             rs2.Fields("Total").Value = Val(rs2.Fields("Current").Value & "") + Val(rs2.Fields("ThirtyDays").Value & "") + Val(rs2.Fields("SixtyDays").Value & "") + Val(rs2.Fields("NinetyDays").Value & "")
-            rs2.Fields("LastModified").Value = rsVelvatixInfo.Fields("VelvatixDate").Value
+            rs2.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
             UpdateRec(rs2)
 
             'update cust graph
@@ -119,13 +119,13 @@ Partial Public Class Online
             If UpdateRec(rs) = False Then Throw New System.Exception("Error-Edit " & rs.Name & "-" & errorMessage)
 
             ps2.Close()
-            rsVelvatixInfo.Close()
+            rsInfo.Close()
             rs2.Close()
             rs.Close()
             Return "Success"
         Catch ex As Exception
             ps2.Close()
-            rsVelvatixInfo.Close()
+            rsInfo.Close()
             rs2.Close()
             rs.Close()
             ' Writes saved before the failure, such as the invoice payment, stay in place.
@@ -140,7 +140,7 @@ Partial Public Class Online
     Private Function UpdateSupplierPayments(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
 
         Dim rs As DAO.Recordset
-        Dim rsVelvatixInfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
+        Dim rsInfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
         Dim rs2 As DAO.Recordset
         Dim ps2 As DAO.Recordset
         rs2 = pbsdb.OpenRecordset("Supplier")
@@ -158,7 +158,7 @@ Partial Public Class Online
 
         Try
             If ps2.RecordCount = 0 Then
-                rsVelvatixInfo.Close()
+                rsInfo.Close()
                 rs2.Close()
                 rs.Close()
                 ps2.Close()
@@ -190,7 +190,7 @@ Partial Public Class Online
             rs2.Fields("PaidYtd").Value = Val(rs2.Fields("PaidYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' This uses the same month-boundary ageing as receipts: 0 or less is Current, 1 is
             ' ThirtyDays, 2 is SixtyDays and 3 or more is NinetyDays.
-            Dim months As Integer = CInt(DateDiff(DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsVelvatixInfo.Fields("VelvatixDate").Value)))
+            Dim months As Integer = CInt(DateDiff(DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsInfo.Fields("VelvatixDate").Value)))
             If months <= 0 Then
                 rs2.Fields("Current").Value = Val(rs2.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf months = 1 Then
@@ -202,7 +202,7 @@ Partial Public Class Online
             End If
 
             rs2.Fields("Total").Value = Val(rs2.Fields("Current").Value & "") + Val(rs2.Fields("ThirtyDays").Value & "") + Val(rs2.Fields("SixtyDays").Value & "") + Val(rs2.Fields("NinetyDays").Value & "")
-            rs2.Fields("LastModified").Value = rsVelvatixInfo.Fields("VelvatixDate").Value
+            rs2.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
             UpdateRec(rs2)
 
             'update supp graph
@@ -221,13 +221,13 @@ Partial Public Class Online
             End If
             rs.Fields("PaidVal").Value = Val(rs.Fields("PaidVal").Value & "") + Val(ps.Fields("Amount").Value & "")
             If UpdateRec(rs) = False Then Throw New System.Exception("Error-Update" & rs.Name & "-" & errorMessage)
-            rsVelvatixInfo.Close()
+            rsInfo.Close()
             rs2.Close()
             ps2.Close()
             rs.Close()
             Return "Success"
         Catch ex As Exception
-            rsVelvatixInfo.Close()
+            rsInfo.Close()
             rs2.Close()
             ps2.Close()
             rs.Close()
