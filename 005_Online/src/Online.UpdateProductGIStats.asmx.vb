@@ -23,7 +23,7 @@ Partial Public Class Online
         Dim Csgn As DAO.Recordset
         Dim strCsgn As String = ""
         Dim hasCsgn As Boolean
-        Dim Control As DAO.Recordset
+        Dim rsInfo As DAO.Recordset
         Dim Product As DAO.Recordset
         Dim ProdGrph As DAO.Recordset
         Dim CsgnGrph As DAO.Recordset
@@ -41,7 +41,7 @@ Partial Public Class Online
         Dim hRet As String
 
         Try
-            Control = pbsdb.OpenRecordset("Info")
+            rsInfo = pbsdb.OpenRecordset("Info")
             Product = pbsdb.OpenRecordset("Product")
             Product.Index = "Part"
             ProdGrph = pbsdb.OpenRecordset("ProdGrph")
@@ -51,9 +51,9 @@ Partial Public Class Online
 
             ' The consignment branch below runs only when the Info record enables it. CsgnWH
             ' names the warehouse row whose stock becomes the item's local quantity.
-            If Control.Fields("CsgnYN").Value = True Then
+            If rsInfo.Fields("CsgnYN").Value = True Then
                 hasCsgn = True
-                strCsgn = Trim(Control.Fields("CsgnWH").Value & "")
+                strCsgn = Trim(rsInfo.Fields("CsgnWH").Value & "")
             Else
                 hasCsgn = False
                 strCsgn = ""
@@ -88,7 +88,7 @@ Partial Public Class Online
             ' unparseable. Later receipts change only LPurDate.
             If IsDate(Product.Fields("FPurDate").Value & "") = False Then Product.Fields("FPurDate").Value = ps.Fields("duedate")
 
-            Product.Fields("LastModified").Value = Control.Fields("VelvatixDate").Value
+            Product.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
             If hasCsgn Then
                 Csgn = pbsdb.OpenRecordset("ProdCsgn")
@@ -226,7 +226,7 @@ Partial Public Class Online
                 Throw New Exception("Error-Edit " & CsgnGrph.Name & "-" & errorMessage)
             End If
 
-            Control.Close()
+            rsInfo.Close()
             Product.Close()
             ProdGrph.Close()
             CsgnGrph.Close()
