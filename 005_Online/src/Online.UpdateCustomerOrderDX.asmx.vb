@@ -22,20 +22,20 @@ Partial Public Class Online
         End If
         dx = dx.Replace("^", "&")
 
-        Dim [cstr], rstr, rcstr As String
+        Dim groupSep, fieldSep, recordSep As String
 
-        [cstr] = Chr(149)
-        rstr = Chr(151)
-        rcstr = Chr(155)
+        groupSep = Chr(149)
+        fieldSep = Chr(151)
+        recordSep = Chr(155)
 
-        dx = dx.Replace("~~", [cstr])
-        dx = dx.Replace("~_", rstr)
-        dx = dx.Replace("~|", rcstr)
+        dx = dx.Replace("~~", groupSep)
+        dx = dx.Replace("~_", fieldSep)
+        dx = dx.Replace("~|", recordSep)
 
         Dim VelvatixTransDX, StkTransDX As String
 
         Dim dxar() As String
-        dxar = dx.Split([cstr])
+        dxar = dx.Split(groupSep)
 
         VelvatixTransDX = dxar(0)
         StkTransDX = dxar(1)
@@ -154,15 +154,13 @@ Partial Public Class Online
             Dim x1 As String
             Dim dt1 As New DataTable
             x1 = fs1.ReadToEnd
-            Dim oMemoryStream As New StringReader(x1)
+            Dim reader As New StringReader(x1)
 
-            ds.ReadXml(oMemoryStream, XmlReadMode.InferSchema)
+            ds.ReadXml(reader, XmlReadMode.InferSchema)
 
             fs1.Close()
         End If
-        Dim ResultString As String
-        ResultString = UpdateCustomerOrder(ds, DBLocation)
-        Return ResultString
+        Return UpdateCustomerOrder(ds, DBLocation)
     End Function
 
 End Class
