@@ -78,7 +78,7 @@ Partial Public Class Online
                         DXset.Fields(FldName).Value = False
                     End If
                 Else
-                    If DXset.Fields(FldName).Type < 10 Then
+                    If DXset.Fields(FldName).Type < DAO.DataTypeEnum.dbText Then
                         DXset.Fields(FldName).Value = (Val(NewValue))
                     Else
                         DXset.Fields(FldName).Value = Trim(NewValue)
@@ -292,7 +292,7 @@ Partial Public Class Online
     End Function
     <WebMethod()> Public Function GetIDX(ByVal ID As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim TPsel As String
-        Dim e As Exception, a As Integer, Hdr As String, Det As String, Data As String
+        Dim e As Exception, a As Integer, Hdr As String, Det As String
         Try
             TPsel = "Select UID,ID,PackSlip,InvNo,OrderNo,DueDate,Reference,Salesman,"
             TPsel = TPsel & "CustCode,BillTo,Name,Address1,Address2,Address3,DelNme,DelAd1,DelAd2,DelAd3,"
@@ -302,8 +302,7 @@ Partial Public Class Online
             TPsel = "Select  Part,AltPart, [Desc],InStkQty, Ord,Supp,RefPrice,Disc,Price,Nett,UID,Status,Cost "
             TPsel = TPsel & "from Stktrans  where ID = '" & Replace(ID, "'", "''") & "' Order By UID"
             Det = GetDX(TPsel, DBLocation, db)
-            Data = Hdr & "~~" & Det
-            Return (Data)
+            Return Hdr & "~~" & Det
         Catch e
             Return "!" & e.Message
         End Try
