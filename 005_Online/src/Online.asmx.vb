@@ -32,8 +32,6 @@ Partial Public Class Online
         Dim iRows As Integer
         Dim iCols As Integer
         Dim iCol As Integer
-        Dim s As String
-        Dim sSelect As String
         Try
             cmdSelect = New OleDb.OleDbCommand
             Dim CountLength As Integer = 0
@@ -58,8 +56,7 @@ Partial Public Class Online
             If Not Right(DBLocation, 1) = "\" Then DBLocation = DBLocation & "\"
             strADOConn = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
             connADO = New OleDb.OleDbConnection(strADOConn)
-            sSelect = SrchSQL
-            daADO = New OleDb.OleDbDataAdapter(sSelect, connADO)
+            daADO = New OleDb.OleDbDataAdapter(SrchSQL, connADO)
             daADO.Fill(ds, "Catalogs")
             connADO.Close()
             For i = 0 To ds.Tables(0).Rows.Count - 1
@@ -110,8 +107,7 @@ Partial Public Class Online
                 Next iCol
                 sRows(iRows + 1) = String.Join("~_", sCols)
             Next iRows
-            s = String.Join("~|", sRows)
-            GetCatalogs = s
+            GetCatalogs = String.Join("~|", sRows)
         Catch e As Exception
             GetCatalogs = "!" & e.Message
         End Try
