@@ -41,13 +41,13 @@ Partial Public Class Online
           For i = 0 To dt1.Columns.Count - 1
             w_fieldname = UCase(dt1.Columns(i).ColumnName)
             If w_fieldname <> "UID" Then
-              If .Fields(w_fieldname).Type = 10 Then  'string!
+              If .Fields(w_fieldname).Type = DAO.DataTypeEnum.dbText Then  'string!
                 If Trim(dt1.Rows(j).Item(w_fieldname)) = "" Then
                   .Fields(w_fieldname).Value = DBNull.Value
                 Else
                   .Fields(w_fieldname).Value = Trim(Left(dt1.Rows(j).Item(w_fieldname), .Fields(w_fieldname).Size) & "")
                 End If
-              ElseIf .Fields(w_fieldname).Type = 8 Then
+              ElseIf .Fields(w_fieldname).Type = DAO.DataTypeEnum.dbDate Then
                 If IsDate(dt1.Rows(j).Item(w_fieldname)) Then .Fields(w_fieldname).Value = dt1.Rows(j).Item(w_fieldname)
               Else
                 If dt1.Rows(j).Item(w_fieldname) > "" Then .Fields(w_fieldname).Value = dt1.Rows(j).Item(w_fieldname)
@@ -59,7 +59,7 @@ Partial Public Class Online
         ws.CommitTrans()
         .Close()
         db1.Close()
-        UpdateVELVATIXData = Trim("Success")
+        UpdateVELVATIXData = "Success"
       Catch Exp As Exception
         If level = -1 Then ws.Rollback()
         UpdateVELVATIXData = "!" & Exp.Message
@@ -72,7 +72,7 @@ Partial Public Class Online
     Dim db1 As DAO.Database = ws.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
     Try
       db1.Execute(SQL)
-      UpdatePBSSQL = Trim("Success")
+      UpdatePBSSQL = "Success"
     Catch exp As Exception
       UpdatePBSSQL = "!" & exp.Message
     End Try
@@ -103,11 +103,11 @@ Partial Public Class Online
         fieldname = fld.Name
         col = New DataColumn(fieldname)
         col.DataType = System.Type.GetType("System.String")
-        If rs.Fields(fieldname).Type = 8 Then
+        If rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbDate Then
           col.DataType = System.Type.GetType("System.DateTime")
-        ElseIf rs.Fields(fieldname).Type = 4 Or rs.Fields(fieldname).Type = 5 Or rs.Fields(fieldname).Type = 6 Or rs.Fields(fieldname).Type = 7 Then
+        ElseIf rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbLong Or rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbCurrency Or rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbSingle Or rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbDouble Then
           col.DataType = System.Type.GetType("System.Double")
-        ElseIf rs.Fields(fieldname).Type = 1 Then
+        ElseIf rs.Fields(fieldname).Type = DAO.DataTypeEnum.dbBoolean Then
           col.DataType = System.Type.GetType("System.Boolean")
         End If
         col.ColumnName = fieldname
@@ -133,7 +133,6 @@ Partial Public Class Online
       db1.Close()
       Return ds
     Catch exp As Exception
-      Dim d = exp.Message
       ds.DataSetName = "!" & Mid(exp.Message, 1, 100)
       Return ds
     End Try
@@ -234,7 +233,7 @@ Partial Public Class Online
             If UCase(dt.Columns(i).ColumnName) <> "UID" And UCase(dt.Columns(i).ColumnName) <> "PART" And UCase(dt.Columns(i).ColumnName) <> "STUPDATED" And UCase(dt.Columns(i).ColumnName) <> "INSTKQTY" And UCase(dt.Columns(i).ColumnName) <> "LOCATION" Then
               fld = dt.Columns(i).ColumnName
               If Not IsDBNull(dt.Rows(X1)(i)) Then
-                If Stk_rs.Fields(fld).Type < 8 Then
+                If Stk_rs.Fields(fld).Type < DAO.DataTypeEnum.dbDate Then
                   Stk_rs.Fields(fld).Value = Val(dt.Rows(X1)(i))
                 Else
                   If Trim(dt.Rows(X1)(i)) > "." Then
