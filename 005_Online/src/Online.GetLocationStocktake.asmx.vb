@@ -32,7 +32,6 @@ Partial Public Class Online
     <WebMethod()> _
     Public Function GetLocationStocktake(ByVal SrchSQL As String, ByVal SrchTbl As String, ByVal DBLocation As String, ByVal Location As String, ByVal SearchRecords As Integer) As String
 
-        Dim EM As String
         Dim SQL As String
         Dim j As Integer
         Dim oDS As New DataSet()
@@ -40,7 +39,7 @@ Partial Public Class Online
         Dim oDb As Database
         Dim oRs As Recordset
         Dim oRsInfo As Recordset
-        Dim oRs2 As Recordset
+        Dim oRsProdLcn As Recordset
         Dim dsString As String
         Dim dbString As String
         Dim oTable As New DataTable("ServerMessage")
@@ -48,7 +47,6 @@ Partial Public Class Online
         Dim myNoteColumn As New DataColumn("Note", GetType(String))
         Dim mySQLColumn As New DataColumn("SQL", GetType(String))
         Dim myRecordsColumn As New DataColumn("Records", GetType(Integer))
-        Dim xml As String
         Dim CsgnWh As String
         Dim Consign As Boolean
         Dim GrpFld As Field
@@ -74,9 +72,9 @@ Partial Public Class Online
 
             oRs = oDb.OpenRecordset(SrchSQL)
             oRsInfo = oDb.OpenRecordset("Info")
-            oRs2 = oDb.OpenRecordset("ProdLcn")
+            oRsProdLcn = oDb.OpenRecordset("ProdLcn")
 
-            oRs2.Index = "Part"
+            oRsProdLcn.Index = "Part"
 
             If oRsInfo.Fields("CsgnYN").Value = True And Trim(oRsInfo.Fields("CsgnWH").Value & "") > "" Then
                 Consign = True
@@ -178,9 +176,9 @@ Partial Public Class Online
 
                             SrchPart = Trim(oRs.Fields("Part").Value & "")
 
-                            oRs2.Seek("=", SrchPart, CsgnWh, Location)
-                            If Not oRs2.NoMatch Then
-                                InStkQty = Val(oRs2.Fields("InStkqty").Value & "")
+                            oRsProdLcn.Seek("=", SrchPart, CsgnWh, Location)
+                            If Not oRsProdLcn.NoMatch Then
+                                InStkQty = Val(oRsProdLcn.Fields("InStkqty").Value & "")
                             Else
                                 InStkQty = 0
                             End If
@@ -203,17 +201,11 @@ Partial Public Class Online
             oDb.Close()
 
             ' get the dataset into XML
-            xml = oDS.GetXml()
-
-
-            Return xml
+            Return oDS.GetXml()
 
         Catch ex As Exception
 
-            EM = ex.Message
-            xml = "!" & EM
-
-            Return xml
+            Return "!" & ex.Message
 
         End Try
 
