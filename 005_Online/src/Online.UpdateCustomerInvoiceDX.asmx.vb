@@ -10,11 +10,11 @@ Partial Public Class Online
         Dim i As Integer = 0
         Dim wsOut As String
         Dim db, dbORDERS As DAO.Database
-        Dim TranRec, orderTranRec, Rst2, rstCustGrph, rstCust, CreditRecords, rstProdGrph, rstProdCsgn, rstCsgnGrph As DAO.Recordset
+        Dim TranRec, orderTranRec, rsVelvatixTrans, rstCustGrph, rsCOInv, rsCustomer, rstProdGrph, rstProdCsgn, rstCsgnGrph As DAO.Recordset
         Dim Product As DAO.Recordset
         Dim InfoRecordSet As DAO.Recordset
         Dim VelvatixInfo As DAO.Recordset
-        Dim partno As String
+        Dim headerText As String
         Dim InvoiceNo As Long
         Dim BatchNo As Long
         Dim DueDate As Date
@@ -32,9 +32,9 @@ Partial Public Class Online
         Dim CsgnLoc As String
         Dim Stock As Single
         Dim Freight As Double
-        Dim SText As String
-        Dim ctext As String
-        Dim SerialNo As String
+        Dim groupSep As String
+        Dim fieldSep As String
+        Dim recordSep As String
         Dim lne As Integer
         Dim RowIdx As Integer
         Dim WExists As Boolean
@@ -59,13 +59,13 @@ Partial Public Class Online
         Dim FinChargeTotal As Double
         Dim GrossProfit As Double
         Dim GetNettL As Double
-        Dim AveDol As Double
-        Dim TotalDol As Double
-        Dim TotalQty As Double
+        Dim profitPc As Double
+        Dim salesVal As Double
+        Dim profitVal As Double
         Dim yr As Integer
         Dim pd As Integer
         Dim mTaxCode As String
-        Dim crBal As String
+        Dim billTo As String
         If ds = "" Then
             '   Initialise a test string to test processing
             ds = "UID~_CustCode~_BillTo~_Name~_Address1~_Address2~_Address3~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_SubTotal~_Freight~_GST~_Total~_Area~_Status~_UserID~_Paid~_PmtMethod~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode~|0~_SAMPLE1~_SAMPLE1~_SAMPLETEST~_ ~_ ~_   ~_SAMPLETEST~_ ~_ ~_   ~_~_~_10/Oct/2008~_~_~_~_~_~_~_~_2.00~_0~_0.20~_2.20~_VIC~_F~_WEBUSER~_0~_9~_0~_0~_~_~_~_0.0~_0.00~_0.0~_0.00~_0~_31/Oct/2008~_~_4.2000~~RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID~|0~_TEST~_   ~_   ~_0~_1~_1~_2.00  ~_  ~_2.00  ~_2.00  ~_ "
@@ -76,25 +76,25 @@ Partial Public Class Online
             '   & with ^
             '   so change them back
             ds = ds.Replace("^", "&")
-            SText = Chr(149)
-            ctext = Chr(151)
-            SerialNo = Chr(155)
-            ds = ds.Replace("~~", SText)
-            ds = ds.Replace("~_", ctext)
-            ds = ds.Replace("~|", SerialNo)
+            groupSep = Chr(149)
+            fieldSep = Chr(151)
+            recordSep = Chr(155)
+            ds = ds.Replace("~~", groupSep)
+            ds = ds.Replace("~_", fieldSep)
+            ds = ds.Replace("~|", recordSep)
             ' ds holds all the records collected into one string
             '   Break the marked fields into an array
-            fldArray = ds.Split(CChar(SText))
+            fldArray = ds.Split(CChar(groupSep))
 
             '   The first field in the array is the invoice header table
-            partno = fldArray(0)
+            headerText = fldArray(0)
             '   The second field is the invoice lines table
             strFields = fldArray(1)
             TwoDT = New DataTable
             TwoDT = fnCreateDataTable(strFields)
 
             OneDT = New DataTable
-            OneDT = fnCreateDataTable(partno)
+            OneDT = fnCreateDataTable(headerText)
             If Left$(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
                 DBLocation = DBLocation.Replace("/", "\")
@@ -121,19 +121,19 @@ Partial Public Class Online
             dbORDERS = dbe.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
             VelvatixInfo = db.OpenRecordset("VELVATIXInfo")
             InfoRecordSet = db.OpenRecordset("Info")
-            CreditRecords = db.OpenRecordset("customer")
+            rsCustomer = db.OpenRecordset("customer")
             Product = db.OpenRecordset("Product")
-            Rst2 = db.OpenRecordset("VelvatixTrans")
+            rsVelvatixTrans = db.OpenRecordset("VelvatixTrans")
             TranRec = db.OpenRecordset("StkTrans")
             orderTranRec = dbORDERS.OpenRecordset("StkTrans")
             rstCustGrph = db.OpenRecordset("CustGrph")
             rstProdGrph = db.OpenRecordset("ProdGrph")
             rstCsgnGrph = db.OpenRecordset("CsgnGrph")
-            rstCust = db.OpenRecordset("COInv")
+            rsCOInv = db.OpenRecordset("COInv")
             rstProdCsgn = db.OpenRecordset("ProdCsgn")
-            CreditRecords.Index = "CustCode"
+            rsCustomer.Index = "CustCode"
             Product.Index = "Part"
-            Rst2.Index = "ID"
+            rsVelvatixTrans.Index = "ID"
             TranRec.Index = "UID"
             rstCustGrph.Index = "CustCode"
             rstProdGrph.Index = "Part"
@@ -170,94 +170,94 @@ Partial Public Class Online
             Status = OneDT.Rows(0)("Status")
             Area = OneDT.Rows(0)("Area")
             '   Add new record to the transaction file
-            If AddNewRec(Rst2) = False Then
-                Throw New System.Exception("Error-AddNew " & Rst2.Name & "-" & errorMessage)
+            If AddNewRec(rsVelvatixTrans) = False Then
+                Throw New System.Exception("Error-AddNew " & rsVelvatixTrans.Name & "-" & errorMessage)
             End If
             ' Look up the credit records to get the latest billto information
-            CreditRecords.Seek("=", CustCode)
-            If CreditRecords.NoMatch = True Then
+            rsCustomer.Seek("=", CustCode)
+            If rsCustomer.NoMatch = True Then
                 dbe.Rollback()
                 wsOut = "Error - No Matching Customer - " & CustCode
                 Return wsOut
             End If
             '   Update the tran record
-            Rst2.Fields("CustCode").Value = CustCode
+            rsVelvatixTrans.Fields("CustCode").Value = CustCode
             If Trim(OneDT.Rows(0)("BillTo")) > " " Then
-                Rst2.Fields("Billto").Value = OneDT.Rows(0)("BillTo")
+                rsVelvatixTrans.Fields("Billto").Value = OneDT.Rows(0)("BillTo")
             Else
-                Rst2.Fields("Billto").Value = OneDT.Rows(0)("CustCode")
+                rsVelvatixTrans.Fields("Billto").Value = OneDT.Rows(0)("CustCode")
             End If
             ' Get the Name & address from the invoice to update the tran record
             If OneDT.Rows(0)("Name") > "" Then
-                Rst2.Fields("Name").Value = OneDT.Rows(0)("Name")
+                rsVelvatixTrans.Fields("Name").Value = OneDT.Rows(0)("Name")
             End If
             If OneDT.Rows(0)("Address1") > "" Then
-                Rst2.Fields("Address1").Value = OneDT.Rows(0)("Address1")
+                rsVelvatixTrans.Fields("Address1").Value = OneDT.Rows(0)("Address1")
             End If
             If OneDT.Rows(0)("Address2") > "" Then
-                Rst2.Fields("Address2").Value = OneDT.Rows(0)("Address2")
+                rsVelvatixTrans.Fields("Address2").Value = OneDT.Rows(0)("Address2")
             End If
             If OneDT.Rows(0)("Address3") > "" Then
-                Rst2.Fields("Address3").Value = OneDT.Rows(0)("Address3")
+                rsVelvatixTrans.Fields("Address3").Value = OneDT.Rows(0)("Address3")
             End If
 
             '   Get the delivery name and address in the same way
             If OneDT.Rows(0)("DelName") > "" Then
-                Rst2.Fields("DelNme").Value = OneDT.Rows(0)("DelName")
-            ElseIf Trim(CreditRecords.Fields("Name").Value & " ") > "" Then
-                Rst2.Fields("DelNme").Value = Trim$(CreditRecords.Fields("Name").Value & "")
+                rsVelvatixTrans.Fields("DelNme").Value = OneDT.Rows(0)("DelName")
+            ElseIf Trim(rsCustomer.Fields("Name").Value & " ") > "" Then
+                rsVelvatixTrans.Fields("DelNme").Value = Trim$(rsCustomer.Fields("Name").Value & "")
             End If
             If OneDT.Rows(0)("DelAd1") > "" Then
                 If OneDT.Rows(0)("DelAd1") > "" Then
-                    Rst2.Fields("DelAd1").Value = OneDT.Rows(0)("DelAd1")
+                    rsVelvatixTrans.Fields("DelAd1").Value = OneDT.Rows(0)("DelAd1")
                 End If
                 If OneDT.Rows(0)("DelAd2") > "" Then
-                    Rst2.Fields("DelAd2").Value = OneDT.Rows(0)("DelAd2")
+                    rsVelvatixTrans.Fields("DelAd2").Value = OneDT.Rows(0)("DelAd2")
                 End If
                 If OneDT.Rows(0)("DelAd3") > "" Then
-                    Rst2.Fields("DelAd3").Value = OneDT.Rows(0)("DelAd3")
+                    rsVelvatixTrans.Fields("DelAd3").Value = OneDT.Rows(0)("DelAd3")
                 End If
             Else
-                If Trim$(CreditRecords.Fields("Address1").Value & "") > "" Then
-                    Rst2.Fields("DelAd1").Value = Trim$(CreditRecords.Fields("Address1").Value & "")
+                If Trim$(rsCustomer.Fields("Address1").Value & "") > "" Then
+                    rsVelvatixTrans.Fields("DelAd1").Value = Trim$(rsCustomer.Fields("Address1").Value & "")
                 End If
-                If Trim$(CreditRecords.Fields("Address2").Value & "") > "" Then
-                    Rst2.Fields("DelAd2").Value = Trim$(CreditRecords.Fields("Address2").Value & "")
+                If Trim$(rsCustomer.Fields("Address2").Value & "") > "" Then
+                    rsVelvatixTrans.Fields("DelAd2").Value = Trim$(rsCustomer.Fields("Address2").Value & "")
                 End If
-                If Trim$(CreditRecords.Fields("Address3").Value & "") > "" Then
-                    Rst2.Fields("DelAd3").Value = Trim$(CreditRecords.Fields("Address3").Value & "") & " " & Trim$(CreditRecords.Fields("PCode").Value & " ")
+                If Trim$(rsCustomer.Fields("Address3").Value & "") > "" Then
+                    rsVelvatixTrans.Fields("DelAd3").Value = Trim$(rsCustomer.Fields("Address3").Value & "") & " " & Trim$(rsCustomer.Fields("PCode").Value & " ")
                 End If
             End If
             If OneDT.Rows(0)("OrderNo") > "" Then
-                Rst2.Fields("OrderNo").Value = Left(OneDT.Rows(0)("OrderNo"), Rst2.Fields("OrderNo").Size)
+                rsVelvatixTrans.Fields("OrderNo").Value = Left(OneDT.Rows(0)("OrderNo"), rsVelvatixTrans.Fields("OrderNo").Size)
             End If
-            Rst2.Fields("PackSlip").Value = Trim(Str(PackSlip))
-            If Trim$(CreditRecords.Fields("ABN").Value & "") > "" Then Rst2.Fields("ABN").Value = Left(Trim(CreditRecords.Fields("ABN").Value), CreditRecords.Fields("ABN").Size)
-            Rst2.Fields("ID").Value = "IE" & Trim(Str(InvoiceNo))
-            Rst2.Fields("InvNo").Value = Trim(Str(InvoiceNo))
+            rsVelvatixTrans.Fields("PackSlip").Value = Trim(Str(PackSlip))
+            If Trim$(rsCustomer.Fields("ABN").Value & "") > "" Then rsVelvatixTrans.Fields("ABN").Value = Left(Trim(rsCustomer.Fields("ABN").Value), rsCustomer.Fields("ABN").Size)
+            rsVelvatixTrans.Fields("ID").Value = "IE" & Trim(Str(InvoiceNo))
+            rsVelvatixTrans.Fields("InvNo").Value = Trim(Str(InvoiceNo))
             ' Get the Marketing acty code from the credit file to update the tran rec
-            If Trim(CreditRecords.Fields("MktCode").Value & "") > "0" Then
-                Rst2.Fields("EnterBy").Value = Left(Trim$(CreditRecords.Fields("MktCode").Value), Rst2.Fields("EnterBy").Size)
+            If Trim(rsCustomer.Fields("MktCode").Value & "") > "0" Then
+                rsVelvatixTrans.Fields("EnterBy").Value = Left(Trim$(rsCustomer.Fields("MktCode").Value), rsVelvatixTrans.Fields("EnterBy").Size)
             End If
-            If Trim(OneDT.Rows(0)("SalesMan")) > "" Then Rst2.Fields("SalesMan").Value = Left(OneDT.Rows(0)("SalesMan"), Rst2.Fields("SalesMan").Size)
-            Rst2.Fields("TrnType").Value = "IE"
+            If Trim(OneDT.Rows(0)("SalesMan")) > "" Then rsVelvatixTrans.Fields("SalesMan").Value = Left(OneDT.Rows(0)("SalesMan"), rsVelvatixTrans.Fields("SalesMan").Size)
+            rsVelvatixTrans.Fields("TrnType").Value = "IE"
             '   Use values from the invoice record to update the tran record
-            If IsDate(OneDT.Rows(0)("DueDate")) Then Rst2.Fields("DueDate").Value = DueDate
-            Rst2.Fields("Date").Value = Format(Now.Date, "dd/MMM/yyyy")
-            If IsDate(OneDT.Rows(0)("DueDate")) Then Rst2.Fields("ShipDate").Value = DueDate
-            Rst2.Fields("Source").Value = "ONLINE"
-            Rst2.Fields("BatchNo").Value = Trim(Str(BatchNo))
-            Rst2.Fields("VelvatixTime").Value = Now()
-            Rst2.Fields("EntryDate").Value = PboDate
-            Rst2.Fields("UserID").Value = Left(OneDT.Rows(0)("UserID"), 10)
-            Rst2.Fields("Status").Value = Left(OneDT.Rows(0)("Status"), 1)
-            If OneDT.Rows(0)("Reference") > "" Then Rst2.Fields("Reference").Value = Left(OneDT.Rows(0)("Reference"), Rst2.Fields("Reference").Size)
-            If OneDT.Rows(0)("Area") > "" Then Rst2.Fields("Area").Value = OneDT.Rows(0)("Area")
-            If OneDT.Rows(0)("Courier") > "" Then Rst2.Fields("Courier").Value = Left(OneDT.Rows(0)("Courier"), Rst2.Fields("Courier").Size)
-            If OneDT.Rows(0)("ConNote") > "" Then Rst2.Fields("ConNote").Value = Left(OneDT.Rows(0)("ConNote"), Rst2.Fields("ConNote").Size)
-            If OneDT.Rows(0)("Cartons") > "" Then Rst2.Fields("Cartons").Value = Left(OneDT.Rows(0)("Cartons"), Rst2.Fields("Cartons").Size)
-            If OneDT.Rows(0)("Weight") > "" Then Rst2.Fields("Weight").Value = Left(OneDT.Rows(0)("Weight"), Rst2.Fields("Weight").Size)
-            If OneDT.Rows(0)("Message") > "" Then Rst2.Fields("Message").Value = Left(OneDT.Rows(0)("Message"), Rst2.Fields("Message").Size)
+            If IsDate(OneDT.Rows(0)("DueDate")) Then rsVelvatixTrans.Fields("DueDate").Value = DueDate
+            rsVelvatixTrans.Fields("Date").Value = Format(Now.Date, "dd/MMM/yyyy")
+            If IsDate(OneDT.Rows(0)("DueDate")) Then rsVelvatixTrans.Fields("ShipDate").Value = DueDate
+            rsVelvatixTrans.Fields("Source").Value = "ONLINE"
+            rsVelvatixTrans.Fields("BatchNo").Value = Trim(Str(BatchNo))
+            rsVelvatixTrans.Fields("VelvatixTime").Value = Now()
+            rsVelvatixTrans.Fields("EntryDate").Value = PboDate
+            rsVelvatixTrans.Fields("UserID").Value = Left(OneDT.Rows(0)("UserID"), 10)
+            rsVelvatixTrans.Fields("Status").Value = Left(OneDT.Rows(0)("Status"), 1)
+            If OneDT.Rows(0)("Reference") > "" Then rsVelvatixTrans.Fields("Reference").Value = Left(OneDT.Rows(0)("Reference"), rsVelvatixTrans.Fields("Reference").Size)
+            If OneDT.Rows(0)("Area") > "" Then rsVelvatixTrans.Fields("Area").Value = OneDT.Rows(0)("Area")
+            If OneDT.Rows(0)("Courier") > "" Then rsVelvatixTrans.Fields("Courier").Value = Left(OneDT.Rows(0)("Courier"), rsVelvatixTrans.Fields("Courier").Size)
+            If OneDT.Rows(0)("ConNote") > "" Then rsVelvatixTrans.Fields("ConNote").Value = Left(OneDT.Rows(0)("ConNote"), rsVelvatixTrans.Fields("ConNote").Size)
+            If OneDT.Rows(0)("Cartons") > "" Then rsVelvatixTrans.Fields("Cartons").Value = Left(OneDT.Rows(0)("Cartons"), rsVelvatixTrans.Fields("Cartons").Size)
+            If OneDT.Rows(0)("Weight") > "" Then rsVelvatixTrans.Fields("Weight").Value = Left(OneDT.Rows(0)("Weight"), rsVelvatixTrans.Fields("Weight").Size)
+            If OneDT.Rows(0)("Message") > "" Then rsVelvatixTrans.Fields("Message").Value = Left(OneDT.Rows(0)("Message"), rsVelvatixTrans.Fields("Message").Size)
             Freight = Val(OneDT.Rows(0)("Freight"))
             FTaxA = 0
             FTaxB = 0
@@ -294,7 +294,7 @@ Partial Public Class Online
                     TranRec.Fields("Ord").Value = Val(TwoDT.Rows(RowIdx)("Ord"))
                     TranRec.Fields("Supp").Value = Val(TwoDT.Rows(RowIdx)("Supp"))
                     TranRec.Fields("BkOrd").Value = 0
-                    If InfoRecordSet.Fields("BOSystem").Value = True And CreditRecords.Fields("BkOrd").Value = True Then
+                    If InfoRecordSet.Fields("BOSystem").Value = True And rsCustomer.Fields("BkOrd").Value = True Then
                         TranRec.Fields("BkOrd").Value = Val(TwoDT.Rows(RowIdx)("Ord")) - Val(TwoDT.Rows(RowIdx)("Supp"))
                     End If
                     If TwoDT.Rows(RowIdx)("Description") > "0" Then
@@ -363,16 +363,16 @@ Partial Public Class Online
                             Product.Fields("SalValYtd").Value = Val(Product.Fields("SalValYtd").Value & "") + GetNettL
                             Product.Fields("PftValMtd").Value = Val(Product.Fields("PftValMtd").Value & "") + GetNettL - Val(Product.Fields("AveCost").Value & "") * Val(TwoDT.Rows(RowIdx)("Supp"))
                             Product.Fields("PftValYtd").Value = Val(Product.Fields("PftValYtd").Value & "") + GetNettL - Val(Product.Fields("AveCost").Value & "") * Val(TwoDT.Rows(RowIdx)("Supp"))
-                            TotalDol = Val(Product.Fields("SalValMtd").Value & "")
-                            TotalQty = Val(Product.Fields("PftValMtd").Value & "")
-                            AveDol = 0
-                            If TotalDol <> 0 Then AveDol = TotalQty * 100 / TotalDol
-                            Product.Fields("PftPcMtd").Value = AveDol
-                            TotalDol = Val(Product.Fields("SalValYtd").Value & "")
-                            TotalQty = Val(Product.Fields("PftValYtd").Value & "")
-                            AveDol = 0
-                            If TotalDol <> 0 Then AveDol = TotalQty * 100 / TotalDol
-                            Product.Fields("PftPcYtd").Value = AveDol
+                            salesVal = Val(Product.Fields("SalValMtd").Value & "")
+                            profitVal = Val(Product.Fields("PftValMtd").Value & "")
+                            profitPc = 0
+                            If salesVal <> 0 Then profitPc = profitVal * 100 / salesVal
+                            Product.Fields("PftPcMtd").Value = profitPc
+                            salesVal = Val(Product.Fields("SalValYtd").Value & "")
+                            profitVal = Val(Product.Fields("PftValYtd").Value & "")
+                            profitPc = 0
+                            If salesVal <> 0 Then profitPc = profitVal * 100 / salesVal
+                            Product.Fields("PftPcYtd").Value = profitPc
                             If IsDate(OneDT.Rows(0)("duedate")) Then Product.Fields("LSaleDate").Value = DueDate
                             If Not IsDate(Product.Fields("FSaleDate").Value & "") And IsDate(OneDT.Rows(0)("duedate")) Then Product.Fields("FSaleDate").Value = DueDate
                             Product.Fields("LastModified").Value = PboDate
@@ -513,30 +513,30 @@ Partial Public Class Online
                         WExists = True
                         orderTranRec.Seek("=", Val(TwoDT.Rows(RowIdx)("UID")))
                         If orderTranRec.NoMatch = True Then
-                            AddNewRec(rstCust)
+                            AddNewRec(rsCOInv)
                         Else
-                            EditRec(rstCust)
+                            EditRec(rsCOInv)
                         End If
                         ' Update the customer invoice file with the latest info
-                        If OneDT.Rows(0)("CustCode") > "" Then rstCust.Fields("CustCode").Value = OneDT.Rows(0)("CustCode")
-                        If OneDT.Rows(0)("PackSlip") > "" Then rstCust.Fields("PackSlip").Value = OneDT.Rows(0)("PackSlip")
+                        If OneDT.Rows(0)("CustCode") > "" Then rsCOInv.Fields("CustCode").Value = OneDT.Rows(0)("CustCode")
+                        If OneDT.Rows(0)("PackSlip") > "" Then rsCOInv.Fields("PackSlip").Value = OneDT.Rows(0)("PackSlip")
 
-                        If OneDT.Rows(0)("OrderNo") > "" Then rstCust.Fields("OrderNumber").Value = OneDT.Rows(0)("OrderNo")
-                        If Trim(Str(InvoiceNo)) > "" Then rstCust.Fields("InvoiceNumber").Value = Trim(Str(InvoiceNo))
-                        If TwoDT.Rows(RowIdx)("Part") > "" Then rstCust.Fields("Part").Value = Trim(TwoDT.Rows(RowIdx)("Part"))
-                        If TwoDT.Rows(RowIdx)("Description") > "" Then rstCust.Fields("Description").Value = Left(Trim(TwoDT.Rows(RowIdx)("Description")) & "*", rstCust.Fields("Description").Size)
-                        If TwoDT.Rows(RowIdx)("RefPart") > "" Then rstCust.Fields("CustomerPart").Value = TwoDT.Rows(RowIdx)("RefPart")
-                        If IsDate(DueDate) Then rstCust.Fields("DateOrdered").Value = DueDate
-                        rstCust.Fields("QtyOrdered").Value = Val(orderTranRec.Fields("Ord").Value & "")
-                        rstCust.Fields("QtySupplied").Value = Val(TwoDT.Rows(RowIdx)("Supp") & "")
-                        rstCust.Fields("PriceOrdered").Value = Val(orderTranRec.Fields("Price").Value & "")
-                        rstCust.Fields("PriceSupplied").Value = Val(TwoDT.Rows(RowIdx)("Price") & "")
-                        rstCust.Fields("Lne").Value = RowIdx
-                        UpdateRec(rstCust)
+                        If OneDT.Rows(0)("OrderNo") > "" Then rsCOInv.Fields("OrderNumber").Value = OneDT.Rows(0)("OrderNo")
+                        If Trim(Str(InvoiceNo)) > "" Then rsCOInv.Fields("InvoiceNumber").Value = Trim(Str(InvoiceNo))
+                        If TwoDT.Rows(RowIdx)("Part") > "" Then rsCOInv.Fields("Part").Value = Trim(TwoDT.Rows(RowIdx)("Part"))
+                        If TwoDT.Rows(RowIdx)("Description") > "" Then rsCOInv.Fields("Description").Value = Left(Trim(TwoDT.Rows(RowIdx)("Description")) & "*", rsCOInv.Fields("Description").Size)
+                        If TwoDT.Rows(RowIdx)("RefPart") > "" Then rsCOInv.Fields("CustomerPart").Value = TwoDT.Rows(RowIdx)("RefPart")
+                        If IsDate(DueDate) Then rsCOInv.Fields("DateOrdered").Value = DueDate
+                        rsCOInv.Fields("QtyOrdered").Value = Val(orderTranRec.Fields("Ord").Value & "")
+                        rsCOInv.Fields("QtySupplied").Value = Val(TwoDT.Rows(RowIdx)("Supp") & "")
+                        rsCOInv.Fields("PriceOrdered").Value = Val(orderTranRec.Fields("Price").Value & "")
+                        rsCOInv.Fields("PriceSupplied").Value = Val(TwoDT.Rows(RowIdx)("Price") & "")
+                        rsCOInv.Fields("Lne").Value = RowIdx
+                        UpdateRec(rsCOInv)
                         Product.Seek("=", Part)
                         If Product.NoMatch = False Then
                             LQty = Val(TwoDT.Rows(RowIdx)("Supp"))
-                            If CreditRecords.Fields("BkOrd").Value = False Or InfoRecordSet.Fields("BOSystem").Value = True Then LQty = Val(orderTranRec.Fields("Ord").Value & "")
+                            If rsCustomer.Fields("BkOrd").Value = False Or InfoRecordSet.Fields("BOSystem").Value = True Then LQty = Val(orderTranRec.Fields("Ord").Value & "")
                             If LQty < 0 Then LQty = 0
                             EditRec(Product)
                             Product.Fields("CustOrdQty").Value = Val(Product.Fields("CustOrdQty").Value & "") - LQty
@@ -616,7 +616,7 @@ Partial Public Class Online
                             End If
                         End If
                     Else ' ---  Start of BO Order
-                        If InfoRecordSet.Fields("BOSystem").Value = True And CreditRecords.Fields("BkOrd").Value = True Then
+                        If InfoRecordSet.Fields("BOSystem").Value = True And rsCustomer.Fields("BkOrd").Value = True Then
                             BkOrdQty = Val(TwoDT.Rows(RowIdx)("Ord")) - Val(TwoDT.Rows(RowIdx)("Supp"))
                             If BkOrdQty < 0 Then BkOrdQty = 0
                             If BkOrdQty > 0 Then
@@ -688,79 +688,79 @@ Partial Public Class Online
                     End If   ' End of BO Order
                 End If
             Next RowIdx
-            Rst2.Fields("Period").Value = Val(InfoRecordSet.Fields("PeriodNo").Value & "")
-            Rst2.Fields("Year").Value = Val(InfoRecordSet.Fields("YearNo").Value & "")
-            Rst2.Fields("EnteredFrom").Value = "IE"
-            Rst2.Fields("TaxA").Value = FTaxA
-            Rst2.Fields("TaxB").Value = FTaxB
-            Rst2.Fields("TaxC").Value = FTaxC
-            Rst2.Fields("TaxD").Value = FTaxD
-            Rst2.Fields("TaxE").Value = FTaxE
-            Rst2.Fields("TaxF").Value = FTaxF
-            Rst2.Fields("TaxG").Value = FTaxG
-            Rst2.Fields("TaxH").Value = FTaxH
-            Rst2.Fields("Parts").Value = FStkTotal
-            Rst2.Fields("Labour").Value = 0
-            Rst2.Fields("Items").Value = lne
-            Rst2.Fields("Profit").Value = GrossProfit       ' Gross profit on entire order
-            Rst2.Fields("Received").Value = Val(OneDT.Rows(0)("Paid"))  ' Cash up front
-            Rst2.Fields("SubTotal").Value = Val(OneDT.Rows(0)("SubTotal"))
-            Rst2.Fields("COGS").Value = CGross - GrossProfit  ' Cost of goods sold
-            Rst2.Fields("NSCOGS").Value = 0
-            Rst2.Fields("Freight").Value = Freight
-            Rst2.Fields("GST").Value = Val(OneDT.Rows(0)("GST"))  ' Gst Charged at time of invoicing
-            Rst2.Fields("SalesTax").Value = Val(OneDT.Rows(0)("GST")) ' Total GST
-            Rst2.Fields("Total").Value = Val(OneDT.Rows(0)("Total"))
-            Rst2.Fields("Paid").Value = Val(OneDT.Rows(0)("Paid"))
-            Rst2.Fields("Tendered").Value = Val(OneDT.Rows(0)("Tendered"))
-            Rst2.Fields("Change").Value = Val(OneDT.Rows(0)("Change"))  ' Cash up front cash back
-            Rst2.Fields("Unpaid").Value = Rst2.Fields("Total").Value - Rst2.Fields("Paid").Value
-            If Trim(OneDT.Rows(0)("InvoicedBy")) > "" Then Rst2.Fields("InvoicedBy").Value = Left(OneDT.Rows(0)("InvoicedBy"), Rst2.Fields("InvoicedBy").Size)
-            If Trim(OneDT.Rows(0)("PackedBy")) > "" Then Rst2.Fields("PackedBy").Value = Left(OneDT.Rows(0)("PackedBy"), Rst2.Fields("PackedBy").Size)
-            If Trim(OneDT.Rows(0)("CheckedBy")) > "" Then Rst2.Fields("CheckedBy").Value = Left(OneDT.Rows(0)("CheckedBy"), Rst2.Fields("CheckedBy").Size)
-            If Trim(OneDT.Rows(0)("GLCode")) > "" Then Rst2.Fields("GLCode").Value = OneDT.Rows(0)("GLCode")
-            If Trim(OneDT.Rows(0)("DeptCode")) > "" Then Rst2.Fields("DeptCode").Value = OneDT.Rows(0)("DeptCode")
-            If Val(OneDT.Rows(0)("PayDays")) > 0 Then Rst2.Fields("PayDays").Value = OneDT.Rows(0)("PayDays")
-            If IsDate(OneDT.Rows(0)("PayDate")) Then Rst2.Fields("PayDate").Value = OneDT.Rows(0)("PayDate")
-            If Val(OneDT.Rows(0)("CommRate")) > 0 Then Rst2.Fields("CommRate").Value = OneDT.Rows(0)("CommRate")
-            If Val(OneDT.Rows(0)("CommAmount")) > 0 Then Rst2.Fields("CommAmount").Value = OneDT.Rows(0)("CommAmount")
-            If Val(OneDT.Rows(0)("CashDiscRate")) > 0 Then Rst2.Fields("CashDiscRate").Value = OneDT.Rows(0)("CashDiscRate")
-            If Val(OneDT.Rows(0)("CashDiscAmount")) > 0 Then Rst2.Fields("CashDiscAmount").Value = OneDT.Rows(0)("CashDiscAmount")
+            rsVelvatixTrans.Fields("Period").Value = Val(InfoRecordSet.Fields("PeriodNo").Value & "")
+            rsVelvatixTrans.Fields("Year").Value = Val(InfoRecordSet.Fields("YearNo").Value & "")
+            rsVelvatixTrans.Fields("EnteredFrom").Value = "IE"
+            rsVelvatixTrans.Fields("TaxA").Value = FTaxA
+            rsVelvatixTrans.Fields("TaxB").Value = FTaxB
+            rsVelvatixTrans.Fields("TaxC").Value = FTaxC
+            rsVelvatixTrans.Fields("TaxD").Value = FTaxD
+            rsVelvatixTrans.Fields("TaxE").Value = FTaxE
+            rsVelvatixTrans.Fields("TaxF").Value = FTaxF
+            rsVelvatixTrans.Fields("TaxG").Value = FTaxG
+            rsVelvatixTrans.Fields("TaxH").Value = FTaxH
+            rsVelvatixTrans.Fields("Parts").Value = FStkTotal
+            rsVelvatixTrans.Fields("Labour").Value = 0
+            rsVelvatixTrans.Fields("Items").Value = lne
+            rsVelvatixTrans.Fields("Profit").Value = GrossProfit       ' Gross profit on entire order
+            rsVelvatixTrans.Fields("Received").Value = Val(OneDT.Rows(0)("Paid"))  ' Cash up front
+            rsVelvatixTrans.Fields("SubTotal").Value = Val(OneDT.Rows(0)("SubTotal"))
+            rsVelvatixTrans.Fields("COGS").Value = CGross - GrossProfit  ' Cost of goods sold
+            rsVelvatixTrans.Fields("NSCOGS").Value = 0
+            rsVelvatixTrans.Fields("Freight").Value = Freight
+            rsVelvatixTrans.Fields("GST").Value = Val(OneDT.Rows(0)("GST"))  ' Gst Charged at time of invoicing
+            rsVelvatixTrans.Fields("SalesTax").Value = Val(OneDT.Rows(0)("GST")) ' Total GST
+            rsVelvatixTrans.Fields("Total").Value = Val(OneDT.Rows(0)("Total"))
+            rsVelvatixTrans.Fields("Paid").Value = Val(OneDT.Rows(0)("Paid"))
+            rsVelvatixTrans.Fields("Tendered").Value = Val(OneDT.Rows(0)("Tendered"))
+            rsVelvatixTrans.Fields("Change").Value = Val(OneDT.Rows(0)("Change"))  ' Cash up front cash back
+            rsVelvatixTrans.Fields("Unpaid").Value = rsVelvatixTrans.Fields("Total").Value - rsVelvatixTrans.Fields("Paid").Value
+            If Trim(OneDT.Rows(0)("InvoicedBy")) > "" Then rsVelvatixTrans.Fields("InvoicedBy").Value = Left(OneDT.Rows(0)("InvoicedBy"), rsVelvatixTrans.Fields("InvoicedBy").Size)
+            If Trim(OneDT.Rows(0)("PackedBy")) > "" Then rsVelvatixTrans.Fields("PackedBy").Value = Left(OneDT.Rows(0)("PackedBy"), rsVelvatixTrans.Fields("PackedBy").Size)
+            If Trim(OneDT.Rows(0)("CheckedBy")) > "" Then rsVelvatixTrans.Fields("CheckedBy").Value = Left(OneDT.Rows(0)("CheckedBy"), rsVelvatixTrans.Fields("CheckedBy").Size)
+            If Trim(OneDT.Rows(0)("GLCode")) > "" Then rsVelvatixTrans.Fields("GLCode").Value = OneDT.Rows(0)("GLCode")
+            If Trim(OneDT.Rows(0)("DeptCode")) > "" Then rsVelvatixTrans.Fields("DeptCode").Value = OneDT.Rows(0)("DeptCode")
+            If Val(OneDT.Rows(0)("PayDays")) > 0 Then rsVelvatixTrans.Fields("PayDays").Value = OneDT.Rows(0)("PayDays")
+            If IsDate(OneDT.Rows(0)("PayDate")) Then rsVelvatixTrans.Fields("PayDate").Value = OneDT.Rows(0)("PayDate")
+            If Val(OneDT.Rows(0)("CommRate")) > 0 Then rsVelvatixTrans.Fields("CommRate").Value = OneDT.Rows(0)("CommRate")
+            If Val(OneDT.Rows(0)("CommAmount")) > 0 Then rsVelvatixTrans.Fields("CommAmount").Value = OneDT.Rows(0)("CommAmount")
+            If Val(OneDT.Rows(0)("CashDiscRate")) > 0 Then rsVelvatixTrans.Fields("CashDiscRate").Value = OneDT.Rows(0)("CashDiscRate")
+            If Val(OneDT.Rows(0)("CashDiscAmount")) > 0 Then rsVelvatixTrans.Fields("CashDiscAmount").Value = OneDT.Rows(0)("CashDiscAmount")
             If Val(OneDT.Rows(0)("CashDiscRate")) > 0 And Val(OneDT.Rows(0)("PayDays")) > 0 Then
                 Dim CashRem As String
                 CashRem = "A " & Trim(Val(OneDT.Rows(0)("CashDiscRate"))) & "% discount of " & String.Format("{0:c}", Val(OneDT.Rows(0)("CashDiscAmount"))) & " "
                 CashRem = CashRem & "applies if paid in" & Str(Val(OneDT.Rows(0)("PayDays"))) & " days."
                 CashRem = CashRem & "Includes GST of " & String.Format("{0:c}", (Val(OneDT.Rows(0)("CashDiscAmount")) / ((100 + TaxRateL) / 100)) * TaxRateL / 100) & "."
-                Rst2.Fields("Note4").Value = Left(CashRem, Rst2.Fields("Note4").Size)
-                Rst2.Fields("Note3").Value = Trim(Val(OneDT.Rows(0)("CashDiscRate"))) & "% disc-" & String.Format("{0:c}", Val(OneDT.Rows(0)("CashDiscAmount"))) & "-" & Trim(OneDT.Rows(0)("PayDays")) & " days."
+                rsVelvatixTrans.Fields("Note4").Value = Left(CashRem, rsVelvatixTrans.Fields("Note4").Size)
+                rsVelvatixTrans.Fields("Note3").Value = Trim(Val(OneDT.Rows(0)("CashDiscRate"))) & "% disc-" & String.Format("{0:c}", Val(OneDT.Rows(0)("CashDiscAmount"))) & "-" & Trim(OneDT.Rows(0)("PayDays")) & " days."
             End If
-            If VelvatixInfo.Fields("GLSalesYN").Value = True Then Rst2.Fields("GLStatus").Value = "VELVATIX"
+            If VelvatixInfo.Fields("GLSalesYN").Value = True Then rsVelvatixTrans.Fields("GLStatus").Value = "VELVATIX"
 
-            If Trim(CreditRecords.Fields("Terms").Value & "") > "" Then Rst2.Fields("Terms").Value = Trim(CreditRecords.Fields("Terms").Value & "")
-            If EditRec(CreditRecords) = False Then
-                Throw New System.Exception("Error-Edit " & CreditRecords.Name & "-" & errorMessage)
+            If Trim(rsCustomer.Fields("Terms").Value & "") > "" Then rsVelvatixTrans.Fields("Terms").Value = Trim(rsCustomer.Fields("Terms").Value & "")
+            If EditRec(rsCustomer) = False Then
+                Throw New System.Exception("Error-Edit " & rsCustomer.Name & "-" & errorMessage)
             End If
-            CreditRecords.Fields("SalValMtd").Value = Val(CreditRecords.Fields("SalValMtd").Value & "") + Val(Rst2.Fields("subtotal").Value & "")
-            CreditRecords.Fields("SalValYtd").Value = Val(CreditRecords.Fields("SalValYtd").Value & "") + Val(Rst2.Fields("subtotal").Value & "")
-            CreditRecords.Fields("PftValMtd").Value = Val(CreditRecords.Fields("PftValMtd").Value & "") + Val(Rst2.Fields("profit").Value & "")
-            CreditRecords.Fields("PftValYtd").Value = Val(CreditRecords.Fields("PftValYtd").Value & "") + Val(Rst2.Fields("profit").Value & "")
-            CreditRecords.Fields("TransMtd").Value = Val(CreditRecords.Fields("TransMtd").Value & "") + 1
-            CreditRecords.Fields("TransYtd").Value = Val(CreditRecords.Fields("TransYtd").Value & "") + 1
-            TotalDol = Val(CreditRecords.Fields("SalValMtd").Value & "")
-            TotalQty = Val(CreditRecords.Fields("PftValMtd").Value & "")
-            AveDol = 0
-            If TotalDol <> 0 Then AveDol = TotalQty * 100 / TotalDol
-            CreditRecords.Fields("PftPcMtd").Value = AveDol
-            TotalDol = Val(CreditRecords.Fields("SalValYtd").Value & "")
-            TotalQty = Val(CreditRecords.Fields("PftValYtd").Value & "")
-            AveDol = 0
-            If TotalDol <> 0 Then AveDol = TotalQty * 100 / TotalDol
-            CreditRecords.Fields("PftPcYtd").Value = AveDol
-            CreditRecords.Fields("LSale").Value = PboDate
-            If Trim(CreditRecords.Fields("FSale").Value & "") = "" Then CreditRecords.Fields("Fsale").Value = PboDate
-            CreditRecords.Fields("LastModified").Value = PboDate
-            If UpdateRec(CreditRecords) = False Then
-                Throw New System.Exception("Error-Update " & CreditRecords.Name & "-" & errorMessage)
+            rsCustomer.Fields("SalValMtd").Value = Val(rsCustomer.Fields("SalValMtd").Value & "") + Val(rsVelvatixTrans.Fields("subtotal").Value & "")
+            rsCustomer.Fields("SalValYtd").Value = Val(rsCustomer.Fields("SalValYtd").Value & "") + Val(rsVelvatixTrans.Fields("subtotal").Value & "")
+            rsCustomer.Fields("PftValMtd").Value = Val(rsCustomer.Fields("PftValMtd").Value & "") + Val(rsVelvatixTrans.Fields("profit").Value & "")
+            rsCustomer.Fields("PftValYtd").Value = Val(rsCustomer.Fields("PftValYtd").Value & "") + Val(rsVelvatixTrans.Fields("profit").Value & "")
+            rsCustomer.Fields("TransMtd").Value = Val(rsCustomer.Fields("TransMtd").Value & "") + 1
+            rsCustomer.Fields("TransYtd").Value = Val(rsCustomer.Fields("TransYtd").Value & "") + 1
+            salesVal = Val(rsCustomer.Fields("SalValMtd").Value & "")
+            profitVal = Val(rsCustomer.Fields("PftValMtd").Value & "")
+            profitPc = 0
+            If salesVal <> 0 Then profitPc = profitVal * 100 / salesVal
+            rsCustomer.Fields("PftPcMtd").Value = profitPc
+            salesVal = Val(rsCustomer.Fields("SalValYtd").Value & "")
+            profitVal = Val(rsCustomer.Fields("PftValYtd").Value & "")
+            profitPc = 0
+            If salesVal <> 0 Then profitPc = profitVal * 100 / salesVal
+            rsCustomer.Fields("PftPcYtd").Value = profitPc
+            rsCustomer.Fields("LSale").Value = PboDate
+            If Trim(rsCustomer.Fields("FSale").Value & "") = "" Then rsCustomer.Fields("Fsale").Value = PboDate
+            rsCustomer.Fields("LastModified").Value = PboDate
+            If UpdateRec(rsCustomer) = False Then
+                Throw New System.Exception("Error-Update " & rsCustomer.Name & "-" & errorMessage)
             End If
             yr = Year(DueDate)
             pd = Month(DueDate)
@@ -777,31 +777,31 @@ Partial Public Class Online
                 rstCustGrph.Fields("Year").Value = yr
                 rstCustGrph.Fields("Month").Value = pd
             End If
-            rstCustGrph.Fields("SalesVal").Value = Val(rstCustGrph.Fields("SalesVal").Value & "") + Val(Rst2.Fields("subtotal").Value & "")
-            rstCustGrph.Fields("ProfitVal").Value = Val(rstCustGrph.Fields("ProfitVal").Value & "") + Val(Rst2.Fields("profit").Value & "")
-            rstCustGrph.Fields("Balance").Value = Val(rstCustGrph.Fields("Balance").Value & "") + Val(Rst2.Fields("subtotal").Value & "")
+            rstCustGrph.Fields("SalesVal").Value = Val(rstCustGrph.Fields("SalesVal").Value & "") + Val(rsVelvatixTrans.Fields("subtotal").Value & "")
+            rstCustGrph.Fields("ProfitVal").Value = Val(rstCustGrph.Fields("ProfitVal").Value & "") + Val(rsVelvatixTrans.Fields("profit").Value & "")
+            rstCustGrph.Fields("Balance").Value = Val(rstCustGrph.Fields("Balance").Value & "") + Val(rsVelvatixTrans.Fields("subtotal").Value & "")
             rstCustGrph.Fields("Trans").Value = Val(rstCustGrph.Fields("Trans").Value & "") + 1
             If UpdateRec(rstCustGrph) = False Then
                 Throw New System.Exception("Error-Edit " & rstCustGrph.Name & "-" & errorMessage)
             End If
-            crBal = Trim(Rst2.Fields("Billto").Value & "")
-            Rst2.Fields("PmtMethod").Value = Val(OneDT.Rows(0)("PmtMethod"))
-            If Val(Rst2.Fields("UnPaid").Value & "") <> 0 Then
-                CreditRecords.Seek("=", crBal)
-                If CreditRecords.NoMatch = False Then
-                    If EditRec(CreditRecords) = False Then
-                        Throw New System.Exception("Error-Edit " & CreditRecords.Name & "-" & errorMessage)
+            billTo = Trim(rsVelvatixTrans.Fields("Billto").Value & "")
+            rsVelvatixTrans.Fields("PmtMethod").Value = Val(OneDT.Rows(0)("PmtMethod"))
+            If Val(rsVelvatixTrans.Fields("UnPaid").Value & "") <> 0 Then
+                rsCustomer.Seek("=", billTo)
+                If rsCustomer.NoMatch = False Then
+                    If EditRec(rsCustomer) = False Then
+                        Throw New System.Exception("Error-Edit " & rsCustomer.Name & "-" & errorMessage)
                     End If
-                    CreditRecords.Fields("Current").Value = Val(CreditRecords.Fields("Current").Value & "") + Val(Rst2.Fields("UnPaid").Value & "")
-                    CreditRecords.Fields("Total").Value = Val(CreditRecords.Fields("Total").Value & "") + Val(Rst2.Fields("UnPaid").Value & "")
-                    CreditRecords.Fields("LastModified").Value = Date.Now
-                    If UpdateRec(CreditRecords) = False Then
-                        Throw New System.Exception("Error-Edit " & CreditRecords.Name & "-" & errorMessage)
+                    rsCustomer.Fields("Current").Value = Val(rsCustomer.Fields("Current").Value & "") + Val(rsVelvatixTrans.Fields("UnPaid").Value & "")
+                    rsCustomer.Fields("Total").Value = Val(rsCustomer.Fields("Total").Value & "") + Val(rsVelvatixTrans.Fields("UnPaid").Value & "")
+                    rsCustomer.Fields("LastModified").Value = Date.Now
+                    If UpdateRec(rsCustomer) = False Then
+                        Throw New System.Exception("Error-Edit " & rsCustomer.Name & "-" & errorMessage)
                     End If
                 End If
             End If
-            If UpdateRec(Rst2) = False Then
-                Throw New System.Exception("Error-Update " & Rst2.Name & "-" & errorMessage)
+            If UpdateRec(rsVelvatixTrans) = False Then
+                Throw New System.Exception("Error-Update " & rsVelvatixTrans.Name & "-" & errorMessage)
             End If
 
             If WExists = True Then
@@ -837,9 +837,9 @@ Partial Public Class Online
             dbe.CommitTrans(0)
             VelvatixInfo.Close()
             InfoRecordSet.Close()
-            CreditRecords.Close()
+            rsCustomer.Close()
             Product.Close()
-            Rst2.Close()
+            rsVelvatixTrans.Close()
             TranRec.Close()
             rstCustGrph.Close()
             rstCsgnGrph.Close()
