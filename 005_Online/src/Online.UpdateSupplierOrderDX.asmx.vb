@@ -40,17 +40,17 @@ Partial Public Class Online
         Dim StoreDB As Database
         Dim xRunDate As DateTime
         Dim PandDB As Database
-        Dim VelvatixInfoT As Recordset, VelvatixInfoTable As Recordset
+        Dim VelvatixInfoT As Recordset, rsVelvatixTrans As Recordset
         Dim ProdgrphT As Recordset
-        Dim xGs As Single
+        Dim taxRateG As Single
         Dim ProductT As Recordset
         Dim TPP As Double
         Dim I1 As Integer
         Dim SuppgrphT As Recordset, SOTrnT As Recordset, StktransT As Recordset
-        Dim XOrd As String, xInv2 As String, xInv As String, XStatus As String
+        Dim fieldSep As String, recordSep As String, groupSep As String, XStatus As String
         Dim Stktrans2T As Recordset
-        Dim TTTdb As Double
-        Dim SupRecExists As String
+        Dim nettTotal As Double
+        Dim suppCode As String
         Dim UpdateSupplierOrderDS As DataSet
         Dim SupplierT As Recordset
         Dim TaxA As Double, TaxB As Double, TaxC As Double, TaxD As Double
@@ -58,7 +58,7 @@ Partial Public Class Online
         Dim GS As Single
         Dim TNett2 As Double
         Dim Ac As Recordset
-        Dim strRealTime As String, XCTemp As String
+        Dim strRealTime As String, taxCode As String
         Dim Table4 As Recordset
         Dim SearchString As String
 
@@ -88,15 +88,15 @@ Partial Public Class Online
 
             ds = ds.Replace("^", "&")
 
-            xInv = Chr(149)
-            XOrd = Chr(151) 'for updsupplierorderdx
-            xInv2 = Chr(155)
+            groupSep = Chr(149)
+            fieldSep = Chr(151) 'for updsupplierorderdx
+            recordSep = Chr(155)
 
-            ds = ds.Replace("~~", xInv)
-            ds = ds.Replace("~_", XOrd)
-            ds = ds.Replace("~|", xInv2)
+            ds = ds.Replace("~~", groupSep)
+            ds = ds.Replace("~_", fieldSep)
+            ds = ds.Replace("~|", recordSep)
 
-            Dim delimiter2() As Char = {xInv}
+            Dim delimiter2() As Char = {groupSep}
 
             qstring = ds.Split(delimiter2)
             SS = qstring(0)
@@ -134,7 +134,7 @@ Partial Public Class Online
             InfoT = PandDB.OpenRecordset("Info")
             SupplierT = PandDB.OpenRecordset("Supplier")
             ProductT = PandDB.OpenRecordset("Product")
-            VelvatixInfoTable = StoreDB.OpenRecordset("VelvatixTrans")
+            rsVelvatixTrans = StoreDB.OpenRecordset("VelvatixTrans")
             Stktrans2T = StoreDB.OpenRecordset("StkTrans")
             SuppgrphT = PandDB.OpenRecordset("SuppGrph")
             ProdgrphT = PandDB.OpenRecordset("ProdGrph")
@@ -146,7 +146,7 @@ Partial Public Class Online
 
             SupplierT.Index = "SuppCode"
             ProductT.Index = "Part"
-            VelvatixInfoTable.Index = "ID"
+            rsVelvatixTrans.Index = "ID"
             Stktrans2T.Index = "UID"
             StktransT.Index = "UID"
 
@@ -159,10 +159,10 @@ Partial Public Class Online
 
             VelvatixInfoT.MoveFirst()
 
-            xGs = Val(CStr(VelvatixInfoT.Fields("TaxRateG").Value & ""))
+            taxRateG = Val(VelvatixInfoT.Fields("TaxRateG").Value & "")
             GstInclude = VelvatixInfoT.Fields("GSTIncPrice").Value
 
-            SupRecExists = DT.Rows(0).Item("SuppCode")
+            suppCode = DT.Rows(0).Item("SuppCode")
             tempOrder = Val(DT.Rows(0).Item("OrderNo"))
             XOrdNo = DT.Rows(0).Item("OrderNo")
             XStatus = DT.Rows(0).Item("Status")
@@ -172,44 +172,44 @@ Partial Public Class Online
             Area = DT.Rows(0).Item("Area")
             InfoT.MoveFirst()
             xRunDate = InfoT.Fields("Pbsdate").Value
-            CsgnWh = Trim(CStr(InfoT.Fields("CsgnWH").Value & ""))
+            CsgnWh = Trim(InfoT.Fields("CsgnWH").Value & "")
             If InfoT.Fields("CsgnYN").Value = False Then CsgnWh = ""
 
 
             '*** Updating/Adding Order No ***
             If tempOrder = 0 Then
                 If EditRec(InfoT) = False Then Throw New Exception("Error-Edit " & InfoT.Name & "-" & errorMessage)
-                tempOrder = Val(CStr(InfoT.Fields("OrderNo").Value & "")) + 1
+                tempOrder = Val(InfoT.Fields("OrderNo").Value & "") + 1
                 InfoT.Fields("OrderNo").Value = Trim(Str(tempOrder))
-                XNo = Val(CStr(InfoT.Fields("RecBatchNo").Value & "")) + 1
+                XNo = Val(InfoT.Fields("RecBatchNo").Value & "") + 1
                 InfoT.Fields("RecBatchNo").Value = Trim(Str(XNo))
                 If UpdateRec(InfoT) = False Then Throw New Exception("Error-Update " & InfoT.Name & "-" & errorMessage)
             Else
                 tempOrder = Val(XOrdNo)
             End If
 
-            SupplierT.Seek("=", SupRecExists)
+            SupplierT.Seek("=", suppCode)
             If SupplierT.NoMatch = True Then
                 dbe.Rollback()
 
 
-                Return "Error - No Matching Supplier - " & SupRecExists
+                Return "Error - No Matching Supplier - " & suppCode
             End If
 
             If Val(XOrdNo) > 0 Then
                 SOTrn = "SO" & Trim(XOrdNo)
-                VelvatixInfoTable.Seek("=", SOTrn)
-                If VelvatixInfoTable.NoMatch = True Then
+                rsVelvatixTrans.Seek("=", SOTrn)
+                If rsVelvatixTrans.NoMatch = True Then
                     dbe.Rollback()
 
 
                     Return "Error - No Matching OrderNumber Slip - " & Trim(XOrdNo)
                 Else
-                    XNo = Val(CStr(VelvatixInfoTable.Fields("BatchNo").Value & ""))
-                    If EditRec(VelvatixInfoTable) = False Then Throw New Exception("Error-Edit " & VelvatixInfoTable.Name & "-" & errorMessage)
+                    XNo = Val(rsVelvatixTrans.Fields("BatchNo").Value & "")
+                    If EditRec(rsVelvatixTrans) = False Then Throw New Exception("Error-Edit " & rsVelvatixTrans.Name & "-" & errorMessage)
                 End If
             Else
-                If AddNewRec(VelvatixInfoTable) = False Then Throw New Exception("Error-AddNew " & VelvatixInfoTable.Name & "-" & errorMessage)
+                If AddNewRec(rsVelvatixTrans) = False Then Throw New Exception("Error-AddNew " & rsVelvatixTrans.Name & "-" & errorMessage)
             End If
 
 
@@ -223,16 +223,16 @@ Partial Public Class Online
                 If Ac.RecordCount > 0 Then
                     Ac.MoveFirst()
                     While Ac.EOF = False
-                        toPart = Trim(CStr(Ac.Fields("Part").Value & ""))
-                        toSupp = Val(CStr(Ac.Fields("Supp").Value & ""))
+                        toPart = Trim(Ac.Fields("Part").Value & "")
+                        toSupp = Val(Ac.Fields("Supp").Value & "")
 
                         If toPart > "" Then
                             ProductT.Seek("=", toPart)
                             If ProductT.NoMatch = False Then
 
                                 If EditRec(ProductT) = False Then Throw New Exception("Error-Edit " & ProductT.Name & "-" & errorMessage)
-                                ProductT.Fields("SuppOrdQty").Value = Val(CStr(ProductT.Fields("SuppOrdQty").Value & "")) - toSupp
-                                ProductT.Fields("SuppOrdVal").Value = Val(CStr(ProductT.Fields("SuppOrdVal").Value & "")) - toSupp * Val(CStr(Ac.Fields("Price").Value & ""))
+                                ProductT.Fields("SuppOrdQty").Value = Val(ProductT.Fields("SuppOrdQty").Value & "") - toSupp
+                                ProductT.Fields("SuppOrdVal").Value = Val(ProductT.Fields("SuppOrdVal").Value & "") - toSupp * Val(Ac.Fields("Price").Value & "")
                                 If UpdateRec(ProductT) = False Then Throw New Exception("Error-Update " & ProductT.Name & "-" & errorMessage)
 
                                 If CsgnWh > "" Then
@@ -247,15 +247,15 @@ Partial Public Class Online
 
                                     End If
 
-                                    If Val(CStr(CsgnT.Fields("AveCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("AveCost").Value & "")) > 0 Then
-                                        CsgnT.Fields("AveCost").Value = Val(CStr(ProductT.Fields("AveCost").Value & ""))
+                                    If Val(CsgnT.Fields("AveCost").Value & "") = 0 And Val(ProductT.Fields("AveCost").Value & "") > 0 Then
+                                        CsgnT.Fields("AveCost").Value = Val(ProductT.Fields("AveCost").Value & "")
                                     End If
-                                    If Val(CStr(CsgnT.Fields("LastCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("LastCost").Value & "")) > 0 Then
-                                        CsgnT.Fields("LastCost").Value = Val(CStr(ProductT.Fields("LastCost").Value & ""))
+                                    If Val(CsgnT.Fields("LastCost").Value & "") = 0 And Val(ProductT.Fields("LastCost").Value & "") > 0 Then
+                                        CsgnT.Fields("LastCost").Value = Val(ProductT.Fields("LastCost").Value & "")
                                     End If
 
-                                    CsgnT.Fields("SuppOrdQty").Value = Val(CStr(CsgnT.Fields("SuppOrdQty").Value & "")) - toSupp
-                                    CsgnT.Fields("SuppOrdVal").Value = Val(CStr(CsgnT.Fields("SuppOrdVal").Value & "")) - toSupp * Val(CStr(Ac.Fields("Price").Value & ""))
+                                    CsgnT.Fields("SuppOrdQty").Value = Val(CsgnT.Fields("SuppOrdQty").Value & "") - toSupp
+                                    CsgnT.Fields("SuppOrdVal").Value = Val(CsgnT.Fields("SuppOrdVal").Value & "") - toSupp * Val(Ac.Fields("Price").Value & "")
 
                                     If UpdateRec(CsgnT) = False Then Throw New Exception("Error-Update " & CsgnT.Name & "-" & errorMessage)
 
@@ -279,86 +279,86 @@ Partial Public Class Online
             End If
 
             '**Here is information to be updated in Pbstrans from the supplier order**
-            VelvatixInfoTable.Fields("SuppCode").Value = SupRecExists
+            rsVelvatixTrans.Fields("SuppCode").Value = suppCode
             If Trim(CStr(DT.Rows(0).Item("BillTo"))) > "" Then
-                VelvatixInfoTable.Fields("Billto").Value = DT.Rows(0).Item("BillTo")
+                rsVelvatixTrans.Fields("Billto").Value = DT.Rows(0).Item("BillTo")
             Else
-                VelvatixInfoTable.Fields("Billto").Value = DT.Rows(0).Item("SuppCode")
+                rsVelvatixTrans.Fields("Billto").Value = DT.Rows(0).Item("SuppCode")
             End If
             If DT.Rows(0).Item("Name") > "" Then
-                VelvatixInfoTable.Fields("Name").Value = DT.Rows(0).Item("Name")
+                rsVelvatixTrans.Fields("Name").Value = DT.Rows(0).Item("Name")
             End If
             If DT.Rows(0).Item("Address1") > "" Then
-                VelvatixInfoTable.Fields("Address1").Value = DT.Rows(0).Item("Address1")
+                rsVelvatixTrans.Fields("Address1").Value = DT.Rows(0).Item("Address1")
             End If
             If DT.Rows(0).Item("Address2") > "" Then
-                VelvatixInfoTable.Fields("Address2").Value = DT.Rows(0).Item("Address2")
+                rsVelvatixTrans.Fields("Address2").Value = DT.Rows(0).Item("Address2")
             End If
             If DT.Rows(0).Item("Address3") > "" Then
-                VelvatixInfoTable.Fields("Address3").Value = DT.Rows(0).Item("Address3")
+                rsVelvatixTrans.Fields("Address3").Value = DT.Rows(0).Item("Address3")
             End If
             If DT.Rows(0).Item("DelName") > "" Then
-                VelvatixInfoTable.Fields("DelNme").Value = DT.Rows(0).Item("DelName")
+                rsVelvatixTrans.Fields("DelNme").Value = DT.Rows(0).Item("DelName")
             Else
-                If Trim(CStr(SupplierT.Fields("Name").Value & " ")) > "" Then VelvatixInfoTable.Fields("DelNme").Value = Trim(CStr(SupplierT.Fields("Name").Value & ""))
+                If Trim(SupplierT.Fields("Name").Value & " ") > "" Then rsVelvatixTrans.Fields("DelNme").Value = Trim(SupplierT.Fields("Name").Value & "")
             End If
             If DT.Rows(0).Item("DelAd1") > "" Then
 
-                If DT.Rows(0).Item("DelAd1") > "" Then VelvatixInfoTable.Fields("DelAd1").Value = DT.Rows(0).Item("DelAd1")
-                If DT.Rows(0).Item("DelAd2") > "" Then VelvatixInfoTable.Fields("DelAd2").Value = DT.Rows(0).Item("DelAd2")
-                If DT.Rows(0).Item("DelAd3") > "" Then VelvatixInfoTable.Fields("DelAd3").Value = DT.Rows(0).Item("DelAd3")
+                If DT.Rows(0).Item("DelAd1") > "" Then rsVelvatixTrans.Fields("DelAd1").Value = DT.Rows(0).Item("DelAd1")
+                If DT.Rows(0).Item("DelAd2") > "" Then rsVelvatixTrans.Fields("DelAd2").Value = DT.Rows(0).Item("DelAd2")
+                If DT.Rows(0).Item("DelAd3") > "" Then rsVelvatixTrans.Fields("DelAd3").Value = DT.Rows(0).Item("DelAd3")
             Else
-                If Trim(CStr(SupplierT.Fields("Address1").Value & "")) > "" Then VelvatixInfoTable.Fields("DelAd1").Value = Trim(CStr(SupplierT.Fields("Address1").Value & ""))
-                If Trim(CStr(SupplierT.Fields("Address2").Value & "")) > "" Then VelvatixInfoTable.Fields("DelAd2").Value = Trim(CStr(SupplierT.Fields("Address2").Value & ""))
-                If Trim(CStr(SupplierT.Fields("Address3").Value & "")) > "" Then VelvatixInfoTable.Fields("DelAd3").Value = Trim(CStr(SupplierT.Fields("Address3").Value & "")) + " " + Trim(CStr(SupplierT.Fields("PCode").Value & " "))
+                If Trim(SupplierT.Fields("Address1").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd1").Value = Trim(SupplierT.Fields("Address1").Value & "")
+                If Trim(SupplierT.Fields("Address2").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd2").Value = Trim(SupplierT.Fields("Address2").Value & "")
+                If Trim(SupplierT.Fields("Address3").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd3").Value = Trim(SupplierT.Fields("Address3").Value & "") + " " + Trim(SupplierT.Fields("PCode").Value & " ")
             End If
             If DT.Rows(0).Item("OrderNo") > "" Then
-                VelvatixInfoTable.Fields("OrderNo").Value = Left(DT.Rows(0).Item("OrderNo"), VelvatixInfoTable.Fields("OrderNo").Size)
+                rsVelvatixTrans.Fields("OrderNo").Value = Left(DT.Rows(0).Item("OrderNo"), rsVelvatixTrans.Fields("OrderNo").Size)
             End If
 
-            If Trim(CStr(SupplierT.Fields("ABN").Value & "")) > "" Then VelvatixInfoTable.Fields("ABN").Value = Left(Trim(SupplierT.Fields("ABN").Value), SupplierT.Fields("ABN").Size)
+            If Trim(SupplierT.Fields("ABN").Value & "") > "" Then rsVelvatixTrans.Fields("ABN").Value = Left(Trim(SupplierT.Fields("ABN").Value), SupplierT.Fields("ABN").Size)
             '*******
-            VelvatixInfoTable.Fields("OrderNo").Value = Trim(Str(tempOrder))
-            VelvatixInfoTable.Fields("ID").Value = "SO" & Trim(Str(tempOrder))
-            VelvatixInfoTable.Fields("TrnType").Value = "SO"
-            VelvatixInfoTable.Fields("InvNo").Value = Trim(Str(InvNo))
+            rsVelvatixTrans.Fields("OrderNo").Value = Trim(Str(tempOrder))
+            rsVelvatixTrans.Fields("ID").Value = "SO" & Trim(Str(tempOrder))
+            rsVelvatixTrans.Fields("TrnType").Value = "SO"
+            rsVelvatixTrans.Fields("InvNo").Value = Trim(Str(InvNo))
             If IsDate(DT.Rows(0).Item("DueDate")) = True Then
-                VelvatixInfoTable.Fields("DueDate").Value = DT.Rows(0).Item("DueDate")
+                rsVelvatixTrans.Fields("DueDate").Value = DT.Rows(0).Item("DueDate")
             End If
-            VelvatixInfoTable.Fields("Date").Value = xRunDate
+            rsVelvatixTrans.Fields("Date").Value = xRunDate
             If DT.Rows(0).Item("DueDate") > "" Then
-                VelvatixInfoTable.Fields("ShipDate").Value = DT.Rows(0).Item("DueDate")
+                rsVelvatixTrans.Fields("ShipDate").Value = DT.Rows(0).Item("DueDate")
             End If
 
-            VelvatixInfoTable.Fields("Source").Value = "ONLINE"
-            VelvatixInfoTable.Fields("BatchNo").Value = Trim(Str(XNo))
-            VelvatixInfoTable.Fields("VelvatixTime").Value = Now
-            VelvatixInfoTable.Fields("UserID").Value = Left(CStr(DT.Rows(0).Item("UserID")), 10)
-            VelvatixInfoTable.Fields("Status").Value = Left(CStr(DT.Rows(0).Item("Status")), 1)
+            rsVelvatixTrans.Fields("Source").Value = "ONLINE"
+            rsVelvatixTrans.Fields("BatchNo").Value = Trim(Str(XNo))
+            rsVelvatixTrans.Fields("VelvatixTime").Value = Now
+            rsVelvatixTrans.Fields("UserID").Value = Left(CStr(DT.Rows(0).Item("UserID")), 10)
+            rsVelvatixTrans.Fields("Status").Value = Left(CStr(DT.Rows(0).Item("Status")), 1)
             If Left(XStatus, 1) = "O" Then
-                VelvatixInfoTable.Fields("Reference").Value = "OPEN"
+                rsVelvatixTrans.Fields("Reference").Value = "OPEN"
             Else
-                VelvatixInfoTable.Fields("Reference").Value = "FINAL"
+                rsVelvatixTrans.Fields("Reference").Value = "FINAL"
             End If
             If DT.Rows(0).Item("Area") > "" Then
-                VelvatixInfoTable.Fields("Area").Value = DT.Rows(0).Item("Area")
+                rsVelvatixTrans.Fields("Area").Value = DT.Rows(0).Item("Area")
             End If
 
             If DT.Rows(0).Item("Courier") > "" Then
-                VelvatixInfoTable.Fields("Courier").Value = Left(DT.Rows(0).Item("Courier"), VelvatixInfoTable.Fields("Courier").Size)
+                rsVelvatixTrans.Fields("Courier").Value = Left(DT.Rows(0).Item("Courier"), rsVelvatixTrans.Fields("Courier").Size)
             End If
             If DT.Rows(0).Item("ConNote") > "" Then
-                VelvatixInfoTable.Fields("ConNote").Value = Left(DT.Rows(0).Item("ConNote"), VelvatixInfoTable.Fields("ConNote").Size)
+                rsVelvatixTrans.Fields("ConNote").Value = Left(DT.Rows(0).Item("ConNote"), rsVelvatixTrans.Fields("ConNote").Size)
             End If
 
             If DT.Rows(0).Item("Cartons") > "" Then
-                VelvatixInfoTable.Fields("Cartons").Value = Left(DT.Rows(0).Item("Cartons"), VelvatixInfoTable.Fields("Cartons").Size)
+                rsVelvatixTrans.Fields("Cartons").Value = Left(DT.Rows(0).Item("Cartons"), rsVelvatixTrans.Fields("Cartons").Size)
             End If
             If DT.Rows(0).Item("Weight") > "" Then
-                VelvatixInfoTable.Fields("Weight").Value = Left(DT.Rows(0).Item("Weight"), VelvatixInfoTable.Fields("Weight").Size)
+                rsVelvatixTrans.Fields("Weight").Value = Left(DT.Rows(0).Item("Weight"), rsVelvatixTrans.Fields("Weight").Size)
             End If
             If DT.Rows(0).Item("Message") > "" Then
-                VelvatixInfoTable.Fields("Message").Value = Left(CStr(DT.Rows(0).Item("Message")), VelvatixInfoTable.Fields("Message").Size)
+                rsVelvatixTrans.Fields("Message").Value = Left(CStr(DT.Rows(0).Item("Message")), rsVelvatixTrans.Fields("Message").Size)
             End If
 
             '***************************************************************************************************************
@@ -372,7 +372,7 @@ Partial Public Class Online
             TaxF = 0
             TaxG = 0
             TaxH = 0
-            TTTdb = 0
+            nettTotal = 0
             Nett2 = 0
             TT = 0
             TNett2 = 0
@@ -395,7 +395,7 @@ Partial Public Class Online
                     End If
                 End If
                 If DT.Rows(0).Item("OrderNo") > "" Then Stktrans2T.Fields("OrderNo").Value = DT.Rows(0).Item("OrderNo")
-                Stktrans2T.Fields("Reference").Value = SupRecExists
+                Stktrans2T.Fields("Reference").Value = suppCode
                 Stktrans2T.Fields("Source").Value = "ONLINE"
                 Stktrans2T.Fields("Status").Value = Left(XStatus, 1)
                 Stktrans2T.Fields("lne").Value = I1 + 1
@@ -417,13 +417,13 @@ Partial Public Class Online
                     Stktrans2T.Fields("Disc").Value = Trim$(DT1.Rows(I1).Item("Disc") & "")
                 End If
                 If VelvatixInfoT.Fields("GSTIncPrice").Value = False Then
-                    Stktrans2T.Fields("TaxPrice").Value = Val(DT1.Rows(I1).Item("Price")) * ((100 + xGs) / 100)
+                    Stktrans2T.Fields("TaxPrice").Value = Val(DT1.Rows(I1).Item("Price")) * ((100 + taxRateG) / 100)
                     Stktrans2T.Fields("PreTaxPrice").Value = Val(DT1.Rows(I1).Item("Price"))
                     Nett = CDbl(Stktrans2T.Fields("Nett").Value)
                 Else
                     Stktrans2T.Fields("TaxPrice").Value = Val(DT1.Rows(I1).Item("Price"))
-                    Stktrans2T.Fields("PreTaxPrice").Value = Val(DT1.Rows(I1).Item("Price")) / ((100 + xGs) / 100)
-                    Nett = CDbl(Stktrans2T.Fields("Nett").Value / ((100 + xGs) / 100))
+                    Stktrans2T.Fields("PreTaxPrice").Value = Val(DT1.Rows(I1).Item("Price")) / ((100 + taxRateG) / 100)
+                    Nett = CDbl(Stktrans2T.Fields("Nett").Value / ((100 + taxRateG) / 100))
                 End If
 
 
@@ -431,18 +431,18 @@ Partial Public Class Online
                 Stktrans2T.Fields("ShipDate").Value = DT.Rows(0).Item("DueDate")
                 Stktrans2T.Fields("BatchNo").Value = Trim(Str(XNo))
                 Stktrans2T.Fields("TaxCode").Value = "G"
-                GS = xGs
+                GS = taxRateG
                 If XPart > "" Then
                     ProductT.Seek("=", XPart)
                     If ProductT.NoMatch = False Then
                         If ProductT.Fields("TaxCode").Value > "" Then
-                            Stktrans2T.Fields("TaxCode").Value = Trim$(CStr(ProductT.Fields("TaxCode").Value & ""))
+                            Stktrans2T.Fields("TaxCode").Value = Trim$(ProductT.Fields("TaxCode").Value & "")
                         End If
-                        If Stktrans2T.Fields("TaxCode").Value = "F" Then GS = Val(CStr(VelvatixInfoT.Fields("TaxRateF").Value & ""))
-                        Stktrans2T.Fields("Cost").Value = Val(CStr(ProductT.Fields("AveCost").Value & ""))
-                        If Trim(CStr(ProductT.Fields("Location").Value & "")) > "" Then Stktrans2T.Fields("Location").Value = Left$(CStr(ProductT.Fields("Location").Value & ""), Stktrans2T.Fields("Location").Size)
-                        If Trim(CStr(ProductT.Fields("GrpCode").Value & "")) > "" Then Stktrans2T.Fields("GrpCode").Value = Left$(CStr(ProductT.Fields("GrpCode").Value & ""), Stktrans2T.Fields("GrpCode").Size)
-                        If Trim(CStr(ProductT.Fields("SubGroup").Value & "")) > "" Then Stktrans2T.Fields("SubGroup").Value = Left$(CStr(ProductT.Fields("SubGroup").Value & ""), Stktrans2T.Fields("SubGroup").Size)
+                        If Stktrans2T.Fields("TaxCode").Value = "F" Then GS = Val(VelvatixInfoT.Fields("TaxRateF").Value & "")
+                        Stktrans2T.Fields("Cost").Value = Val(ProductT.Fields("AveCost").Value & "")
+                        If Trim(ProductT.Fields("Location").Value & "") > "" Then Stktrans2T.Fields("Location").Value = Left$(ProductT.Fields("Location").Value & "", Stktrans2T.Fields("Location").Size)
+                        If Trim(ProductT.Fields("GrpCode").Value & "") > "" Then Stktrans2T.Fields("GrpCode").Value = Left$(ProductT.Fields("GrpCode").Value & "", Stktrans2T.Fields("GrpCode").Size)
+                        If Trim(ProductT.Fields("SubGroup").Value & "") > "" Then Stktrans2T.Fields("SubGroup").Value = Left$(ProductT.Fields("SubGroup").Value & "", Stktrans2T.Fields("SubGroup").Size)
 
                         If GstInclude = 0 Then
                             Stktrans2T.Fields("SalesTax").Value = Stktrans2T.Fields("Nett").Value * GS / 100
@@ -453,8 +453,8 @@ Partial Public Class Online
                         End If
 
                         If EditRec(ProductT) = False Then Throw New Exception("Error-Edit " & ProductT.Name & "-" & errorMessage)
-                        ProductT.Fields("SuppOrdQty").Value = Val(CStr(ProductT.Fields("SuppOrdQty").Value & "")) + Val(CStr(Stktrans2T.Fields("supp").Value & ""))
-                        ProductT.Fields("SuppOrdVal").Value = Val(CStr(ProductT.Fields("SuppOrdVal").Value & "")) + Val(CStr(Stktrans2T.Fields("Supp").Value & "")) * Val(CStr(Stktrans2T.Fields("Price").Value & ""))
+                        ProductT.Fields("SuppOrdQty").Value = Val(ProductT.Fields("SuppOrdQty").Value & "") + Val(Stktrans2T.Fields("supp").Value & "")
+                        ProductT.Fields("SuppOrdVal").Value = Val(ProductT.Fields("SuppOrdVal").Value & "") + Val(Stktrans2T.Fields("Supp").Value & "") * Val(Stktrans2T.Fields("Price").Value & "")
                         If UpdateRec(ProductT) = False Then Throw New Exception("Error-Update " & ProductT.Name & "-" & errorMessage)
 
                         If CsgnWh > "" Then ' ** Update Product Consignment Table **
@@ -466,43 +466,43 @@ Partial Public Class Online
                                 CsgnT.Fields("Part").Value = XPart
                                 CsgnT.Fields("Area").Value = Area
                             End If
-                            If Val(CStr(CsgnT.Fields("AveCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("AveCost").Value & "")) > 0 Then
-                                CsgnT.Fields("AveCost").Value = Val(CStr(ProductT.Fields("AveCost").Value & ""))
+                            If Val(CsgnT.Fields("AveCost").Value & "") = 0 And Val(ProductT.Fields("AveCost").Value & "") > 0 Then
+                                CsgnT.Fields("AveCost").Value = Val(ProductT.Fields("AveCost").Value & "")
                             End If
-                            If Val(CStr(CsgnT.Fields("LastCost").Value & "")) = 0 And Val(CStr(ProductT.Fields("LastCost").Value & "")) > 0 Then
-                                CsgnT.Fields("LastCost").Value = Val(CStr(ProductT.Fields("LastCost").Value & ""))
+                            If Val(CsgnT.Fields("LastCost").Value & "") = 0 And Val(ProductT.Fields("LastCost").Value & "") > 0 Then
+                                CsgnT.Fields("LastCost").Value = Val(ProductT.Fields("LastCost").Value & "")
                             End If
-                            CsgnT.Fields("SuppOrdQty").Value = Val(CStr(CsgnT.Fields("SuppOrdQty").Value & "")) + Val(CStr(Stktrans2T.Fields("supp").Value & ""))
-                            CsgnT.Fields("SuppOrdVal").Value = Val(CStr(CsgnT.Fields("SuppOrdVal").Value & "")) + Val(CStr(Stktrans2T.Fields("Supp").Value & "")) * Val(CStr(Stktrans2T.Fields("Price").Value & ""))
+                            CsgnT.Fields("SuppOrdQty").Value = Val(CsgnT.Fields("SuppOrdQty").Value & "") + Val(Stktrans2T.Fields("supp").Value & "")
+                            CsgnT.Fields("SuppOrdVal").Value = Val(CsgnT.Fields("SuppOrdVal").Value & "") + Val(Stktrans2T.Fields("Supp").Value & "") * Val(Stktrans2T.Fields("Price").Value & "")
                             If UpdateRec(CsgnT) = False Then Throw New Exception("Error-Update " & CsgnT.Name & "-" & errorMessage)
 
                         End If
                     End If
                 End If
 
-                XCTemp = Trim(Stktrans2T.Fields("TaxCode").Value)
+                taxCode = Trim(Stktrans2T.Fields("TaxCode").Value)
 
-                If XCTemp < "A" Or XCTemp > "H" Then XCTemp = "G"
+                If taxCode < "A" Or taxCode > "H" Then taxCode = "G"
 
-                If XCTemp = "A" Then TaxA = TaxA + Nett
-                If XCTemp = "B" Then TaxB = TaxB + Nett
-                If XCTemp = "C" Then TaxC = TaxC + Nett
-                If XCTemp = "D" Then TaxD = TaxD + Nett
-                If XCTemp = "E" Then TaxE = TaxE + Nett
-                If XCTemp = "F" Then TaxF = TaxF + Nett
-                If XCTemp = "G" Then TaxG = TaxG + Nett
-                If XCTemp = "H" Then TaxH = TaxH + Nett
+                If taxCode = "A" Then TaxA = TaxA + Nett
+                If taxCode = "B" Then TaxB = TaxB + Nett
+                If taxCode = "C" Then TaxC = TaxC + Nett
+                If taxCode = "D" Then TaxD = TaxD + Nett
+                If taxCode = "E" Then TaxE = TaxE + Nett
+                If taxCode = "F" Then TaxF = TaxF + Nett
+                If taxCode = "G" Then TaxG = TaxG + Nett
+                If taxCode = "H" Then TaxH = TaxH + Nett
 
                 Nett2 = Nett2 + Nett
 
                 Stktrans2T.Fields("PartsLabour").Value = "P"
 
-                TTTdb = TTTdb + Val(CStr(Stktrans2T.Fields("nett").Value & ""))
+                nettTotal = nettTotal + Val(Stktrans2T.Fields("nett").Value & "")
 
-                TPP = TPP + Val(CStr(Stktrans2T.Fields("Profit").Value & ""))
+                TPP = TPP + Val(Stktrans2T.Fields("Profit").Value & "")
 
-                TNett2 = TNett2 + Val(CStr(Stktrans2T.Fields("nett").Value & ""))
-                TT = TT + Val(CStr(Stktrans2T.Fields("SalesTax").Value & ""))
+                TNett2 = TNett2 + Val(Stktrans2T.Fields("nett").Value & "")
+                TT = TT + Val(Stktrans2T.Fields("SalesTax").Value & "")
 
                 Stktrans2T.Fields("ID").Value = "SO" & Trim(Str(tempOrder))
                 Stktrans2T.Fields("OrderNo").Value = Trim(Str(tempOrder))
@@ -565,52 +565,52 @@ Partial Public Class Online
                 Table4.Close()
             End If
 
-            VelvatixInfoTable.Fields("Period").Value = Val(InfoT.Fields("PeriodNo").Value & "")
-            VelvatixInfoTable.Fields("Year").Value = Val(InfoT.Fields("YearNo").Value & "")
-            VelvatixInfoTable.Fields("EnteredFrom").Value = "SO"
-            VelvatixInfoTable.Fields("TaxA").Value = TaxA
-            VelvatixInfoTable.Fields("TaxB").Value = TaxB
-            VelvatixInfoTable.Fields("TaxC").Value = TaxC
-            VelvatixInfoTable.Fields("TaxD").Value = TaxD
-            VelvatixInfoTable.Fields("TaxE").Value = TaxE
-            VelvatixInfoTable.Fields("TaxF").Value = TaxF
-            VelvatixInfoTable.Fields("TaxG").Value = TaxG
-            VelvatixInfoTable.Fields("TaxH").Value = TaxH
-            VelvatixInfoTable.Fields("Parts").Value = Nett2
-            VelvatixInfoTable.Fields("Items").Value = Items
-            VelvatixInfoTable.Fields("Profit").Value = TPP
-            VelvatixInfoTable.Fields("SubTotal").Value = Val(DT.Rows(0).Item("SubTotal"))
-            VelvatixInfoTable.Fields("COGS").Value = TTTdb - TPP
+            rsVelvatixTrans.Fields("Period").Value = Val(InfoT.Fields("PeriodNo").Value & "")
+            rsVelvatixTrans.Fields("Year").Value = Val(InfoT.Fields("YearNo").Value & "")
+            rsVelvatixTrans.Fields("EnteredFrom").Value = "SO"
+            rsVelvatixTrans.Fields("TaxA").Value = TaxA
+            rsVelvatixTrans.Fields("TaxB").Value = TaxB
+            rsVelvatixTrans.Fields("TaxC").Value = TaxC
+            rsVelvatixTrans.Fields("TaxD").Value = TaxD
+            rsVelvatixTrans.Fields("TaxE").Value = TaxE
+            rsVelvatixTrans.Fields("TaxF").Value = TaxF
+            rsVelvatixTrans.Fields("TaxG").Value = TaxG
+            rsVelvatixTrans.Fields("TaxH").Value = TaxH
+            rsVelvatixTrans.Fields("Parts").Value = Nett2
+            rsVelvatixTrans.Fields("Items").Value = Items
+            rsVelvatixTrans.Fields("Profit").Value = TPP
+            rsVelvatixTrans.Fields("SubTotal").Value = Val(DT.Rows(0).Item("SubTotal"))
+            rsVelvatixTrans.Fields("COGS").Value = nettTotal - TPP
 
-            VelvatixInfoTable.Fields("Freight").Value = Freight2
-            VelvatixInfoTable.Fields("GST").Value = Val(DT.Rows(0).Item("GST"))
-            VelvatixInfoTable.Fields("SalesTax").Value = Val(DT.Rows(0).Item("GST"))
-            VelvatixInfoTable.Fields("Total").Value = Val(DT.Rows(0).Item("Total"))
-            VelvatixInfoTable.Fields("Paid").Value = Val(DT.Rows(0).Item("Paid"))
-            VelvatixInfoTable.Fields("Tendered").Value = Val(DT.Rows(0).Item("Tendered"))
-            VelvatixInfoTable.Fields("Change").Value = Val(DT.Rows(0).Item("Change"))
-            VelvatixInfoTable.Fields("Unpaid").Value = VelvatixInfoTable.Fields("Total").Value - VelvatixInfoTable.Fields("Paid").Value
+            rsVelvatixTrans.Fields("Freight").Value = Freight2
+            rsVelvatixTrans.Fields("GST").Value = Val(DT.Rows(0).Item("GST"))
+            rsVelvatixTrans.Fields("SalesTax").Value = Val(DT.Rows(0).Item("GST"))
+            rsVelvatixTrans.Fields("Total").Value = Val(DT.Rows(0).Item("Total"))
+            rsVelvatixTrans.Fields("Paid").Value = Val(DT.Rows(0).Item("Paid"))
+            rsVelvatixTrans.Fields("Tendered").Value = Val(DT.Rows(0).Item("Tendered"))
+            rsVelvatixTrans.Fields("Change").Value = Val(DT.Rows(0).Item("Change"))
+            rsVelvatixTrans.Fields("Unpaid").Value = rsVelvatixTrans.Fields("Total").Value - rsVelvatixTrans.Fields("Paid").Value
 
 
-            If DT.Rows(0).Item("InvoicedBy") > "" Then VelvatixInfoTable.Fields("InvoicedBy").Value = Left(CStr(DT.Rows(0).Item("InvoicedBy")), VelvatixInfoTable.Fields("InvoicedBy").Size)
-            If DT.Rows(0).Item("PackedBy") > "" Then VelvatixInfoTable.Fields("PackedBy").Value = Left(CStr(DT.Rows(0).Item("PackedBy")), VelvatixInfoTable.Fields("PackedBy").Size)
-            If DT.Rows(0).Item("CheckedBy") > "" Then VelvatixInfoTable.Fields("CheckedBy").Value = Left(CStr(DT.Rows(0).Item("CheckedBy")), VelvatixInfoTable.Fields("CheckedBy").Size)
+            If DT.Rows(0).Item("InvoicedBy") > "" Then rsVelvatixTrans.Fields("InvoicedBy").Value = Left(CStr(DT.Rows(0).Item("InvoicedBy")), rsVelvatixTrans.Fields("InvoicedBy").Size)
+            If DT.Rows(0).Item("PackedBy") > "" Then rsVelvatixTrans.Fields("PackedBy").Value = Left(CStr(DT.Rows(0).Item("PackedBy")), rsVelvatixTrans.Fields("PackedBy").Size)
+            If DT.Rows(0).Item("CheckedBy") > "" Then rsVelvatixTrans.Fields("CheckedBy").Value = Left(CStr(DT.Rows(0).Item("CheckedBy")), rsVelvatixTrans.Fields("CheckedBy").Size)
 
-            If DT.Rows(0).Item("GLCode") > "" Then VelvatixInfoTable.Fields("GLCode").Value = DT.Rows(0).Item("GLCode")
-            If DT.Rows(0).Item("DeptCode") > "" Then VelvatixInfoTable.Fields("DeptCode").Value = DT.Rows(0).Item("DeptCode")
+            If DT.Rows(0).Item("GLCode") > "" Then rsVelvatixTrans.Fields("GLCode").Value = DT.Rows(0).Item("GLCode")
+            If DT.Rows(0).Item("DeptCode") > "" Then rsVelvatixTrans.Fields("DeptCode").Value = DT.Rows(0).Item("DeptCode")
 
-            If DT.Rows(0).Item("PayDays") > "" Then VelvatixInfoTable.Fields("PayDays").Value = DT.Rows(0).Item("PayDays")
-            If IsDate(DT.Rows(0).Item("PayDate")) = True Then VelvatixInfoTable.Fields("PayDate").Value = DT.Rows(0).Item("PayDate")
+            If DT.Rows(0).Item("PayDays") > "" Then rsVelvatixTrans.Fields("PayDays").Value = DT.Rows(0).Item("PayDays")
+            If IsDate(DT.Rows(0).Item("PayDate")) = True Then rsVelvatixTrans.Fields("PayDate").Value = DT.Rows(0).Item("PayDate")
 
-            If Val(DT.Rows(0).Item("CommRate")) > 0 Then VelvatixInfoTable.Fields("CommRate").Value = DT.Rows(0).Item("CommRate")
+            If Val(DT.Rows(0).Item("CommRate")) > 0 Then rsVelvatixTrans.Fields("CommRate").Value = DT.Rows(0).Item("CommRate")
 
-            If Val(DT.Rows(0).Item("CommAmount")) > 0 Then VelvatixInfoTable.Fields("CommAmount").Value = DT.Rows(0).Item("CommAmount")
+            If Val(DT.Rows(0).Item("CommAmount")) > 0 Then rsVelvatixTrans.Fields("CommAmount").Value = DT.Rows(0).Item("CommAmount")
 
-            If Val(DT.Rows(0).Item("CashDiscRate")) > 0 Then VelvatixInfoTable.Fields("CashDiscRate").Value = DT.Rows(0).Item("CashDiscRate")
-            If Val(DT.Rows(0).Item("CashDiscAmount")) > 0 Then VelvatixInfoTable.Fields("CashDiscAmount").Value = DT.Rows(0).Item("CashDiscAmount")
+            If Val(DT.Rows(0).Item("CashDiscRate")) > 0 Then rsVelvatixTrans.Fields("CashDiscRate").Value = DT.Rows(0).Item("CashDiscRate")
+            If Val(DT.Rows(0).Item("CashDiscAmount")) > 0 Then rsVelvatixTrans.Fields("CashDiscAmount").Value = DT.Rows(0).Item("CashDiscAmount")
 
             '*******************************************************************************
-            If UpdateRec(VelvatixInfoTable) = False Then Throw New Exception("Error-Update " & VelvatixInfoTable.Name & "-" & errorMessage)
+            If UpdateRec(rsVelvatixTrans) = False Then Throw New Exception("Error-Update " & rsVelvatixTrans.Name & "-" & errorMessage)
 
             dbe.CommitTrans()
 
@@ -618,7 +618,7 @@ Partial Public Class Online
             InfoT.Close()
             SupplierT.Close()
             ProductT.Close()
-            VelvatixInfoTable.Close()
+            rsVelvatixTrans.Close()
             Stktrans2T.Close()
             SuppgrphT.Close()
             ProdgrphT.Close()
