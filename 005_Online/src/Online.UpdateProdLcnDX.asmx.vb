@@ -16,12 +16,12 @@ Partial Public Class Online
         Dim oWSpace As DAO.Workspace
         Dim oDB As DAO.Database
 
-        Dim tInfo As DAO.Recordset, oInfo As DAO.Recordset
-        Dim iBusInfo As DAO.Recordset
+        Dim rsProduct As DAO.Recordset, oInfo As DAO.Recordset
+        Dim rsVELVATIXInfo As DAO.Recordset
         Dim oBusInfo As DAO.Recordset
         Dim prodcsgn2 As DAO.Recordset
         Dim tAreaCsgn As DAO.Recordset
-        Dim iStkIntrans As DAO.Recordset
+        Dim rsStkTrans As DAO.Recordset
         Dim prodlcn As DAO.Recordset
         Dim csgnArea As String, dxArray() As String, dxArray2() As String
         Dim dxInternal As String
@@ -39,15 +39,15 @@ Partial Public Class Online
 
         oDB = oDBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
         oInfo = oDB.OpenRecordset("Info")
-        iBusInfo = oDB.OpenRecordset("VELVATIXInfo")
+        rsVELVATIXInfo = oDB.OpenRecordset("VELVATIXInfo")
         oBusInfo = oDB.OpenRecordset("BusInfo")
-        tInfo = oDB.OpenRecordset("Product")
+        rsProduct = oDB.OpenRecordset("Product")
         prodcsgn2 = oDB.OpenRecordset("ProdCsgn")
 
-        iStkIntrans = oDB.OpenRecordset("Stktrans")
+        rsStkTrans = oDB.OpenRecordset("Stktrans")
 
         prodlcn = oDB.OpenRecordset("ProdLcn")
-        tInfo.Index = "Part"
+        rsProduct.Index = "Part"
         prodcsgn2.Index = "Part"
         prodlcn.Index = "Part"
 
@@ -55,15 +55,15 @@ Partial Public Class Online
 
             ErrFound = -1
 
-            Dim VT As String = Chr(149), GS As String = Chr(151), RS As String = Chr(155)
-            dx = Replace(dx, "~~", VT)
-            dx = Replace(dx, "~_", GS)
-            dx = Replace(dx, "~|", RS)
-            Dim dxlines() As String = dx.Split(RS)
+            Dim groupSep As String = Chr(149), fieldSep As String = Chr(151), recordSep As String = Chr(155)
+            dx = Replace(dx, "~~", groupSep)
+            dx = Replace(dx, "~_", fieldSep)
+            dx = Replace(dx, "~|", recordSep)
+            Dim dxlines() As String = dx.Split(recordSep)
             Dim dxRecord() As String
 
             Dim upper As Integer = 0
-            dxRecord = dxlines(0).Split(GS)
+            dxRecord = dxlines(0).Split(fieldSep)
             upper = dxRecord.GetUpperBound(0)
             Dim dxField(upper) As String
             For ilpt = 0 To upper
@@ -75,13 +75,13 @@ Partial Public Class Online
             csgnArea = area
             partname = ""
             Dim xbal As Single = 0
-            tInfo.Seek("=", prt)
-            If tInfo.NoMatch = False Then
-                EditRec(tInfo)
-                If Trim(barcode) > "" Then tInfo.Fields("BarCode").Value = Trim(barcode)
-                If Trim(lcn) > "" Then tInfo.Fields("Location").Value = Trim(lcn)
-                If Trim(descr) > "" Then tInfo.Fields("Descr").Value = Trim(descr)
-                UpdateRec(tInfo)
+            rsProduct.Seek("=", prt)
+            If rsProduct.NoMatch = False Then
+                EditRec(rsProduct)
+                If Trim(barcode) > "" Then rsProduct.Fields("BarCode").Value = Trim(barcode)
+                If Trim(lcn) > "" Then rsProduct.Fields("Location").Value = Trim(lcn)
+                If Trim(descr) > "" Then rsProduct.Fields("Descr").Value = Trim(descr)
+                UpdateRec(rsProduct)
             Else
                 Throw New Exception("Part Not Found :" & prt)
             End If
@@ -90,7 +90,7 @@ Partial Public Class Online
             Dim xLcn As Single = 0
 
             For ilpt = 1 To jlpt
-                dxRecord = dxlines(ilpt).Split(GS)
+                dxRecord = dxlines(ilpt).Split(fieldSep)
                 If dxRecord.Length < 2 Then Exit For
 
                 partname = prt
@@ -148,68 +148,68 @@ Partial Public Class Online
                     oldqty = Val(prodcsgn2.Fields("InStkQty").Value & "")
                     prodcsgn2.Fields("InStkQty").Value = xQty
                     If UpdateRec(prodcsgn2) = False Then Throw New Exception("Locking Error-UpdateRec" & prodcsgn2.Name)
-                    tInfo.Seek("=", prt)
-                    If tInfo.NoMatch = False Then
-                        EditRec(tInfo)
-                        tInfo.Fields("InStkQty").Value = addCsgn(prt, oDB)
-                        tInfo.Fields("LocalQty").Value = Val(tInfo.Fields("InStkqty").Value & "") - Val(tInfo.Fields("CustOrdQty").Value & "") - Val(tInfo.Fields("JCOrdQty").Value & "")
-                        tInfo.Fields("LocalVal").Value = Val(tInfo.Fields("LocalQty").Value & "") * Val(tInfo.Fields("AveCost").Value & "")
-                        tInfo.Fields("InStkVal").Value = Val(tInfo.Fields("Instkqty").Value & "") * Val(tInfo.Fields("AveCost").Value & "")
-                        tInfo.Fields("STUpdated").Value = oInfo.Fields("VelvatixDate").Value
-                        tInfo.Fields("LastModified").Value = oInfo.Fields("VelvatixDate").Value
-                        tInfo.Fields("BatchNo").Value = oInfo.Fields("RecBatchNo").Value
+                    rsProduct.Seek("=", prt)
+                    If rsProduct.NoMatch = False Then
+                        EditRec(rsProduct)
+                        rsProduct.Fields("InStkQty").Value = addCsgn(prt, oDB)
+                        rsProduct.Fields("LocalQty").Value = Val(rsProduct.Fields("InStkqty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("JCOrdQty").Value & "")
+                        rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                        rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("Instkqty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                        rsProduct.Fields("STUpdated").Value = oInfo.Fields("VelvatixDate").Value
+                        rsProduct.Fields("LastModified").Value = oInfo.Fields("VelvatixDate").Value
+                        rsProduct.Fields("BatchNo").Value = oInfo.Fields("RecBatchNo").Value
 
-                        If UpdateRec(tInfo) = False Then Throw New Exception("Locking Error-UpdateRec" & tInfo.Name)
+                        If UpdateRec(rsProduct) = False Then Throw New Exception("Locking Error-UpdateRec" & rsProduct.Name)
                     End If
 
                 Else
-                    tInfo.Seek("=", prt)
-                    If tInfo.NoMatch = False Then
-                        If (EditRec(tInfo) = False) Then Throw New Exception("Locking Error-Edit" & tInfo.Name)
-                        tInfo.Fields("LocalQty").Value = xQty - Val(tInfo.Fields("CustOrdQty").Value & "") - Val(tInfo.Fields("JCOrdQty").Value & "")
-                        oldqty = Val(tInfo.Fields("InStkQty").Value & "")
-                        tInfo.Fields("InStkQty").Value = xQty
-                        tInfo.Fields("LocalVal").Value = Val(tInfo.Fields("LocalQty").Value & "") * Val(tInfo.Fields("AveCost").Value & "")
-                        tInfo.Fields("InStkVal").Value = Val(tInfo.Fields("InStkQty").Value & "") * Val(tInfo.Fields("AveCost").Value & "")
-                        tInfo.Fields("LastModified").Value = oInfo.Fields("VelvatixDate").Value
-                        tInfo.Fields("BatchNo").Value = oInfo.Fields("RecBatchNo").Value
-                        If UpdateRec(tInfo) = False Then Throw New Exception("Locking Error-UpdateRec" & tInfo.Name)
+                    rsProduct.Seek("=", prt)
+                    If rsProduct.NoMatch = False Then
+                        If (EditRec(rsProduct) = False) Then Throw New Exception("Locking Error-Edit" & rsProduct.Name)
+                        rsProduct.Fields("LocalQty").Value = xQty - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("JCOrdQty").Value & "")
+                        oldqty = Val(rsProduct.Fields("InStkQty").Value & "")
+                        rsProduct.Fields("InStkQty").Value = xQty
+                        rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                        rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                        rsProduct.Fields("LastModified").Value = oInfo.Fields("VelvatixDate").Value
+                        rsProduct.Fields("BatchNo").Value = oInfo.Fields("RecBatchNo").Value
+                        If UpdateRec(rsProduct) = False Then Throw New Exception("Locking Error-UpdateRec" & rsProduct.Name)
                     End If
                 End If
 
                 If oldqty <> xQty Then
-                    If AddNewRec(iStkIntrans) = False Then Throw New Exception("Locking Error-AddNew" & iStkIntrans.Name)
-                    iStkIntrans.Fields("TrnType").Value = "ST"
-                    iStkIntrans.Fields("ID").Value = "ST"
-                    iStkIntrans.Fields("Reference").Value = "STOCKTAKE"
-                    If iBusInfo.Fields("GLSalesYN").Value = True Then
-                        iStkIntrans.Fields("Reference").Value = "STOCKTAKE+"
-                        iStkIntrans.Fields("GLStatus").Value = "VELVATIX"
+                    If AddNewRec(rsStkTrans) = False Then Throw New Exception("Locking Error-AddNew" & rsStkTrans.Name)
+                    rsStkTrans.Fields("TrnType").Value = "ST"
+                    rsStkTrans.Fields("ID").Value = "ST"
+                    rsStkTrans.Fields("Reference").Value = "STOCKTAKE"
+                    If rsVELVATIXInfo.Fields("GLSalesYN").Value = True Then
+                        rsStkTrans.Fields("Reference").Value = "STOCKTAKE+"
+                        rsStkTrans.Fields("GLStatus").Value = "VELVATIX"
                     End If
-                    iStkIntrans.Fields("Desc").Value = tInfo.Fields("Descr").Value & ""
-                    iStkIntrans.Fields("DueDate").Value = Format(Now.Date, "dd/MMM/yyyy")
-                    iStkIntrans.Fields("Part").Value = prt
-                    iStkIntrans.Fields("Supp").Value = xQty - oldqty
-                    iStkIntrans.Fields("Price").Value = Val(tInfo.Fields("AveCost").Value & "")
-                    iStkIntrans.Fields("Nett").Value = Val(tInfo.Fields("AveCost").Value & "") * Val(iStkIntrans.Fields("Supp").Value & "")
-                    iStkIntrans.Fields("InStkQty").Value = tInfo.Fields("InStkQty").Value
-                    iStkIntrans.Fields("WHQty").Value = xWHQty
-                    iStkIntrans.Fields("FromArea").Value = csgnArea
-                    iStkIntrans.Fields("EnteredFrom").Value = "PDA"
-                    iStkIntrans.Fields("BatchNo").Value = Val(oInfo.Fields("RecBatchNo").Value & "")
+                    rsStkTrans.Fields("Desc").Value = rsProduct.Fields("Descr").Value & ""
+                    rsStkTrans.Fields("DueDate").Value = Format(Now.Date, "dd/MMM/yyyy")
+                    rsStkTrans.Fields("Part").Value = prt
+                    rsStkTrans.Fields("Supp").Value = xQty - oldqty
+                    rsStkTrans.Fields("Price").Value = Val(rsProduct.Fields("AveCost").Value & "")
+                    rsStkTrans.Fields("Nett").Value = Val(rsProduct.Fields("AveCost").Value & "") * Val(rsStkTrans.Fields("Supp").Value & "")
+                    rsStkTrans.Fields("InStkQty").Value = rsProduct.Fields("InStkQty").Value
+                    rsStkTrans.Fields("WHQty").Value = xWHQty
+                    rsStkTrans.Fields("FromArea").Value = csgnArea
+                    rsStkTrans.Fields("EnteredFrom").Value = "PDA"
+                    rsStkTrans.Fields("BatchNo").Value = Val(oInfo.Fields("RecBatchNo").Value & "")
 
-                    If UpdateRec(iStkIntrans) = False Then Throw New Exception("Locking Error-Update" & iStkIntrans.Name)
+                    If UpdateRec(rsStkTrans) = False Then Throw New Exception("Locking Error-Update" & rsStkTrans.Name)
                 End If
             End If
 
-            tInfo.Close()
+            rsProduct.Close()
             prodcsgn2.Close()
             prodlcn.Close()
             oInfo.Close()
             oBusInfo.Close()
-            iBusInfo.Close()
+            rsVELVATIXInfo.Close()
             oDB.Close()
-            rtn = Trim("Success")
+            rtn = "Success"
 
         Catch ex As Exception
             If ErrFound = -1 Then
