@@ -12,12 +12,12 @@ Partial Public Class Online
     <WebMethod()> _
     Public Function GetProductStatusDS(ByVal ds As System.Data.DataSet, ByVal WHArea As String, ByVal CustCode As String, ByVal DBLocation As String) As System.Data.DataSet
         Dim PartCode, BarCode As String
-        Dim ARef, Ord As Integer
+        Dim custPriceCount, Ord As Integer
         Dim bFound As Boolean
         Dim szGrpCode As String
 
-        Dim db, db2 As DAO.Database
-        Dim rs, rs2, rs3, rs7, rs8, rsNewQty As DAO.Recordset
+        Dim dbPbo, dbVelvatix As DAO.Database
+        Dim rsCustomer, rsProduct, rsProdCsgn, rsCustPrce, rsVELVATIXInfo, rsInfo As DAO.Recordset
         Dim lPrice As Double
         Dim szWHCenter, sqlCriteria As String
         Dim bMixed As Boolean
@@ -38,51 +38,51 @@ Partial Public Class Online
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
-            db2 = TheApp.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            db = TheApp.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            dbVelvatix = TheApp.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+            dbPbo = TheApp.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
 
             'Get Info Details
-            rsNewQty = db2.OpenRecordset("Select * From Info")
-            rs8 = db2.OpenRecordset("Select * From VELVATIXInfo")
-            rs = db2.OpenRecordset("Select * from Customer where Custcode = '" & Replace(CustCode, "'", "''") & "'")
+            rsInfo = dbVelvatix.OpenRecordset("Select * From Info")
+            rsVELVATIXInfo = dbVelvatix.OpenRecordset("Select * From VELVATIXInfo")
+            rsCustomer = dbVelvatix.OpenRecordset("Select * from Customer where Custcode = '" & Replace(CustCode, "'", "''") & "'")
 
-            rs2 = db2.OpenRecordset("Product")
-            rs2.Index = "BarCode"
-            rs3 = db2.OpenRecordset("ProdCsgn")
-            rs3.Index = "Part"
+            rsProduct = dbVelvatix.OpenRecordset("Product")
+            rsProduct.Index = "BarCode"
+            rsProdCsgn = dbVelvatix.OpenRecordset("ProdCsgn")
+            rsProdCsgn.Index = "Part"
             '******* Check Csgn Warehouse
-            szWHCenter = Trim(rsNewQty.Fields("CsgnWH").Value & "")
+            szWHCenter = Trim(rsInfo.Fields("CsgnWH").Value & "")
             If Len(Trim(WHArea)) > 1 Then szWHCenter = WHArea
-            bMixed = Trim(rsNewQty.Fields("CsgnYN").Value)
+            bMixed = Trim(rsInfo.Fields("CsgnYN").Value)
             '*******
 
             'Check if cutomer exists
-            If rs.RecordCount = 0 Then
-                rsNewQty.Close()
-                rs.Close()
-                rs2.Close()
-                db2.Close()
-                db.Close()
+            If rsCustomer.RecordCount = 0 Then
+                rsInfo.Close()
+                rsCustomer.Close()
+                rsProduct.Close()
+                dbVelvatix.Close()
+                dbPbo.Close()
                 ds.DataSetName = "!CustomerNotFound"
                 Return ds
             End If
 
             Dim szOrder As String = "ASC"
-            sqlCriteria = "SELECT * FROM CustPrce WHERE CustCode = '" & Replace(Trim(rs.Fields("Custcode").Value & ""), "'", "''") & "'"
-            If Trim(rs.Fields("PriceAs").Value & "") > "" Then
-                If Trim(rs.Fields("PriceAs").Value & "") > Trim(rs.Fields("Custcode").Value & "") Then
+            sqlCriteria = "SELECT * FROM CustPrce WHERE CustCode = '" & Replace(Trim(rsCustomer.Fields("Custcode").Value & ""), "'", "''") & "'"
+            If Trim(rsCustomer.Fields("PriceAs").Value & "") > "" Then
+                If Trim(rsCustomer.Fields("PriceAs").Value & "") > Trim(rsCustomer.Fields("Custcode").Value & "") Then
                     szOrder = "DESC"
                 Else
                     szOrder = "ASC"
                 End If
-                sqlCriteria = sqlCriteria & " or CustCode = '" & Replace(rs.Fields("PriceAs").Value & "", "'", "''") & "'"
+                sqlCriteria = sqlCriteria & " or CustCode = '" & Replace(rsCustomer.Fields("PriceAs").Value & "", "'", "''") & "'"
             End If
             sqlCriteria = sqlCriteria & " ORDER BY CustCode " & szOrder & " , [Group] ASC, QtyPrice ASC"
 
-            rs7 = db2.OpenRecordset(sqlCriteria)
+            rsCustPrce = dbVelvatix.OpenRecordset(sqlCriteria)
 
             'Number of records
-            ARef = rs7.RecordCount
+            custPriceCount = rsCustPrce.RecordCount
 
             For iRow As Integer = 0 To ds.Tables(0).Rows.Count - 1
 
@@ -94,24 +94,24 @@ Partial Public Class Online
 
                 'Barcode
                 If BarCode > "" Then
-                    rs2.Index = "Barcode"
-                    rs2.Seek("=", BarCode)
-                    If rs2.NoMatch Then
+                    rsProduct.Index = "Barcode"
+                    rsProduct.Seek("=", BarCode)
+                    If rsProduct.NoMatch Then
                         If PartCode > "" Then
                             'PartCode
-                            rs2.Index = "Part"
-                            rs2.Seek("=", PartCode)
+                            rsProduct.Index = "Part"
+                            rsProduct.Seek("=", PartCode)
                         End If
                     End If
-                    If Not rs2.NoMatch Then bFound = True
+                    If Not rsProduct.NoMatch Then bFound = True
                 Else
                     'PartCode only
                     If PartCode > "" Then
                         'PartCode
-                        rs2.Index = "Part"
-                        rs2.Seek("=", PartCode)
+                        rsProduct.Index = "Part"
+                        rsProduct.Seek("=", PartCode)
                     End If
-                    If Not rs2.NoMatch Then bFound = True
+                    If Not rsProduct.NoMatch Then bFound = True
                 End If
 
                 'Get info
@@ -120,73 +120,73 @@ Partial Public Class Online
                     ds.Tables(0).Rows(iRow)("Description") = "Not Found"
                 Else
                     'Found
-                    ds.Tables(0).Rows(iRow)("Part") = fnPad(rs2.Fields("Part").Value & "")
-                    ds.Tables(0).Rows(iRow)("Description") = fnPad(rs2.Fields("Descr").Value & "")
-                    ds.Tables(0).Rows(iRow)("RefPrice") = Format(Val(rs2.Fields("Price1").Value & ""), "#####0.00")
+                    ds.Tables(0).Rows(iRow)("Part") = fnPad(rsProduct.Fields("Part").Value & "")
+                    ds.Tables(0).Rows(iRow)("Description") = fnPad(rsProduct.Fields("Descr").Value & "")
+                    ds.Tables(0).Rows(iRow)("RefPrice") = Format(Val(rsProduct.Fields("Price1").Value & ""), "#####0.00")
                     ds.Tables(0).Rows(iRow)("Disc") = ""
 
                     'Find multi-level pricing
-                    If ARef > 20 Then
-                        rs7.Close()
-                        If rsNewQty.Fields("PriceLvl").Value = True Then
+                    If custPriceCount > 20 Then
+                        rsCustPrce.Close()
+                        If rsInfo.Fields("PriceLvl").Value = True Then
                             'Price Level
-                            szGrpCode = Trim(rs2.Fields("PriceLvl").Value & "")
+                            szGrpCode = Trim(rsProduct.Fields("PriceLvl").Value & "")
                         Else
-                            If rs8.Fields("PriceBySupplier").Value = True Then
+                            If rsVELVATIXInfo.Fields("PriceBySupplier").Value = True Then
                                 'Price by supplier
-                                szGrpCode = Trim(rs2.Fields("PrefSupp").Value & "")
+                                szGrpCode = Trim(rsProduct.Fields("PrefSupp").Value & "")
                             Else
                                 'Price by group
-                                szGrpCode = Trim(rs2.Fields("GrpCode").Value & "")
+                                szGrpCode = Trim(rsProduct.Fields("GrpCode").Value & "")
                             End If
                         End If
 
                         szOrder = "ASC"
-                        sqlCriteria = "SELECT * FROM CustPrce WHERE CustCode = '" & Replace(Trim(rs.Fields("Custcode").Value & ""), "'", "''") & "'"
-                        sqlCriteria = sqlCriteria & " and ([Group]='" & Replace(szGrpCode, "'", "''") & "' or Part = '" & Replace(rs2.Fields("Part").Value & "", "'", "''") & "')"
+                        sqlCriteria = "SELECT * FROM CustPrce WHERE CustCode = '" & Replace(Trim(rsCustomer.Fields("Custcode").Value & ""), "'", "''") & "'"
+                        sqlCriteria = sqlCriteria & " and ([Group]='" & Replace(szGrpCode, "'", "''") & "' or Part = '" & Replace(rsProduct.Fields("Part").Value & "", "'", "''") & "')"
 
-                        If Trim(rs.Fields("PriceAs").Value & "") > "" Then
-                            If Trim(rs.Fields("PriceAs").Value & "") > Trim(rs.Fields("Custcode").Value & "") Then
+                        If Trim(rsCustomer.Fields("PriceAs").Value & "") > "" Then
+                            If Trim(rsCustomer.Fields("PriceAs").Value & "") > Trim(rsCustomer.Fields("Custcode").Value & "") Then
                                 szOrder = "DESC"
                             Else
                                 szOrder = "ASC"
                             End If
-                            sqlCriteria = sqlCriteria & " or CustCode = '" & Replace(rs.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            sqlCriteria = sqlCriteria & " or CustCode = '" & Replace(rsCustomer.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
 
                         sqlCriteria = sqlCriteria & " ORDER BY CustCode " & szOrder & " , [Group] ASC, QtyPrice ASC"
 
-                        rs7 = db2.OpenRecordset(sqlCriteria)
+                        rsCustPrce = dbVelvatix.OpenRecordset(sqlCriteria)
                     End If
 
                     Ord = Val(ds.Tables(0).Rows(iRow)("Ord"))
 
-                    CRefPrice = Val(rs2.Fields("Price1").Value & "")
-                    lPrice = Val(rs2.Fields("Price1").Value & "")
+                    CRefPrice = Val(rsProduct.Fields("Price1").Value & "")
+                    lPrice = Val(rsProduct.Fields("Price1").Value & "")
                     CustomerDisc = ""
-                    lPrice = CalcPrice(rs.Fields("PriceLvl").Value & "", lPrice, rsNewQty, rs2, rs, rs8, rs7)
-                    lPrice = SpecPrice(rs.Fields("PriceLvl").Value & "", lPrice, rsNewQty, rs2, rs, rs8, rs7, Ord)
+                    lPrice = CalcPrice(rsCustomer.Fields("PriceLvl").Value & "", lPrice, rsInfo, rsProduct, rsCustomer, rsVELVATIXInfo, rsCustPrce)
+                    lPrice = SpecPrice(rsCustomer.Fields("PriceLvl").Value & "", lPrice, rsInfo, rsProduct, rsCustomer, rsVELVATIXInfo, rsCustPrce, Ord)
                     'Rebateable
-                    If Val(rs.Fields("Rebate").Value & "") <> 0 And Trim(rs2.Fields("PriceLvl").Value & "") <> "N" Then
-                        lPrice = lPrice * (100 - Val(rs.Fields("Rebate").Value & "")) / 100
+                    If Val(rsCustomer.Fields("Rebate").Value & "") <> 0 And Trim(rsProduct.Fields("PriceLvl").Value & "") <> "N" Then
+                        lPrice = lPrice * (100 - Val(rsCustomer.Fields("Rebate").Value & "")) / 100
                         lPrice = Rounding(lPrice, 0.01)
                     End If
 
                     'Markups
-                    If Val(rs2.Fields("Markup").Value & "") <> 0 And (Trim(rs2.Fields("PriceLvl").Value & "") = "N" Or Trim(rs2.Fields("PriceLvl").Value & "") = "Y") Then
-                        lPrice = lPrice * (100 + Val(rs2.Fields("Markup").Value & "")) / 100
+                    If Val(rsProduct.Fields("Markup").Value & "") <> 0 And (Trim(rsProduct.Fields("PriceLvl").Value & "") = "N" Or Trim(rsProduct.Fields("PriceLvl").Value & "") = "Y") Then
+                        lPrice = lPrice * (100 + Val(rsProduct.Fields("Markup").Value & "")) / 100
                         lPrice = Rounding(lPrice, 0.01)
                     End If
                     ds.Tables(0).Rows(iRow)("Price") = Format(lPrice, "#####0.00")
-                    ds.Tables(0).Rows(iRow)("InStkQty") = Format(Val(rs2.Fields("InStkQty").Value & ""), "#####0")
-                    ds.Tables(0).Rows(iRow)("Available") = Val(rs2.Fields("InStkQty").Value & "") - Val(rs2.Fields("CustOrdQty").Value & "") - Val(rs2.Fields("BkOrdQty").Value & "")
+                    ds.Tables(0).Rows(iRow)("InStkQty") = Format(Val(rsProduct.Fields("InStkQty").Value & ""), "#####0")
+                    ds.Tables(0).Rows(iRow)("Available") = Val(rsProduct.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
                     ds.Tables(0).Rows(iRow)("Disc") = CustomerDisc
                     'Check for warehouse (bin quantities if applicable)
                     If bMixed And szWHCenter > "" And UCase(szWHCenter) <> "ALL" Then
-                        rs3.Seek("=", rs2.Fields("Part").Value & "", szWHCenter)
-                        If Not rs3.NoMatch Then
-                            ds.Tables(0).Rows(iRow)("InStkQty") = Val(rs3.Fields("Instkqty").Value & "")
-                            ds.Tables(0).Rows(iRow)("Available") = Val(rs3.Fields("InStkQty").Value & "") - Val(rs2.Fields("CustOrdQty").Value & "") - Val(rs2.Fields("BkOrdQty").Value & "")
+                        rsProdCsgn.Seek("=", rsProduct.Fields("Part").Value & "", szWHCenter)
+                        If Not rsProdCsgn.NoMatch Then
+                            ds.Tables(0).Rows(iRow)("InStkQty") = Val(rsProdCsgn.Fields("Instkqty").Value & "")
+                            ds.Tables(0).Rows(iRow)("Available") = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("BkOrdQty").Value & "")
                         Else
                             ds.Tables(0).Rows(iRow)("InStkQty") = 0
                             ds.Tables(0).Rows(iRow)("Available") = 0
@@ -195,13 +195,13 @@ Partial Public Class Online
 
                 End If
             Next iRow
-            rsNewQty.Close()
-            rs8.Close()
-            rs.Close()
-            rs2.Close()
-            rs7.Close()
-            db2.Close()
-            db.Close()
+            rsInfo.Close()
+            rsVELVATIXInfo.Close()
+            rsCustomer.Close()
+            rsProduct.Close()
+            rsCustPrce.Close()
+            dbVelvatix.Close()
+            dbPbo.Close()
 
             Return ds
 
