@@ -12,26 +12,26 @@ Partial Public Class Online
     ''' </summary>
     Private Function UpdateStocktake(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
 
-        Dim ci As DAO.Recordset
+        Dim rsProdCsgn As DAO.Recordset
         Dim storeLocation As String = ""
         Dim csgnYN As Boolean
 
         Try
-            Dim PDF As DAO.Recordset
-            PDF = pbsdb.OpenRecordset("Info")
+            Dim rsInfo As DAO.Recordset
+            rsInfo = pbsdb.OpenRecordset("Info")
 
-            Dim PdRF As DAO.Recordset
-            PdRF = pbsdb.OpenRecordset("Product")
-            PdRF.Index = "Part" 'Product
+            Dim rsProduct As DAO.Recordset
+            rsProduct = pbsdb.OpenRecordset("Product")
+            rsProduct.Index = "Part" 'Product
             Dim prodGrph As DAO.Recordset
             prodGrph = pbsdb.OpenRecordset("ProdGrph")
             prodGrph.Index = "Part"
 
-            Dim rsSTRec As Double
+            Dim whQty As Double
             ' Settings are read from the record Info opens on. No seek is made.
-            If PDF.Fields("CsgnYN").Value = True Then ' csgn yes
+            If rsInfo.Fields("CsgnYN").Value = True Then ' csgn yes
                 csgnYN = True
-                storeLocation = Trim(PDF.Fields("CsgnWH").Value & "")
+                storeLocation = Trim(rsInfo.Fields("CsgnWH").Value & "")
 
             Else
                 csgnYN = False
@@ -41,66 +41,66 @@ Partial Public Class Online
             Dim part As String = Trim(ps.Fields("Part").Value & "")
 
             ' A part not yet in Product is created under this store's code in group PX.
-            PdRF.Seek("=", part)
-            If PdRF.NoMatch = False Then
-                If EditRec(PdRF) = False Then Throw New Exception("Error-Edit " & PdRF.Name & "-" & errorMessage)
+            rsProduct.Seek("=", part)
+            If rsProduct.NoMatch = False Then
+                If EditRec(rsProduct) = False Then Throw New Exception("Error-Edit " & rsProduct.Name & "-" & errorMessage)
             Else
-                If AddNewRec(PdRF) = False Then Throw New Exception("Error-AddNew " & PdRF.Name & "-" & errorMessage)
-                PdRF.Fields("Part").Value = Trim(ps.Fields("Part").Value & "")
+                If AddNewRec(rsProduct) = False Then Throw New Exception("Error-AddNew " & rsProduct.Name & "-" & errorMessage)
+                rsProduct.Fields("Part").Value = Trim(ps.Fields("Part").Value & "")
                 ' Descr is set only when Desc is non-blank. It is cut to the column size so the
                 ' assignment fits.
-                If Trim(ps.Fields("Desc").Value & "") > "" Then PdRF.Fields("Descr").Value = Left(Trim(ps.Fields("Desc").Value & ""), PdRF.Fields("Descr").Size)
-                PdRF.Fields("CodeField").Value = StoreCode
-                PdRF.Fields("GrpCode").Value = "PX"
+                If Trim(ps.Fields("Desc").Value & "") > "" Then rsProduct.Fields("Descr").Value = Left(Trim(ps.Fields("Desc").Value & ""), rsProduct.Fields("Descr").Size)
+                rsProduct.Fields("CodeField").Value = StoreCode
+                rsProduct.Fields("GrpCode").Value = "PX"
             End If
 
             ' With consignment off, only the product record is written, and ps is left unchanged.
             If csgnYN = True Then
-                ci = pbsdb.OpenRecordset("ProdCsgn")
-                ci.Index = "Part"
+                rsProdCsgn = pbsdb.OpenRecordset("ProdCsgn")
+                rsProdCsgn.Index = "Part"
                 ' ProdCsgn's Part index is keyed on part and area together.
-                ci.Seek("=", part, StoreCode)
-                If ci.NoMatch = False Then
-                    If EditRec(ci) = False Then Throw New Exception("Error-Edit " & ci.Name & "-" & errorMessage)
+                rsProdCsgn.Seek("=", part, StoreCode)
+                If rsProdCsgn.NoMatch = False Then
+                    If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
                 Else
-                    If AddNewRec(ci) = False Then Throw New Exception("Error-AddNew " & ci.Name & "-" & errorMessage)
-                    ci.Fields("Part").Value = part
-                    ci.Fields("Area").Value = StoreCode
+                    If AddNewRec(rsProdCsgn) = False Then Throw New Exception("Error-AddNew " & rsProdCsgn.Name & "-" & errorMessage)
+                    rsProdCsgn.Fields("Part").Value = part
+                    rsProdCsgn.Fields("Area").Value = StoreCode
                 End If
                 ' Val on a value joined with "" turns a Null field into 0, so missing quantities
                 ' and costs count as zero. Example: InStkQty 10 and Supp 5 give 15; CustOrdQty 3
                 ' gives LocalQty 12; at AveCost 2.5, LocalVal is 30 and InStkVal 37.5.
-                ci.Fields("InStkQty").Value = Val(ci.Fields("InStkQty").Value & "") + Val(ps.Fields("Supp").Value & "")
-                ci.Fields("LocalQty").Value = Val(ci.Fields("InStkQty").Value & "") - Val(ci.Fields("CustOrdQty").Value & "")
+                rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") + Val(ps.Fields("Supp").Value & "")
+                rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
                 ' Values are worked out from the quantities just written, so these lines must stay
                 ' after the quantity lines.
-                ci.Fields("LocalVal").Value = Val(ci.Fields("LocalQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                ci.Fields("InStkVal").Value = Val(ci.Fields("InStkQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                If UpdateRec(ci) = False Then Throw New Exception("Error-Update " & ci.Name & "-" & errorMessage)
+                rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("LocalQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                rsProdCsgn.Fields("InStkVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                If UpdateRec(rsProdCsgn) = False Then Throw New Exception("Error-Update " & rsProdCsgn.Name & "-" & errorMessage)
                 ' The product's local quantity comes from the warehouse row, not the store row.
                 ' With no warehouse row it counts as 0.
-                ci.Seek("=", part, storeLocation)
-                If ci.NoMatch = False Then ' if exist
-                    rsSTRec = Val(ci.Fields("InstkQty").Value & "")
+                rsProdCsgn.Seek("=", part, storeLocation)
+                If rsProdCsgn.NoMatch = False Then ' if exist
+                    whQty = Val(rsProdCsgn.Fields("InstkQty").Value & "")
                 Else
-                    rsSTRec = 0
+                    whQty = 0
                 End If
-                PdRF.Fields("LocalQty").Value = rsSTRec - Val(PdRF.Fields("CustOrdQty").Value & "")
+                rsProduct.Fields("LocalQty").Value = whQty - Val(rsProduct.Fields("CustOrdQty").Value & "")
                 ' Called only after the store's consignment row has been saved.
-                PdRF.Fields("InStkQty").Value = addCsgn(part, pbsdb)
-                PdRF.Fields("LocalVal").Value = Val(PdRF.Fields("LocalQty").Value & "") * Val(PdRF.Fields("AveCost").Value & "")
-                PdRF.Fields("InStkVal").Value = Val(PdRF.Fields("InStkQty").Value & "") * Val(PdRF.Fields("AveCost").Value & "")
-                ps.Fields("InStkQty").Value = Val(PdRF.Fields("InStkQty").Value & "")
-                ps.Fields("WHQty").Value = rsSTRec
-                ci.Close()
+                rsProduct.Fields("InStkQty").Value = addCsgn(part, pbsdb)
+                rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                ps.Fields("InStkQty").Value = Val(rsProduct.Fields("InStkQty").Value & "")
+                ps.Fields("WHQty").Value = whQty
+                rsProdCsgn.Close()
             End If
 
             ' The stamp is Info's VelvatixDate, not the current clock time.
-            PdRF.Fields("LastModified").Value = PDF.Fields("VelvatixDate").Value
-            If UpdateRec(PdRF) = False Then Throw New Exception("Error-Update " & PdRF.Name & "-" & errorMessage)
+            rsProduct.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
+            If UpdateRec(rsProduct) = False Then Throw New Exception("Error-Update " & rsProduct.Name & "-" & errorMessage)
 
-            PDF.Close()
-            PdRF.Close()
+            rsInfo.Close()
+            rsProduct.Close()
             prodGrph.Close()
 
             Return "Success"
@@ -120,25 +120,25 @@ Partial Public Class Online
     ''' </summary>
     Private Function UpdateCSGN(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
 
-        Dim ci As DAO.Recordset
+        Dim rsProdCsgn As DAO.Recordset
         Dim storeLocation As String = ""
         Dim csgnYN As Boolean
 
         Try
-            Dim PDF As DAO.Recordset
-            PDF = pbsdb.OpenRecordset("Info")
+            Dim rsInfo As DAO.Recordset
+            rsInfo = pbsdb.OpenRecordset("Info")
 
-            Dim PdRF As DAO.Recordset
-            PdRF = pbsdb.OpenRecordset("Product")
-            PdRF.Index = "Part" 'Product
+            Dim rsProduct As DAO.Recordset
+            rsProduct = pbsdb.OpenRecordset("Product")
+            rsProduct.Index = "Part" 'Product
             Dim prodGrph As DAO.Recordset
             prodGrph = pbsdb.OpenRecordset("ProdGrph")
             prodGrph.Index = "Part"
 
-            Dim rsSTRec As Double
-            If PDF.Fields("CsgnYN").Value = True Then ' csgn yes
+            Dim whQty As Double
+            If rsInfo.Fields("CsgnYN").Value = True Then ' csgn yes
                 csgnYN = True
-                storeLocation = Trim(PDF.Fields("CsgnWH").Value & "")
+                storeLocation = Trim(rsInfo.Fields("CsgnWH").Value & "")
 
             Else
                 csgnYN = False
@@ -147,68 +147,68 @@ Partial Public Class Online
 
             Dim part As String = Trim(ps.Fields("Part").Value & "")
 
-            PdRF.Seek("=", part)
-            If PdRF.NoMatch = False Then
-                If EditRec(PdRF) = False Then Throw New Exception("Error-Edit " & PdRF.Name & "-" & errorMessage)
+            rsProduct.Seek("=", part)
+            If rsProduct.NoMatch = False Then
+                If EditRec(rsProduct) = False Then Throw New Exception("Error-Edit " & rsProduct.Name & "-" & errorMessage)
             Else
-                If AddNewRec(PdRF) = False Then Throw New Exception("Error-AddNew " & PdRF.Name & "-" & errorMessage)
-                PdRF.Fields("Part").Value = Trim(ps.Fields("Part").Value & "")
-                If Trim(ps.Fields("Desc").Value & "") > "" Then PdRF.Fields("Descr").Value = Left(Trim(ps.Fields("Desc").Value & ""), PdRF.Fields("Descr").Size)
-                PdRF.Fields("CodeField").Value = StoreCode
-                PdRF.Fields("GrpCode").Value = "PX"
+                If AddNewRec(rsProduct) = False Then Throw New Exception("Error-AddNew " & rsProduct.Name & "-" & errorMessage)
+                rsProduct.Fields("Part").Value = Trim(ps.Fields("Part").Value & "")
+                If Trim(ps.Fields("Desc").Value & "") > "" Then rsProduct.Fields("Descr").Value = Left(Trim(ps.Fields("Desc").Value & ""), rsProduct.Fields("Descr").Size)
+                rsProduct.Fields("CodeField").Value = StoreCode
+                rsProduct.Fields("GrpCode").Value = "PX"
             End If
 
             If csgnYN = True Then
-                ci = pbsdb.OpenRecordset("ProdCsgn")
-                ci.Index = "Part"
-                ci.Seek("=", part, StoreCode)
-                If ci.NoMatch = False Then
-                    If EditRec(ci) = False Then Throw New Exception("Error-Edit " & ci.Name & "-" & errorMessage)
+                rsProdCsgn = pbsdb.OpenRecordset("ProdCsgn")
+                rsProdCsgn.Index = "Part"
+                rsProdCsgn.Seek("=", part, StoreCode)
+                If rsProdCsgn.NoMatch = False Then
+                    If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
                 Else
-                    If AddNewRec(ci) = False Then Throw New Exception("Error-AddNew " & ci.Name & "-" & errorMessage)
-                    ci.Fields("Part").Value = part
-                    ci.Fields("Area").Value = StoreCode
+                    If AddNewRec(rsProdCsgn) = False Then Throw New Exception("Error-AddNew " & rsProdCsgn.Name & "-" & errorMessage)
+                    rsProdCsgn.Fields("Part").Value = part
+                    rsProdCsgn.Fields("Area").Value = StoreCode
                 End If
-                ci.Fields("InStkQty").Value = Val(ci.Fields("InStkQty").Value & "") - Val(ps.Fields("Supp").Value & "")
-                ci.Fields("LocalQty").Value = Val(ci.Fields("InStkQty").Value & "") - Val(ci.Fields("CustOrdQty").Value & "")
-                ci.Fields("LocalVal").Value = Val(ci.Fields("LocalQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                ci.Fields("InStkVal").Value = Val(ci.Fields("InStkQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                If UpdateRec(ci) = False Then Throw New Exception("Error-Update " & ci.Name & "-" & errorMessage)
-                ci.Seek("=", part, storeLocation)
-                If ci.NoMatch = False Then ' if wh exist
-                    If EditRec(ci) = False Then Throw New Exception("Error-Edit " & ci.Name & "-" & errorMessage)
+                rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(ps.Fields("Supp").Value & "")
+                rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
+                rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("LocalQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                rsProdCsgn.Fields("InStkVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                If UpdateRec(rsProdCsgn) = False Then Throw New Exception("Error-Update " & rsProdCsgn.Name & "-" & errorMessage)
+                rsProdCsgn.Seek("=", part, storeLocation)
+                If rsProdCsgn.NoMatch = False Then ' if wh exist
+                    If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
                 Else
-                    If AddNewRec(ci) = False Then Throw New Exception("Error-AddNew " & ci.Name & "-" & errorMessage)
-                    ci.Fields("Part").Value = part
-                    ci.Fields("Area").Value = storeLocation
+                    If AddNewRec(rsProdCsgn) = False Then Throw New Exception("Error-AddNew " & rsProdCsgn.Name & "-" & errorMessage)
+                    rsProdCsgn.Fields("Part").Value = part
+                    rsProdCsgn.Fields("Area").Value = storeLocation
                 End If
-                ci.Fields("InStkQty").Value = Val(ci.Fields("InStkQty").Value & "") + Val(ps.Fields("Supp").Value & "")
-                ci.Fields("LocalQty").Value = Val(ci.Fields("InStkQty").Value & "") - Val(ci.Fields("CustOrdQty").Value & "")
-                ci.Fields("LocalVal").Value = Val(ci.Fields("LocalQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                ci.Fields("InStkVal").Value = Val(ci.Fields("InStkQty").Value & "") * Val(ci.Fields("AveCost").Value & "")
-                If UpdateRec(ci) = False Then Throw New Exception("Error-Update " & ci.Name & "-" & errorMessage)
+                rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") + Val(ps.Fields("Supp").Value & "")
+                rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
+                rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("LocalQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                rsProdCsgn.Fields("InStkVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                If UpdateRec(rsProdCsgn) = False Then Throw New Exception("Error-Update " & rsProdCsgn.Name & "-" & errorMessage)
                 ' After a DAO Update the current record is not the row just added, so the
                 ' warehouse row is sought again before its quantity is read.
-                ci.Seek("=", part, storeLocation)
-                If ci.NoMatch = False Then ' if exist
-                    rsSTRec = Val(ci.Fields("InstkQty").Value & "")
+                rsProdCsgn.Seek("=", part, storeLocation)
+                If rsProdCsgn.NoMatch = False Then ' if exist
+                    whQty = Val(rsProdCsgn.Fields("InstkQty").Value & "")
                 Else
-                    rsSTRec = 0
+                    whQty = 0
                 End If
-                PdRF.Fields("LocalQty").Value = rsSTRec - Val(PdRF.Fields("CustOrdQty").Value & "")
-                PdRF.Fields("InStkQty").Value = addCsgn(part, pbsdb)
-                PdRF.Fields("LocalVal").Value = Val(PdRF.Fields("LocalQty").Value & "") * Val(PdRF.Fields("AveCost").Value & "")
-                PdRF.Fields("InStkVal").Value = Val(PdRF.Fields("InStkQty").Value & "") * Val(PdRF.Fields("AveCost").Value & "")
-                ps.Fields("InStkQty").Value = Val(PdRF.Fields("InStkQty").Value & "")
-                ps.Fields("WHQty").Value = rsSTRec
-                ci.Close()
+                rsProduct.Fields("LocalQty").Value = whQty - Val(rsProduct.Fields("CustOrdQty").Value & "")
+                rsProduct.Fields("InStkQty").Value = addCsgn(part, pbsdb)
+                rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                ps.Fields("InStkQty").Value = Val(rsProduct.Fields("InStkQty").Value & "")
+                ps.Fields("WHQty").Value = whQty
+                rsProdCsgn.Close()
             End If
 
-            PdRF.Fields("LastModified").Value = PDF.Fields("VelvatixDate").Value
-            If UpdateRec(PdRF) = False Then Throw New Exception("Error-Update " & PdRF.Name & "-" & errorMessage)
+            rsProduct.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
+            If UpdateRec(rsProduct) = False Then Throw New Exception("Error-Update " & rsProduct.Name & "-" & errorMessage)
 
-            PDF.Close()
-            PdRF.Close()
+            rsInfo.Close()
+            rsProduct.Close()
             prodGrph.Close()
 
             Return "Success"
