@@ -76,7 +76,7 @@ Partial Public Class CentralService
                 FieldName = Fld.Name
                 DC = New DataColumn(FieldName)
                 DC.DataType = System.Type.GetType("System.String")
-                If rs1.Fields(FieldName).Type = 8 Then DC.DataType = System.Type.GetType("System.DateTime") Else If rs1.Fields(FieldName).Type = 4 Or rs1.Fields(FieldName).Type = 5 Or rs1.Fields(FieldName).Type = 6 Or rs1.Fields(FieldName).Type = 7 Then DC.DataType = System.Type.GetType("System.Double") Else If rs1.Fields(FieldName).Type = 1 Then DC.DataType = System.Type.GetType("System.Boolean")
+                If rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbDate Then DC.DataType = System.Type.GetType("System.DateTime") Else If rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbLong Or rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbCurrency Or rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbSingle Or rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbDouble Then DC.DataType = System.Type.GetType("System.Double") Else If rs1.Fields(FieldName).Type = DAO.DataTypeEnum.dbBoolean Then DC.DataType = System.Type.GetType("System.Boolean")
                 DC.ColumnName = FieldName
                 DT.Columns.Add(DC)
             Next
@@ -232,7 +232,7 @@ Partial Public Class CentralService
             T4.Close()
             DBE.Close()
 
-            Message = Trim("Success")
+            Message = "Success"
             Return Message
 
         Catch ex As Exception
