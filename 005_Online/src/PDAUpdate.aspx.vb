@@ -106,7 +106,7 @@ Public Class PDAUpdate
             ws.CommitTrans(0)
             rs.Close()
             localDb.Close()
-            UpdateUIDDX = Trim("Success")
+            UpdateUIDDX = "Success"
         Catch ex As Exception
             If trnCount = -1 Then
                 ws.Rollback()
@@ -291,7 +291,7 @@ Public Class PDAUpdate
             xLoc.Close()
             rs.Close()
             localDb.Close()
-            UpdateProdLcnDX = Trim("Success")
+            UpdateProdLcnDX = "Success"
         Catch ex As Exception
             localDb.Close()
             UpdateProdLcnDX = "!" & ex.Message
