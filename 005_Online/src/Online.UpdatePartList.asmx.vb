@@ -142,7 +142,7 @@ Partial Public Class Online
           rec.Close()
           db1.Close()
           db.Close()
-          Return Trim(Trim(Str(pl)))
+          Return Trim(Str(pl))
       Catch ex As Exception
           If txx = -1 Then ws.Rollback()
           Return "!" & ex.Message
