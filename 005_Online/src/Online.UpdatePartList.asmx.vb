@@ -21,29 +21,29 @@ Partial Public Class Online
   <WebMethod()> Public Function UpdatePartList(ByVal dx As String, ByVal DBLocation As String) As String
       Dim ws As DAO.DBEngine = New DAO.DBEngine
       Dim txx As Integer = 0
-      Dim pl As Single
+      Dim partListNo As Single
       Dim cost As Double
-      Dim pl1, pl2 As String
-      Dim li, loc As Integer
+      Dim part, description As String
+      Dim lineNo, loc As Integer
       Dim rx() As String
       Dim rx1() As String
-      Dim cn As DAO.Recordset
+      Dim rsInfo As DAO.Recordset
       Dim ln, fmx As Integer
       Dim cName As String
       Dim nett As Double
       Dim dte As Object
-      Dim db As DAO.Database
-      Dim db1 As DAO.Database
-      Dim rec As DAO.Recordset
+      Dim dbPbo As DAO.Database
+      Dim dbVelvatix As DAO.Database
+      Dim rsPartList As DAO.Recordset
       Dim brand As String
       Dim ref As String
       Dim qty As Single
-      Dim px As Double
-      Dim cx As DAO.Recordset
-      Dim p2 As String
-      Dim bar As String
+      Dim price As Double
+      Dim rsBusInfo As DAO.Recordset
+      Dim groupSep As String
+      Dim fieldSep As String
       Dim barCode As String
-      Dim pl5 As String
+      Dim recordSep As String
       Dim sup As String
 
       Try
@@ -57,92 +57,92 @@ Partial Public Class Online
 
           If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
-          db1 = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
-          db = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
+          dbVelvatix = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+          dbPbo = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
 
-          cn = db1.OpenRecordset("Info")
-          cx = db1.OpenRecordset("BusInfo")
-          rec = db1.OpenRecordset("PartList")
-          rec.Index = "PRefLine"
+          rsInfo = dbVelvatix.OpenRecordset("Info")
+          rsBusInfo = dbVelvatix.OpenRecordset("BusInfo")
+          rsPartList = dbVelvatix.OpenRecordset("PartList")
+          rsPartList.Index = "PRefLine"
 
           ws.BeginTrans()
           txx = -1
 
-          cn.MoveFirst()
+          rsInfo.MoveFirst()
 
-          dte = Format(cn.Fields("Pbsdate").Value, "dd/MM/yyyy")
-          p2 = Chr(149)
-          bar = Chr(151)
-          pl5 = Chr(155)
+          dte = Format(rsInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
+          groupSep = Chr(149)
+          fieldSep = Chr(151)
+          recordSep = Chr(155)
 
-          dx = dx.Replace("~~", p2)
-          dx = dx.Replace("~_", bar)
-          dx = dx.Replace("~|", pl5)
+          dx = dx.Replace("~~", groupSep)
+          dx = dx.Replace("~_", fieldSep)
+          dx = dx.Replace("~|", recordSep)
 
-          rx = dx.Split(pl5)
+          rx = dx.Split(recordSep)
 
-          pl = 0
+          partListNo = 0
 
           For ln = 1 To rx.GetUpperBound(0)
-              rx1 = rx(ln).Split(bar)
-              If Val(rx1(0)) = 0 And pl = 0 Then
-                  If EditRec(cx) = False Then
-                      Throw New Exception("Error-Edit " & cx.Name & "-" & errorMessage)
+              rx1 = rx(ln).Split(fieldSep)
+              If Val(rx1(0)) = 0 And partListNo = 0 Then
+                  If EditRec(rsBusInfo) = False Then
+                      Throw New Exception("Error-Edit " & rsBusInfo.Name & "-" & errorMessage)
                   End If
-                  pl = Val(cx.Fields("PartListNo").Value & "") + 1
-                  cx.Fields("PartListNo").Value = pl
-                  If UpdateRec(cx) = False Then
-                      Throw New Exception("Error-Update " & cx.Name & "-" & errorMessage)
+                  partListNo = Val(rsBusInfo.Fields("PartListNo").Value & "") + 1
+                  rsBusInfo.Fields("PartListNo").Value = partListNo
+                  If UpdateRec(rsBusInfo) = False Then
+                      Throw New Exception("Error-Update " & rsBusInfo.Name & "-" & errorMessage)
                   End If
               End If
-              If Val(rx1(0)) > 0 Then pl = Val(rx1(0))
+              If Val(rx1(0)) > 0 Then partListNo = Val(rx1(0))
               ref = rx1(1)
-              li = Val(rx1(2))
-              pl1 = rx1(3)
-              pl2 = rx1(4)
+              lineNo = Val(rx1(2))
+              part = rx1(3)
+              description = rx1(4)
               brand = rx1(5)
               sup = rx1(6)
               qty = Val(rx1(7))
-              px = Val(rx1(8))
+              price = Val(rx1(8))
               nett = Val(rx1(9))
               barCode = Trim(rx1(10))
               cost = Val(rx1(11))
               cName = rx1(12)
               fmx = rx.GetUpperBound(0)
 
-              rec.Seek("=", CSng(pl), ref, li)
+              rsPartList.Seek("=", CSng(partListNo), ref, lineNo)
 
-              If rec.NoMatch = False Then
-                  If EditRec(rec) = False Then Throw New Exception("Error-EditRec " & rec.Name & "-" & errorMessage)
+              If rsPartList.NoMatch = False Then
+                  If EditRec(rsPartList) = False Then Throw New Exception("Error-EditRec " & rsPartList.Name & "-" & errorMessage)
               Else
-                  If AddNewRec(rec) = False Then Throw New Exception("Error-EditRec" & rec.Name & "-" & errorMessage)
+                  If AddNewRec(rsPartList) = False Then Throw New Exception("Error-EditRec" & rsPartList.Name & "-" & errorMessage)
               End If
 
-              rec.Fields("PartListNo").Value = pl
-              rec.Fields("Reference").Value = ref
-              rec.Fields("Lne").Value = li
-              rec.Fields("Part").Value = pl1
-              rec.Fields("Description").Value = pl2
-              rec.Fields("Brand").Value = brand
-              rec.Fields("Supplier").Value = sup
-              rec.Fields("Qty").Value = qty
-              rec.Fields("Price").Value = px
-              rec.Fields("Nett").Value = nett
-              rec.Fields("BarCode").Value = barCode
-              rec.Fields("Cost").Value = cost
-              rec.Fields("Date").Value = dte
-              rec.Fields("ComputerName").Value = cName
+              rsPartList.Fields("PartListNo").Value = partListNo
+              rsPartList.Fields("Reference").Value = ref
+              rsPartList.Fields("Lne").Value = lineNo
+              rsPartList.Fields("Part").Value = part
+              rsPartList.Fields("Description").Value = description
+              rsPartList.Fields("Brand").Value = brand
+              rsPartList.Fields("Supplier").Value = sup
+              rsPartList.Fields("Qty").Value = qty
+              rsPartList.Fields("Price").Value = price
+              rsPartList.Fields("Nett").Value = nett
+              rsPartList.Fields("BarCode").Value = barCode
+              rsPartList.Fields("Cost").Value = cost
+              rsPartList.Fields("Date").Value = dte
+              rsPartList.Fields("ComputerName").Value = cName
 
-              If UpdateRec(rec) = False Then Throw New Exception("Error-Update " & rec.Name & "-" & errorMessage)
+              If UpdateRec(rsPartList) = False Then Throw New Exception("Error-Update " & rsPartList.Name & "-" & errorMessage)
           Next
 
           ws.CommitTrans()
-          cx.Close()
-          cn.Close()
-          rec.Close()
-          db1.Close()
-          db.Close()
-          Return Trim(Str(pl))
+          rsBusInfo.Close()
+          rsInfo.Close()
+          rsPartList.Close()
+          dbVelvatix.Close()
+          dbPbo.Close()
+          Return Trim(Str(partListNo))
       Catch ex As Exception
           If txx = -1 Then ws.Rollback()
           Return "!" & ex.Message
