@@ -13,9 +13,9 @@ Partial Public Class CentralService
         Err = 0
         Try
 
-            Dim int1, tkspbs, Count As Integer
+            Dim int1, barPos, Count As Integer
             Dim Freight As Double
-            Dim TstF As Single
+            Dim taxRateG As Single
             Dim CPartNum As String
             Dim TotalAmount, TotalSalesTax, TotalNett, TotalProfit As Double
             Dim TaxrateN As Single
@@ -38,17 +38,17 @@ Partial Public Class CentralService
             Const PriceUnit1 As Integer = 14
 
             Dim PS As Long
-            Dim PDB As Database
+            Dim dbVelvatix As Database
             Dim DueDate As Object
-            Dim Db2 As Database
-            Dim rsc, rst, rsh, rsCust, rsOrd As Recordset
+            Dim dbOnline As Database
+            Dim rsInfo, rsProduct, rsVELVATIXInfo, rsCust, rsOrders As Recordset
             Dim Cte As String
 
-            Dim STIIND As Int16
-            Dim fsc As Recordset
-            Dim fsl As Recordset
-            Dim VELVATIXDb As Database
-            Dim PBSds, PBSDS1 As Recordset
+            Dim gstIncPrice As Int16
+            Dim rsCustGrph As Recordset
+            Dim rsProdGrph As Recordset
+            Dim dbPbo As Database
+            Dim rsVelvatixTrans, rsStkTrans As Recordset
             Dim istrm As Integer
             Dim Syes As Boolean
 
@@ -65,48 +65,48 @@ Partial Public Class CentralService
             Freight = 0
             'Accept FREIGHT,Type of Freight Carrier,FREIGHT CODE
             If InStr(Courier, "|") > 0 Then
-                tkspbs = InStr(Courier, "|")
-                Freight = Val(Mid(Courier, tkspbs + 1, 10))
+                barPos = InStr(Courier, "|")
+                Freight = Val(Mid(Courier, barPos + 1, 10))
 
-                Courier = Mid(Courier, 1, tkspbs - 1)
+                Courier = Mid(Courier, 1, barPos - 1)
             End If
 
 
-            PDB = DB.OpenDatabase((DBLocation & "\VELVATIX.Mdb"), False, False)
-            VELVATIXDb = DB.OpenDatabase((DBLocation & "\PBO.Mdb"), False, False)
+            dbVelvatix = DB.OpenDatabase((DBLocation & "\VELVATIX.Mdb"), False, False)
+            dbPbo = DB.OpenDatabase((DBLocation & "\PBO.Mdb"), False, False)
 
-            rsh = PDB.OpenRecordset("VELVATIXInfo")
-            rsc = PDB.OpenRecordset("Info")
-            rsCust = PDB.OpenRecordset("customer")
-            rst = PDB.OpenRecordset("Product")
-            PBSds = VELVATIXDb.OpenRecordset("VelvatixTrans")
-            PBSDS1 = VELVATIXDb.OpenRecordset("StkTrans")
-            fsc = PDB.OpenRecordset("CustGrph")
-            fsl = PDB.OpenRecordset("ProdGrph")
+            rsVELVATIXInfo = dbVelvatix.OpenRecordset("VELVATIXInfo")
+            rsInfo = dbVelvatix.OpenRecordset("Info")
+            rsCust = dbVelvatix.OpenRecordset("customer")
+            rsProduct = dbVelvatix.OpenRecordset("Product")
+            rsVelvatixTrans = dbPbo.OpenRecordset("VelvatixTrans")
+            rsStkTrans = dbPbo.OpenRecordset("StkTrans")
+            rsCustGrph = dbVelvatix.OpenRecordset("CustGrph")
+            rsProdGrph = dbVelvatix.OpenRecordset("ProdGrph")
             rsCust.Index = "CustCode"
-            rst.Index = "Part"
-            PBSds.Index = "ID"
-            PBSDS1.Index = "UID"
-            fsc.Index = "CustCode"
-            fsl.Index = "Part"
+            rsProduct.Index = "Part"
+            rsVelvatixTrans.Index = "ID"
+            rsStkTrans.Index = "UID"
+            rsCustGrph.Index = "CustCode"
+            rsProdGrph.Index = "Part"
 
 
             DB.BeginTrans()
             Err = -1
 
 
-            rsh.MoveFirst()
-            TstF = Val(rsh.Fields("TaxRateG").Value & "")
-            STIIND = rsh.Fields("GSTIncPrice").Value
+            rsVELVATIXInfo.MoveFirst()
+            taxRateG = Val(rsVELVATIXInfo.Fields("TaxRateG").Value & "")
+            gstIncPrice = rsVELVATIXInfo.Fields("GSTIncPrice").Value
 
-            rsc.MoveFirst()
-            DueDate = Format(rsc.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            rsInfo.MoveFirst()
+            DueDate = Format(rsInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
 
             If Val(PackSlip) = 0 Then
-                If EditRec(rsc) = False Then Throw New Exception("Locking Error-Edit" & rsc.Name)
-                PS = Val(rsc.Fields("PackSlipNo").Value & "") + 1
-                rsc.Fields("PackSlipNo").Value = Trim(Str(PS))
-                If UpdateRec(rsc) = False Then Throw New Exception("Locking Error-Update" & rsc.Name)
+                If EditRec(rsInfo) = False Then Throw New Exception("Locking Error-Edit" & rsInfo.Name)
+                PS = Val(rsInfo.Fields("PackSlipNo").Value & "") + 1
+                rsInfo.Fields("PackSlipNo").Value = Trim(Str(PS))
+                If UpdateRec(rsInfo) = False Then Throw New Exception("Locking Error-Update" & rsInfo.Name)
 
             Else
                 PS = Val(PackSlip)
@@ -116,15 +116,15 @@ Partial Public Class CentralService
 
             If Val(PackSlip) > 0 Then
                 Cte = "CO" & Trim(PackSlip)
-                PBSds.Seek("=", Cte)
-                If PBSds.NoMatch = True Then
+                rsVelvatixTrans.Seek("=", Cte)
+                If rsVelvatixTrans.NoMatch = True Then
                     DB.Rollback()
                     UpdateCustomerOrder = "Error - No Matching Packing Slip - " & Trim(PackSlip)
                     Exit Function
                 End If
-                If EditRec(PBSds) = False Then Throw New Exception("Locking Error-Edit" & PBSds.Name)
+                If EditRec(rsVelvatixTrans) = False Then Throw New Exception("Locking Error-Edit" & rsVelvatixTrans.Name)
             Else
-                If AddNewRec(PBSds) = False Then Throw New Exception("Locking Error-AddNew" & PBSds.Name)
+                If AddNewRec(rsVelvatixTrans) = False Then Throw New Exception("Locking Error-AddNew" & rsVelvatixTrans.Name)
 
             End If
             rsCust.Seek("=", CustCode)
@@ -134,56 +134,56 @@ Partial Public Class CentralService
                 Exit Function
 
             End If
-            PBSds.Fields("CustCode").Value = CustCode
-            If Trim(rsCust.Fields("Billto").Value & "") > "" Then PBSds.Fields("Billto").Value = Trim(rsCust.Fields("Billto").Value & "") Else PBSds.Fields("Billto").Value = Trim(rsCust.Fields("CustCode").Value & "")
-            If Trim(rsCust.Fields("Name").Value & " ") > "" Then PBSds.Fields("Name").Value = Trim(rsCust.Fields("Name").Value)
-            If Trim(rsCust.Fields("Address1").Value & " ") > "" Then PBSds.Fields("Address1").Value = Trim(rsCust.Fields("Address1").Value & "")
-            If Trim(rsCust.Fields("Address2").Value & " ") > "" Then PBSds.Fields("Address2").Value = Trim(rsCust.Fields("Address2").Value & "")
-            If Trim(rsCust.Fields("Address3").Value & " ") > "" Then PBSds.Fields("Address3").Value = Trim(rsCust.Fields("Address3").Value & " ") & " " & Trim(rsCust.Fields("PCode").Value & " ")
+            rsVelvatixTrans.Fields("CustCode").Value = CustCode
+            If Trim(rsCust.Fields("Billto").Value & "") > "" Then rsVelvatixTrans.Fields("Billto").Value = Trim(rsCust.Fields("Billto").Value & "") Else rsVelvatixTrans.Fields("Billto").Value = Trim(rsCust.Fields("CustCode").Value & "")
+            If Trim(rsCust.Fields("Name").Value & " ") > "" Then rsVelvatixTrans.Fields("Name").Value = Trim(rsCust.Fields("Name").Value)
+            If Trim(rsCust.Fields("Address1").Value & " ") > "" Then rsVelvatixTrans.Fields("Address1").Value = Trim(rsCust.Fields("Address1").Value & "")
+            If Trim(rsCust.Fields("Address2").Value & " ") > "" Then rsVelvatixTrans.Fields("Address2").Value = Trim(rsCust.Fields("Address2").Value & "")
+            If Trim(rsCust.Fields("Address3").Value & " ") > "" Then rsVelvatixTrans.Fields("Address3").Value = Trim(rsCust.Fields("Address3").Value & " ") & " " & Trim(rsCust.Fields("PCode").Value & " ")
 
-            If rsCust.Fields("Name").Value > "" Then PBSds.Fields("DelNme").Value = Trim(rsCust.Fields("Name").Value & "")
+            If rsCust.Fields("Name").Value > "" Then rsVelvatixTrans.Fields("DelNme").Value = Trim(rsCust.Fields("Name").Value & "")
             If Trim(rsCust.Fields("DelAd1").Value & "") > "" Then
-                If Trim(rsCust.Fields("DelAd1").Value & " ") > "" Then PBSds.Fields("DelAd1").Value = Trim(rsCust.Fields("DelAd1").Value & "")
-                If Trim(rsCust.Fields("DelAd2").Value & " ") > "" Then PBSds.Fields("DelAd2").Value = Trim(rsCust.Fields("DelAd2").Value & "")
-                If Trim(rsCust.Fields("DelAd3").Value & " ") > "" Then PBSds.Fields("DelAd3").Value = Trim(rsCust.Fields("DelAd3").Value & " ") & " " & Trim(rsCust.Fields("DelPCode").Value & " ")
+                If Trim(rsCust.Fields("DelAd1").Value & " ") > "" Then rsVelvatixTrans.Fields("DelAd1").Value = Trim(rsCust.Fields("DelAd1").Value & "")
+                If Trim(rsCust.Fields("DelAd2").Value & " ") > "" Then rsVelvatixTrans.Fields("DelAd2").Value = Trim(rsCust.Fields("DelAd2").Value & "")
+                If Trim(rsCust.Fields("DelAd3").Value & " ") > "" Then rsVelvatixTrans.Fields("DelAd3").Value = Trim(rsCust.Fields("DelAd3").Value & " ") & " " & Trim(rsCust.Fields("DelPCode").Value & " ")
 
             Else
-                If Trim(rsCust.Fields("Address1").Value & "") > "" Then PBSds.Fields("DelAd1").Value = Trim(rsCust.Fields("Address1").Value & "")
-                If Trim(rsCust.Fields("Address2").Value & "") > "" Then PBSds.Fields("DelAd2").Value = Trim(rsCust.Fields("Address2").Value & "")
-                If Trim(rsCust.Fields("Address3").Value & "") > "" Then PBSds.Fields("DelAd3").Value = Trim(rsCust.Fields("Address3").Value & "") & " " & Trim(rsCust.Fields("PCode").Value & " ")
+                If Trim(rsCust.Fields("Address1").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd1").Value = Trim(rsCust.Fields("Address1").Value & "")
+                If Trim(rsCust.Fields("Address2").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd2").Value = Trim(rsCust.Fields("Address2").Value & "")
+                If Trim(rsCust.Fields("Address3").Value & "") > "" Then rsVelvatixTrans.Fields("DelAd3").Value = Trim(rsCust.Fields("Address3").Value & "") & " " & Trim(rsCust.Fields("PCode").Value & " ")
 
             End If
-            If OrderNumber > "" Then PBSds.Fields("OrderNo").Value = OrderNumber
-            If Message > "" Then PBSds.Fields("Message").Value = Message
+            If OrderNumber > "" Then rsVelvatixTrans.Fields("OrderNo").Value = OrderNumber
+            If Message > "" Then rsVelvatixTrans.Fields("Message").Value = Message
 
 
-            If Courier > "" Then PBSds.Fields("Courier").Value = Courier
-            PBSds.Fields("PackSlip").Value = Trim(PS)
-            PBSds.Fields("ID").Value = "CO" & Trim(PS)
+            If Courier > "" Then rsVelvatixTrans.Fields("Courier").Value = Courier
+            rsVelvatixTrans.Fields("PackSlip").Value = Trim(PS)
+            rsVelvatixTrans.Fields("ID").Value = "CO" & Trim(PS)
 
-            If Trim(rsCust.Fields("SalesMan").Value & "") > "" Then PBSds.Fields("SalesMan").Value = Trim(rsCust.Fields("SalesMan").Value & "")
-            If Trim(rsCust.Fields("MktCode").Value & "") > "" Then PBSds.Fields("EnteredFrom").Value = Left(Trim(rsCust.Fields("MktCode").Value & ""), PBSds.Fields("EnteredFrom").Size)
+            If Trim(rsCust.Fields("SalesMan").Value & "") > "" Then rsVelvatixTrans.Fields("SalesMan").Value = Trim(rsCust.Fields("SalesMan").Value & "")
+            If Trim(rsCust.Fields("MktCode").Value & "") > "" Then rsVelvatixTrans.Fields("EnteredFrom").Value = Left(Trim(rsCust.Fields("MktCode").Value & ""), rsVelvatixTrans.Fields("EnteredFrom").Size)
 
 
-            PBSds.Fields("TrnType").Value = "CO"
+            rsVelvatixTrans.Fields("TrnType").Value = "CO"
 
-            PBSds.Fields("DueDate").Value = DueDate
-            PBSds.Fields("Date").Value = Format(Now.Date, "dd/MM/yyyy")
-            PBSds.Fields("ShipDate").Value = DueDate
-            PBSds.Fields("Source").Value = "ONLINE"
-            PBSds.Fields("UserID").Value = Left(User, 10)
-            PBSds.Fields("Status").Value = Left(Status, 1)
-            If Left(Status, 1) = "O" Then PBSds.Fields("Reference").Value = "OPEN" Else PBSds.Fields("Reference").Value = "FINAL"
+            rsVelvatixTrans.Fields("DueDate").Value = DueDate
+            rsVelvatixTrans.Fields("Date").Value = Format(Now.Date, "dd/MM/yyyy")
+            rsVelvatixTrans.Fields("ShipDate").Value = DueDate
+            rsVelvatixTrans.Fields("Source").Value = "ONLINE"
+            rsVelvatixTrans.Fields("UserID").Value = Left(User, 10)
+            rsVelvatixTrans.Fields("Status").Value = Left(Status, 1)
+            If Left(Status, 1) = "O" Then rsVelvatixTrans.Fields("Reference").Value = "OPEN" Else rsVelvatixTrans.Fields("Reference").Value = "FINAL"
 
-            If LCase(Courier) = "warehouse" And rsc.Fields("CsgnYN").Value = True Then
-                PBSds.Fields("Area").Value = Trim(rsc.Fields("CsgnWH").Value & "")
+            If LCase(Courier) = "warehouse" And rsInfo.Fields("CsgnYN").Value = True Then
+                rsVelvatixTrans.Fields("Area").Value = Trim(rsInfo.Fields("CsgnWH").Value & "")
             Else
-                If Courier > "" Then PBSds.Fields("Area").Value = Courier
+                If Courier > "" Then rsVelvatixTrans.Fields("Area").Value = Courier
 
             End If
 
-            Db2 = DB.OpenDatabase((DBLocation & "\Online.Mdb"), False, False)
-            rsOrd = Db2.OpenRecordset("Orders")
+            dbOnline = DB.OpenDatabase((DBLocation & "\Online.Mdb"), False, False)
+            rsOrders = dbOnline.OpenRecordset("Orders")
 
             TotalNett = 0
             TotalSalesTax = 0
@@ -204,9 +204,9 @@ Partial Public Class CentralService
 
                 'deleting the record
                 If CPartNum > " " And Val(DataRow(PackSlipID)) > 0 And Val(DataRow(Ord)) = 0 And Val(DataRow(Supp1)) = 0 Then
-                    PBSDS1.Seek("=", Val(DataRow(PackSlipID)))
-                    If PBSDS1.NoMatch = False Then
-                        If DeleteRec(PBSDS1) = False Then Throw New Exception("Locking Error-DeleteRec" & PBSDS1.Name)
+                    rsStkTrans.Seek("=", Val(DataRow(PackSlipID)))
+                    If rsStkTrans.NoMatch = False Then
+                        If DeleteRec(rsStkTrans) = False Then Throw New Exception("Locking Error-DeleteRec" & rsStkTrans.Name)
                         Syes = True
                     End If
                 End If
@@ -214,137 +214,137 @@ Partial Public Class CentralService
                 If CPartNum > " " And Syes = False And (Val(DataRow(Ord)) > 0 Or Val(DataRow(Supp1)) > 0) Then
 
                     If Val(DataRow(PackSlipID)) = 0 Then
-                        If AddNewRec(PBSDS1) = False Then Throw New Exception("Locking Error-AddNew" & PBSDS1.Name)
+                        If AddNewRec(rsStkTrans) = False Then Throw New Exception("Locking Error-AddNew" & rsStkTrans.Name)
                     Else
-                        PBSDS1.Seek("=", Val(DataRow(PackSlipID)))
-                        If PBSDS1.NoMatch = True Then
+                        rsStkTrans.Seek("=", Val(DataRow(PackSlipID)))
+                        If rsStkTrans.NoMatch = True Then
                             DB.Rollback()
                             UpdateCustomerOrder = "Error - No Matching Packing Slip UID - " & Trim(Val(DataRow(PackSlipID)))
                             Exit Function
                         End If
-                        If EditRec(PBSDS1) = False Then Throw New Exception("Locking Error-EditRec" & PBSDS1.Name)
+                        If EditRec(rsStkTrans) = False Then Throw New Exception("Locking Error-EditRec" & rsStkTrans.Name)
                     End If
-                    If OrderNumber > "" Then PBSDS1.Fields("OrderNo").Value = OrderNumber
+                    If OrderNumber > "" Then rsStkTrans.Fields("OrderNo").Value = OrderNumber
 
 
-                    PBSDS1.Fields("Reference").Value = CustCode
-                    PBSDS1.Fields("Source").Value = "ONLINE"
-                    PBSDS1.Fields("Status").Value = Left(Status, 1)
-                    PBSDS1.Fields("lne").Value = istrm
-                    PBSDS1.Fields("Part").Value = CPartNum
-                    PBSDS1.Fields("Ord").Value = Val(DataRow(Ord))
-                    PBSDS1.Fields("Supp").Value = Val(DataRow(Supp1))
-                    If DataRow(Desc1) >= "!" Then PBSDS1.Fields("Desc").Value = Left(Trim(DataRow(Desc1)), PBSDS1.Fields("Desc").Size)
-                    If DataRow(AltPart1) > "0" Then PBSDS1.Fields("AltPart").Value = Left(Trim(DataRow(AltPart1)), PBSDS1.Fields("AltPart").Size)
-                    PBSDS1.Fields("Price").Value = Val(DataRow(Price1))
-                    PBSDS1.Fields("RefPrice").Value = Val(DataRow(RefPrice1))
-                    PBSDS1.Fields("DueDate").Value = DueDate
-                    PBSDS1.Fields("ShipDate").Value = DueDate
-                    PBSDS1.Fields("Nett").Value = (Val(DataRow(Ord)) * Val(DataRow(Price1)))
+                    rsStkTrans.Fields("Reference").Value = CustCode
+                    rsStkTrans.Fields("Source").Value = "ONLINE"
+                    rsStkTrans.Fields("Status").Value = Left(Status, 1)
+                    rsStkTrans.Fields("lne").Value = istrm
+                    rsStkTrans.Fields("Part").Value = CPartNum
+                    rsStkTrans.Fields("Ord").Value = Val(DataRow(Ord))
+                    rsStkTrans.Fields("Supp").Value = Val(DataRow(Supp1))
+                    If DataRow(Desc1) >= "!" Then rsStkTrans.Fields("Desc").Value = Left(Trim(DataRow(Desc1)), rsStkTrans.Fields("Desc").Size)
+                    If DataRow(AltPart1) > "0" Then rsStkTrans.Fields("AltPart").Value = Left(Trim(DataRow(AltPart1)), rsStkTrans.Fields("AltPart").Size)
+                    rsStkTrans.Fields("Price").Value = Val(DataRow(Price1))
+                    rsStkTrans.Fields("RefPrice").Value = Val(DataRow(RefPrice1))
+                    rsStkTrans.Fields("DueDate").Value = DueDate
+                    rsStkTrans.Fields("ShipDate").Value = DueDate
+                    rsStkTrans.Fields("Nett").Value = (Val(DataRow(Ord)) * Val(DataRow(Price1)))
 
 
-                    PBSDS1.Fields("TaxCode").Value = "G"
+                    rsStkTrans.Fields("TaxCode").Value = "G"
 
-                    TaxrateN = TstF
+                    TaxrateN = taxRateG
 
                     'now OK the products file
-                    rst.Seek("=", CPartNum)
-                    If rst.NoMatch = False Then
-                        If EditRec(rst) = False Then Throw New Exception("Locking Error-Edit" & rst.Name)
+                    rsProduct.Seek("=", CPartNum)
+                    If rsProduct.NoMatch = False Then
+                        If EditRec(rsProduct) = False Then Throw New Exception("Locking Error-Edit" & rsProduct.Name)
 
 
-                        If rst.Fields("TaxCode").Value > "" Then PBSDS1.Fields("TaxCode").Value = Trim(rst.Fields("TaxCode").Value & "")
-                        If PBSDS1.Fields("TaxCode").Value = "F" Then TaxrateN = Val(rsh.Fields("TaxRateF").Value & "")
+                        If rsProduct.Fields("TaxCode").Value > "" Then rsStkTrans.Fields("TaxCode").Value = Trim(rsProduct.Fields("TaxCode").Value & "")
+                        If rsStkTrans.Fields("TaxCode").Value = "F" Then TaxrateN = Val(rsVELVATIXInfo.Fields("TaxRateF").Value & "")
 
-                        PBSDS1.Fields("Cost").Value = Val(rst.Fields("AveCost").Value & "")
-                        If Trim(rst.Fields("Location").Value & "") > "" Then PBSDS1.Fields("Location").Value = Left(rst.Fields("Location").Value & "", PBSDS1.Fields("Location").Size)
-                        If Trim(rst.Fields("GrpCode").Value & "") > "" Then PBSDS1.Fields("GrpCode").Value = Left(rst.Fields("GrpCode").Value & "", PBSDS1.Fields("GrpCode").Size)
-                        If Trim(rst.Fields("SubGroup").Value & "") > "" Then PBSDS1.Fields("SubGroup").Value = Left(rst.Fields("SubGroup").Value & "", PBSDS1.Fields("SubGroup").Size)
-                        If STIIND = 0 Then
+                        rsStkTrans.Fields("Cost").Value = Val(rsProduct.Fields("AveCost").Value & "")
+                        If Trim(rsProduct.Fields("Location").Value & "") > "" Then rsStkTrans.Fields("Location").Value = Left(rsProduct.Fields("Location").Value & "", rsStkTrans.Fields("Location").Size)
+                        If Trim(rsProduct.Fields("GrpCode").Value & "") > "" Then rsStkTrans.Fields("GrpCode").Value = Left(rsProduct.Fields("GrpCode").Value & "", rsStkTrans.Fields("GrpCode").Size)
+                        If Trim(rsProduct.Fields("SubGroup").Value & "") > "" Then rsStkTrans.Fields("SubGroup").Value = Left(rsProduct.Fields("SubGroup").Value & "", rsStkTrans.Fields("SubGroup").Size)
+                        If gstIncPrice = 0 Then
                             'rounding issues fix
-                            PBSDS1.Fields("SalesTax").Value = (PBSDS1.Fields("Nett").Value * TaxrateN) / 100
-                            PBSDS1.Fields("Profit").Value = (PBSDS1.Fields("Supp").Value * (PBSDS1.Fields("Price").Value - PBSDS1.Fields("Cost").Value))
+                            rsStkTrans.Fields("SalesTax").Value = (rsStkTrans.Fields("Nett").Value * TaxrateN) / 100
+                            rsStkTrans.Fields("Profit").Value = (rsStkTrans.Fields("Supp").Value * (rsStkTrans.Fields("Price").Value - rsStkTrans.Fields("Cost").Value))
 
                         Else
-                            PBSDS1.Fields("SalesTax").Value = ((PBSDS1.Fields("Nett").Value / ((100 + TaxrateN) / 100)) * TaxrateN) / 100
-                            PBSDS1.Fields("Profit").Value = (PBSDS1.Fields("Supp").Value * (PBSDS1.Fields("Price").Value - PBSDS1.Fields("Cost").Value)) - PBSDS1.Fields("SalesTax").Value
+                            rsStkTrans.Fields("SalesTax").Value = ((rsStkTrans.Fields("Nett").Value / ((100 + TaxrateN) / 100)) * TaxrateN) / 100
+                            rsStkTrans.Fields("Profit").Value = (rsStkTrans.Fields("Supp").Value * (rsStkTrans.Fields("Price").Value - rsStkTrans.Fields("Cost").Value)) - rsStkTrans.Fields("SalesTax").Value
 
                         End If
                         If Status = "Final" Then
-                            rst.Fields("CustOrdQty").Value = Val(rst.Fields("CustOrdQty").Value & "") + Val(PBSDS1.Fields("supp").Value & "")
-                            rst.Fields("CustOrdVal").Value = Val(rst.Fields("CustOrdVal").Value & "") + Val(PBSDS1.Fields("nett").Value & "")
-                            rst.Fields("LocalQty").Value = Val(rst.Fields("InStkQty").Value & "") - Val(rst.Fields("CustOrdQty").Value & "")
-                            rst.Fields("LocalVal").Value = Val(rst.Fields("InStkQty").Value & "") * Val(rst.Fields("AveCost").Value & "")
-                            PBSDS1.Fields("InStkQty").Value = Val(rst.Fields("LocalQty").Value & "") - Val(rst.Fields("CustOrdQty").Value & "")
-                            If UpdateRec(rst) = False Then Throw New Exception("Locking Error-Update" & rst.Name)
+                            rsProduct.Fields("CustOrdQty").Value = Val(rsProduct.Fields("CustOrdQty").Value & "") + Val(rsStkTrans.Fields("supp").Value & "")
+                            rsProduct.Fields("CustOrdVal").Value = Val(rsProduct.Fields("CustOrdVal").Value & "") + Val(rsStkTrans.Fields("nett").Value & "")
+                            rsProduct.Fields("LocalQty").Value = Val(rsProduct.Fields("InStkQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "")
+                            rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                            rsStkTrans.Fields("InStkQty").Value = Val(rsProduct.Fields("LocalQty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "")
+                            If UpdateRec(rsProduct) = False Then Throw New Exception("Locking Error-Update" & rsProduct.Name)
                         End If
                     Else
-                        If STIIND = 0 Then
-                            PBSDS1.Fields("SalesTax").Value = (PBSDS1.Fields("Nett").Value * TaxrateN) / 100
+                        If gstIncPrice = 0 Then
+                            rsStkTrans.Fields("SalesTax").Value = (rsStkTrans.Fields("Nett").Value * TaxrateN) / 100
 
 
                         Else
 
-                            PBSDS1.Fields("SalesTax").Value = ((PBSDS1.Fields("Nett").Value / ((100 + TaxrateN) / 100)) * TaxrateN) / 100
+                            rsStkTrans.Fields("SalesTax").Value = ((rsStkTrans.Fields("Nett").Value / ((100 + TaxrateN) / 100)) * TaxrateN) / 100
 
 
                         End If
                     End If
-                    PBSDS1.Fields("PartsLabour").Value = "P"
+                    rsStkTrans.Fields("PartsLabour").Value = "P"
 
                     'amounts to Total
-                    TotalAmount += Val(PBSDS1.Fields("nett").Value & "")
-                    TotalProfit += Val(PBSDS1.Fields("Profit").Value & "")
-                    TotalNett += Val(PBSDS1.Fields("nett").Value & "")
-                    TotalSalesTax = TotalSalesTax + Val(PBSDS1.Fields("SalesTax").Value & "")
-                    PBSDS1.Fields("ID").Value = "CO" & Trim(PS)
+                    TotalAmount += Val(rsStkTrans.Fields("nett").Value & "")
+                    TotalProfit += Val(rsStkTrans.Fields("Profit").Value & "")
+                    TotalNett += Val(rsStkTrans.Fields("nett").Value & "")
+                    TotalSalesTax = TotalSalesTax + Val(rsStkTrans.Fields("SalesTax").Value & "")
+                    rsStkTrans.Fields("ID").Value = "CO" & Trim(PS)
 
-                    PBSDS1.Fields("TrnType").Value = "CO"
+                    rsStkTrans.Fields("TrnType").Value = "CO"
 
-                    PBSDS1.Fields("Hour").Value = Hour(Now)
-                    PBSDS1.Fields("UserID").Value = Left(User, 10)
-                    PBSDS1.Fields("PackSlip").Value = Trim(PS)
-                    PBSDS1.Fields("ID").Value = "CO" & Trim(PS)
+                    rsStkTrans.Fields("Hour").Value = Hour(Now)
+                    rsStkTrans.Fields("UserID").Value = Left(User, 10)
+                    rsStkTrans.Fields("PackSlip").Value = Trim(PS)
+                    rsStkTrans.Fields("ID").Value = "CO" & Trim(PS)
                     If Not LCase(Status) = "open" Then
-                        If AddNewRec(rsOrd) = False Then Throw New Exception("Locking Error-Update" & rsOrd.Name)
-                        rsOrd.Fields("CustCode").Value = CustCode
-                        If OrderNumber > "" Then rsOrd.Fields("OrderNo").Value = Trim(OrderNumber)
+                        If AddNewRec(rsOrders) = False Then Throw New Exception("Locking Error-Update" & rsOrders.Name)
+                        rsOrders.Fields("CustCode").Value = CustCode
+                        If OrderNumber > "" Then rsOrders.Fields("OrderNo").Value = Trim(OrderNumber)
 
-                        rsOrd.Fields("PackSlip").Value = Trim(PS)
-                        rsOrd.Fields("Date").Value = Now.Date
-                        If CPartNum > "" Then rsOrd.Fields("Part").Value = CPartNum
-                        If Trim(PBSDS1.Fields("Desc").Value & " ") >= "!" Then rsOrd.Fields("Description").Value = Left(Trim(PBSDS1.Fields("Desc").Value & " "), 120)
-                        rsOrd.Fields("Ord").Value = Val(PBSDS1.Fields("Ord").Value & "")
-                        rsOrd.Fields("Price").Value = Val(PBSDS1.Fields("Price").Value & "")
-                        rsOrd.Fields("Nett").Value = Val(PBSDS1.Fields("Nett").Value & "")
-                        If UpdateRec(rsOrd) = False Then Throw New Exception("Locking Error-Update" & rsOrd.Name)
+                        rsOrders.Fields("PackSlip").Value = Trim(PS)
+                        rsOrders.Fields("Date").Value = Now.Date
+                        If CPartNum > "" Then rsOrders.Fields("Part").Value = CPartNum
+                        If Trim(rsStkTrans.Fields("Desc").Value & " ") >= "!" Then rsOrders.Fields("Description").Value = Left(Trim(rsStkTrans.Fields("Desc").Value & " "), 120)
+                        rsOrders.Fields("Ord").Value = Val(rsStkTrans.Fields("Ord").Value & "")
+                        rsOrders.Fields("Price").Value = Val(rsStkTrans.Fields("Price").Value & "")
+                        rsOrders.Fields("Nett").Value = Val(rsStkTrans.Fields("Nett").Value & "")
+                        If UpdateRec(rsOrders) = False Then Throw New Exception("Locking Error-Update" & rsOrders.Name)
                     End If
-                    If UpdateRec(PBSDS1) = False Then Throw New Exception("Locking Error-Update" & PBSDS1.Name)
+                    If UpdateRec(rsStkTrans) = False Then Throw New Exception("Locking Error-Update" & rsStkTrans.Name)
 
                 End If
             Next
-            PBSds.Fields("Profit").Value = TotalProfit
-            PBSds.Fields("SubTotal").Value = TotalAmount
-            PBSds.Fields("COGS").Value = TotalAmount - TotalProfit
-            PBSds.Fields("Freight").Value = Freight
-            PBSds.Fields("GST").Value = TotalSalesTax
-            PBSds.Fields("SalesTax").Value = TotalSalesTax
-            PBSds.Fields("Total").Value = TotalAmount + Freight + TotalSalesTax
-            If UpdateRec(PBSds) = False Then Throw New Exception("Locking Error-Update" & PBSds.Name)
+            rsVelvatixTrans.Fields("Profit").Value = TotalProfit
+            rsVelvatixTrans.Fields("SubTotal").Value = TotalAmount
+            rsVelvatixTrans.Fields("COGS").Value = TotalAmount - TotalProfit
+            rsVelvatixTrans.Fields("Freight").Value = Freight
+            rsVelvatixTrans.Fields("GST").Value = TotalSalesTax
+            rsVelvatixTrans.Fields("SalesTax").Value = TotalSalesTax
+            rsVelvatixTrans.Fields("Total").Value = TotalAmount + Freight + TotalSalesTax
+            If UpdateRec(rsVelvatixTrans) = False Then Throw New Exception("Locking Error-Update" & rsVelvatixTrans.Name)
 
             DB.CommitTrans()
-            rsh.Close()
-            rsc.Close()
+            rsVELVATIXInfo.Close()
+            rsInfo.Close()
             rsCust.Close()
-            rst.Close()
-            PBSds.Close()
-            PBSDS1.Close()
-            fsc.Close()
-            fsl.Close()
-            PDB.Close()
-            VELVATIXDb.Close()
-            rsOrd.Close()
-            Db2.Close()
+            rsProduct.Close()
+            rsVelvatixTrans.Close()
+            rsStkTrans.Close()
+            rsCustGrph.Close()
+            rsProdGrph.Close()
+            dbVelvatix.Close()
+            dbPbo.Close()
+            rsOrders.Close()
+            dbOnline.Close()
 
             UpdateCustomerOrder = Trim(PS)
 
