@@ -19,10 +19,10 @@ Partial Public Class CentralService
         Dim DX1 As New DAO.DBEngine
         errflg = 0
         Dim Info As DAO.Recordset
-        Dim Bus As DAO.Recordset
+        Dim rsBusInfo As DAO.Recordset
         Dim PartList As DAO.Recordset
-        Dim PBOdb As DAO.Database
-        Dim PBSdb As DAO.Database
+        Dim dbPbo As DAO.Database
+        Dim dbVelvatix As DAO.Database
         Dim Pos As Integer
         Try
             If (DBLocation > "" And InStr(DBLocation, "\") = 0) Then
@@ -34,11 +34,11 @@ Partial Public Class CentralService
                 Next
             End If
             If (DBLocation = "") Then DBLocation = "c:\pbsvb"
-            PBSdb = DX1.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, "")
-            PBOdb = DX1.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, "")
-            Info = PBSdb.OpenRecordset("Info")
-            Bus = PBSdb.OpenRecordset("BusInfo")
-            PartList = PBSdb.OpenRecordset("PartList")
+            dbVelvatix = DX1.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, "")
+            dbPbo = DX1.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, "")
+            Info = dbVelvatix.OpenRecordset("Info")
+            rsBusInfo = dbVelvatix.OpenRecordset("BusInfo")
+            PartList = dbVelvatix.OpenRecordset("PartList")
             PartList.Index = "PRefLine"
             Dim VELVATIXDate As Object
             DX1.BeginTrans()
@@ -67,13 +67,13 @@ Partial Public Class CentralService
             For i = 1 To pData.GetUpperBound(0)
                 PelementData = pData(i).Split("_")
                 If ((Val(PelementData(0)) = 0) And PartListNo = 0) Then
-                    If (EditRec(Bus) = False) Then
-                        Throw New System.Exception("Locking Error-Edit" & Bus.Name)
+                    If (EditRec(rsBusInfo) = False) Then
+                        Throw New System.Exception("Locking Error-Edit" & rsBusInfo.Name)
                     End If
-                    PartListNo = Val(Bus.Fields("PartListNo").Value & "") + 1
-                    Bus.Fields("PartListNo").Value = PartListNo
-                    If (UpdateRec(Bus) = False) Then
-                        Throw New System.Exception("Locking Error-Update" & Bus.Name)
+                    PartListNo = Val(rsBusInfo.Fields("PartListNo").Value & "") + 1
+                    rsBusInfo.Fields("PartListNo").Value = PartListNo
+                    If (UpdateRec(rsBusInfo) = False) Then
+                        Throw New System.Exception("Locking Error-Update" & rsBusInfo.Name)
                     End If
                 End If
                 If Val(PelementData(0)) > 0 Then
@@ -122,12 +122,12 @@ Partial Public Class CentralService
                 End If
             Next i
             DX1.CommitTrans()
-            Bus.Close()
+            rsBusInfo.Close()
             Info.Close()
             PartList.Close()
-            PBSdb.Close()
-            PBOdb.Close()
-            UpdatePartList = Trim(Trim(Str(PartListNo)))
+            dbVelvatix.Close()
+            dbPbo.Close()
+            UpdatePartList = Trim(Str(PartListNo))
         Catch ex As Exception
             If errflg = -1 Then DX1.Rollback()
             UpdatePartList = "!" & ex.Message
@@ -222,7 +222,7 @@ timeloop:
         End If
     End Sub
     <WebMethod()> Public Function GetRefPartsDX(ByVal Part As String, ByVal FromPart As String, ByVal Brand As String, ByVal DBLocation As String, ByVal MaxRecs As Integer) As String
-        Dim tsttel As Boolean
+        Dim lastIsDigit As Boolean
         Dim recn As Integer
         Dim DX1 As New DAO.DBEngine
         Dim DXData As String = ""
@@ -230,12 +230,12 @@ timeloop:
         Dim rset As DAO.Recordset
         Dim refrset As DAO.Recordset
         Dim i As Integer
-        Dim prfx As String
+        Dim ch As String
         Dim pElementData() As String
         Dim pData() As String
         Dim doitflg As Boolean
         Dim RefDB As DAO.Database
-        Dim PBSDB As DAO.Database
+        Dim dbVelvatix As DAO.Database
         Dim RecCnt As Integer
         Dim pStr As String
         Dim tmppart As String
@@ -252,7 +252,7 @@ timeloop:
             If (DBLocation = "") Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
             RefDB = DX1.OpenDatabase(DBLocation & "pbsref.mdb", , True, "")
-            PBSDB = DX1.OpenDatabase(DBLocation & "velvatix.mdb", , True, "")
+            dbVelvatix = DX1.OpenDatabase(DBLocation & "velvatix.mdb", , True, "")
             pElementData = New String(10) {}
             pData = New String(MaxRecs) {}
             pElementData(0) = Trim(Str(recn))
@@ -277,16 +277,16 @@ timeloop:
             pStr = pStr & "where (Part like '" & Replace(Part, "'", "''") & "*' or Part like '" & tmppart & "*')"
             If (FromPart > "") Then pStr = pStr & " and Part>'" & Replace(FromPart, "'", "''") & "'"
             pStr = pStr & " Order by Part"
-            rset = PBSDB.OpenRecordset(pStr)
+            rset = dbVelvatix.OpenRecordset(pStr)
             If (rset.RecordCount > 0) Then
-                prfx = Mid(Part, Len(Part), 1)
-                If (prfx >= "0" And prfx <= "9") Then tsttel = True
+                ch = Mid(Part, Len(Part), 1)
+                If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 rset.MoveFirst()
                 Do While rset.EOF = False
                     doitflg = True
-                    If tsttel = True And Len(rset.Fields("Part").Value) > Len(Part) Then
-                        prfx = Mid(rset.Fields("Part").Value, Len(Part) + 1, 1)
-                        If (prfx >= "0" And prfx <= "9") Then doitflg = False
+                    If lastIsDigit = True And Len(rset.Fields("Part").Value) > Len(Part) Then
+                        ch = Mid(rset.Fields("Part").Value, Len(Part) + 1, 1)
+                        If (ch >= "0" And ch <= "9") Then doitflg = False
                     End If
                     If doitflg = True Then
                         If RecCnt >= MaxRecs Then GoTo endloop
@@ -311,10 +311,10 @@ endloop:
             & "where (SuppPart = '" & Replace(Part, "'", "''") & "' or SuppPart = '" & tmppart & "')"
             If (FromPart > "") Then pStr = pStr & " and Part>'" & Replace(FromPart, "'", "''") & "'"
             pStr = pStr & " Order by Part"
-            rset = PBSDB.OpenRecordset(pStr)
+            rset = dbVelvatix.OpenRecordset(pStr)
             If (rset.RecordCount > 0) Then
-                prfx = Mid(Part, Len(Part), 1)
-                If (prfx >= "0" And prfx <= "9") Then tsttel = True
+                ch = Mid(Part, Len(Part), 1)
+                If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 rset.MoveFirst()
                 Do While rset.EOF = False
                     doitflg = True
@@ -341,14 +341,14 @@ endloop1:
             pStr = pStr & "where Part like '" & Replace(Part, "'", "''") & "*' and Brand = '" & Replace(Brand, "'", "''") & "' Order by Part"
             refrset = RefDB.OpenRecordset(pStr)
             If (refrset.RecordCount > 0) Then
-                prfx = Mid(Part, Len(Part), 1)
-                If (prfx >= "0" And prfx <= "9") Then tsttel = True
+                ch = Mid(Part, Len(Part), 1)
+                If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 refrset.MoveFirst()
                 Do While refrset.EOF = False
                     doitflg = True
-                    If tsttel = True And Len(refrset.Fields("Part").Value) > Len(Part) Then
-                        prfx = Mid(refrset.Fields("Part").Value, Len(Part) + 1, 1)
-                        If (prfx >= "0" And prfx <= "9") Then doitflg = False
+                    If lastIsDigit = True And Len(refrset.Fields("Part").Value) > Len(Part) Then
+                        ch = Mid(refrset.Fields("Part").Value, Len(Part) + 1, 1)
+                        If (ch >= "0" And ch <= "9") Then doitflg = False
                     End If
                     If doitflg = True Then
                         If RecCnt >= MaxRecs Then GoTo endloop2
@@ -377,7 +377,7 @@ endloop2:
             rset.Close()
             refrset.Close()
             RefDB.Close()
-            PBSDB.Close()
+            dbVelvatix.Close()
             GetRefPartsDX = DXData
         Catch ex As System.Exception
             rt = "!" & ex.Message
