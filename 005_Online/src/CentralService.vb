@@ -18,12 +18,12 @@ Partial Public Class CentralService
         Dim StrSQL, SQL As String
         Dim SrchCnt As Integer = 0
         Dim Rst As Recordset, RecCnt As Integer
-        Dim Rst1 As Recordset, Rst2 As Recordset, Rst3 As Recordset
-        Dim Str0, Str2, SettleStr As String, Data() As String
+        Dim rsInfo As Recordset, rsCustomer As Recordset, rsVELVATIXInfo As Recordset
+        Dim Str0, Str2, SortOrder As String, Data() As String
         Dim DtRow() As String, ImgDir As String
-        Dim Pnt As Integer, PriceLvl, SupplierCode As String
-        Dim Rst4 As Recordset, Price As Double
-        Dim RetrieveCost As Boolean, SupplCostRst As Recordset
+        Dim Pnt As Integer, PriceLvl, CsgnWH As String
+        Dim rsCustPrce As Recordset, Price As Double
+        Dim CsgnYN As Boolean, rsProdCsgn As Recordset
         Dim CustQd As QueryDef
 
         RetMsg = ""
@@ -63,24 +63,24 @@ Partial Public Class CentralService
             StrSQL = StrSQL & " Order By RefPart "
             Rst = Db.OpenRecordset(StrSQL)
 
-            Rst1 = Db.OpenRecordset("Select * From Info")
-            Rst3 = Db.OpenRecordset("Select * From VELVATIXInfo")
+            rsInfo = Db.OpenRecordset("Select * From Info")
+            rsVELVATIXInfo = Db.OpenRecordset("Select * From VELVATIXInfo")
             CustQd = Db.CreateQueryDef("", "PARAMETERS prmCustCode Text (255); Select * from Customer where Custcode = prmCustCode")
             CustQd.Parameters("prmCustCode").Value = CustCode
-            Rst2 = CustQd.OpenRecordset()
-            SupplCostRst = Db.OpenRecordset("ProdCsgn")
-            SupplCostRst.Index = "Part"
-            SupplierCode = Trim(Rst1.Fields("CsgnWH").Value & "")
-            RetrieveCost = Trim(Rst1.Fields("CsgnYN").Value)
+            rsCustomer = CustQd.OpenRecordset()
+            rsProdCsgn = Db.OpenRecordset("ProdCsgn")
+            rsProdCsgn.Index = "Part"
+            CsgnWH = Trim(rsInfo.Fields("CsgnWH").Value & "")
+            CsgnYN = Trim(rsInfo.Fields("CsgnYN").Value)
             If Rst.RecordCount > 0 Then
                 Rst.MoveLast()
                 Rst.MoveFirst()
             End If
             RecCnt = Rst.RecordCount
-            If Rst2.RecordCount = 0 Then
+            If rsCustomer.RecordCount = 0 Then
                 Rst.Close()
-                Rst1.Close()
-                Rst2.Close()
+                rsInfo.Close()
+                rsCustomer.Close()
                 RetMsg = "!Customer Not Found..."
                 Return RetMsg
             End If
@@ -124,45 +124,45 @@ Partial Public Class CentralService
                     Data(5) = fnPad(Rst.Fields("RefPart").Value & "")
                     Data(6) = Format(Val(Rst.Fields("Price1").Value & ""), "#####0.00")
                     Data(7) = fnPad(Rst.Fields("BarCode").Value & "")
-                    If Rst1.Fields("PriceLvl").Value = True Then
+                    If rsInfo.Fields("PriceLvl").Value = True Then
                         PriceLvl = Trim(Rst.Fields("PriceLvl").Value & "")
                     Else
-                        If Rst3.Fields("PriceBySupplier").Value = True Then
+                        If rsVELVATIXInfo.Fields("PriceBySupplier").Value = True Then
                             PriceLvl = Trim(Rst.Fields("PrefSupp").Value & "")
                         Else
                             PriceLvl = Trim(Rst.Fields("GrpCode").Value & "")
                         End If
                     End If
 
-                    SettleStr = "ASC"
-                    If Trim(Rst2.Fields("PriceAs").Value & "") > "" Then
-                        If Trim(Rst2.Fields("PriceAs").Value & "") > Trim(Rst2.Fields("Custcode").Value & "") Then
-                            SettleStr = "DESC"
+                    SortOrder = "ASC"
+                    If Trim(rsCustomer.Fields("PriceAs").Value & "") > "" Then
+                        If Trim(rsCustomer.Fields("PriceAs").Value & "") > Trim(rsCustomer.Fields("Custcode").Value & "") Then
+                            SortOrder = "DESC"
                         Else
-                            SettleStr = "ASC"
+                            SortOrder = "ASC"
                         End If
-                        SQL = "SELECT * FROM CustPrce WHERE (CustCode = '" & Trim(Rst2.Fields("Custcode").Value & "") & "'"
-                        SQL = SQL & " or CustCode = '" & Rst2.Fields("PriceAs").Value & "')"
+                        SQL = "SELECT * FROM CustPrce WHERE (CustCode = '" & Trim(rsCustomer.Fields("Custcode").Value & "") & "'"
+                        SQL = SQL & " or CustCode = '" & rsCustomer.Fields("PriceAs").Value & "')"
                     Else
-                        SQL = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(Rst2.Fields("Custcode").Value & "") & "'"
+                        SQL = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(rsCustomer.Fields("Custcode").Value & "") & "'"
                     End If
                     SQL = SQL & " and ([Group]='" & PriceLvl & "' or Part = '" & Rst.Fields("Part").Value & "')"
-                    SQL = SQL & " ORDER BY CustCode " & SettleStr & " , [Group] ASC, QtyPrice ASC"
-                    Rst4 = Db.OpenRecordset(SQL)
+                    SQL = SQL & " ORDER BY CustCode " & SortOrder & " , [Group] ASC, QtyPrice ASC"
+                    rsCustPrce = Db.OpenRecordset(SQL)
 
                     Price = Val(Rst.Fields("Price1").Value & "")
-                    Price = CalcPrice(Rst2.Fields("PriceLvl").Value & "", Price, Rst1, Rst, Rst2, Rst3, Rst4)
-                    Price = SpecPrice(Rst2.Fields("PriceLvl").Value & "", Price, Rst1, Rst, Rst2, Rst3, Rst4, Qty)
+                    Price = CalcPrice(rsCustomer.Fields("PriceLvl").Value & "", Price, rsInfo, Rst, rsCustomer, rsVELVATIXInfo, rsCustPrce)
+                    Price = SpecPrice(rsCustomer.Fields("PriceLvl").Value & "", Price, rsInfo, Rst, rsCustomer, rsVELVATIXInfo, rsCustPrce, Qty)
                     Data(8) = Format(Price, "#####0.00")
                     Data(9) = Format(Price, "#####0.00")
 
                     Data(10) = Val(Rst.Fields("InStkQty").Value & "")
                     Data(11) = Val(Rst.Fields("InStkQty").Value & "") - Val(Rst.Fields("CustOrdQty").Value & "")
-                    If RetrieveCost And SupplierCode > "" Then
-                        SupplCostRst.Seek("=", Rst.Fields("Part").Value & "", SupplierCode)
-                        If SupplCostRst.NoMatch = False Then
-                            Data(10) = Format(Val(SupplCostRst.Fields("Instkqty").Value & ""), "#####0")
-                            Data(11) = Format(Val(SupplCostRst.Fields("Instkqty").Value & "") - _
+                    If CsgnYN And CsgnWH > "" Then
+                        rsProdCsgn.Seek("=", Rst.Fields("Part").Value & "", CsgnWH)
+                        If rsProdCsgn.NoMatch = False Then
+                            Data(10) = Format(Val(rsProdCsgn.Fields("Instkqty").Value & ""), "#####0")
+                            Data(11) = Format(Val(rsProdCsgn.Fields("Instkqty").Value & "") - _
                                     Val(Rst.Fields("CustOrdQty").Value & "") - _
                                     Val(Rst.Fields("BkOrdQty").Value & ""), "#####0")
                         Else
