@@ -22,8 +22,8 @@ Partial Public Class CentralService
         ' to post new delivery from WIS to sales (prodsale), inventory (prodcsgn), and stats (product) tables
 
         Dim info As DAO.Recordset
-        Dim rs As DAO.Recordset
-        Dim cxcsg As DAO.Recordset
+        Dim rsProduct As DAO.Recordset
+        Dim rsProdGrph As DAO.Recordset
         Dim prodCsg As DAO.Recordset
 
         Dim part As String
@@ -33,11 +33,11 @@ Partial Public Class CentralService
         Dim saleYear, saleMonth As Integer
 
         info = pbsdb.OpenRecordset("Info")
-        rs = pbsdb.OpenRecordset("Product")
-        rs.Index = "Part"
-        cxcsg = pbsdb.OpenRecordset("ProdGrph")
-        cxcsg.Index = "Part"
-        Dim dimension As Double
+        rsProduct = pbsdb.OpenRecordset("Product")
+        rsProduct.Index = "Part"
+        rsProdGrph = pbsdb.OpenRecordset("ProdGrph")
+        rsProdGrph.Index = "Part"
+        Dim profitPc As Double
         Try
             With info
                 If info("CsgnYN") = True Then
@@ -50,60 +50,60 @@ Partial Public Class CentralService
                 ' Appending "" turns a Null field into an empty string so Trim and Val work; Val
                 ' of an empty string is 0.
                 part = Trim(ps("Part") & "")
-                rs.Seek("=", part)
-                If rs.NoMatch = False Then
+                rsProduct.Seek("=", part)
+                If rsProduct.NoMatch = False Then
                     'part already setup - edit
-                    If EditRec(rs) = False Then
-                        Throw New System.Exception("Locking Error-Edit" + rs.Name)
+                    If EditRec(rsProduct) = False Then
+                        Throw New System.Exception("Locking Error-Edit" + rsProduct.Name)
                     End If
                 Else
                     'will create a new part for this store in the system
-                    If AddNewRec(rs) = False Then
-                        Throw New System.Exception("Locking Error-AddNew" + rs.Name)
+                    If AddNewRec(rsProduct) = False Then
+                        Throw New System.Exception("Locking Error-AddNew" + rsProduct.Name)
                     End If
 
-                    rs("Part") = Trim(ps("Part") & "")
+                    rsProduct("Part") = Trim(ps("Part") & "")
                     If Trim(ps("Desc") & "") > "" Then
-                        rs("Descr") = Left(Trim(ps("Desc") & ""), rs("Descr").Size)
+                        rsProduct("Descr") = Left(Trim(ps("Desc") & ""), rsProduct("Descr").Size)
                     End If
-                    rs("CodeField") = StoreCode
-                    rs("GrpCode") = "PX"
+                    rsProduct("CodeField") = StoreCode
+                    rsProduct("GrpCode") = "PX"
                 End If
-                rs("SalQtyMtd") = Val(rs("SalQtyMtd") & "") + Val(ps("Supp") & "")
-                rs("SalQtyYtd") = Val(rs("SalQtyYtd") & "") + Val(ps("Supp") & "")
+                rsProduct("SalQtyMtd") = Val(rsProduct("SalQtyMtd") & "") + Val(ps("Supp") & "")
+                rsProduct("SalQtyYtd") = Val(rsProduct("SalQtyYtd") & "") + Val(ps("Supp") & "")
                 ' Sales value is stored net of sales tax: Nett 115 and SalesTax 15 add 100.
-                rs("SalValMtd") = Val(rs("SalValMtd") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
-                rs("SalValYtd") = Val(rs("SalValYtd") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
-                rs("PftValMtd") = Val(rs("PftValMtd") & "") + Val(ps("profit") & "")
-                rs("PftValYtd") = Val(rs("PftValYtd") & "") + Val(ps("profit") & "")
+                rsProduct("SalValMtd") = Val(rsProduct("SalValMtd") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
+                rsProduct("SalValYtd") = Val(rsProduct("SalValYtd") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
+                rsProduct("PftValMtd") = Val(rsProduct("PftValMtd") & "") + Val(ps("profit") & "")
+                rsProduct("PftValYtd") = Val(rsProduct("PftValYtd") & "") + Val(ps("profit") & "")
                 Dim sale As Double
                 Dim profit As Double
 
                 ' The margin is worked from the running totals after this sale is added, not from
                 ' this sale alone.
-                sale = Val(rs("SalValMtd") & "")
-                profit = Val(rs("PftValMtd") & "")
-                dimension = 0
+                sale = Val(rsProduct("SalValMtd") & "")
+                profit = Val(rsProduct("PftValMtd") & "")
+                profitPc = 0
                 If sale <> 0 Then
                     ' Margin percent, e.g. profit 25 on sales 200 gives 12.5; zero sales leave it
                     ' at 0 instead of dividing by zero.
-                    dimension = profit * 100 / sale
+                    profitPc = profit * 100 / sale
                 End If
-                rs("PftPcMtd") = dimension
-                sale = Val(rs("SalValYtd") & "")
-                profit = Val(rs("PftValYtd") & "")
-                dimension = 0
+                rsProduct("PftPcMtd") = profitPc
+                sale = Val(rsProduct("SalValYtd") & "")
+                profit = Val(rsProduct("PftValYtd") & "")
+                profitPc = 0
                 If sale <> 0 Then
-                    dimension = profit * 100 / sale
+                    profitPc = profit * 100 / sale
                 End If
-                rs("PftPcYtd") = dimension
-                rs("LSaleDate") = ps("duedate").Value
+                rsProduct("PftPcYtd") = profitPc
+                rsProduct("LSaleDate") = ps("duedate").Value
                 ' The first sale date is set only while it holds no valid date, so later
                 ' deliveries keep the earliest one.
-                If IsDate(rs("FSaleDate") & "") = False Then
-                    rs("FSaleDate") = ps("duedate")
+                If IsDate(rsProduct("FSaleDate") & "") = False Then
+                    rsProduct("FSaleDate") = ps("duedate")
                 End If
-                rs("LastModified") = .Fields("VelvatixDate").Value
+                rsProduct("LastModified") = .Fields("VelvatixDate").Value
                 If csgn = True Then
                     ' update to ProdCsgn
                     prodCsg = pbsdb.OpenRecordset("ProdCsgn")
@@ -143,52 +143,52 @@ Partial Public Class CentralService
                     End If
                     ' Local quantity is warehouse stock less customer orders, e.g. 10 in stock and
                     ' 3 ordered gives 7.
-                    rs("LocalQty") = inStk - Val(rs("CustOrdQty") & "")
-                    rs("InStkQty") = addCsgn(part, pbsdb)
-                    rs("LocalVal") = Val(rs("LocalQty") & "") * Val(rs("AveCost") & "")
-                    rs("InStkVal") = Val(rs("InStkQty") & "") * Val(rs("AveCost") & "")
-                    ps("InStkQty") = Val(rs("InStkQty") & "")
+                    rsProduct("LocalQty") = inStk - Val(rsProduct("CustOrdQty") & "")
+                    rsProduct("InStkQty") = addCsgn(part, pbsdb)
+                    rsProduct("LocalVal") = Val(rsProduct("LocalQty") & "") * Val(rsProduct("AveCost") & "")
+                    rsProduct("InStkVal") = Val(rsProduct("InStkQty") & "") * Val(rsProduct("AveCost") & "")
+                    ps("InStkQty") = Val(rsProduct("InStkQty") & "")
                     ps("WHQty") = inStk
                     prodCsg.Close()
                 End If
                 ' One Update saves both the sales figures and the consignment stock set above.
-                If UpdateRec(rs) = False Then
-                    Throw New System.Exception("Locking Error-Update" + rs.Name)
+                If UpdateRec(rsProduct) = False Then
+                    Throw New System.Exception("Locking Error-Update" + rsProduct.Name)
                 End If
                 ' update to ProdGrph for all stores
                 saleYear = Year(ps("duedate").Value & "")
                 saleMonth = Month(ps("duedate").Value)
-                cxcsg.Seek("=", part, saleYear, saleMonth)
-                If cxcsg.NoMatch = False Then
-                    If EditRec(cxcsg) = False Then
-                        Throw New System.Exception("Locking Error-Edit" + cxcsg.Name)
+                rsProdGrph.Seek("=", part, saleYear, saleMonth)
+                If rsProdGrph.NoMatch = False Then
+                    If EditRec(rsProdGrph) = False Then
+                        Throw New System.Exception("Locking Error-Edit" + rsProdGrph.Name)
                     End If
                 Else
-                    If AddNewRec(cxcsg) = False Then
-                        Throw New System.Exception("Locking Error-Edit" + cxcsg.Name)
+                    If AddNewRec(rsProdGrph) = False Then
+                        Throw New System.Exception("Locking Error-Edit" + rsProdGrph.Name)
                     End If
                     'adding new product record
-                    cxcsg("Part") = part
-                    cxcsg("Year") = saleYear
-                    cxcsg("Month") = saleMonth
+                    rsProdGrph("Part") = part
+                    rsProdGrph("Year") = saleYear
+                    rsProdGrph("Month") = saleMonth
                 End If
-                cxcsg("SalesQty") = Val(cxcsg("SalesQty") & "") + Val(ps("Supp") & "")
-                cxcsg("SalesVal") = Val(cxcsg("SalesVal") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
-                cxcsg("ProfitVal") = Val(cxcsg("ProfitVal") & "") + Val(ps("profit") & "")
-                If UpdateRec(cxcsg) = False Then
-                    Throw New System.Exception("Locking Error-Edit" + cxcsg.Name)
+                rsProdGrph("SalesQty") = Val(rsProdGrph("SalesQty") & "") + Val(ps("Supp") & "")
+                rsProdGrph("SalesVal") = Val(rsProdGrph("SalesVal") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
+                rsProdGrph("ProfitVal") = Val(rsProdGrph("ProfitVal") & "") + Val(ps("profit") & "")
+                If UpdateRec(rsProdGrph) = False Then
+                    Throw New System.Exception("Locking Error-Edit" + rsProdGrph.Name)
                 End If
             End With
             info.Close()   ' close all recordsets opened
-            rs.Close()
-            cxcsg.Close()
+            rsProduct.Close()
+            rsProdGrph.Close()
 
             Return ("Success")
         Catch ex As Exception
             ' The three recordsets opened before the Try are closed on the failure path as well.
             info.Close()
-            rs.Close()
-            cxcsg.Close()
+            rsProduct.Close()
+            rsProdGrph.Close()
             Return ("!" + ex.Message)
         End Try
     End Function
