@@ -48,14 +48,14 @@ Partial Public Class CentralService
             MstrTable.Seek("=", UID)
             If Not MstrTable.NoMatch Then
                 Call EditRec(MstrTable)
-                If MstrTable.Fields(FldName).Type = 1 Then
+                If MstrTable.Fields(FldName).Type = DAO.DataTypeEnum.dbBoolean Then
                     If NewValue = "True" Or NewValue = "true" Or NewValue = "-1" Then
                         MstrTable.Fields(FldName).Value = True
                     Else
                         MstrTable.Fields(FldName).Value = False
                     End If
                 Else
-                    If MstrTable.Fields(FldName).Type < 10 Then
+                    If MstrTable.Fields(FldName).Type < DAO.DataTypeEnum.dbText Then
                         MstrTable.Fields(FldName).Value = Val(NewValue)
                     Else
                         MstrTable.Fields(FldName).Value = Trim(NewValue)
@@ -190,7 +190,7 @@ Partial Public Class CentralService
                         UCase(dataTable.Columns(X).ColumnName) <> "INSTKQTY" And UCase(dataTable.Columns(X).ColumnName) <> "LOCATION" Then
                         fld = dataTable.Columns(X).ColumnName
                         If Not IsDBNull(dataTable.Rows(i)(X)) Then
-                            If MstrTable.Fields(fld).Type < 8 Then
+                            If MstrTable.Fields(fld).Type < DAO.DataTypeEnum.dbDate Then
                                 MstrTable.Fields(fld).Value = Val(dataTable.Rows(i)(X))
                             Else
                                 If Trim(dataTable.Rows(i)(X)) > "." Then

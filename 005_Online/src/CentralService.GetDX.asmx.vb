@@ -88,31 +88,31 @@ Partial Public Class CentralService
                             If Trim(rs.Fields(itm.Name).Value & "") = "" Or Asc(rs.Fields(itm.Name).Value & " ") = 0 Then Fields(J) = " "
                         End If
 
-                        If rs.Fields(itm.Name).Type = 8 Then ' dateTime datatype
+                        If rs.Fields(itm.Name).Type = DAO.DataTypeEnum.dbDate Then ' dateTime datatype
                             If IsDate(rs.Fields(itm.Name).Value) Then
                                 Fields(J) = Format(rs.Fields(itm.Name).Value, "dd/MM/yyyy")
                             Else
                                 Fields(J) = " "
                             End If
-                        ElseIf rs.Fields(itm.Name).Type = 7 Then
+                        ElseIf rs.Fields(itm.Name).Type = DAO.DataTypeEnum.dbDouble Then
                             If rs.Fields(itm.Name).Value Is DBNull.Value Then
                                 Fields(J) = "0"
                             Else
                                 Fields(J) = Format(Val(rs.Fields(itm.Name).Value), "########0")
                             End If
-                        ElseIf rs.Fields(itm.Name).Type = 6 Then
+                        ElseIf rs.Fields(itm.Name).Type = DAO.DataTypeEnum.dbSingle Then
                             If rs.Fields(itm.Name).Value Is DBNull.Value Then
                                 Fields(J) = "0.00"
                             Else
                                 Fields(J) = Format(Val(rs.Fields(itm.Name).Value), "#########.#0")
                             End If
-                        ElseIf rs.Fields(itm.Name).Type = 4 Then
+                        ElseIf rs.Fields(itm.Name).Type = DAO.DataTypeEnum.dbLong Then
                             If rs.Fields(itm.Name).Value Is DBNull.Value Then
                                 Fields(J) = "0"
                             Else
                                 Fields(J) = Format(Val(rs.Fields(itm.Name).Value), "########0")
                             End If
-                        ElseIf rs.Fields(itm.Name).Type = 5 Then
+                        ElseIf rs.Fields(itm.Name).Type = DAO.DataTypeEnum.dbCurrency Then
                             If rs.Fields(itm.Name).Value Is DBNull.Value Then
                                 Fields(J) = "0.00"
                             Else
