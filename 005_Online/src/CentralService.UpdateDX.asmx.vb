@@ -373,7 +373,7 @@ Partial Public Class CentralService
             pboDB.Close()
             velvatixDB.Close()
 
-            retstring = Trim("Success")
+            retstring = "Success"
 
         Catch ex
             If transcount = -1 Then
