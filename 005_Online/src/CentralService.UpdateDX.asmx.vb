@@ -213,11 +213,11 @@ Partial Public Class CentralService
                         End If
 
                         If LCase(dxTable) = "pbstrans" Or LCase(dxTable) = "stktrans" Then
-                            If LCase(dxTable) = "pbstrans" And Trim(CStr(velvatixTransData.Fields("TrnType").Value & "")) = "CG" Then 'Credit.Goods
+                            If LCase(dxTable) = "pbstrans" And Trim(velvatixTransData.Fields("TrnType").Value & "") = "CG" Then 'Credit.Goods
                                 If Trim(velvatixTransData.Fields("Source").Value & "") = "STAT" Then 'Statistician/PBK-Job
                                 End If
                             End If
-                            If LCase(dxTable) = "stktrans" And Trim(CStr(velvatixTransData.Fields("TrnType").Value & "")) = "CG" Then 'Credit.Goods
+                            If LCase(dxTable) = "stktrans" And Trim(velvatixTransData.Fields("TrnType").Value & "") = "CG" Then 'Credit.Goods
                                 If Trim(velvatixTransData.Fields("Source").Value & "") = "STAT" Then 'Statistician/PBK-Job
                                     If Trim(velvatixTransData.Fields("PartsLabour").Value & "") = "P" And Trim(velvatixTransData.Fields("Part").Value & "") > "" Then
                                         If UpdateCSGN(StoreCode, velvatixDB, velvatixTransData) <> "Success" Then 'Stock.Sale
@@ -279,7 +279,7 @@ Partial Public Class CentralService
 
                         If LCase(dxTable) = "pbstrans" Or LCase(dxTable) = "stktrans" Then
                             'PBO
-                            If LCase(dxTable) = "pbstrans" And Trim(CStr(velvatixTransData.Fields("TrnType").Value & "")) = "GI" Then 'GRV
+                            If LCase(dxTable) = "pbstrans" And Trim(velvatixTransData.Fields("TrnType").Value & "") = "GI" Then 'GRV
                                 If Trim(velvatixTransData.Fields("Source").Value & "") = "STAT" Then 'Statistician/PBK-Job
                                     If UpdateSupplierStats(StoreCode, velvatixDB, velvatixTransData) <> "Success" Then
                                         Throw New Exception("Error in Supplier Stats Update")
@@ -288,7 +288,7 @@ Partial Public Class CentralService
                             End If
 
                             'PBO
-                            If LCase(dxTable) = "stktrans" And Trim(CStr(velvatixTransData.Fields("TrnType").Value & "")) = "GI" Then 'GRV
+                            If LCase(dxTable) = "stktrans" And Trim(velvatixTransData.Fields("TrnType").Value & "") = "GI" Then 'GRV
                                 If Trim(velvatixTransData.Fields("Source").Value & "") = "STAT" Then 'Statistician/PBK-Job
                                     If Trim(velvatixTransData.Fields("PartsLabour").Value & "") = "P" And Trim(velvatixTransData.Fields("Part").Value & "") > "" Then
                                         If UpdateProductGIStats(StoreCode, velvatixDB, velvatixTransData) <> "Success" Then
@@ -334,7 +334,7 @@ Partial Public Class CentralService
 
                             End If
 
-                            If LCase(dxTable) = "stktrans" And Trim(CStr(velvatixTransData.Fields("TrnType").Value & "")) = "CO" Then 'Credit.Order
+                            If LCase(dxTable) = "stktrans" And Trim(velvatixTransData.Fields("TrnType").Value & "") = "CO" Then 'Credit.Order
                                 lPackSlip = Val(velvatixData.Fields("PackSlipNo").Value & "")
                                 lBatch = Val(velvatixData.Fields("RecBatchNo").Value & "")
                                 velvatixTransData.Fields("PackSlip").Value = Trim(lPackSlip)
