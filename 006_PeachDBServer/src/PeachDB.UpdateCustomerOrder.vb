@@ -89,7 +89,7 @@ Partial Public Class PeachDB
             Dim DueDate As DateTime
             Dim batch, Packslipno, InvNo As Long
             Dim commMkt As String
-            Dim freight, Salestax As Double
+            Dim freight, taxF As Double
 
             pbsinfo.MoveFirst()
             Gstrate = Val(pbsinfo("TaxRateG").Value & "")
@@ -133,10 +133,8 @@ Partial Public Class PeachDB
             End If
             '--------------------------------------------------------------------------
 
-            Dim Temp As String
             If Val(Packslip) > 0 Then
-                Temp = "CO" & Trim(Packslip)
-                trans.Seek("=", Temp)
+                trans.Seek("=", "CO" & Trim(Packslip))
                 If trans.NoMatch Then
                     Pdb.Rollback()
                     rec = "Error - No Matching Packing Slip - " & Trim(Packslip)
@@ -286,21 +284,21 @@ Partial Public Class PeachDB
             Dim curstockcode As String
             Dim totcost As Double
             Dim sales, saletax As Double
-            Dim netttotcost As Double
-            Dim freeAmount3, freeAmount2, freeAmount1 As Double
+            Dim taxH As Double
+            Dim taxC, taxB, taxA As Double
             Dim linetotals As Double
             Dim profit As Double
-            Dim Total, comm, taxG As Double
-            Dim tempfreight As Double
+            Dim Total, taxE, taxG As Double
+            Dim taxD As Double
 
-            freeAmount1 = 0
-            freeAmount2 = 0
-            freeAmount3 = 0
-            tempfreight = 0
-            comm = 0
-            Salestax = 0
+            taxA = 0
+            taxB = 0
+            taxC = 0
+            taxD = 0
+            taxE = 0
+            taxF = 0
             taxG = 0
-            netttotcost = 0
+            taxH = 0
             sales = 0
             totcost = 0
             saletax = 0
@@ -475,14 +473,14 @@ Partial Public Class PeachDB
                     ' Any code outside A to H is totalled as G. Each line's pre-tax total goes
                     ' into exactly one bucket, and totcost is the sum of all of them.
                     If stocktax < "A" Or stocktax > "H" Then stocktax = "G"
-                    If stocktax = "A" Then freeAmount1 = freeAmount1 + linetotals
-                    If stocktax = "B" Then freeAmount2 = freeAmount2 + linetotals
-                    If stocktax = "C" Then freeAmount3 = freeAmount3 + linetotals
-                    If stocktax = "D" Then tempfreight = tempfreight + linetotals
-                    If stocktax = "E" Then comm = comm + linetotals
-                    If stocktax = "F" Then Salestax = Salestax + linetotals
+                    If stocktax = "A" Then taxA = taxA + linetotals
+                    If stocktax = "B" Then taxB = taxB + linetotals
+                    If stocktax = "C" Then taxC = taxC + linetotals
+                    If stocktax = "D" Then taxD = taxD + linetotals
+                    If stocktax = "E" Then taxE = taxE + linetotals
+                    If stocktax = "F" Then taxF = taxF + linetotals
                     If stocktax = "G" Then taxG = taxG + linetotals
-                    If stocktax = "H" Then netttotcost = netttotcost + linetotals
+                    If stocktax = "H" Then taxH = taxH + linetotals
                     totcost = totcost + linetotals
                     stktrans.Fields.Item("PartsLabour").Value = "P"
                     profit = profit + Val(stktrans.Fields("Profit").Value & "")
@@ -509,8 +507,7 @@ Partial Public Class PeachDB
                         If AddNewRec(onlTrans) = False Then Throw New System.Exception("Error-Update " & onlTrans.Name & "-" & errorMessage)
                         onlTrans.Fields("CustCode").Value = Custcode
                         If OrderNo > "" Then onlTrans.Fields("OrderNo").Value = Trim(OrderNo)
-                        Dim pslip As String = Trim(Str(Packslipno))
-                        onlTrans.Fields("PackSlip").Value = pslip
+                        onlTrans.Fields("PackSlip").Value = Trim(Str(Packslipno))
                         onlTrans.Fields("Date").Value = Now.Date
                         If curstockcode > "" Then onlTrans.Fields("Part").Value = curstockcode
                         ' Text sorting at or above "!" means the trimmed description is not empty.
@@ -586,14 +583,14 @@ Partial Public Class PeachDB
             trans("EnteredFrom").Value = "CO"
 
             'Add totals
-            trans("TaxA").Value = freeAmount1
-            trans("TaxB").Value = freeAmount2
-            trans("TaxC").Value = freeAmount3
-            trans("TaxD").Value = tempfreight
-            trans("TaxE").Value = comm
-            trans("TaxF").Value = Salestax
+            trans("TaxA").Value = taxA
+            trans("TaxB").Value = taxB
+            trans("TaxC").Value = taxC
+            trans("TaxD").Value = taxD
+            trans("TaxE").Value = taxE
+            trans("TaxF").Value = taxF
             trans("TaxG").Value = taxG
-            trans("TaxH").Value = netttotcost
+            trans("TaxH").Value = taxH
 
             trans("Parts").Value = totcost
             trans("Items").Value = unitsSold
