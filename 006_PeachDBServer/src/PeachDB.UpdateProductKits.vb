@@ -11,42 +11,40 @@ Partial Public Class PeachDB
         Dim today As String
         Dim unitcost, unitcost2, whQty As Double
         Dim recQty As Single
-        Dim dbs1 As DAO.Recordset
+        Dim rsProdCsgn As DAO.Recordset
         Dim dbinfo As DAO.Recordset
         Dim dbpbsinfo As DAO.Recordset
-        Dim dbprodkits As DAO.Recordset
+        Dim rsProduct As DAO.Recordset
         Dim dbprod As DAO.Recordset
         Dim dbstktrans As DAO.Recordset
         Dim dbProdGrph As DAO.Recordset
         Dim dbCsgnGrph As DAO.Recordset
         Dim monthnum, yearnum As Integer
-        Dim dbprodge As DAO.Recordset
+        Dim rsKit As DAO.Recordset
         Dim kpart, ppart As String
-        Dim freight As Single
+        Dim kitsBuilt As Single
         Dim useqty As Single
         Dim kqty As Single
         Dim sql As String
         Dim qdf As DAO.QueryDef
-        Dim kcost As Double
         Dim csgnwh As String = ""
         Dim ckcost As Single
         Dim cusecost As Single
         Dim oldqty, newqty As Single
         Dim csgncost As Double
         Dim csgnqty, newcsgnqty As Single
-        Dim iok As Boolean
         Dim cflag As Boolean
 
         dbinfo = pbsdb.OpenRecordset("Info")
         dbpbsinfo = pbsdb.OpenRecordset("VELVATIXInfo")
-        dbprodkits = pbsdb.OpenRecordset("Product")
+        rsProduct = pbsdb.OpenRecordset("Product")
 
-        dbs1 = pbsdb.OpenRecordset("ProdCsgn")
+        rsProdCsgn = pbsdb.OpenRecordset("ProdCsgn")
 
         dbstktrans = pbsdb.OpenRecordset("Stktrans")
         ' Seek needs an index on a table-type recordset. ProdCsgn's "Part" index also takes the
         ' area, and the graph indexes also take the year and month.
-        dbprodkits.Index = "Part"
+        rsProduct.Index = "Part"
 
         dbProdGrph = pbsdb.OpenRecordset("ProdGrph")
         dbProdGrph.Index = "Part"
@@ -55,12 +53,11 @@ Partial Public Class PeachDB
 
         Try
 
-            dbs1.Index = "Part"
+            rsProdCsgn.Index = "Part"
 
             ' Consignment mode comes from Info.CsgnYN. CsgnWH names the warehouse area whose
             ' quantity feeds LocalQty.
-            iok = dbinfo.Fields("CsgnYN").Value = True
-            If iok Then
+            If dbinfo.Fields("CsgnYN").Value = True Then
                 cflag = True
                 csgnwh = (Trim(dbinfo.Fields("CsgnWH").Value & ""))
             Else
@@ -73,7 +70,7 @@ Partial Public Class PeachDB
             ppart = Trim(ps.Fields("Part").Value & "")
             ' Supp on the invoice line is the number of kits built. Each component's usage is
             ' KitQty times this. For example, KitQty 2 and Supp 5 use 10 units.
-            freight = Val(ps.Fields("Supp").Value & "")
+            kitsBuilt = Val(ps.Fields("Supp").Value & "")
             ' useqty is always 1 here, so it only scales the quantities by one.
             useqty = 1
 
@@ -83,106 +80,106 @@ Partial Public Class PeachDB
 
             qdf = pbsdb.CreateQueryDef("", sql)
             qdf.Parameters("pKitCode").Value = ppart
-            dbprodge = qdf.OpenRecordset()
+            rsKit = qdf.OpenRecordset()
 
 
             cusecost = 0
             ckcost = 0
             ' With no Kit rows for this part, nothing is changed and "Success" is still returned.
-            If dbprodge.RecordCount > 0 Then
-                dbprodge.MoveFirst()
+            If rsKit.RecordCount > 0 Then
+                rsKit.MoveFirst()
 
-                Do While Not dbprodge.EOF
-                    kpart = Trim(dbprodge.Fields("KitPart").Value & "")
-                    kqty = Val(dbprodge.Fields("KitQty").Value & "")
+                Do While Not rsKit.EOF
+                    kpart = Trim(rsKit.Fields("KitPart").Value & "")
+                    kqty = Val(rsKit.Fields("KitQty").Value & "")
 
-                    dbprodkits.Seek("=", kpart)
+                    rsProduct.Seek("=", kpart)
 
                     ' A blank component code trims to an empty string, which sorts below 20
                     ' spaces, so it is skipped.
-                    If Not dbprodkits.NoMatch And kpart > Space(20) Then
-                        If EditRec(dbprodkits) = False Then Throw New Exception("Error-Edit Kit " & dbprodkits.Name & "-" & errorMessage)
+                    If Not rsProduct.NoMatch And kpart > Space(20) Then
+                        If EditRec(rsProduct) = False Then Throw New Exception("Error-Edit Kit " & rsProduct.Name & "-" & errorMessage)
 
-                        recQty = Val(dbprodkits.Fields("InStkQty").Value & "")
+                        recQty = Val(rsProduct.Fields("InStkQty").Value & "")
                         whQty = 0
 
                         ' ZeroStock parts keep their quantities and values unchanged. Their usage
                         ' history and stock movement below are still recorded.
-                        If dbprodkits.Fields("ZeroStock").Value = False Then
-                            dbprodkits.Fields("InstkVal").Value = Val(dbprodkits.Fields("InStkqty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
+                        If rsProduct.Fields("ZeroStock").Value = False Then
+                            rsProduct.Fields("InstkVal").Value = Val(rsProduct.Fields("InStkqty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
 
-                            dbprodkits.Fields("UseQtyMtd").Value = Val(dbprodkits.Fields("UseQtyMtd").Value & "") + kqty * freight * useqty
-                            dbprodkits.Fields("UseQtyYtd").Value = Val(dbprodkits.Fields("UseQtyYtd").Value & "") + kqty * freight * useqty
+                            rsProduct.Fields("UseQtyMtd").Value = Val(rsProduct.Fields("UseQtyMtd").Value & "") + kqty * kitsBuilt * useqty
+                            rsProduct.Fields("UseQtyYtd").Value = Val(rsProduct.Fields("UseQtyYtd").Value & "") + kqty * kitsBuilt * useqty
 
                             If cflag Then
 
                                 ' ProdCsgn is keyed by part and area. A missing store row is
                                 ' created, so usage is never lost for a new store.
-                                dbs1.Seek("=", kpart, StoreCode)
-                                If Not dbs1.NoMatch Then
-                                    If EditRec(dbs1) = False Then Throw New Exception("Error-Edit Kit " & dbs1.Name & "-" & errorMessage)
+                                rsProdCsgn.Seek("=", kpart, StoreCode)
+                                If Not rsProdCsgn.NoMatch Then
+                                    If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit Kit " & rsProdCsgn.Name & "-" & errorMessage)
                                 Else
-                                    If AddNewRec(dbs1) = False Then Throw New Exception("Error-AddNew Kit " & dbs1.Name & "-" & errorMessage)
-                                    dbs1.Fields("Part").Value = kpart
-                                    dbs1.Fields("Area").Value = StoreCode
+                                    If AddNewRec(rsProdCsgn) = False Then Throw New Exception("Error-AddNew Kit " & rsProdCsgn.Name & "-" & errorMessage)
+                                    rsProdCsgn.Fields("Part").Value = kpart
+                                    rsProdCsgn.Fields("Area").Value = StoreCode
 
                                 End If
 
-                                dbs1.Fields("UseQtyMtd").Value = Val(dbs1.Fields("UseQtyMtd").Value & "") + kqty * freight * useqty
-                                dbs1.Fields("UseQtyYtd").Value = Val(dbs1.Fields("UseQtyYtd").Value & "") + kqty * freight * useqty
-                                dbs1.Fields("InStkQty").Value = Val(dbs1.Fields("InStkQty").Value & "") - kqty * freight * useqty
+                                rsProdCsgn.Fields("UseQtyMtd").Value = Val(rsProdCsgn.Fields("UseQtyMtd").Value & "") + kqty * kitsBuilt * useqty
+                                rsProdCsgn.Fields("UseQtyYtd").Value = Val(rsProdCsgn.Fields("UseQtyYtd").Value & "") + kqty * kitsBuilt * useqty
+                                rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - kqty * kitsBuilt * useqty
 
                                 ' Seeds the store's costs from the product master when the store
                                 ' has none, so InStkVal and LocalVal below are not valued at zero.
-                                If Val(dbs1.Fields("AveCost").Value & "") = 0 And Val(dbprodkits.Fields("AveCost").Value & "") > 0 Then dbs1.Fields("AveCost").Value = Val(dbprodkits.Fields("AveCost").Value & "")
+                                If Val(rsProdCsgn.Fields("AveCost").Value & "") = 0 And Val(rsProduct.Fields("AveCost").Value & "") > 0 Then rsProdCsgn.Fields("AveCost").Value = Val(rsProduct.Fields("AveCost").Value & "")
 
-                                If Val(dbs1.Fields("LastCost").Value & "") = 0 And Val(dbprodkits.Fields("LastCost").Value & "") > 0 Then dbs1.Fields("LastCost").Value = Val(dbprodkits.Fields("LastCost").Value & "")
+                                If Val(rsProdCsgn.Fields("LastCost").Value & "") = 0 And Val(rsProduct.Fields("LastCost").Value & "") > 0 Then rsProdCsgn.Fields("LastCost").Value = Val(rsProduct.Fields("LastCost").Value & "")
 
-                                dbs1.Fields("InStkVal").Value = Val(dbs1.Fields("InStkQty").Value & "") * Val(dbs1.Fields("AveCost").Value & "")
-                                dbs1.Fields("LocalQty").Value = Val(dbs1.Fields("InStkQty").Value & "") - Val(dbs1.Fields("CustOrdQty").Value & "")
-                                dbs1.Fields("LocalVal").Value = Val(dbs1.Fields("LocalQty").Value & "") * Val(dbs1.Fields("AveCost").Value & "")
+                                rsProdCsgn.Fields("InStkVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                                rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
+                                rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("LocalQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
 
-                                If UpdateRec(dbs1) = False Then Throw New Exception("Error-UpdateRec " & dbs1.Name & "-" & errorMessage)
+                                If UpdateRec(rsProdCsgn) = False Then Throw New Exception("Error-UpdateRec " & rsProdCsgn.Name & "-" & errorMessage)
 
                                 ' whQty is the consignment warehouse's quantity. It, not the
                                 ' product total, drives the product's LocalQty below.
-                                dbs1.Seek("=", kpart, csgnwh)
-                                If Not dbs1.NoMatch Then
-                                    whQty = Val(dbs1.Fields("InStkqty").Value & "")
+                                rsProdCsgn.Seek("=", kpart, csgnwh)
+                                If Not rsProdCsgn.NoMatch Then
+                                    whQty = Val(rsProdCsgn.Fields("InStkqty").Value & "")
                                 Else
                                     whQty = 0
                                 End If
                                 ' In consignment mode the product row is not decremented here. Its
                                 ' InStkQty is set from addCsgn, which is called only after the
                                 ' store row has been saved.
-                                dbprodkits.Fields("InStkQty").Value = addCsgn(kpart, pbsdb)
+                                rsProduct.Fields("InStkQty").Value = addCsgn(kpart, pbsdb)
 
 
 
                             Else
 
-                                dbprodkits.Fields("Instkqty").Value = Val(dbprodkits.Fields("InStkqty").Value & "") - kqty * freight * useqty
+                                rsProduct.Fields("Instkqty").Value = Val(rsProduct.Fields("InStkqty").Value & "") - kqty * kitsBuilt * useqty
 
-                                whQty = Val(dbprodkits.Fields("InstkQty").Value & "")
+                                whQty = Val(rsProduct.Fields("InstkQty").Value & "")
 
 
                             End If
 
-                            dbprodkits.Fields("LocalQty").Value = whQty - Val(dbprodkits.Fields("CustOrdQty").Value & "")
-                            dbprodkits.Fields("LocalVal").Value = Val(dbprodkits.Fields("LocalQty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
-                            dbprodkits.Fields("InStkVal").Value = Val(dbprodkits.Fields("InStkQty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
+                            rsProduct.Fields("LocalQty").Value = whQty - Val(rsProduct.Fields("CustOrdQty").Value & "")
+                            rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                            rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
 
                             ' This is the component cost for one kit, not for the whole build. For
                             ' example, KitQty 2 at 3.50 adds 7.00, so cusecost ends as the cost of
                             ' one finished kit.
-                            ckcost = Val(dbprodkits.Fields("AveCost").Value & "") * kqty
+                            ckcost = Val(rsProduct.Fields("AveCost").Value & "") * kqty
                             cusecost = cusecost + ckcost
                             ' recQty is re-read after the change, so the movement shows stock
                             ' after this component is used.
-                            recQty = Val(dbprodkits.Fields("InStkQty").Value & "")
-                            dbprodkits.Fields("LastModified").Value = dbinfo.Fields("VelvatixDate").Value
+                            recQty = Val(rsProduct.Fields("InStkQty").Value & "")
+                            rsProduct.Fields("LastModified").Value = dbinfo.Fields("VelvatixDate").Value
 
-                            If UpdateRec(dbprodkits) = False Then Throw New Exception("Error-UpdateRec Kit" & dbprodkits.Name & "-" & errorMessage)
+                            If UpdateRec(rsProduct) = False Then Throw New Exception("Error-UpdateRec Kit" & rsProduct.Name & "-" & errorMessage)
 
                         End If
 
@@ -203,7 +200,7 @@ Partial Public Class PeachDB
                             dbProdGrph.Fields("Month").Value = monthnum
                         End If
 
-                        dbProdGrph.Fields("UsageQty").Value = Val(dbProdGrph.Fields("UsageQty").Value & "") + kqty * freight * useqty
+                        dbProdGrph.Fields("UsageQty").Value = Val(dbProdGrph.Fields("UsageQty").Value & "") + kqty * kitsBuilt * useqty
                         If UpdateRec(dbProdGrph) = False Then Throw New Exception("Error-UpdateRec Kit " & dbProdGrph.Name & "-" & errorMessage)
 
                         monthnum = CInt(Val(Mid(today, 4, 2)))
@@ -221,7 +218,7 @@ Partial Public Class PeachDB
                             dbCsgnGrph.Fields("Month").Value = monthnum
                         End If
 
-                        dbCsgnGrph.Fields("UsageQty").Value = Val(dbCsgnGrph.Fields("UsageQty").Value & "") + kqty * freight * useqty
+                        dbCsgnGrph.Fields("UsageQty").Value = Val(dbCsgnGrph.Fields("UsageQty").Value & "") + kqty * kitsBuilt * useqty
                         If UpdateRec(dbCsgnGrph) = False Then Throw New Exception("Error-UpdateRec " & dbCsgnGrph.Name & "-" & errorMessage)
 
                         ' When SupressKitTrn is set, stock still changes but no movement is
@@ -237,7 +234,7 @@ Partial Public Class PeachDB
                             dbstktrans.Fields("DueDate").Value = Trim(ps.Fields("DueDate").Value & "")
                             dbstktrans.Fields("TrnType").Value = "KM"
                             dbstktrans.Fields("Part").Value = kpart
-                            dbstktrans.Fields("Supp").Value = -kqty * freight * useqty
+                            dbstktrans.Fields("Supp").Value = -kqty * kitsBuilt * useqty
                             dbstktrans.Fields("Cost").Value = ckcost
                             dbstktrans.Fields("InStkQty").Value = recQty
                             dbstktrans.Fields("WHQty").Value = whQty
@@ -247,101 +244,100 @@ Partial Public Class PeachDB
                         End If
 
                     End If
-                    dbprodge.MoveNext()
+                    rsKit.MoveNext()
 
                 Loop
 
                 ' The finished kit is added only after every component has been taken out, because
                 ' its cost is the cusecost total built in the loop.
-                dbprodkits.Seek("=", ppart)
+                rsProduct.Seek("=", ppart)
                 ' If the kit code has no Product row, the components have already been deducted
                 ' but no kit stock or kit movement is recorded.
-                If Not dbprodkits.NoMatch Then
+                If Not rsProduct.NoMatch Then
                     whQty = 0
-                    recQty = Val(dbprodkits.Fields("InStkQty").Value & "")
+                    recQty = Val(rsProduct.Fields("InStkQty").Value & "")
 
-                    If dbprodkits.Fields("ZeroStock").Value = False Then
+                    If rsProduct.Fields("ZeroStock").Value = False Then
 
-                        If EditRec(dbprodkits) = False Then Throw New Exception("Error-EditRec Kit " & dbprodkits.Name & "-" & errorMessage)
+                        If EditRec(rsProduct) = False Then Throw New Exception("Error-EditRec Kit " & rsProduct.Name & "-" & errorMessage)
 
-                        unitcost2 = Val(dbprodkits.Fields("AveCost").Value & "")
+                        unitcost2 = Val(rsProduct.Fields("AveCost").Value & "")
                         ' The kit's stock has not been raised yet at this point, so oldqty is the
                         ' current stock less the kits being built, and newqty is the current
                         ' stock.
-                        oldqty = Val(dbprodkits.Fields("InStkQty").Value & "") - freight * useqty
-                        newqty = oldqty + freight * useqty
-                        kcost = cusecost
-                        dbprodkits.Fields("LastCost").Value = cusecost
+                        oldqty = Val(rsProduct.Fields("InStkQty").Value & "") - kitsBuilt * useqty
+                        newqty = oldqty + kitsBuilt * useqty
+                        rsProduct.Fields("LastCost").Value = cusecost
                         ' With no prior cost, or fewer than one unit either side, the average
                         ' takes the new kit cost outright. This avoids dividing by a quantity
                         ' below one.
                         If unitcost2 = 0 Or oldqty <= 1 Or newqty < 1 Then
-                            dbprodkits.Fields("AveCost").Value = cusecost
+                            rsProduct.Fields("AveCost").Value = cusecost
                         Else
                             ' Weighted average of old stock and newly built kits. For example, 10
                             ' on hand at 5.00 plus 2 built at a kit cost of 8.00 gives (50 + 16) /
                             ' 12 = 5.50.
-                            dbprodkits.Fields("AveCost").Value = (oldqty * unitcost2 + freight * useqty * cusecost) / newqty
+                            rsProduct.Fields("AveCost").Value = (oldqty * unitcost2 + kitsBuilt * useqty * cusecost) / newqty
                         End If
-                        dbprodkits.Fields("InstkVal").Value = Val(dbprodkits.Fields("InStkqty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
+                        rsProduct.Fields("InstkVal").Value = Val(rsProduct.Fields("InStkqty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
 
                         If cflag Then
-                            dbs1.Seek("=", ppart, StoreCode)
-                            If Not dbs1.NoMatch Then
-                                If EditRec(dbs1) = False Then Throw New Exception("Error-Edit Kit " & dbs1.Name & "-" & errorMessage)
+                            rsProdCsgn.Seek("=", ppart, StoreCode)
+                            If Not rsProdCsgn.NoMatch Then
+                                If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit Kit " & rsProdCsgn.Name & "-" & errorMessage)
                             Else
-                                If AddNewRec(dbs1) = False Then Throw New Exception("Error-AddNew Kit " & dbs1.Name & "-" & errorMessage)
-                                dbs1.Fields("Part").Value = ppart
-                                dbs1.Fields("Area").Value = StoreCode
+                                If AddNewRec(rsProdCsgn) = False Then Throw New Exception("Error-AddNew Kit " & rsProdCsgn.Name & "-" & errorMessage)
+                                rsProdCsgn.Fields("Part").Value = ppart
+                                rsProdCsgn.Fields("Area").Value = StoreCode
 
                             End If
 
-                            csgncost = Val(dbs1.Fields("AveCost").Value & "")
-                            csgnqty = Val(dbs1.Fields("InStkQty").Value & "")
-                            newcsgnqty = oldqty + freight * useqty
-                            dbs1.Fields("InStkQty").Value = Val(dbs1.Fields("InStkQty").Value & "") + freight * useqty
-                            dbs1.Fields("LastCost").Value = cusecost
+                            csgncost = Val(rsProdCsgn.Fields("AveCost").Value & "")
+                            csgnqty = Val(rsProdCsgn.Fields("InStkQty").Value & "")
+                            newcsgnqty = oldqty + kitsBuilt * useqty
+                            rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") + kitsBuilt * useqty
+                            rsProdCsgn.Fields("LastCost").Value = cusecost
                             ' Same fallback as the product average, applied to the store's
                             ' consignment row.
                             If csgncost = 0 Or csgnqty <= 1 Or newcsgnqty < 1 Then
-                                dbs1.Fields("AveCost").Value = cusecost
+                                rsProdCsgn.Fields("AveCost").Value = cusecost
                             Else
-                                dbs1.Fields("AveCost").Value = (csgnqty * csgncost + freight * useqty * cusecost) / newcsgnqty
+                                rsProdCsgn.Fields("AveCost").Value = (csgnqty * csgncost + kitsBuilt * useqty * cusecost) / newcsgnqty
                             End If
-                            dbs1.Fields("InStkVal").Value = Val(dbs1.Fields("InStkQty").Value & "") * Val(dbs1.Fields("AveCost").Value & "")
-                            dbs1.Fields("LocalQty").Value = Val(dbs1.Fields("InStkQty").Value & "") - Val(dbs1.Fields("CustOrdQty").Value & "")
-                            dbs1.Fields("LocalVal").Value = Val(dbs1.Fields("LocalQty").Value & "") * Val(dbs1.Fields("AveCost").Value & "")
+                            rsProdCsgn.Fields("InStkVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
+                            rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
+                            rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("LocalQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
 
-                            If UpdateRec(dbs1) = False Then Throw New Exception("Error-UpdateRec Kit " & dbs1.Name & "-" & errorMessage)
+                            If UpdateRec(rsProdCsgn) = False Then Throw New Exception("Error-UpdateRec Kit " & rsProdCsgn.Name & "-" & errorMessage)
 
-                            dbs1.Seek("=", ppart, csgnwh)
-                            If Not dbs1.NoMatch Then
-                                whQty = Val(dbs1.Fields("InStkqty").Value & "")
+                            rsProdCsgn.Seek("=", ppart, csgnwh)
+                            If Not rsProdCsgn.NoMatch Then
+                                whQty = Val(rsProdCsgn.Fields("InStkqty").Value & "")
                             Else
                                 whQty = 0
                             End If
 
                             ' Same order as for components: the store row is saved before addCsgn
                             ' sets the product total.
-                            dbprodkits.Fields("InStkQty").Value = addCsgn(ppart, pbsdb)
+                            rsProduct.Fields("InStkQty").Value = addCsgn(ppart, pbsdb)
 
 
                         Else
 
-                            dbprodkits.Fields("Instkqty").Value = Val(dbprodkits.Fields("Instkqty").Value & "") + freight * useqty
+                            rsProduct.Fields("Instkqty").Value = Val(rsProduct.Fields("Instkqty").Value & "") + kitsBuilt * useqty
 
-                            whQty = Val(dbprodkits.Fields("InstkQty").Value & "")
+                            whQty = Val(rsProduct.Fields("InstkQty").Value & "")
 
                         End If
 
-                        dbprodkits.Fields("LocalQty").Value = whQty - Val(dbprodkits.Fields("CustOrdQty").Value & "")
-                        dbprodkits.Fields("LocalVal").Value = Val(dbprodkits.Fields("LocalQty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
-                        dbprodkits.Fields("InStkVal").Value = Val(dbprodkits.Fields("InStkQty").Value & "") * Val(dbprodkits.Fields("AveCost").Value & "")
+                        rsProduct.Fields("LocalQty").Value = whQty - Val(rsProduct.Fields("CustOrdQty").Value & "")
+                        rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
+                        rsProduct.Fields("InStkVal").Value = Val(rsProduct.Fields("InStkQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
 
-                        unitcost = Val(dbprodkits.Fields("AveCost").Value & "")
-                        recQty = Val(dbprodkits.Fields("InStkQty").Value & "")
-                        dbprodkits.Fields("LastModified").Value = dbinfo.Fields("VelvatixDate").Value
-                        If UpdateRec(dbprodkits) = False Then Throw New Exception("Error-UpdateRec Kit " & dbprodkits.Name & "-" & errorMessage)
+                        unitcost = Val(rsProduct.Fields("AveCost").Value & "")
+                        recQty = Val(rsProduct.Fields("InStkQty").Value & "")
+                        rsProduct.Fields("LastModified").Value = dbinfo.Fields("VelvatixDate").Value
+                        If UpdateRec(rsProduct) = False Then Throw New Exception("Error-UpdateRec Kit " & rsProduct.Name & "-" & errorMessage)
                     End If
                     If dbpbsinfo.Fields("SupressKitTrn").Value = False Then
                         AddNewRec(dbstktrans)
@@ -354,7 +350,7 @@ Partial Public Class PeachDB
                         dbstktrans.Fields("Part").Value = ppart
                         ' The kit movement has a positive quantity because the built kits go into
                         ' stock. Cost is the kit's average after this update.
-                        dbstktrans.Fields("Supp").Value = freight * useqty
+                        dbstktrans.Fields("Supp").Value = kitsBuilt * useqty
                         dbstktrans.Fields("Cost").Value = unitcost
                         dbstktrans.Fields("InStkQty").Value = recQty
                         dbstktrans.Fields("WHQty").Value = whQty
@@ -368,10 +364,10 @@ Partial Public Class PeachDB
 
             dbinfo.Close()
             dbpbsinfo.Close()
-            dbprodkits.Close()
+            rsProduct.Close()
             dbProdGrph.Close()
             dbCsgnGrph.Close()
-            dbs1.Close()
+            rsProdCsgn.Close()
             dbstktrans.Close()
 
             Return "Success"
@@ -381,9 +377,9 @@ Partial Public Class PeachDB
 
             dbinfo.Close()
             dbpbsinfo.Close()
-            dbprodkits.Close()
+            rsProduct.Close()
             dbProdGrph.Close()
-            dbs1.Close()
+            rsProdCsgn.Close()
             dbstktrans.Close()
 
             ' Errors are returned as text starting with "!", so callers must test the result
