@@ -182,7 +182,6 @@ l10:
 
             Return ds
         Catch ex
-            Dim msg As String = ex.Message
             Return ds
         End Try
 
@@ -201,14 +200,14 @@ l10:
 
         Dim ex As Exception
         Dim qdb As DAO.Database
-        Dim sj As New DataTable("ServerMessage")
-        Dim sjx As New DataColumn("Success", GetType(Boolean))
-        Dim njx As New DataColumn("Note", GetType(String))
-        Dim kjx As New DataColumn("SQL", GetType(String))
-        Dim rjx As New DataColumn("Records", GetType(Integer))
+        Dim msgtbl As New DataTable("ServerMessage")
+        Dim SuccessCol As New DataColumn("Success", GetType(Boolean))
+        Dim NoteCol As New DataColumn("Note", GetType(String))
+        Dim SQLCol As New DataColumn("SQL", GetType(String))
+        Dim RecordsCol As New DataColumn("Records", GetType(Integer))
         dt = ds.Tables(TableName)
-        Dim Serk1 As DAO.Index
-        Dim serk2 As DAO.Index
+        Dim seekIndex1 As DAO.Index
+        Dim seekIndex2 As DAO.Index
         Dim SeekTyp1 As Integer
         Dim SeekTyp2 As Integer
         Dim Kds As DAO.Recordset
@@ -218,13 +217,13 @@ l10:
         Try
             qdb = UnDao.OpenDatabase(db, , True, "")
             Kds = qdb.OpenRecordset(TableName)
-            serk1 = Nothing
-            serk2 = Nothing
-            Serk1 = qdb.TableDefs(TableName).Indexes(Index1)
-            seektyp1 = serk1.Fields.count
+            seekIndex1 = Nothing
+            seekIndex2 = Nothing
+            seekIndex1 = qdb.TableDefs(TableName).Indexes(Index1)
+            seektyp1 = seekIndex1.Fields.count
             If Index2 > "" Then
-                serk2 = qdb.TableDefs(TableName).Indexes(Index2)
-                seekTyp2 = Serk2.Fields.count
+                seekIndex2 = qdb.TableDefs(TableName).Indexes(Index2)
+                seekTyp2 = seekIndex2.Fields.count
 
             End If
 
@@ -234,15 +233,15 @@ l10:
                 rowfound = 0
                 KDs.Index = Index1
                 If Trim(Index1) > "" Then
-                    Select Case Trim(dt.Rows(i1).Item(serk1.fields(0).name) & "")  > ""
+                    Select Case Trim(dt.Rows(i1).Item(seekIndex1.fields(0).name) & "")  > ""
                     Case True
                         Select Case SeekTyp1
                         Case 1
-                            kds.Seek("=", dt.Rows(i1).Item(Serk1.Fields(0).name))
+                            kds.Seek("=", dt.Rows(i1).Item(seekIndex1.Fields(0).name))
                         Case 2
-                            kds.Seek("=", dt.Rows(i1).Item(Serk1.Fields(0).name), Dt.Rows(i1).Item(serk1.fields(1).name))
+                            kds.Seek("=", dt.Rows(i1).Item(seekIndex1.Fields(0).name), Dt.Rows(i1).Item(seekIndex1.fields(1).name))
                         case 3
-                            kds.Seek("=", dt.Rows(i1).Item(Serk1.Fields(0).name), Dt.Rows(i1).Item(serk1.fields(1).name),Dt.Rows(i1).Item(serk1.fields(2).name))
+                            kds.Seek("=", dt.Rows(i1).Item(seekIndex1.Fields(0).name), Dt.Rows(i1).Item(seekIndex1.fields(1).name),Dt.Rows(i1).Item(seekIndex1.fields(2).name))
                         End Select
                         IF Not kds.Nomatch= True then   ' on FOUND , UPDATE
                             rowfound=-1
@@ -252,18 +251,18 @@ l10:
                 End If
                 If rowfound = 0 Then
                     If Trim(Index2) > "" Then
-                        Select Case Trim(DT.Rows(I1).Item(Serk2.Fields(0).name) & "") > ""
+                        Select Case Trim(DT.Rows(I1).Item(seekIndex2.Fields(0).name) & "") > ""
                                 Case True
                                     Select Case Trim(INDEX2) > ""
                                     Case True
                                         kds.index=index2
                                         Select Case SeekTyp2
                                         Case 1
-                                            kds.Seek("=", dt.Rows(i1).Item(Serk2.Fields(0).name))
+                                            kds.Seek("=", dt.Rows(i1).Item(seekIndex2.Fields(0).name))
                                         Case 2
-                                            kds.Seek("=", dt.Rows(i1).Item(Serk2.Fields(0).name), Dt.Rows(i1).Item(serk2.fields(1).name))
+                                            kds.Seek("=", dt.Rows(i1).Item(seekIndex2.Fields(0).name), Dt.Rows(i1).Item(seekIndex2.fields(1).name))
                                         case 3
-                                            kds.Seek("=", dt.Rows(i1).Item(Serk2.Fields(0).name), Dt.Rows(i1).Item(serk2.fields(1).name),Dt.Rows(i1).Item(serk2.fields(2).name))
+                                            kds.Seek("=", dt.Rows(i1).Item(seekIndex2.Fields(0).name), Dt.Rows(i1).Item(seekIndex2.fields(1).name),Dt.Rows(i1).Item(seekIndex2.fields(2).name))
                                         End Select
                                         IF Not kds.Nomatch= True then   ' on FOUND , UPDATE
                                             rowfound=-1
@@ -286,8 +285,7 @@ l10:
             Qdb.Close()
             Return ds
         Catch ex
-            Dim exm As String = ex.Message
-            ds.DataSetName = "!" & Mid(exm, 1, 99)
+            ds.DataSetName = "!" & Mid(ex.Message, 1, 99)
             return ds
         End Try
     End Function
