@@ -19,121 +19,119 @@ Partial Public Class PeachDB
     ''' place.
     ''' </summary>
     Private Function UpdateCustomerReceipts(ByVal StoreCode As String, ByVal pbsdb As DA.Database, ByVal ps As DA.Recordset) As String
-        Dim s As DA.Recordset
-        Dim si As DA.Recordset
-        Dim ss As DA.Recordset
-        Dim stmp As DA.Recordset
+        Dim rsCustomer As DA.Recordset
+        Dim rsInfo As DA.Recordset
+        Dim rsPbstrans As DA.Recordset
+        Dim rsCustGrph As DA.Recordset
 
-        Dim ssum As String
-        Dim [cstr] As String
+        Dim custCode As String
         Dim m, y As Integer
         Dim cs As String
 
-        si = pbsdb.OpenRecordset("Info")
-        s = pbsdb.OpenRecordset("customer")
-        ss = pbsdb.OpenRecordset("Pbstrans")
-        s.Index = "CustCode"
-        stmp = pbsdb.OpenRecordset("CustGrph")
-        stmp.Index = "CustCode"
+        rsInfo = pbsdb.OpenRecordset("Info")
+        rsCustomer = pbsdb.OpenRecordset("customer")
+        rsPbstrans = pbsdb.OpenRecordset("Pbstrans")
+        rsCustomer.Index = "CustCode"
+        rsCustGrph = pbsdb.OpenRecordset("CustGrph")
+        rsCustGrph.Index = "CustCode"
         ' Receipts are matched on an ID of "IE" plus the invoice number for the bill-to customer,
         ' then on "JN" plus the number. Single quotes are doubled so they stay inside the SQL
         ' literal.
         cs = "Select * from Pbstrans where id= '" & "IE" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
-        ss = pbsdb.OpenRecordset(cs)
-        If ss.RecordCount = 0 Then
+        rsPbstrans = pbsdb.OpenRecordset(cs)
+        If rsPbstrans.RecordCount = 0 Then
             cs = "Select * from Pbstrans where id= '" & "JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
-            ss = pbsdb.OpenRecordset(cs)
+            rsPbstrans = pbsdb.OpenRecordset(cs)
         End If
         Try
-            If ss.RecordCount = 0 Then
-                ssum = ps.Fields("InvNo").Value & ""
-                si.Close()
-                s.Close()
-                ss.Close()
-                stmp.Close()
-                Return ":No Matching Invoice:" & ssum & " for Receipt"
+            If rsPbstrans.RecordCount = 0 Then
+                rsInfo.Close()
+                rsCustomer.Close()
+                rsPbstrans.Close()
+                rsCustGrph.Close()
+                Return ":No Matching Invoice:" & ps.Fields("InvNo").Value & " for Receipt"
             End If
-            ' Only the current row of ss is paid, even if several rows match.
-            EditRec(ss)
+            ' Only the current row of rsPbstrans is paid, even if several rows match.
+            EditRec(rsPbstrans)
             ' Appending "" turns a Null field into an empty string, which Val reads as 0.
-            ss.Fields("Paid").Value = Val(ss.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsPbstrans.Fields("Paid").Value = Val(rsPbstrans.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' UnPaid is derived from the running Paid total. For example, Total 100 with Paid 40
             ' and a receipt of 25 gives Paid 65 and UnPaid 35. An overpayment makes UnPaid
             ' negative.
-            ss.Fields("UnPaid").Value = Val(ss.Fields("Total").Value & "") - Val(ss.Fields("Paid").Value & "")
-            ss.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(ss)
-            [cstr] = Trim((ps.Fields("CustSupp").Value & ""))
+            rsPbstrans.Fields("UnPaid").Value = Val(rsPbstrans.Fields("Total").Value & "") - Val(rsPbstrans.Fields("Paid").Value & "")
+            rsPbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
+            UpdateRec(rsPbstrans)
+            custCode = Trim((ps.Fields("CustSupp").Value & ""))
             ' When the customer is not found, a new row is created with this store's code and
             ' report code "PX", and the posting continues.
-            s.Seek("=", [cstr])
-            If Not s.NoMatch Then
-                If EditRec(s) = False Then
-                    Throw New System.Exception("Error-Edit " & s.Name & "-" & errorMessage)
+            rsCustomer.Seek("=", custCode)
+            If Not rsCustomer.NoMatch Then
+                If EditRec(rsCustomer) = False Then
+                    Throw New System.Exception("Error-Edit " & rsCustomer.Name & "-" & errorMessage)
                 End If
             Else
-                If AddNewRec(s) = False Then
-                    Throw New System.Exception("Error-AddNew " & s.Name & "-" & errorMessage)
+                If AddNewRec(rsCustomer) = False Then
+                    Throw New System.Exception("Error-AddNew " & rsCustomer.Name & "-" & errorMessage)
                 End If
-                s.Fields("CustCode").Value = Trim(ps.Fields("custsupp").Value & "")
-                s.Fields("area").Value = StoreCode
-                s.Fields("rptcode").Value = "PX"
+                rsCustomer.Fields("CustCode").Value = Trim(ps.Fields("custsupp").Value & "")
+                rsCustomer.Fields("area").Value = StoreCode
+                rsCustomer.Fields("rptcode").Value = "PX"
             End If
-            s.Fields("LastPdDate").Value = ps.Fields("TrnDate").Value
-            s.Fields("RecMtd").Value = Val(s.Fields("RecMtd").Value & "") + Val(ps.Fields("Amount").Value & "")
-            s.Fields("RecYtd").Value = Val(s.Fields("RecYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsCustomer.Fields("LastPdDate").Value = ps.Fields("TrnDate").Value
+            rsCustomer.Fields("RecMtd").Value = Val(rsCustomer.Fields("RecMtd").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsCustomer.Fields("RecYtd").Value = Val(rsCustomer.Fields("RecYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' Counts calendar-month boundaries between ApplyDate and the system date in Info, not
             ' elapsed days. For example, ApplyDate 31 Jan and VelvatixDate 1 Feb give 1, so the amount
             ' comes off ThirtyDays. An ApplyDate after VelvatixDate gives a negative value and is
             ' treated as Current.
-            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(si.Fields("VelvatixDate").Value))
+            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsInfo.Fields("VelvatixDate").Value))
             If m <= 0 Then
-                s.Fields("Current").Value = Val(s.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsCustomer.Fields("Current").Value = Val(rsCustomer.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 1 Then
-                s.Fields("ThirtyDays").Value = Val(s.Fields("ThirtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsCustomer.Fields("ThirtyDays").Value = Val(rsCustomer.Fields("ThirtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 2 Then
-                s.Fields("SixtyDays").Value = Val(s.Fields("SixtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsCustomer.Fields("SixtyDays").Value = Val(rsCustomer.Fields("SixtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m >= 3 Then
-                s.Fields("NinetyDays").Value = Val(s.Fields("NinetyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsCustomer.Fields("NinetyDays").Value = Val(rsCustomer.Fields("NinetyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             End If
             ' Total is rebuilt from the four buckets rather than reduced directly, so it always
             ' equals their sum even when a bucket goes negative.
-            s.Fields("Total").Value = Val(s.Fields("Current").Value & "") + Val(s.Fields("ThirtyDays").Value & "") + Val(s.Fields("SixtyDays").Value & "") + Val(s.Fields("NinetyDays").Value & "")
-            s.Fields("LastModified").Value = si.Fields("VelvatixDate").Value
+            rsCustomer.Fields("Total").Value = Val(rsCustomer.Fields("Current").Value & "") + Val(rsCustomer.Fields("ThirtyDays").Value & "") + Val(rsCustomer.Fields("SixtyDays").Value & "") + Val(rsCustomer.Fields("NinetyDays").Value & "")
+            rsCustomer.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
-            UpdateRec(s)
+            UpdateRec(rsCustomer)
             y = Year(ps.Fields("TrnDate").Value & "")
             m = Month(ps.Fields("TrnDate").Value)
             ' Seeking with three values needs the CustCode index on CustGrph to cover code, year
             ' and month in that order. There is one history row per customer per month of TrnDate.
-            stmp.Seek("=", [cstr], y, m)
-            If Not stmp.NoMatch Then
-                If EditRec(stmp) = False Then
-                    Throw New System.Exception("Error-Edit " & stmp.Name & "-" & errorMessage)
+            rsCustGrph.Seek("=", custCode, y, m)
+            If Not rsCustGrph.NoMatch Then
+                If EditRec(rsCustGrph) = False Then
+                    Throw New System.Exception("Error-Edit " & rsCustGrph.Name & "-" & errorMessage)
                 End If
             Else
-                If AddNewRec(stmp) = False Then
-                    Throw New System.Exception("Error-Edit " & stmp.Name & "-" & errorMessage)
+                If AddNewRec(rsCustGrph) = False Then
+                    Throw New System.Exception("Error-Edit " & rsCustGrph.Name & "-" & errorMessage)
                 End If
-                stmp.Fields("CustCode").Value = [cstr]
-                stmp.Fields("Year").Value = y
-                stmp.Fields("Month").Value = m
+                rsCustGrph.Fields("CustCode").Value = custCode
+                rsCustGrph.Fields("Year").Value = y
+                rsCustGrph.Fields("Month").Value = m
             End If
-            stmp.Fields("RcptVal").Value = Val(stmp.Fields("RcptVal").Value & "") + Val(ps.Fields("Amount").Value & "")
-            If UpdateRec(stmp) = False Then
-                Throw New System.Exception("Error-Edit " & stmp.Name & "-" & errorMessage)
+            rsCustGrph.Fields("RcptVal").Value = Val(rsCustGrph.Fields("RcptVal").Value & "") + Val(ps.Fields("Amount").Value & "")
+            If UpdateRec(rsCustGrph) = False Then
+                Throw New System.Exception("Error-Edit " & rsCustGrph.Name & "-" & errorMessage)
             End If
 
-            ss.Close()
-            si.Close()
-            s.Close()
-            stmp.Close()
+            rsPbstrans.Close()
+            rsInfo.Close()
+            rsCustomer.Close()
+            rsCustGrph.Close()
             Return "Success"
         Catch ex As Exception
-            ss.Close()
-            si.Close()
-            s.Close()
-            stmp.Close()
+            rsPbstrans.Close()
+            rsInfo.Close()
+            rsCustomer.Close()
+            rsCustGrph.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -144,103 +142,103 @@ Partial Public Class PeachDB
     Private Function UpdateSupplierPayments(ByVal StoreCode As String, ByVal pbsdb As DA.Database, ByVal ps As DA.Recordset) As String
 
         Dim cs As String
-        Dim s As DA.Recordset
-        Dim ss As DA.Recordset
-        Dim si As DA.Recordset
-        Dim stmp As DA.Recordset
+        Dim rsSupplier As DA.Recordset
+        Dim rsPbstrans As DA.Recordset
+        Dim rsInfo As DA.Recordset
+        Dim rsSuppGrph As DA.Recordset
 
-        Dim [cstr] As String
+        Dim suppCode As String
         Dim m, y As Integer
 
-        si = pbsdb.OpenRecordset("Info")
-        s = pbsdb.OpenRecordset("Supplier")
-        s.Index = "SuppCode"
+        rsInfo = pbsdb.OpenRecordset("Info")
+        rsSupplier = pbsdb.OpenRecordset("Supplier")
+        rsSupplier.Index = "SuppCode"
 
-        stmp = pbsdb.OpenRecordset("SuppGrph")
-        stmp.Index = "SuppCode"
+        rsSuppGrph = pbsdb.OpenRecordset("SuppGrph")
+        rsSuppGrph.Index = "SuppCode"
 
         ' Supplier invoices are found by SuppCode and InvNo on rows whose ID starts with "GI". In
         ' Jet SQL, * is the Like wildcard.
         cs = "Select * from Pbstrans where ID Like 'GI*' and SuppCode='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "' and InvNo='" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "'"
-        ss = pbsdb.OpenRecordset(cs)
+        rsPbstrans = pbsdb.OpenRecordset(cs)
 
         Try
-            If ss.RecordCount = 0 Then
-                si.Close()
-                s.Close()
-                stmp.Close()
-                ss.Close()
+            If rsPbstrans.RecordCount = 0 Then
+                rsInfo.Close()
+                rsSupplier.Close()
+                rsSuppGrph.Close()
+                rsPbstrans.Close()
                 Return ":No Matching Invoice: " & ps.Fields("InvNo").Value & " for Supplier Payment "
             End If
-            EditRec(ss)
-            ss.Fields("Paid").Value = Val(ss.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
-            ss.Fields("UnPaid").Value = Val(ss.Fields("Total").Value & "") - Val(ss.Fields("Paid").Value & "")
-            ss.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(ss)
+            EditRec(rsPbstrans)
+            rsPbstrans.Fields("Paid").Value = Val(rsPbstrans.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsPbstrans.Fields("UnPaid").Value = Val(rsPbstrans.Fields("Total").Value & "") - Val(rsPbstrans.Fields("Paid").Value & "")
+            rsPbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
+            UpdateRec(rsPbstrans)
 
-            [cstr] = Trim((ps.Fields("CustSupp").Value & ""))
-            s.Seek("=", [cstr])
-            If Not s.NoMatch Then
-                If EditRec(s) = False Then
-                    Throw New System.Exception("Error-Edit " & s.Name & "-" & errorMessage)
+            suppCode = Trim((ps.Fields("CustSupp").Value & ""))
+            rsSupplier.Seek("=", suppCode)
+            If Not rsSupplier.NoMatch Then
+                If EditRec(rsSupplier) = False Then
+                    Throw New System.Exception("Error-Edit " & rsSupplier.Name & "-" & errorMessage)
                 End If
             Else
-                If AddNewRec(s) = False Then
-                    Throw New System.Exception("Error-AddNew " & s.Name & "-" & errorMessage)
+                If AddNewRec(rsSupplier) = False Then
+                    Throw New System.Exception("Error-AddNew " & rsSupplier.Name & "-" & errorMessage)
                 End If
-                s.Fields("SuppCode").Value = Trim(ps.Fields("custsupp").Value & "")
-                s.Fields("area").Value = StoreCode
-                s.Fields("rptcode").Value = "PX"
+                rsSupplier.Fields("SuppCode").Value = Trim(ps.Fields("custsupp").Value & "")
+                rsSupplier.Fields("area").Value = StoreCode
+                rsSupplier.Fields("rptcode").Value = "PX"
             End If
-            s.Fields("LastPdDate").Value = ps.Fields("TrnDate").Value
-            s.Fields("PaidMtd").Value = Val(s.Fields("PaidMtd").Value & "") + Val(ps.Fields("Amount").Value & "")
-            s.Fields("PaidYtd").Value = Val(s.Fields("PaidYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsSupplier.Fields("LastPdDate").Value = ps.Fields("TrnDate").Value
+            rsSupplier.Fields("PaidMtd").Value = Val(rsSupplier.Fields("PaidMtd").Value & "") + Val(ps.Fields("Amount").Value & "")
+            rsSupplier.Fields("PaidYtd").Value = Val(rsSupplier.Fields("PaidYtd").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' Uses the same month-boundary aging as receipts: 0 or less goes to Current, 1 to
             ' ThirtyDays, 2 to SixtyDays, and 3 or more to NinetyDays.
-            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(si.Fields("VelvatixDate").Value))
+            m = DateDiff(Microsoft.VisualBasic.DateInterval.Month, CDate(ps.Fields("ApplyDate").Value), CDate(rsInfo.Fields("VelvatixDate").Value))
             If m <= 0 Then
-                s.Fields("Current").Value = Val(s.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsSupplier.Fields("Current").Value = Val(rsSupplier.Fields("Current").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 1 Then
-                s.Fields("ThirtyDays").Value = Val(s.Fields("ThirtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsSupplier.Fields("ThirtyDays").Value = Val(rsSupplier.Fields("ThirtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m = 2 Then
-                s.Fields("SixtyDays").Value = Val(s.Fields("SixtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsSupplier.Fields("SixtyDays").Value = Val(rsSupplier.Fields("SixtyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             ElseIf m >= 3 Then
-                s.Fields("NinetyDays").Value = Val(s.Fields("NinetyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
+                rsSupplier.Fields("NinetyDays").Value = Val(rsSupplier.Fields("NinetyDays").Value & "") - Val(ps.Fields("Amount").Value & "")
             End If
-            s.Fields("Total").Value = Val(s.Fields("Current").Value & "") + Val(s.Fields("ThirtyDays").Value & "") + Val(s.Fields("SixtyDays").Value & "") + Val(s.Fields("NinetyDays").Value & "")
-            s.Fields("LastModified").Value = si.Fields("VelvatixDate").Value
-            UpdateRec(s)
+            rsSupplier.Fields("Total").Value = Val(rsSupplier.Fields("Current").Value & "") + Val(rsSupplier.Fields("ThirtyDays").Value & "") + Val(rsSupplier.Fields("SixtyDays").Value & "") + Val(rsSupplier.Fields("NinetyDays").Value & "")
+            rsSupplier.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
+            UpdateRec(rsSupplier)
 
             y = Year(ps.Fields("trndate").Value & "")
             m = Month(ps.Fields("trndate").Value)
 
-            stmp.Seek("=", [cstr], y, m)
-            If Not stmp.NoMatch Then
-                If EditRec(stmp) = False Then
-                    Throw New System.Exception("Error-Edit " & stmp.Name & "-" & errorMessage)
+            rsSuppGrph.Seek("=", suppCode, y, m)
+            If Not rsSuppGrph.NoMatch Then
+                If EditRec(rsSuppGrph) = False Then
+                    Throw New System.Exception("Error-Edit " & rsSuppGrph.Name & "-" & errorMessage)
                 End If
             Else
-                If AddNewRec(stmp) = False Then
-                    Throw New System.Exception("Error-AddNew " & stmp.Name & "-" & errorMessage)
+                If AddNewRec(rsSuppGrph) = False Then
+                    Throw New System.Exception("Error-AddNew " & rsSuppGrph.Name & "-" & errorMessage)
                 End If
-                stmp.Fields("SuppCode").Value = [cstr]
-                stmp.Fields("Year").Value = y
-                stmp.Fields("Month").Value = m
+                rsSuppGrph.Fields("SuppCode").Value = suppCode
+                rsSuppGrph.Fields("Year").Value = y
+                rsSuppGrph.Fields("Month").Value = m
             End If
-            stmp.Fields("PaidVal").Value = Val(stmp.Fields("PaidVal").Value & "") + Val(ps.Fields("Amount").Value & "")
-            If UpdateRec(stmp) = False Then
-                Throw New System.Exception("Error-Update" & stmp.Name & "-" & errorMessage)
+            rsSuppGrph.Fields("PaidVal").Value = Val(rsSuppGrph.Fields("PaidVal").Value & "") + Val(ps.Fields("Amount").Value & "")
+            If UpdateRec(rsSuppGrph) = False Then
+                Throw New System.Exception("Error-Update" & rsSuppGrph.Name & "-" & errorMessage)
             End If
-            si.Close()
-            s.Close()
-            ss.Close()
-            stmp.Close()
+            rsInfo.Close()
+            rsSupplier.Close()
+            rsPbstrans.Close()
+            rsSuppGrph.Close()
             Return "Success"
         Catch ex As Exception
-            si.Close()
-            s.Close()
-            ss.Close()
-            stmp.Close()
+            rsInfo.Close()
+            rsSupplier.Close()
+            rsPbstrans.Close()
+            rsSuppGrph.Close()
             Return "!" & ex.Message
         End Try
     End Function
