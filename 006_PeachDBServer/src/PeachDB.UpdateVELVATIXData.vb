@@ -19,14 +19,14 @@ Partial Public Class PeachDB
     End Function
     Public Function calcLocalQty(ByVal Part As String, ByVal ProdSet As DAO.Recordset, ByVal Infoset As DAO.Recordset, ByVal CsgnSet As DAO.Recordset)
         Dim Qty As Single
-        Dim CGPart As String
+        Dim csgnWH As String
         Qty = 0
-        CGPart = Trim(Infoset.Fields("CsgnWH").Value & "")
+        csgnWH = Trim(Infoset.Fields("CsgnWH").Value & "")
         If Infoset.Fields("CsgnYN").Value = False Then
-            CGPart = ""
+            csgnWH = ""
         End If
-        If CGPart > "" Then
-            CsgnSet.Seek("=", Part, CGPart)
+        If csgnWH > "" Then
+            CsgnSet.Seek("=", Part, csgnWH)
             If Not CsgnSet.NoMatch Then
                 Qty = Val(CsgnSet.Fields("InstkQty").Value & "")
             Else
@@ -157,7 +157,7 @@ Partial Public Class PeachDB
             imp.CommitTrans()
             impSet.Close()
             pbsdb.Close()
-            UpdateVELVATIXData = Trim("Success")
+            UpdateVELVATIXData = "Success"
         Catch ex As Exception
             If retcode = -1 Then
                 imp.Rollback()
@@ -239,7 +239,7 @@ Partial Public Class PeachDB
             imp.CommitTrans()
             impSet.Close()
             pbsdb.Close()
-            UpdateDS = Trim("Success")
+            UpdateDS = "Success"
         Catch ex As Exception
             If retcode = -1 Then
                 imp.Rollback()
@@ -257,7 +257,7 @@ Partial Public Class PeachDB
         pbsdb = imp.OpenDatabase(db)
         Try
             pbsdb.Execute(SQL)
-            UpdatePBSSQL = Trim("Success")
+            UpdatePBSSQL = "Success"
         Catch ex As Exception
             UpdatePBSSQL = "!" & ex.Message
         End Try
@@ -267,26 +267,26 @@ Partial Public Class PeachDB
         Dim j As Integer
         Dim dr As DataRow
         Dim dt As DataTable
-        Dim fld As String
-        Dim val As String
+        Dim recordSep As String
+        Dim fieldSep As String
         Dim stampline As String
         Dim recs() As String
         Dim flds() As String
         Dim aux() As String
         stampline = Chr(149)
-        val = Chr(151)
-        fld = Chr(155)
+        fieldSep = Chr(151)
+        recordSep = Chr(155)
         dx = dx.Replace("~~", stampline)
-        dx = dx.Replace("~_", val)
-        dx = dx.Replace("~|", fld)
-        recs = dx.Split(fld)
-        flds = recs(0).Split(val)
+        dx = dx.Replace("~_", fieldSep)
+        dx = dx.Replace("~|", recordSep)
+        recs = dx.Split(recordSep)
+        flds = recs(0).Split(fieldSep)
         dt = New DataTable("dt")
         For i = 1 To flds.Length - 1
             dt.Columns.Add(flds(i), System.Type.GetType("System.String"))
         Next
         For i = 1 To recs.Length - 1
-            aux = recs(i).Split(val)
+            aux = recs(i).Split(fieldSep)
             dr = dt.NewRow()
             For j = 1 To aux.Length - 1
                 dr(flds(j)) = Trim(aux(j) & "")
