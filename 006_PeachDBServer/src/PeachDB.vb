@@ -11,19 +11,6 @@ Partial Public Class PeachDB
 
     End Sub
     Public Function GetProductStatusDS(ByVal ds As DataSet, ByVal WHArea As String, ByVal CustCode As String, ByVal DBLocation As String) As DataSet
-        Dim _barcode As Integer = 0
-        Dim _part As Integer = 1
-        Dim _ord As Integer = 2
-        Dim _description As Integer = 3
-        Dim _refprice As Integer = 4
-        Dim _price As Integer = 5
-        Dim _disc As Integer = 6
-        Dim _qty As Integer = 7
-        Dim _inStk As Integer = 8
-        Dim _available As Integer = 9
-        Dim _code As Integer = 10
-        Dim _delivery As Integer = 11
-        Dim _date As Integer = 12
         Try
             Dim dbo As DBEngine = New DBEngineClass()
             Dim velvatix As Database
@@ -38,7 +25,7 @@ Partial Public Class PeachDB
             Dim CustWS As Boolean
             Dim orderBy As String
             Dim CustPriceSQL As String
-            Dim BACOrderFor As String
+            Dim priceGroup As String
             Dim retailPrice As Double
             Dim barcode As String
             Dim part As String
@@ -146,18 +133,18 @@ Partial Public Class PeachDB
                     If x > 20 Then
                         priceRs.Close()
                         If velvatixInfoRs.Fields("PriceLvl").Value = True Then
-                            BACOrderFor = Trim(prodRs.Fields("PriceLvl").Value & "")
+                            priceGroup = Trim(prodRs.Fields("PriceLvl").Value & "")
                         Else
                             If velvatixRs.Fields("PriceBySupplier").Value = True Then
-                                BACOrderFor = Trim(prodRs.Fields("PrefSupp").Value & "")
+                                priceGroup = Trim(prodRs.Fields("PrefSupp").Value & "")
                             Else
-                                BACOrderFor = Trim(prodRs.Fields("GrpCode").Value & "")
+                                priceGroup = Trim(prodRs.Fields("GrpCode").Value & "")
                             End If
                         End If
                         orderBy = "ASC"
                         CustPriceSQL = "SELECT * FROM CustPrce " & _
                             "WHERE CustCode = '" & Trim(custRs.Fields("Custcode").Value & "") & "'"
-                        CustPriceSQL &= " and ([Group]='" & BACOrderFor & "' or " & _
+                        CustPriceSQL &= " and ([Group]='" & priceGroup & "' or " & _
                              "Part = '" & prodRs.Fields("Part").Value & "')"
                         If Trim(custRs.Fields("PriceAs").Value & "") > "" Then
                             If Trim(custRs.Fields("PriceAs").Value & "") > Trim(custRs.Fields("Custcode").Value & "") Then
