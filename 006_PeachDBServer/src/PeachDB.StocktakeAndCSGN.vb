@@ -12,21 +12,20 @@ Partial Public Class PeachDB
         Dim qcsgn As Recordset
         Dim whcsgn As String = ""
         Dim csgn As Boolean
-        Dim preq As Recordset
+        Dim rsInfo As Recordset
         Dim whqty As Double
         Dim pgrec As Recordset
         Dim pdrec As Recordset
-        Dim pdesc As String
         Dim partcode As String
         Try
-            preq = pbsdb.OpenRecordset("Info")
+            rsInfo = pbsdb.OpenRecordset("Info")
             pdrec = pbsdb.OpenRecordset("Product")
             pdrec.Index = "Part"
             pgrec = pbsdb.OpenRecordset("ProdGrph")
             pgrec.Index = "Part"
-            If preq.Fields("CsgnYN").Value = True Then
+            If rsInfo.Fields("CsgnYN").Value = True Then
                 csgn = True
-                whcsgn = Trim(preq.Fields("CsgnWH").Value & "")
+                whcsgn = Trim(rsInfo.Fields("CsgnWH").Value & "")
             Else
                 csgn = False
                 whcsgn = ""
@@ -84,9 +83,9 @@ Partial Public Class PeachDB
                 qcsgn.Close()
             End If
             ' LastModified takes the date stored in Info, not the system clock.
-            pdrec.Fields("LastModified").Value = preq.Fields("VelvatixDate").Value
+            pdrec.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
             If UpdateRec(pdrec) = False Then Throw New Exception("Error-Update " & pdrec.Name & "-" & errorMessage)
-            preq.Close()
+            rsInfo.Close()
             pdrec.Close()
             pgrec.Close()
             UpdateStocktake = "Success"
@@ -105,22 +104,21 @@ Partial Public Class PeachDB
         Dim qcsgn As Recordset
         Dim whcsgn As String = ""
         Dim csgn As Boolean
-        Dim preq As Recordset
+        Dim rsInfo As Recordset
         Dim whqty As Double
         Dim pgrec As Recordset
         Dim pdrec As Recordset
-        Dim pdesc As String
         Dim partcode As String
         Try
 
-            preq = pbsdb.OpenRecordset("Info")
+            rsInfo = pbsdb.OpenRecordset("Info")
             pdrec = pbsdb.OpenRecordset("Product")
             pdrec.Index = "Part"
             pgrec = pbsdb.OpenRecordset("ProdGrph")
             pgrec.Index = "Part"
-            If preq.Fields("CsgnYN").Value = True Then
+            If rsInfo.Fields("CsgnYN").Value = True Then
                 csgn = True
-                whcsgn = Trim(preq.Fields("CsgnWH").Value & "")
+                whcsgn = Trim(rsInfo.Fields("CsgnWH").Value & "")
             Else
                 csgn = False
                 whcsgn = ""
@@ -183,9 +181,9 @@ Partial Public Class PeachDB
                 ps.Fields("WHQty").Value = whqty
                 qcsgn.Close()
             End If
-            pdrec.Fields("LastModified").Value = preq.Fields("VelvatixDate").Value
+            pdrec.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
             If UpdateRec(pdrec) = False Then Throw New Exception("Error-Update " & pdrec.Name & "-" & errorMessage)
-            preq.Close()
+            rsInfo.Close()
             pdrec.Close()
             pgrec.Close()
             UpdateCSGN = "Success"
