@@ -4,17 +4,16 @@ Partial Public Class PeachDB
 
     Private Function UpdateProductStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
         Dim cs As DAO.Recordset
-        Dim VelvatixInfo As DAO.Recordset, prodrec As DAO.Recordset
+        Dim rsInfo As DAO.Recordset, prodrec As DAO.Recordset
         Dim ProdGrph, CsgnStats As DAO.Recordset
-        Dim cwh, store, part As String
+        Dim cwh, part As String
         Dim isCsgnWh As Boolean
         Dim yr, mn As Integer
         Dim cstqty, saleval, profit, pftpc As Double
         Dim ss As String
 
         cwh = ""
-        store = StoreCode
-        VelvatixInfo = pbsdb.OpenRecordset("Info")
+        rsInfo = pbsdb.OpenRecordset("Info")
         prodrec = pbsdb.OpenRecordset("Product")
         prodrec.Index = "Part"
         ProdGrph = pbsdb.OpenRecordset("ProdGrph")
@@ -22,9 +21,9 @@ Partial Public Class PeachDB
         ProdGrph.Index = "Part"
         CsgnStats.Index = "Part"
         Try
-            If VelvatixInfo.Fields("CsgnYN").Value = True Then
+            If rsInfo.Fields("CsgnYN").Value = True Then
                 isCsgnWh = True
-                cwh = Trim(VelvatixInfo.Fields("CsgnWH").Value & "")
+                cwh = Trim(rsInfo.Fields("CsgnWH").Value & "")
             Else
                 isCsgnWh = False
                 cwh = ""
@@ -77,7 +76,7 @@ Partial Public Class PeachDB
             If IsDate(prodrec.Fields("FSaleDate").Value & "") = False Then
                 prodrec.Fields("FSaleDate").Value = ps.Fields("duedate")
             End If
-            prodrec.Fields("LastModified").Value = VelvatixInfo.Fields("VelvatixDate").Value
+            prodrec.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
             If isCsgnWh = True Then
 
@@ -160,13 +159,13 @@ Partial Public Class PeachDB
             If cwh > "" Then
                 yr = Year(ps.Fields("duedate").Value & "")
                 mn = Month(ps.Fields("duedate").Value & "")
-                CsgnStats.Seek("=", part, store, yr, mn)
+                CsgnStats.Seek("=", part, StoreCode, yr, mn)
                 If CsgnStats.NoMatch = False Then
                     If EditRec(CsgnStats) = False Then Throw New Exception("Error-Edit " & CsgnStats.Name & "-" & errorMessage)
                 Else
                     If AddNewRec(CsgnStats) = False Then Throw New Exception("Error-AddNew " & CsgnStats.Name & "-" & errorMessage)
                     CsgnStats.Fields("Part").Value = part
-                    CsgnStats.Fields("Area").Value = store
+                    CsgnStats.Fields("Area").Value = StoreCode
                     CsgnStats.Fields("Year").Value = yr
                     CsgnStats.Fields("Month").Value = mn
                 End If
@@ -178,13 +177,13 @@ Partial Public Class PeachDB
 
 
 
-            VelvatixInfo.Close()
+            rsInfo.Close()
             prodrec.Close()
             ProdGrph.Close()
             CsgnStats.Close()
             ss = "Success"
         Catch ex As Exception
-            VelvatixInfo.Close()
+            rsInfo.Close()
             prodrec.Close()
             ProdGrph.Close()
             CsgnStats.Close()
