@@ -21,7 +21,7 @@ Partial Public Class PeachDB
         Dim dbePeach As DAO.Recordset
         Dim dbePeachOpts As DAO.Recordset
         Dim DAOField As DAO.Field
-        Dim dbePeachGrp As DAO.Recordset
+        Dim rsProduct As DAO.Recordset
         Dim DAOGrpField As DAO.Field
         Dim AllGroups As String
         Dim PriceBasis As String
@@ -31,13 +31,12 @@ Partial Public Class PeachDB
         Dim dttPricetable As DataTable
         Dim i As Integer
         Dim drc As DataColumn
-        Dim tablename As String
+        Dim colName As String
         Dim Groups As String
         Dim SortOrder As String
         Dim PriceNoGST As Double
         Dim esEx As Exception
         Dim ltfUnitPrice As Double
-        Dim ErrMsg As String
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -62,8 +61,8 @@ Partial Public Class PeachDB
             dbePeach = dbeInventory.OpenRecordset("VelvatixInfo")
             rsGetCustInfo = dbeInventory.OpenRecordset("Customer")
             rsGetCustInfo.Index = "CustCode"
-            dbePeachGrp = dbeInventory.OpenRecordset("Product")
-            dbePeachGrp.Index = "Part"
+            rsProduct = dbeInventory.OpenRecordset("Product")
+            rsProduct.Index = "Part"
             rsGetPriceInfo = dbeInventory.OpenRecordset(SrchSQL)
             If rsGetPriceInfo.RecordCount > 0 Then
                 rsGetPriceInfo.MoveLast()
@@ -76,29 +75,28 @@ Partial Public Class PeachDB
                 dbePeachOpts.Close()
                 dbePeach.Close()
                 rsGetCustInfo.Close()
-                dbePeachGrp.Close()
+                rsProduct.Close()
                 dbeInventory.Close()
                 dbeOptions.Close()
                 Return dbsDataStruct
             End If
             dttPricetable = New DataTable(SrchTbl)
             For Each DAOField In rsGetPriceInfo.Fields
-                Dim tablefld As Integer = DAOField.Type
-                tablename = DAOField.Name
-                drc = New DataColumn(tablename)
+                colName = DAOField.Name
+                drc = New DataColumn(colName)
                 drc.DataType = GetType(String)
-                If rsGetPriceInfo.Fields(tablename).Type = 8 Then
+                If rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbDate Then
                     drc.DataType = GetType(DateTime)
                 Else
-                    If rsGetPriceInfo.Fields(tablename).Type = 4 Or rsGetPriceInfo.Fields(tablename).Type = 5 Or rsGetPriceInfo.Fields(tablename).Type = 6 Or rsGetPriceInfo.Fields(tablename).Type = 7 Then
+                    If rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbLong Or rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbCurrency Or rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbSingle Or rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbDouble Then
                         drc.DataType = GetType(Double)
                     Else
-                        If rsGetPriceInfo.Fields(tablename).Type = 1 Then
+                        If rsGetPriceInfo.Fields(colName).Type = DAO.DataTypeEnum.dbBoolean Then
                             drc.DataType = GetType(Boolean)
                         End If
                     End If
                 End If
-                drc.ColumnName = tablename
+                drc.ColumnName = colName
                 dttPricetable.Columns.Add(drc)
             Next
             dttPricetable.Columns.Add("CustomerPrice", GetType(Double))
@@ -111,17 +109,17 @@ Partial Public Class PeachDB
                     If numRecords > SearchRecords Then Exit Do
                     dtrData = dttPricetable.NewRow
                     For Each DAOField In rsGetPriceInfo.Fields
-                        tablename = DAOField.Name
-                        dtrData.Item(tablename) = rsGetPriceInfo.Fields(tablename).Value
+                        colName = DAOField.Name
+                        dtrData.Item(colName) = rsGetPriceInfo.Fields(colName).Value
                     Next
-                    dbePeachGrp.Seek("=", rsGetPriceInfo.Fields("Part").Value)
+                    rsProduct.Seek("=", rsGetPriceInfo.Fields("Part").Value)
                     If dbePeachOpts.Fields("PriceLvl").Value = True Then
-                        Groups = Trim(dbePeachGrp.Fields("PriceLvl").Value & "")
+                        Groups = Trim(rsProduct.Fields("PriceLvl").Value & "")
                     Else
                         If dbePeach.Fields("PriceBySupplier").Value = True Then
-                            Groups = Trim(dbePeachGrp.Fields("PrefSupp").Value & "")
+                            Groups = Trim(rsProduct.Fields("PrefSupp").Value & "")
                         Else
-                            Groups = Trim(dbePeachGrp.Fields("GrpCode").Value & "")
+                            Groups = Trim(rsProduct.Fields("GrpCode").Value & "")
                         End If
                     End If
                     SortOrder = "ASC"
@@ -136,10 +134,10 @@ Partial Public Class PeachDB
                     SQLStatement = SQLStatement & " and ([Group]='" & Replace(Groups, "'", "''") & "' or Part = '" & Replace(rsGetPriceInfo.Fields("Part").Value & "", "'", "''") & "')"
                     SQLStatement = SQLStatement & " ORDER BY CustCode " & SortOrder & " , [Group] ASC, QtyPrice ASC"
                     rsCustPrice = dbeInventory.OpenRecordset(SQLStatement)
-                    PriceNoGST = Val(dbePeachGrp.Fields("Price1").Value & "")
+                    PriceNoGST = Val(rsProduct.Fields("Price1").Value & "")
                     CustomerDisc = ""
-                    PriceNoGST = CalcPrice(rsGetCustInfo.Fields("PriceLvl").Value & "", PriceNoGST, dbePeachOpts, dbePeachGrp, rsGetCustInfo, dbePeach, rsCustPrice)
-                    PriceNoGST = SpecPrice(rsGetCustInfo.Fields("PriceLvl").Value & "", PriceNoGST, dbePeachOpts, dbePeachGrp, rsGetCustInfo, dbePeach, rsCustPrice, 0)
+                    PriceNoGST = CalcPrice(rsGetCustInfo.Fields("PriceLvl").Value & "", PriceNoGST, dbePeachOpts, rsProduct, rsGetCustInfo, dbePeach, rsCustPrice)
+                    PriceNoGST = SpecPrice(rsGetCustInfo.Fields("PriceLvl").Value & "", PriceNoGST, dbePeachOpts, rsProduct, rsGetCustInfo, dbePeach, rsCustPrice, 0)
                     If Val(rsGetCustInfo.Fields("Rebate").Value & "") <> 0 Then
                         PriceNoGST = PriceNoGST * (100 - Val(rsGetCustInfo.Fields("Rebate").Value & "")) / 100
                         PriceNoGST = Rounding(PriceNoGST, 0.01)
@@ -159,12 +157,11 @@ Partial Public Class PeachDB
             dbePeachOpts.Close()
             dbePeach.Close()
             rsGetCustInfo.Close()
-            dbePeachGrp.Close()
+            rsProduct.Close()
             dbeInventory.Close()
             dbeOptions.Close()
             Return dbsDataStruct
         Catch esEx
-            ErrMsg = esEx.Message
             Return dbsDataStruct
         End Try
     End Function
@@ -197,14 +194,13 @@ Partial Public Class PeachDB
         Dim dttPricetable As DataTable
         Dim i As Integer
         Dim drc As DataColumn
-        Dim tablename As String
+        Dim colName As String
         Dim Groups As String
         Dim SortOrder As String
         Dim PriceNoGST As Double
         Dim esEx As Exception
         Dim InStkQty As Single
         Dim InStkLoc As String
-        Dim ErrMsg As String
         Dim CoName As String
         Dim rsArea As DAO.Recordset
         Dim rsDBD As DAO.Recordset
@@ -260,23 +256,22 @@ Partial Public Class PeachDB
             dttPricetable = New DataTable("Product")
 
             For Each DAOField In rsDBD.Fields
-                Dim tablefld As Integer = DAOField.Type
-                tablename = DAOField.Name
-                drc = New DataColumn(tablename)
+                colName = DAOField.Name
+                drc = New DataColumn(colName)
 
                 drc.DataType = GetType(String)
-                If rsDBD.Fields(tablename).Type = 8 Then
+                If rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbDate Then
                     drc.DataType = GetType(DateTime)
                 Else
-                    If rsDBD.Fields(tablename).Type = 4 Or rsDBD.Fields(tablename).Type = 5 Or rsDBD.Fields(tablename).Type = 6 Or rsDBD.Fields(tablename).Type = 7 Then
+                    If rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbLong Or rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbCurrency Or rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbSingle Or rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbDouble Then
                         drc.DataType = GetType(Double)
                     Else
-                        If rsDBD.Fields(tablename).Type = 1 Then
+                        If rsDBD.Fields(colName).Type = DAO.DataTypeEnum.dbBoolean Then
                             drc.DataType = GetType(Boolean)
                         End If
                     End If
                 End If
-                drc.ColumnName = tablename
+                drc.ColumnName = colName
                 dttPricetable.Columns.Add(drc)
             Next
             dbsDataStruct.Tables.Add(dttPricetable)
@@ -307,10 +302,10 @@ Partial Public Class PeachDB
                         InStkLoc = Trim(rsDBD.Fields("Location").Value & "")
                     End If
                     For Each DAOField In rsDBD.Fields
-                        tablename = DAOField.Name
-                        dtrData.Item(tablename) = rsDBD.Fields(tablename).Value
-                        If LCase(tablename) = "instkqty" Then dtrData.Item(tablename) = InStkQty
-                        If LCase(tablename) = "location" Then dtrData.Item(tablename) = InStkLoc
+                        colName = DAOField.Name
+                        dtrData.Item(colName) = rsDBD.Fields(colName).Value
+                        If LCase(colName) = "instkqty" Then dtrData.Item(colName) = InStkQty
+                        If LCase(colName) = "location" Then dtrData.Item(colName) = InStkLoc
                     Next
 
 
@@ -327,7 +322,6 @@ Partial Public Class PeachDB
             dbeOptions.Close()
             Return dbsDataStruct
         Catch esEx
-            ErrMsg = esEx.Message
             Return dbsDataStruct
         End Try
     End Function
