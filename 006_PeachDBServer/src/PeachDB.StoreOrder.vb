@@ -149,11 +149,11 @@ l10:
                 clm = New DataColumn(colname)
                 clm.DataType = System.Type.GetType("System.String") ' default type
                 Select Case kdb.Fields(colname).Type
-                Case 8
+                Case DAO.DataTypeEnum.dbDate
                     clm.DataType = System.Type.GetType("System.DateTime")
-                Case 4, 5, 6, 7 ' long, currency, single, double
+                Case DAO.DataTypeEnum.dbLong, DAO.DataTypeEnum.dbCurrency, DAO.DataTypeEnum.dbSingle, DAO.DataTypeEnum.dbDouble ' long, currency, single, double
                     clm.DataType = System.Type.GetType("System.Double")
-                Case 1
+                Case DAO.DataTypeEnum.dbBoolean
                     clm.DataType = System.Type.GetType("System.Boolean")
                 End Select
 

@@ -74,7 +74,7 @@ Partial Public Class PeachDB
                         impSet.Fields(FldName).Value = False
                     End If
                 Else
-                    If impSet.Fields(FldName).Type < 10 Then
+                    If impSet.Fields(FldName).Type < DAO.DataTypeEnum.dbText Then
                         impSet.Fields(FldName).Value = Val(NewValue)
                     Else
                         impSet.Fields(FldName).Value = Trim(NewValue)
