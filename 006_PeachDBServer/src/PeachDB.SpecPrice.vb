@@ -23,7 +23,7 @@ Partial Public Class PeachDB
         Dim CSubG As String
         Dim tempdisc3 As Double
         Dim tempDate, todaysdate As Date
-        Dim RefCode, Counter As Object
+        Dim RefCode, refPercent As Object
         Dim gprice1 As Double
         Dim Enddate, StartDate As Date
         Dim bAccept As Boolean
@@ -73,7 +73,7 @@ Partial Public Class PeachDB
                 If Not bAccept Then
                     ' A quantity break applies once CQty reaches QtyPrice. A blank QtyPrice, or
                     ' one of 1 or less, applies to any quantity.
-                    If CInt(CQty) >= VB.Val(custprceset.Fields("QtyPrice").Value & "") Or VB.Val(custprceset.Fields("QtyPrice").Value & "") <= 1 Then
+                    If CQty >= VB.Val(custprceset.Fields("QtyPrice").Value & "") Or VB.Val(custprceset.Fields("QtyPrice").Value & "") <= 1 Then
 
                         ' Disc is a level letter followed by a percentage, so "B10" means 10% off
                         ' Price2. If the first character is a digit, the whole code is the
@@ -130,7 +130,7 @@ Partial Public Class PeachDB
                     End If
                 End If
                 If Not bAccept Then
-                    If CInt(CQty) >= VB.Val(custprceset.Fields("QtyPrice").Value & "") Or VB.Val(custprceset.Fields("QtyPrice").Value & "") <= 1 Then
+                    If CQty >= VB.Val(custprceset.Fields("QtyPrice").Value & "") Or VB.Val(custprceset.Fields("QtyPrice").Value & "") <= 1 Then
 
                         If Trim(custprceset.Fields("Part").Value & "") > "" And Trim(custprceset.Fields("Part").Value & "") = Trim(ps.Fields("Part").Value & "") Then
                             If Trim(custprceset.Fields("Disc").Value & "") > "" Then
@@ -244,36 +244,36 @@ Partial Public Class PeachDB
                 CRefPrice = VB.Val(tempprice)
             Else
                 RefCode = Mid(tempprice, 1, 1)
-                Counter = VB.Val(Mid(tempprice, 2, 5))
+                refPercent = VB.Val(Mid(tempprice, 2, 5))
                 If RefCode = "P" Then
-                    CRefPrice = (Cprice * (100 + Counter)) / 100
+                    CRefPrice = (Cprice * (100 + refPercent)) / 100
                 End If
                 If RefCode = "X" Then
                     ' And binds tighter than Or here. CurrentCostAsBase alone forces current cost,
                     ' and POS only gates the cost comparison.
                     If pbsinfoset.Fields("POS").Value = True And (VB.Val(ps.Fields("CurrCost").Value & "") >= VB.Val(ps.Fields("LastCost").Value & "")) Or pbsinfoset.Fields("CurrentCostAsBase").Value = True Then
-                        CRefPrice = (VB.Val(ps.Fields("CurrCost").Value & "") * (100 + Counter)) / 100
+                        CRefPrice = (VB.Val(ps.Fields("CurrCost").Value & "") * (100 + refPercent)) / 100
                     Else
-                        CRefPrice = (VB.Val(ps.Fields("LastCost").Value & "") * (100 + Counter)) / 100
+                        CRefPrice = (VB.Val(ps.Fields("LastCost").Value & "") * (100 + refPercent)) / 100
                     End If
                 End If
                 If RefCode = "A" Then
-                    CRefPrice = VB.Val(ps.Fields("Price1").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price1").Value & "") * (100 - refPercent) / 100
                 End If
                 If RefCode = "B" Then
-                    CRefPrice = VB.Val(ps.Fields("Price2").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price2").Value & "") * (100 - refPercent) / 100
                 End If
                 If RefCode = "C" Then
-                    CRefPrice = VB.Val(ps.Fields("Price3").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price3").Value & "") * (100 - refPercent) / 100
                 End If
                 If RefCode = "D" Then
-                    CRefPrice = VB.Val(ps.Fields("Price4").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price4").Value & "") * (100 - refPercent) / 100
                 End If
                 If RefCode = "E" Then
-                    CRefPrice = VB.Val(ps.Fields("Price5").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price5").Value & "") * (100 - refPercent) / 100
                 End If
                 If RefCode = "F" Then
-                    CRefPrice = VB.Val(ps.Fields("Price6").Value & "") * (100 - Counter) / 100
+                    CRefPrice = VB.Val(ps.Fields("Price6").Value & "") * (100 - refPercent) / 100
                 End If
             End If
         End If
@@ -286,7 +286,7 @@ Partial Public Class PeachDB
 
             tempDate = CDate(ps.Fields("ProstDate").Value)
             Enddate = CDate(ps.Fields("ProFinDate").Value)
-            If (CDate(todaysdate) >= tempDate And CDate(todaysdate) <= Enddate) Then
+            If (todaysdate >= tempDate And todaysdate <= Enddate) Then
                 ' Codes G to K fall back to level A. Any code without its own promo column, such
                 ' as X, V, a digit or blank, uses Promo1.
                 If CDisc > "F" And CDisc < "L" Then CDisc = "A"
