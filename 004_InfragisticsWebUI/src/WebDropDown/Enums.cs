@@ -16,17 +16,17 @@ namespace Infragistics.WebUI.WebDropDown
         /// (Default)
         /// </summary>
         Left
-            =((int)(0)),
+            = 0,
         /// <summary>
         /// Aligns the list with the center of the text box.
         /// </summary>
         Center
-            =((int)(1)),
+            = 1,
         /// <summary>
         /// Aligns the list with the right side of the text box.
         /// </summary>
         Right
-            =((int)(2))
+            = 2
     }
 
     /// <summary>

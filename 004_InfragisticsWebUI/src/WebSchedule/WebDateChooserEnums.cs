@@ -13,7 +13,7 @@ namespace Infragistics.WebUI.WebSchedule
 		/// No automatic posting will take place. 
 		/// </summary>
 		None
-			=((int)0),
+			= 0,
 
 		/// <summary>
 		/// Turns on automatic posting. To turn it on for all 
@@ -21,13 +21,13 @@ namespace Infragistics.WebUI.WebSchedule
 		/// WebDateChooserAutoPostBack class instance in which all properties are set to true.
 		/// </summary>
 		On
-			=((int)1),
+			= 1,
 
 		/// <summary>
 		/// No automatic posting will take place.
 		/// </summary>
 		Off
-			=((int)2)
+			= 2
 
 	}
 	#endregion WebDateChooserAutoPostBack
@@ -44,25 +44,25 @@ namespace Infragistics.WebUI.WebSchedule
 		/// When set to NotSet, nothing will be displayed in the Control's textbox when the value is null. If no date is selected, a watermark(Watermark property) will be set. 
 		/// </summary>
 		NotSet
-			=((int)0),
+			= 0,
 
 		/// <summary>
 		/// Will display '(DBNull)', when the value is null.
 		/// </summary>
 		DBNull
-			=((int)1),
+			= 1,
 
 		/// <summary>
 		/// Will display '(Null)', when the Control's Value property is null.
 		/// </summary>
 		Null
-			=((int)2),
+			= 2,
 
 		/// <summary>
 		/// Will display '(DateTime.MinValue)', when the Control's Value property is null.
 		/// </summary>
 		DateTime_MinValue
-			=((int)3)
+			= 3
 	}
 	#endregion NullValueRepresentation
 
@@ -79,19 +79,19 @@ namespace Infragistics.WebUI.WebSchedule
 		/// Displays every day in the months.
 		/// </summary>
 		AllDays
-			=((int)0),
+			= 0,
 
 		/// <summary>
 		/// Displays only the weekdays (Monday ... Friday).
 		/// </summary>
 		WeekDays
-			=((int)1),
+			= 1,
 
 		/// <summary>
 		/// Does not display any days in the months.
 		/// </summary>
 		None
-			=((int)2)
+			= 2
 	}
 	#endregion VisibleDays
 
@@ -109,13 +109,13 @@ namespace Infragistics.WebUI.WebSchedule
 		/// Makes use of WebUIValidation.js client-file
 		/// </summary>
 		UpLevel
-			=((int)0),
+			= 0,
 
 		/// <summary>
 		/// Sets Browser type to a browser other than Internet Explorer 5.5 or higher.
 		/// </summary>
 		DownLevel
-			=((int)1),
+			= 1,
 
 		/// <summary>
 		/// Sets Browser type to auto detect. At run time, the control automatically checks the browser it is being requested by and 
@@ -123,7 +123,7 @@ namespace Infragistics.WebUI.WebSchedule
 		/// </summary>
 		Auto
 
-			=((int)2),
+			= 2,
 	}
 	#endregion BrowserTarget
 	#region CalendarPresetNextPrevFormat
@@ -137,20 +137,20 @@ namespace Infragistics.WebUI.WebSchedule
 		/// No format will be imposed on the next month's text property.
 		/// </summary>
 		NoChange
-			=((int)(-1)),
+			= -1,
 
 		/// <summary>
 		/// No format will be imposed on the next month's text property.
 		/// </summary>
 		CustomText
-			=((int)(0)),
+			= 0,
 
 		/// <summary>
 		/// Displays the previous and next months as abbreviated text
 		/// values on the next and previous buttons.
 		/// </summary>
 		ShortMonth
-			=((int)(1)),
+			= 1,
 
 		/// <summary>
 		/// Displays the next and previous months as general
@@ -160,7 +160,7 @@ namespace Infragistics.WebUI.WebSchedule
 		/// properties are set.
 		/// </summary>
 		FullMonth
-			=((int)(2)),
+			= 2,
 
 		/// <summary>
 		/// Displays a triangle next to the previous month and
@@ -168,7 +168,7 @@ namespace Infragistics.WebUI.WebSchedule
 		/// is shown in a tooltip.
 		/// </summary>
 		SmallTriangle
-			=((int)(3)),
+			= 3,
 
 		/// <summary>
 		/// Displays a triangle next to the previous month and
@@ -176,7 +176,7 @@ namespace Infragistics.WebUI.WebSchedule
 		/// is shown in a tooltip.
 		/// </summary>
 		Triangle
-			=((int)(4))
+			= 4
 	}
 	#endregion  CalendarPresetDateFormat
 	#region CalendarStylePreset
@@ -340,13 +340,13 @@ namespace Infragistics.WebUI.WebSchedule
 		/// Displays the day number followed by the short month name and the full year. 
 		/// </summary>
 		Short
-			=((int)(0)),
+			= 0,
 
 		/// <summary>
 		/// Displays the day number, followed by the full month name, followed by the year. 
 		/// </summary>
 		Long
-			=((int)(1))
+			= 1
 	}
 	#endregion DateFormat
 	#endregion WebCalendar
