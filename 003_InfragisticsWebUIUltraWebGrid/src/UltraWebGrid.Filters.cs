@@ -91,7 +91,7 @@ namespace Infragistics.WebUI.UltraWebGrid
 					// will vary depending on the session state persistence of the column
 					// filter conditions.
 					//
-					FilterCondition cond = filter.FilterConditions.Add( (FilterComparisionOperator)int.Parse( columnInfo[1]), (object)columnInfo[2] );
+					FilterCondition cond = filter.FilterConditions.Add( (FilterComparisionOperator)int.Parse( columnInfo[1]), columnInfo[2] );
 
 					// Convert the filter condition value to the right type if it's not of 
 					// right type already.
