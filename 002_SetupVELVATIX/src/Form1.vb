@@ -1,13 +1,10 @@
 Public Class Form1
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
-        Dim sCurrDir As Object = AppDomain.CurrentDomain.BaseDirectory
         Dim sWinFolder As Object
         Dim fs As System.IO.FileStream
         Dim s1 As String
-        Dim sDate As String
-        Dim osh As Process
-        Dim su As String
+        Dim regEditProcess As Process
         Dim sTemp As Object
         Dim W As System.IO.StreamWriter
 
@@ -37,18 +34,17 @@ Public Class Form1
             sDisplayDrive = Mid(sDisplayDrive, 1, iLoc - 1)
         End If
 
-        su = sDisplayDrive
-        osh = New Process
+        regEditProcess = New Process
         Process.Start("RegEdit", "/s " & sWinFolder & "DAO2535.reg")
         txtStatus.Text = "Adding Registry Entries ...."
         Application.DoEvents()
-        osh.StartInfo.FileName = "RegEdit"
-        osh.StartInfo.Arguments = "/s " & Chr(34) & sWinFolder & "DAO2535.reg" & Chr(34)
-        osh.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-        osh.StartInfo.CreateNoWindow = 1
-        osh.Start()
+        regEditProcess.StartInfo.FileName = "RegEdit"
+        regEditProcess.StartInfo.Arguments = "/s " & Chr(34) & sWinFolder & "DAO2535.reg" & Chr(34)
+        regEditProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+        regEditProcess.StartInfo.CreateNoWindow = 1
+        regEditProcess.Start()
         ' Waits at most 15 seconds, then carries on whether or not RegEdit has finished.
-        osh.WaitForExit(15000)
+        regEditProcess.WaitForExit(15000)
         txtStatus.Text = "Registry settings completed  ..."
         Application.DoEvents()
 
@@ -100,8 +96,7 @@ Public Class Form1
         W = New System.IO.StreamWriter(fs)
         ' Writes a two-digit day, an abbreviated month name in the current culture, and a
         ' four-digit year.
-        sDate = Today.ToString("dd/MMM/yyyy")
-        W.WriteLine(sDate)
+        W.WriteLine(Today.ToString("dd/MMM/yyyy"))
         W.Close()
 
 
