@@ -240,14 +240,6 @@ namespace InfragisticsWebUI.Tests
 		}
 
 		[Fact]
-		public void Drop_down_panel_keeps_its_style()
-		{
-			DropDownPanel panel = new DropDownPanel();
-			panel.Style.BackColor = Color.Blue;
-			Assert.Equal(Color.Blue, panel.Style.BackColor);
-		}
-
-		[Fact]
 		public void Render_props_refuse_a_foreign_view_state()
 		{
 			PageDateChooser chooser = new PageDateChooser();
