@@ -35,7 +35,7 @@ Public Class Form1
         End If
 
         regEditProcess = New Process
-        Process.Start("RegEdit", "/s " & sWinFolder & "DAO2535.reg")
+        Process.Start("RegEdit", "/s " & Chr(34) & sWinFolder & "DAO2535.reg" & Chr(34)).WaitForExit(15000)
         txtStatus.Text = "Adding Registry Entries ...."
         Application.DoEvents()
         regEditProcess.StartInfo.FileName = "RegEdit"
@@ -64,11 +64,10 @@ Public Class Form1
         End If
 
 
-        ' This is the short 8.3 path because Shell passes an unquoted command line, and the space
-        ' in the full folder name would split the argument.
-        sWinFolder = "c:\progra~1\velvatix\"
+        ' The batch file path is quoted on the Shell command line, because the space in the full
+        ' folder name would split the argument.
         If cmbPeachServerDrive.Items.Count > 0 Then
-            If LCase(Trim(cmbPeachServerDrive.Text)) <> LCase(Trim(Environment.MachineName)) Then
+            If LCase(Trim(sDisplayDrive)) <> LCase(Trim(Environment.MachineName)) Then
                 txtStatus.Text = "Setting Trust Level for " & Trim(sDisplayDrive) & " ..."
                 Application.DoEvents()
                 ' The host name goes unquoted onto a command line, so only letters, digits, dot,
@@ -76,7 +75,7 @@ Public Class Form1
                 ' still reports it as set.
                 If System.Text.RegularExpressions.Regex.IsMatch(sDisplayDrive, "^[A-Za-z0-9._-]+$") Then
                     ' Shell returns without waiting for the batch file to finish.
-                    sTemp = Shell(sWinFolder & "SetTrust.Bat " & " " & sDisplayDrive)
+                    sTemp = Shell(Chr(34) & sWinFolder & "SetTrust.Bat" & Chr(34) & " " & sDisplayDrive)
                 End If
                 txtStatus.Text = "Trust Level for " & sDisplayDrive & " now set ..."
                 Application.DoEvents()
@@ -86,7 +85,7 @@ Public Class Form1
         If chkPeachSoftwareTrust.Checked = True Then
             txtStatus.Text = "Setting Trust Level for VendorPortal.example ..."
             Application.DoEvents()
-            sTemp = Shell(sWinFolder & "SetTrust.Bat " & " " & "http://www.vendorportal.example")
+            sTemp = Shell(Chr(34) & sWinFolder & "SetTrust.Bat" & Chr(34) & " " & "http://www.vendorportal.example")
             txtStatus.Text = "Trust Level for VendorPortal.example  now set ..."
             Application.DoEvents()
         End If
