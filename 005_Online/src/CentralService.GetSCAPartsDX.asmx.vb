@@ -67,7 +67,10 @@ Partial Public Class CentralService
             End If
 
 
-            sCon = "Provider=SQLOLEDB;Data Source=" + ProductIP + SQlServerInstance + ",1433;Network Library=DBMSSOCN;Initial Catalog=" & SqlDatabase + ";user id=store;password=YOUR_PASSWORD;"
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder With {.ConnectionString = "Provider=SQLOLEDB;Network Library=DBMSSOCN;user id=store;password=YOUR_PASSWORD;"}
+            csb("Data Source") = ProductIP + SQlServerInstance + ",1433"
+            csb("Initial Catalog") = SqlDatabase
+            sCon = csb.ConnectionString
 
             myCon = New OleDbConnection(sCon)
             sSQL = "Select top " & MaxRecs & " * from R1POS_PRODUCT_DETAILS inner Join "
@@ -82,7 +85,7 @@ Partial Public Class CentralService
             dsInfo.Clear()
             myDA.Fill(dsInfo, "tbl")
             If dsInfo.Tables(0).Rows.Count > 0 Then
-                lstr = Mid(Part, Len(Part), 1)
+                lstr = Right(Part, 1)
                 If lstr >= "0" And lstr <= "9" Then bFirstDigitNum = True
 
                 For i = 0 To dsInfo.Tables(0).Rows.Count - 1
@@ -112,7 +115,7 @@ Partial Public Class CentralService
 
             sCon1 = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + "Pricing.mdb"
             mycon1 = New OleDbConnection(sCon1)
-            sSQL = "Select Part,Desc,Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
+            sSQL = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
             sSQL = sSQL & "where Part like ? and Brand = ? Order by Part"
             myDA1 = New OleDbDataAdapter(sSQL, mycon1)
             myDA1.SelectCommand.Parameters.AddWithValue("@Part", Part & "%")
@@ -120,7 +123,7 @@ Partial Public Class CentralService
             dsInfo.Clear()
             myDA1.Fill(dsInfo, "tbl")
             If dsInfo.Tables(0).Rows.Count > 0 Then
-                lstr = Mid(Part, Len(Part), 1)
+                lstr = Right(Part, 1)
                 If lstr >= "0" And lstr <= "9" Then bFirstDigitNum = True
 
                 For i = 0 To dsInfo.Tables(0).Rows.Count - 1
@@ -208,6 +211,7 @@ Partial Public Class CentralService
 
 
                     sSource = "N"
+                    bFirstDigitNum = False
                     If sCurT > "." Then
                         sSQL = "Select * from Product where (Part like '" & Replace(sCurT, "'", "''") & "*' or Part like '" & sCurTest & "*')"
                         rsRes = dbpbs.OpenRecordset(sSQL)
@@ -281,7 +285,15 @@ Partial Public Class CentralService
             Return dx
 
         Catch ex As Exception
+            CloseDaoDatabase(dbpbs)
+            CloseDaoDatabase(dbpbsref)
             Return "!" & ex.Message
         End Try
     End Function
+    Private Sub CloseDaoDatabase(ByVal db As DAO.Database)
+        Try
+            If db IsNot Nothing Then db.Close()
+        Catch
+        End Try
+    End Sub
 End Class
