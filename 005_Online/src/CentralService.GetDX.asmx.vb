@@ -19,6 +19,8 @@ Partial Public Class CentralService
     Public Function GetDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim ws As New DAO.DBEngine
         Dim SList As String = ""
+        Dim ss As DAO.Database = Nothing
+        Dim rs As DAO.Recordset = Nothing
         Try
             If DBLocation = "." Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -41,20 +43,22 @@ Partial Public Class CentralService
             Next x
             Dim TotCount As Integer
             Dim Fields() As String
-            Dim ss As DAO.Database = ws.OpenDatabase(DBLocation & db, , True, "")
+            ss = ws.OpenDatabase(DBLocation & db, , True, "")
             Dim frst As Integer = InStr(LCase(SrchSQL), "from ")
             Dim lst As Integer = InStr(LCase(SrchSQL), "order by")
             Dim Cntr As String
             If lst > 0 Then
                 Cntr = "Select Count (*) " & Mid(SrchSQL, frst, lst - frst - 1)
             Else
-                Cntr = "Select Count (*) " & Mid(SrchSQL, frst, 200)
+                Cntr = "Select Count (*) " & Mid(SrchSQL, frst)
             End If
-            Dim rs As DAO.Recordset = ss.OpenRecordset(Cntr)
+            rs = ss.OpenRecordset(Cntr)
             Dim cnt As String = CStr(0)
             If rs.RecordCount > 0 Then
                 cnt = rs.Fields(0).Value
             End If
+            rs.Close()
+            rs = Nothing
             rs = ss.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -139,14 +143,28 @@ Partial Public Class CentralService
             ss.Close()
             Return SList
         Catch ex As Exception
+            CloseDao(rs, ss)
             Return "!" & ex.Message
         End Try
     End Function
+
+    Private Sub CloseDao(ByVal rs As DAO.Recordset, ByVal ss As DAO.Database)
+        Try
+            If rs IsNot Nothing Then rs.Close()
+        Catch
+        End Try
+        Try
+            If ss IsNot Nothing Then ss.Close()
+        Catch
+        End Try
+    End Sub
 
     <WebMethod()> _
     Public Function GetPDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim ws As New DAO.DBEngine
         Dim SList As String = ""
+        Dim ss As DAO.Database = Nothing
+        Dim rs As DAO.Recordset = Nothing
         Try
             If DBLocation = "." Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -169,7 +187,7 @@ Partial Public Class CentralService
             Next x
             Dim TotCount As Integer
             Dim Fields() As String
-            Dim ss As DAO.Database = ws.OpenDatabase(DBLocation & db, , True, "")
+            ss = ws.OpenDatabase(DBLocation & db, , True, "")
             Dim frst As Integer = InStr(LCase(SrchSQL), "from ")
             Dim lst As Integer = InStr(LCase(SrchSQL), "order by")
             Dim Cntr As String
@@ -177,13 +195,15 @@ Partial Public Class CentralService
             If lst > 0 Then
                 Cntr = "Select Count (*) " & Mid(SrchSQL, frst, lst - frst - 1)
             Else
-                Cntr = "Select Count (*) " & Mid(SrchSQL, frst, 200)
+                Cntr = "Select Count (*) " & Mid(SrchSQL, frst)
             End If
-            Dim rs As DAO.Recordset = ss.OpenRecordset(Cntr)
+            rs = ss.OpenRecordset(Cntr)
             Dim cnt As String = CStr(0)
             If rs.RecordCount > 0 Then
                 cnt = rs.Fields(0).Value
             End If
+            rs.Close()
+            rs = Nothing
             rs = ss.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -276,6 +296,7 @@ Partial Public Class CentralService
             ss.Close()
             Return SList
         Catch ex As Exception
+            CloseDao(rs, ss)
             Return "!" & ex.Message
         End Try
     End Function
