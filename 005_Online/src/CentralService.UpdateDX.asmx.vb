@@ -82,15 +82,15 @@ Partial Public Class CentralService
         Next
 
 
-        velvatixDB = DaoVELVATIXEngine.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, "")
-        pboDB = DaoVELVATIXEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, "")
-
-        'open recordsets
-        velvatixData = velvatixDB.OpenRecordset("Info")
-        velvatixTransData = velvatixDB.OpenRecordset(dxTable)
-        velvatixTransData.Index = dxIndexName
-
         Try
+            velvatixDB = DaoVELVATIXEngine.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, "")
+            pboDB = DaoVELVATIXEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, "")
+
+            'open recordsets
+            velvatixData = velvatixDB.OpenRecordset("Info")
+            velvatixTransData = velvatixDB.OpenRecordset(dxTable)
+            velvatixTransData.Index = dxIndexName
+
             DaoVELVATIXEngine.BeginTrans()
             transcount = -1
 
@@ -380,10 +380,10 @@ Partial Public Class CentralService
                 DaoVELVATIXEngine.Rollback()
             End If
 
-            velvatixData.Close()
-            velvatixTransData.Close()
-            pboDB.Close()
-            velvatixDB.Close()
+            If velvatixData IsNot Nothing Then velvatixData.Close()
+            If velvatixTransData IsNot Nothing Then velvatixTransData.Close()
+            If pboDB IsNot Nothing Then pboDB.Close()
+            If velvatixDB IsNot Nothing Then velvatixDB.Close()
 
             retstring = "!" & ex.Message
         End Try
