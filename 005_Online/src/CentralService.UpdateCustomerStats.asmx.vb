@@ -46,16 +46,16 @@ Partial Public Class CentralService
                 If Trim$(ps.Fields.Item("Billto").Value & "") <> Trim$(rs.Fields.Item("custcode").Value & "") Then
                     rs.Fields.Item("BillTo").Value = Trim$(ps.Fields.Item("Billto").Value & "")
                 End If
-                If IsDBNull(ps.Fields.Item("Name")) Then
+                If Not IsDBNull(ps.Fields.Item("Name").Value) Then
                     rs.Fields.Item("name").Value = Trim$(ps.Fields.Item("name").Value & "")
                 End If
-                If IsDBNull(ps.Fields.Item("address1")) Then
+                If Not IsDBNull(ps.Fields.Item("address1").Value) Then
                     rs.Fields.Item("address1").Value = Trim$(ps.Fields.Item("address1").Value & "")
                 End If
-                If IsDBNull(ps.Fields.Item("address2")) Then
+                If Not IsDBNull(ps.Fields.Item("address2").Value) Then
                     rs.Fields.Item("address2").Value = Trim$(ps.Fields.Item("address2").Value & "")
                 End If
-                If IsDBNull(ps.Fields.Item("address3")) Then
+                If Not IsDBNull(ps.Fields.Item("address3").Value) Then
                     rs.Fields.Item("address3").Value = Trim$(ps.Fields.Item("address3").Value & "")
                 End If
 
@@ -96,7 +96,7 @@ Partial Public Class CentralService
             rs.Fields.Item("LSale").Value = ps.Fields.Item("duedate").Value
 
             If Trim$(rs.Fields.Item("FSale").Value & "") = "" Then
-                rs.Fields.Item("Fsale").Value = ps.Fields.Item("duedate")
+                rs.Fields.Item("Fsale").Value = ps.Fields.Item("duedate").Value
             End If
             ' Uses VelvatixDate from the record Info is positioned on after opening, not the server
             ' clock.
