@@ -37,11 +37,13 @@ Partial Public Class CentralService
                                   & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
 
 
+        TransRec.Close()
         TransRec = pbsdb.OpenRecordset(strSQL)
 
 
         ' If there is no IE invoice, a JN entry with the same number and customer is tried.
         If TransRec.RecordCount = 0 Then
+            TransRec.Close()
             strSQL = "Select * from Pbstrans where id= 'JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" _
                                  & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
             TransRec = pbsdb.OpenRecordset(strSQL)
@@ -64,7 +66,7 @@ Partial Public Class CentralService
 
             ' The invoice is updated before the customer and graph records. A later exception does
             ' not undo this change, because the catch only closes recordsets.
-            EditRec(TransRec)
+            If EditRec(TransRec) = False Then Throw New System.Exception("Locking Error-Edit " & TransRec.Name)
             ' Val turns an empty or non-numeric field into 0, so a new or blank Paid starts the
             ' sum from zero.
             TransRec.Fields("Paid").Value = Val(TransRec.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
@@ -74,7 +76,7 @@ Partial Public Class CentralService
             TransRec.Fields("UnPaid").Value = Val(TransRec.Fields("Total").Value & "") - Val(TransRec.Fields("Paid").Value & "")
 
             TransRec.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(TransRec)
+            If UpdateRec(TransRec) = False Then Throw New System.Exception("Locking Error-Update " & TransRec.Name)
             Dim custcode As String
             custcode = Trim(ps.Fields("CustSupp").Value & "")
             CustRec.Seek("=", custcode)
@@ -117,7 +119,7 @@ Partial Public Class CentralService
                                                   + Val("" & CustRec.Fields("SixtyDays").Value) + Val("" & CustRec.Fields("NinetyDays").Value)
             CustRec.Fields("LastModified").Value = infors.Fields("VelvatixDate").Value
 
-            UpdateRec(CustRec)
+            If UpdateRec(CustRec) = False Then Throw New System.Exception("Locking Error-Update " & CustRec.Name)
 
             ' And the graph files 
 
@@ -189,12 +191,12 @@ Partial Public Class CentralService
 
                 Return ":No Matching Invoice: " & ps.Fields("InvNo").Value & " for Supplier Payment "
             End If
-            EditRec(TransRec)
+            If EditRec(TransRec) = False Then Throw New System.Exception("Locking Error-Edit" & TransRec.Name)
             TransRec.Fields("Paid").Value = Val(TransRec.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             TransRec.Fields("UnPaid").Value = Val(TransRec.Fields("Total").Value & "") - Val(TransRec.Fields("Paid").Value & "")
 
             TransRec.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(TransRec)
+            If UpdateRec(TransRec) = False Then Throw New System.Exception("Locking Error-Update" & TransRec.Name)
             Dim SuppCode As String
             SuppCode = Trim(ps.Fields("CustSupp").Value & "")
             SuppRec.Seek("=", SuppCode)
@@ -234,7 +236,7 @@ Partial Public Class CentralService
                                              + Val(SuppRec.Fields("SixtyDays").Value & "") + Val(SuppRec.Fields("NinetyDays").Value & "")
             SuppRec.Fields("LastModified").Value = infors.Fields("VelvatixDate").Value
 
-            UpdateRec(SuppRec)
+            If UpdateRec(SuppRec) = False Then Throw New System.Exception("Locking Error-Update" & SuppRec.Name)
 
 
             Dim mth As Integer
