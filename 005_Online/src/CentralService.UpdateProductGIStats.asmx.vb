@@ -93,11 +93,11 @@ Partial Public Class CentralService
                 End If
 
                 SaveQty = Val(ps.Fields("Supp").Value & "") : PartVal = Val(ps.Fields("Price").Value & "") : TempAveCost = Val(prod.Fields("AveCost").Value & "")
-                ' OrigInstk is the stored InStkQty less this receipt. For example, InStkQty 15 and
-                ' Supp 5 give 10, so average cost is (10*5.00 + 5*8.00)/15 = 6.00.
-                OrigInstk = Val(prod.Fields("InStkQty").Value & "") - SaveQty
+                ' OrigInstk is the stored InStkQty, which addCsgn below raises by this receipt. For
+                ' example, InStkQty 10 and Supp 5 give 15, so average cost is (10*5.00 + 5*8.00)/15 = 6.00.
+                OrigInstk = Val(prod.Fields("InStkQty").Value & "")
 
-                TempSuppQty = Val(prod.Fields("InStkQty").Value & "")
+                TempSuppQty = OrigInstk + SaveQty
                 If SaveQty <> 0 Then
                     ' With no prior cost, or under one unit on hand before or after, the receipt
                     ' price becomes the average. The TempSuppQty test also keeps the divisor at
@@ -148,6 +148,7 @@ Partial Public Class CentralService
             pbsinfo.Close() : prod.Close() : ProdGrph.Close()
             UpdateProductGIStats = "Success"
         Catch ex As Exception
+            CloseRecordsets(pbsinfo, prod, prodCsgn, ProdGrph)
             ' Failures come back as "!" plus the message instead of being thrown. Rows already
             ' saved before the failure stay saved.
             Return "!" & ex.Message
@@ -225,8 +226,20 @@ Partial Public Class CentralService
             pbsinfo.Close() : prod.Close() : ProdGrph.Close()
             UpdateStocktake = "Success"
         Catch ex As Exception
+            CloseRecordsets(pbsinfo, prod, prodCsgn, ProdGrph)
             Return "!" & ex.Message
         End Try
     End Function
+
+    Private Sub CloseRecordsets(ByVal ParamArray rsList() As Recordset)
+        For Each rs As Recordset In rsList
+            If rs IsNot Nothing Then
+                Try
+                    rs.Close()
+                Catch
+                End Try
+            End If
+        Next
+    End Sub
 
 End Class
