@@ -183,9 +183,9 @@ Partial Public Class CentralService
                     If prd.Fields("ZeroStock").Value = False Then
                         If EditRec(prd) = False Then Throw New Exception("Locking Error-EditRec" & prd.Name)
                         OldCost = Val("" & prd.Fields("AveCost").Value)
-                        ' OldQty takes the built kits off the current stock figure, so NewQty
-                        ' equals the stock as read before the increase below.
-                        OldQty = Val("" & prd.Fields("InStkQty").Value) - (KU * kq1)
+                        ' OldQty is the stock as read before the increase below, so NewQty
+                        ' includes the built kits.
+                        OldQty = Val("" & prd.Fields("InStkQty").Value)
                         NewQty = OldQty + (KU * kq1)
                         NewCost = PBVal
                         prd.Fields("LastCost").Value = PBVal
@@ -259,6 +259,8 @@ Partial Public Class CentralService
             pbsprdgr.Close()
             prdcs.Close()
             stkst.Close()
+            rskit.Close()
+            qdKit.Close()
             Return "Success"
         Catch ex As Exception
             psi.Close()
@@ -267,6 +269,8 @@ Partial Public Class CentralService
             pbsprdgr.Close()
             prdcs.Close()
             stkst.Close()
+            If rskit IsNot Nothing Then rskit.Close()
+            If qdKit IsNot Nothing Then qdKit.Close()
             ' The leading "!" marks a failure to the caller.
             Return "!" & ex.Message
         End Try
