@@ -92,10 +92,13 @@ Partial Public Class CentralService
             MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db
             MyConnection = New OleDbConnection(MyConnectString)
             MyConnection.Open()
-            Dim cmd2 As OleDbCommand
-            cmd2 = New OleDbCommand(UpdateSQL, MyConnection)
-            cmd2.ExecuteNonQuery()
-            MyConnection.Close()
+            Try
+                Dim cmd2 As OleDbCommand
+                cmd2 = New OleDbCommand(UpdateSQL, MyConnection)
+                cmd2.ExecuteNonQuery()
+            Finally
+                MyConnection.Close()
+            End Try
             Return "Success"
         Catch ex As Exception
             Return "!" & ex.Message
@@ -141,7 +144,7 @@ Partial Public Class CentralService
             SelAdapter.Fill(ds, SrchTbl)
             For cols = 0 To ds.Tables(0).Columns.Count - 1
                 For rows = 0 To ds.Tables(0).Rows.Count - 1
-                    If IsDBNull(ds.Tables(0).Rows(rows)(cols)) = True Then
+                    If IsDBNull(ds.Tables(0).Rows(rows)(cols)) = True AndAlso ds.Tables(0).Columns(cols).DataType Is GetType(String) Then
                         ds.Tables(0).Rows(rows)(cols) = " "
                     End If
                 Next
@@ -288,13 +291,16 @@ Partial Public Class CentralService
         MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + "pbsstats.mdb"
         MyConnection = New OleDbConnection(MyConnectString)
         MyConnection.Open()
-        Dim qry As String
-        qry = "Insert Custcode=?"
-        MyCommand.CommandText = qry
-        MyCommand.Parameters.AddWithValue("Custcode", If(CustCode, ""))
-        MyCommand.Connection = MyConnection
-        MyCommand.ExecuteNonQuery()
-        MyConnection.Close()
+        Try
+            Dim qry As String
+            qry = "Insert Custcode=?"
+            MyCommand.CommandText = qry
+            MyCommand.Parameters.AddWithValue("Custcode", If(CustCode, ""))
+            MyCommand.Connection = MyConnection
+            MyCommand.ExecuteNonQuery()
+        Finally
+            MyConnection.Close()
+        End Try
         Return -1
     End Function
 End Class
