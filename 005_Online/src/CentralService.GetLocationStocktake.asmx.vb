@@ -208,14 +208,16 @@ Partial Public Class CentralService
 
             End If
 
-            rst1.Close()
-            dbs1.Close()
-
             GetLocationStocktake = xmlDs.GetXml()
 
         Catch e As Exception
             Dim em As String = e.Message
             GetLocationStocktake = "!" & em
+        Finally
+            If rst1 IsNot Nothing Then rst1.Close()
+            If rst2 IsNot Nothing Then rst2.Close()
+            If rst3 IsNot Nothing Then rst3.Close()
+            If dbs1 IsNot Nothing Then dbs1.Close()
         End Try
     End Function
 
