@@ -208,6 +208,8 @@ Partial Public Class CentralService
             Return dx
 
         Catch lxErrmsg As Exception
+            CloseQuietly(ParentDb)
+            CloseQuietly(PriceDb)
             Return "! " & lxErrmsg.Message
         End Try
 
