@@ -63,7 +63,7 @@ Partial Public Class CentralService
                         If Trim(custprceset!SubGroup & "") = "" Or Trim(custprceset!SubGroup & "") = SubGr Then
                             ' A group fixed price replaces the result only when lower, and clears
                             ' the letter and discount so it is used as it stands.
-                            If TempDisc = 0 Or Val(custprceset!GrpPrice & "") < TempDisc Then
+                            If TempDisc = 0 Or Val(custprceset!GrpPrice & "") < DiscPrice(Temp, Disc, TempDisc, ps) Then
                                 TempDisc = Val(custprceset!GrpPrice & "")
                                 Temp = ""
                                 Disc = 0
@@ -171,6 +171,18 @@ Partial Public Class CentralService
             End If
         End If
         Return CDbl(Cprice)
+    End Function
+
+    Private Function DiscPrice(ByVal Temp As String, ByVal Disc As Double, ByVal TempDisc As Double, ByVal ps As DAO.Recordset) As Double
+        ' Price a code gives as worked out after the loops; cost-plus codes keep the base price.
+        If Temp = "X" Or Temp = "V" Or Temp = "L" Or Temp = "M" Then Return TempDisc
+        If Temp = "A" Then TempDisc = Val(ps!Price1 & "")
+        If Temp = "B" Then TempDisc = Val(ps!Price2 & "")
+        If Temp = "C" Then TempDisc = Val(ps!Price3 & "")
+        If Temp = "D" Then TempDisc = Val(ps!Price4 & "")
+        If Temp = "E" Then TempDisc = Val(ps!Price5 & "")
+        If Temp = "F" Then TempDisc = Val(ps!Price6 & "")
+        Return TempDisc * (100 - Disc) / 100
     End Function
 
     Private Function Rounding(ByVal Temp As Double, ByVal RoundTo As Double) As Double
