@@ -22,6 +22,8 @@ Partial Public Class CentralService
         Dim clmString As DataColumn = New DataColumn("Note", GetType(String))
         Dim clmSQL As DataColumn = New DataColumn("SQL", GetType(String))
         Dim clmInteger As DataColumn = New DataColumn("Records", GetType(Integer))
+        Dim PDatabase As DAO.Database = Nothing
+        Dim PODatabase As DAO.Database = Nothing
 
         Try
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
@@ -31,8 +33,8 @@ Partial Public Class CentralService
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim PDatabase = spDb.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
-            Dim PODatabase = spDb.OpenDatabase(DBLocation & "\PBO.Mdb", , True, "")
+            PDatabase = spDb.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
+            PODatabase = spDb.OpenDatabase(DBLocation & "\PBO.Mdb", , True, "")
             ' recieve product search
             Dim cSql = "Select Count (*) from ProdSrch, Product, Product inner join ProdSrch on Product.Part=Prodsrch.Part Where " & SrchSQL
             Dim crs = PDatabase.OpenRecordset(cSql)
@@ -85,6 +87,9 @@ Partial Public Class CentralService
                 crs.Close()
                 MasterRs.Close()
                 CustRs.Close()
+                VelvatixInfoRs.Close()
+                PDatabase.Close()
+                PODatabase.Close()
                 Return RtnDs
             End If
 
@@ -95,7 +100,7 @@ Partial Public Class CentralService
                 crs.MoveFirst()
                 Do While Not crs.EOF
                     ScCount = ScCount + 1
-                    If ScCount > SearchRecords Then Exit Do
+                    If ScCount > PSize Then Exit Do
                     Dim row As DataRow
                     row = RtnDt.NewRow
                     row("Part") = fnPad(crs.Fields("Part").Value & "")
@@ -132,6 +137,7 @@ Partial Public Class CentralService
                     Dim PriceEx As Double = Val(crs.Fields("Price1").Value & "")        ' Sub Returns PriceEx and PriceInc
                     PriceEx = CalcPrice(CustRs.Fields("PriceLvl").Value & "", PriceEx, MasterRs, crs, CustRs, VelvatixInfoRs, PriceRs)
                     PriceEx = SpecPrice(CustRs.Fields("PriceLvl").Value & "", PriceEx, MasterRs, crs, CustRs, VelvatixInfoRs, PriceRs, 0)
+                    PriceRs.Close()
                     row("PriceExGst") = Format(PriceEx, "#####0.00")
                     row("PriceIncGst") = Format(PriceEx, "#####0.00")
                     row("AveCost") = Format(Val(crs.Fields("AveCost").Value & ""), "#####0.00")
@@ -182,6 +188,9 @@ Partial Public Class CentralService
             Onlinedb.Close()
             Return RtnDs
         Catch ex As Exception
+            CloseQuietly(PDatabase)
+            CloseQuietly(PODatabase)
+            RtnDs.DataSetName = "!" & Mid(ex.Message, 1, 49)
             Return RtnDs
         End Try
     End Function
