@@ -21,6 +21,8 @@ Partial Public Class CentralService
         Dim objWorkSpace As DAO.DBEngine = New DAO.DBEngineClass
         Dim CsgnWH As String = ""
         Dim CsgnYN As Boolean
+        Dim dbVELVATIX As DAO.Database = Nothing
+        Dim dbPBO As DAO.Database = Nothing
         Try
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
                 If InStr(DBLocation, ".") = 0 Then
@@ -35,8 +37,8 @@ Partial Public Class CentralService
             If DBLocation = "" Then
                 DBLocation = "c:\pbsvb"
             End If
-            Dim dbVELVATIX As DAO.Database = objWorkSpace.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True)
-            Dim dbPBO As DAO.Database = objWorkSpace.OpenDatabase(DBLocation & "\PBO.Mdb", , True)
+            dbVELVATIX = objWorkSpace.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True)
+            dbPBO = objWorkSpace.OpenDatabase(DBLocation & "\PBO.Mdb", , True)
             Dim QRY As String
             QRY = "Select Count (*) from ProdSrch, Product, Product inner join ProdSrch on Product.Part=Prodsrch.Part Where " & SrchSQL
             Dim tblRS As DAO.Recordset = dbVELVATIX.OpenRecordset(QRY)
@@ -77,6 +79,10 @@ Partial Public Class CentralService
                 tblRS.Close()
                 rsVELVATIX.Close()
                 rsCust.Close()
+                rsVELVATIXInfo.Close()
+                rsCsgn.Close()
+                dbVELVATIX.Close()
+                dbPBO.Close()
                 GetProductPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
@@ -113,7 +119,7 @@ Partial Public Class CentralService
                 tblRS.MoveFirst()
                 While Not tblRS.EOF
                     Cnt = Cnt + 1
-                    If Cnt > SearchRecords Then
+                    If Cnt > Max Then
                         Exit While
                     End If
                     Line(1) = fnPad(tblRS!Part & "")
@@ -224,6 +230,8 @@ Partial Public Class CentralService
             End If
             GetProductPriceDX = Testline
         Catch ex As Exception
+            CloseQuietly(dbVELVATIX)
+            CloseQuietly(dbPBO)
             GetProductPriceDX = "!" & ex.Message
         End Try
     End Function
