@@ -68,6 +68,7 @@ Partial Public Class CentralService
                 PBORst.MoveFirst()
                 CoName = PBORst.Fields.Item("Name").Value & ""
             End If
+            PBORst.Close()
 
             If intDBNo = 0 Then
 
@@ -134,6 +135,9 @@ Partial Public Class CentralService
 
             CheckVELVATIXData = x.GetXml
         Catch ex As Exception
+            CloseQuietly(PBORst)
+            CloseQuietly(VELVATIX)
+            CloseQuietly(PBO)
 
             CheckVELVATIXData = "!" & ex.Message
         End Try
@@ -348,13 +352,14 @@ Partial Public Class CentralService
             If OrderBypos > 0 Then
                 CntSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, OrderBypos - FromPos - 1)
             Else
-                CntSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, 200)
+                CntSQL = "Select Count (*) " & Mid(SrchSQL, FromPos)
             End If
             PBOrst = PBO.OpenRecordset(CntSQL)
             zero = 0
             If PBOrst.RecordCount > 0 Then
                 zero = PBOrst.Fields.Item(0).Value
             End If
+            PBOrst.Close()
 
             PBOrst = PBO.OpenRecordset(SrchSQL)
 
@@ -401,10 +406,26 @@ Partial Public Class CentralService
             PBO.Close()
             GetFieldsDX = RetStr
         Catch ex
+            CloseQuietly(PBOrst)
+            CloseQuietly(PBO)
             Retx = "!" & ex.Message
             GetFieldsDX = Retx
         End Try
 
     End Function
+
+    Private Sub CloseQuietly(ByVal rst As DAO.Recordset)
+        Try
+            If rst IsNot Nothing Then rst.Close()
+        Catch
+        End Try
+    End Sub
+
+    Private Sub CloseQuietly(ByVal dbs As DAO.Database)
+        Try
+            If dbs IsNot Nothing Then dbs.Close()
+        Catch
+        End Try
+    End Sub
 
 End Class
