@@ -103,8 +103,9 @@ Partial Public Class Online
             orderno = VelvatixTransDT.Rows(0).Item("OrderNo")
             cno = VelvatixTransDT.Rows(0).Item("Courier")
 
-            fstream = New FileStream(OrderPath & "\CO_" & PackSlipNo & ".txt", FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            fstream = New FileStream(OrderPath & "\CO_" & PackSlipNo & ".txt", FileMode.Create, FileAccess.Write, FileShare.None)
             Dim oswriter As New StreamWriter(fstream)
+            Try
 
             Dim oLine As String
             oLine = ""
@@ -138,8 +139,10 @@ Partial Public Class Online
 
             Next
             oswriter.Flush()
-            oswriter.Close()
-            fstream.Close()
+            Finally
+                oswriter.Close()
+                fstream.Close()
+            End Try
             Return PackSlipNo
 
         Catch ex As Exception
