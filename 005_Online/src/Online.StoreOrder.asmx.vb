@@ -13,9 +13,9 @@ Partial Public Class Online
     ' Errors are swallowed, so callers can't tell if the save failed.
     Try
       ' Overwrites any existing file rather than appending.
-      Dim sw As New System.IO.StreamWriter(FleName)
-      sw.WriteLine(ds)
-      sw.Close()
+      Using sw As New System.IO.StreamWriter(FleName)
+        sw.WriteLine(ds)
+      End Using
     Catch
     End Try
   End Sub
