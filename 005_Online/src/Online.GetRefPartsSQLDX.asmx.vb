@@ -125,7 +125,7 @@ Partial Public Class Online
 
                 If .Rows.Count > 0 Then
 
-                    Ch = Mid(Part, Len(Part), 1)
+                    Ch = Right(Part, 1)
                     If Ch >= "0" And Ch <= "9" Then Matching = True
 
                     For i = 0 To .Rows.Count - 1
@@ -322,7 +322,7 @@ Partial Public Class Online
                 'table contains at least 1 rec which may not match
                 'now go thru the table and find first exact match if any
 
-                Ch = Mid(Part, Len(Part), 1)
+                Ch = Right(Part, 1)
                 If Ch >= "0" And Ch <= "9" Then Matching = True
 
 
@@ -384,7 +384,7 @@ Partial Public Class Online
             dbConnP = New OleDbConnection(ConnStringP)
 
             Dim DbTbl As DataTable
-            sqlselect = "Select Part,Desc,Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
+            sqlselect = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
             sqlselect &= "where Part like ? and Brand = ? Order by Part"
             daP = New OleDbDataAdapter(sqlselect, dbConnP)
             daP.SelectCommand.Parameters.AddWithValue("@Part", Part & "%")
@@ -396,7 +396,7 @@ Partial Public Class Online
                 'now go thru the table and find first exact match if any
 
 
-                Ch = Mid(Part, Len(Part), 1)
+                Ch = Right(Part, 1)
                 If Ch >= "0" And Ch <= "9" Then Matching = True
 
 
