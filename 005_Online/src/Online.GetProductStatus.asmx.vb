@@ -101,7 +101,9 @@ Partial Public Class Online
             sel += " ORDER BY CustCode " + order + " , [Group] ASC, QtyPrice ASC"
 
             Dim rsCPric As Recordset = ConnDB.OpenRecordset(sel)
+            If Not rsCPric.EOF Then rsCPric.MoveLast()
             Dim rsCPriceCount As Integer = rsCPric.RecordCount
+            If Not rsCPric.EOF Then rsCPric.MoveFirst()
             Dim delimiter As String = Chr(149)
             Dim delimiter1 As String = Chr(151)
             Dim delimiter2 As String = Chr(155)
@@ -162,7 +164,8 @@ Partial Public Class Online
                                 order = "ASC"
                             End If
 
-                            sel += " or CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            sel += " or (CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            sel += " and ([Group]='" & Replace(customerType, "'", "''") & "' or Part = '" & Replace(rsProduct.Fields("Part").Value & "", "'", "''") & "'))"
                         End If
 
                         sel += " ORDER BY CustCode " + order + " , [Group] ASC, QtyPrice ASC"
@@ -213,6 +216,7 @@ Partial Public Class Online
 
             ' join the individual parts together 
             dx = String.Join("~|", WHSSplit)
+            dx = dx.Replace(delimiter, "~~")
 
             rsIDE.Close()
             rsSys.Close()
@@ -223,6 +227,14 @@ Partial Public Class Online
             dbConn.Close()
             Return dx
         Catch ex As Exception
+            Try
+                If ConnDB IsNot Nothing Then ConnDB.Close()
+            Catch
+            End Try
+            Try
+                If dbConn IsNot Nothing Then dbConn.Close()
+            Catch
+            End Try
             Return "! " + ex.Message
         End Try
 
