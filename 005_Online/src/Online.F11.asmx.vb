@@ -101,6 +101,13 @@ Partial Public Class Online
 
         Catch ex As Exception
             If tr = -1 Then DBEng1.Rollback()
+            Try
+                If rsInfo IsNot Nothing Then rsInfo.Close()
+                If rsProduct IsNot Nothing Then rsProduct.Close()
+                If rStk IsNot Nothing Then rStk.Close()
+                If DB1 IsNot Nothing Then DB1.Close()
+            Catch
+            End Try
             UpdateF11 = "!" + ex.Message
         End Try
 
@@ -137,11 +144,12 @@ Partial Public Class Online
             If GetRecordCount = True Then
                 BgnIndex = InStr(LCase(SrchSQL), "from ")
                 EndIndex = InStr(LCase(SrchSQL), "order by")
-                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, 200)
+                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex)
                 rst1 = DB1.OpenRecordset(CntSQL)
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
+                rst1.Close() : rst1 = Nothing
             Else : RowCount = 0
             End If
 
@@ -184,6 +192,11 @@ Partial Public Class Online
             GetF11 = RetStr
 
         Catch ex As Exception
+            Try
+                If rst1 IsNot Nothing Then rst1.Close()
+                If DB1 IsNot Nothing Then DB1.Close()
+            Catch
+            End Try
             GetF11 = "!" + ex.Message
         End Try
     End Function
@@ -219,11 +232,12 @@ Partial Public Class Online
             If GetRecordCount = True Then
                 BgnIndex = InStr(LCase(SrchSQL), "from ")
                 EndIndex = InStr(LCase(SrchSQL), "order by")
-                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, 200)
+                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex)
                 rst1 = DB1.OpenRecordset(CntSQL)
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
+                rst1.Close() : rst1 = Nothing
             Else : RowCount = 0
             End If
             rst1 = DB1.OpenRecordset(SrchSQL)
@@ -271,6 +285,11 @@ Partial Public Class Online
             rst1.Close() : DB1.Close()
             receivedx = RetStr
         Catch ex As Exception
+            Try
+                If rst1 IsNot Nothing Then rst1.Close()
+                If DB1 IsNot Nothing Then DB1.Close()
+            Catch
+            End Try
             receivedx = "!" + ex.Message
         End Try
     End Function
@@ -305,11 +324,12 @@ Partial Public Class Online
             If GetRecordCount = True Then
                 BgnIndex = InStr(LCase(SrchSQL), "from ")
                 EndIndex = InStr(LCase(SrchSQL), "order by")
-                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, 200)
+                If EndIndex > 0 Then CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex, EndIndex - BgnIndex - 1) Else CntSQL = "Select Count (*) " + Mid(SrchSQL, BgnIndex)
                 rst1 = DB1.OpenRecordset(CntSQL)
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
+                rst1.Close() : rst1 = Nothing
             Else : RowCount = 0
             End If
 
@@ -358,6 +378,11 @@ Partial Public Class Online
             rst1.Close() : DB1.Close()
             receiverefdx = RetStr
         Catch ex As Exception
+            Try
+                If rst1 IsNot Nothing Then rst1.Close()
+                If DB1 IsNot Nothing Then DB1.Close()
+            Catch
+            End Try
             receiverefdx = "!" + ex.Message
         End Try
     End Function
