@@ -34,10 +34,12 @@ Partial Public Class Online
         ' The invoice ID is "IE" followed by the receipt's InvNo and must also match Billto.
         ' Quotes are doubled so the values stay inside the SQL literals.
         SqlStr = "Select * from Pbstrans where id= " & "'" & "IE" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+        ps2.Close()
         ps2 = pbsdb.OpenRecordset(SqlStr)
         If ps2.RecordCount = 0 Then
             ' If no "IE" invoice matches, try the "JN" ID with the same number and customer.
             SqlStr = "Select * from Pbstrans where id= " & "'" & "JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+            ps2.Close()
             ps2 = pbsdb.OpenRecordset(SqlStr)
         End If
         Try
@@ -54,13 +56,13 @@ Partial Public Class Online
             End If
             'update pbstrans
 
-            EditRec(ps2)
+            If EditRec(ps2) = False Then Throw New System.Exception("Error-Edit " & ps2.Name & "-" & errorMessage)
             ' Paid must be saved before UnPaid is worked out from it. For example, Total 500, Paid
             ' 200 and Amount 100 give Paid 300 and UnPaid 200.
             ps2.Fields("Paid").Value = Val(ps2.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             ps2.Fields("UnPaid").Value = Val(ps2.Fields("Total").Value & "") - Val(ps2.Fields("Paid").Value & "")
             ps2.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(ps2)
+            If UpdateRec(ps2) = False Then Throw New System.Exception("Error-Update " & ps2.Name & "-" & errorMessage)
             Custcode = Trim(ps.Fields("CustSupp").Value & "")
             'update customer
             rs2.Seek("=", Custcode)
@@ -96,7 +98,7 @@ Partial Public Class Online
             ' equals their sum.
             rs2.Fields("Total").Value = Val(rs2.Fields("Current").Value & "") + Val(rs2.Fields("ThirtyDays").Value & "") + Val(rs2.Fields("SixtyDays").Value & "") + Val(rs2.Fields("NinetyDays").Value & "")
             rs2.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
-            UpdateRec(rs2)
+            If UpdateRec(rs2) = False Then Throw New System.Exception("Error-Update " & rs2.Name & "-" & errorMessage)
 
             'update cust graph
             Year = DateAndTime.Year(CDate(ps.Fields("TrnDate").Value & ""))
@@ -165,11 +167,11 @@ Partial Public Class Online
                 Return ":No Matching Invoice: " & ps.Fields("InvNo").Value & " for Supplier Payment "
             End If
 
-            EditRec(ps2)
+            If EditRec(ps2) = False Then Throw New System.Exception("Error-Edit " & ps2.Name & "-" & errorMessage)
             ps2.Fields("Paid").Value = Val(ps2.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             ps2.Fields("UnPaid").Value = Val(ps2.Fields("Total").Value & "") - Val(ps2.Fields("Paid").Value & "")
             ps2.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(ps2)
+            If UpdateRec(ps2) = False Then Throw New System.Exception("Error-Update " & ps2.Name & "-" & errorMessage)
 
             'update supplier
             Suppcode = Trim(ps.Fields("CustSupp").Value & "")
@@ -203,7 +205,7 @@ Partial Public Class Online
 
             rs2.Fields("Total").Value = Val(rs2.Fields("Current").Value & "") + Val(rs2.Fields("ThirtyDays").Value & "") + Val(rs2.Fields("SixtyDays").Value & "") + Val(rs2.Fields("NinetyDays").Value & "")
             rs2.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
-            UpdateRec(rs2)
+            If UpdateRec(rs2) = False Then Throw New System.Exception("Error-Update " & rs2.Name & "-" & errorMessage)
 
             'update supp graph
             Year = DateAndTime.Year(CDate(ps.Fields("trndate").Value & ""))
