@@ -13,11 +13,14 @@ Partial Public Class Online
     ''' for the leading "!".
     ''' </summary>
     Private Function UpdateSupplierStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
+        Dim Pinfo As DAO.Recordset = Nothing
+        Dim Psupp As DAO.Recordset = Nothing
+        Dim psg As DAO.Recordset = Nothing
         Try
-            Dim Pinfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
-            Dim Psupp As DAO.Recordset = pbsdb.OpenRecordset("Supplier")
+            Pinfo = pbsdb.OpenRecordset("Info")
+            Psupp = pbsdb.OpenRecordset("Supplier")
             Psupp.Index = "SuppCode"
-            Dim psg As DAO.Recordset = pbsdb.OpenRecordset("SuppGrph")
+            psg = pbsdb.OpenRecordset("SuppGrph")
             psg.Index = "SuppCode"
             ' Appending "" turns a Null code into an empty string before Trim.
             Dim scode As String = Trim(ps.Fields("Suppcode").Value & "")
@@ -93,6 +96,9 @@ Partial Public Class Online
 
             Return "Success"
         Catch ex As Exception
+            If Not Pinfo Is Nothing Then Pinfo.Close()
+            If Not Psupp Is Nothing Then Psupp.Close()
+            If Not psg Is Nothing Then psg.Close()
             Return "!" & ex.Message
         End Try
     End Function
