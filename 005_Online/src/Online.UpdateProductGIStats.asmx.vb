@@ -138,10 +138,10 @@ Partial Public Class Online
                 NettVal = Val(ps.Fields("Price").Value & "")
                 unitcost = Val(Product.Fields("AveCost").Value & "")
 
-                ' This takes the item's current InStkQty as already including this receipt, so
-                ' subtracting Supp gives the stock held before it.
-                stockQty = Val(Product.Fields("InStkQty").Value & "") - SuppQty
-                purQty = Val(Product.Fields("InStkQty").Value & "")
+                ' The item's InStkQty is refreshed only later by addCsgn, so here it is still
+                ' the stock held before this receipt.
+                stockQty = Val(Product.Fields("InStkQty").Value & "")
+                purQty = stockQty + SuppQty
 
                 If SuppQty <> 0 Then
                     ' With no existing cost, or with less than one unit before or after the
@@ -150,8 +150,8 @@ Partial Public Class Online
                     If unitcost = 0 Or stockQty < 1 Or purQty < 1 Then
                         Product.Fields("AveCost").Value = NettVal
                     Else
-                        ' The average cost is weighted by quantity. Example: InStkQty 10, Supp
-                        ' 4, AveCost 5, Price 8 gives stockQty 6 and (6*5 + 4*8) / 10 = 6.2.
+                        ' The average cost is weighted by quantity. Example: InStkQty 6, Supp
+                        ' 4, AveCost 5, Price 8 gives purQty 10 and (6*5 + 4*8) / 10 = 6.2.
                         Product.Fields("AveCost").Value = ((stockQty * unitcost) + (SuppQty * NettVal)) / purQty
                     End If
                 End If
@@ -169,6 +169,7 @@ Partial Public Class Online
                 ' The receipt line is updated with the resulting stock figures.
                 ps.Fields("WHQty").Value = LocalQty
                 Csgn.Close()
+                Csgn = Nothing
             End If
 
             If UpdateRec(Product) = False Then
@@ -233,6 +234,11 @@ Partial Public Class Online
             hRet = "Success"
         Catch ex As Exception
             hRet = "!" & ex.Message
+            If Not rsInfo Is Nothing Then rsInfo.Close()
+            If Not Product Is Nothing Then Product.Close()
+            If Not ProdGrph Is Nothing Then ProdGrph.Close()
+            If Not CsgnGrph Is Nothing Then CsgnGrph.Close()
+            If Not Csgn Is Nothing Then Csgn.Close()
         End Try
         Return hRet
     End Function

@@ -44,10 +44,6 @@ Partial Public Class Online
 
                 For Each ln As DataRow In lines.Rows
                     Dim part As String = Column(ln, "Part"), qty As Double = Val(Column(ln, "Supp"))
-                    prod.Seek("=", part)
-                    Dim found As Boolean = Not prod.NoMatch
-                    ' UpdateProductGIStats takes the item's stock as already holding this receipt.
-                    If found Then AddStock(prod, qty)
                     stk.AddNew()
                     stk.Fields("ID").Value = id
                     stk.Fields("TrnType").Value = "GI"
@@ -66,7 +62,7 @@ Partial Public Class Online
                     If ret <> "Success" Then Throw New Exception(Mid(ret, 2))
                     stk.Update()
                     ' Without consignment stock UpdateProductGIStats leaves the item's stock alone.
-                    If Not found And Not csgn Then prod.Seek("=", part) : AddStock(prod, qty)
+                    If Not csgn Then prod.Seek("=", part) : AddStock(prod, qty)
                 Next
 
                 pbs.AddNew()
