@@ -42,7 +42,7 @@ Partial Public Class Online
             w_fieldname = UCase(dt1.Columns(i).ColumnName)
             If w_fieldname <> "UID" Then
               If .Fields(w_fieldname).Type = DAO.DataTypeEnum.dbText Then  'string!
-                If Trim(dt1.Rows(j).Item(w_fieldname)) = "" Then
+                If IsDBNull(dt1.Rows(j).Item(w_fieldname)) OrElse Trim(dt1.Rows(j).Item(w_fieldname)) = "" Then
                   .Fields(w_fieldname).Value = DBNull.Value
                 Else
                   .Fields(w_fieldname).Value = Trim(Left(dt1.Rows(j).Item(w_fieldname), .Fields(w_fieldname).Size) & "")
@@ -62,6 +62,7 @@ Partial Public Class Online
         UpdateVELVATIXData = "Success"
       Catch Exp As Exception
         If level = -1 Then ws.Rollback()
+        db1.Close()
         UpdateVELVATIXData = "!" & Exp.Message
       End Try
     End With
@@ -75,6 +76,8 @@ Partial Public Class Online
       UpdatePBSSQL = "Success"
     Catch exp As Exception
       UpdatePBSSQL = "!" & exp.Message
+    Finally
+      db1.Close()
     End Try
   End Function
   <WebMethod()> _
@@ -185,6 +188,7 @@ Partial Public Class Online
       If Mid(xmlp, x, 1) = "}" Then Mid(xmlp, x, 1) = ">" 'just in case I get caught again doing this
       If Mid(xmlp, x, 1) = "^" Then Mid(xmlp, x, 1) = "&" 'just in case I get caught again doing this
     Next
+    Dim stkDb As DAO.Database = Nothing
     Try
       If Left(DBLocation, 2) = "./" Then
         DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -193,7 +197,8 @@ Partial Public Class Online
       If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
       End If
       If DBLocation = "" Then DBLocation = "c:\pbsvb"
-      With ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+      stkDb = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+      With stkDb
         Dim Stk_rs As DAO.Recordset
         Dim Stktrans_RS As DAO.Recordset
         Dim Info_rs As DAO.Recordset
@@ -225,6 +230,7 @@ Partial Public Class Online
               If EditRec(Stk_rs) = False Then Throw New Exception("Error-Edit " & Stk_rs.Name & "-" & errorMessage)
             Else
               ws.Rollback()
+              .Close()
               UpdateLocationStocktake = "Error - No Matching UID - " & dt.Rows(X1)("UID")
               Exit Function
             End If
@@ -279,6 +285,7 @@ Partial Public Class Online
       Return "Success"
     Catch exp As Exception
       If level = -1 Then ws.Rollback()
+      If stkDb IsNot Nothing Then stkDb.Close()
       Return exp.Message
     End Try
   End Function
