@@ -174,15 +174,16 @@ Partial Public Class Online
 
             dx = String.Join("~|", CLineArray)
 
-            pCheck.Close()
-            rdb.Close()
-            pdb.Close()
-
             GetProductRefStatus = dx
 
         Catch ex As Exception
             GetProductRefStatus = "! " & ex.Message
 
+        Finally
+            If pCheck IsNot Nothing Then pCheck.Close()
+            If sdb IsNot Nothing Then sdb.Close()
+            If rdb IsNot Nothing Then rdb.Close()
+            If pdb IsNot Nothing Then pdb.Close()
         End Try
     End Function
 
