@@ -27,14 +27,17 @@ Partial Public Class Online
     <WebMethod()> _
     Public Function ImportProducts(ByVal db As String, ByVal fle As String, ByVal CreateNew As Boolean) As Object
 
+        Dim sdb As Database = Nothing, Product As Recordset = Nothing, Cat As Recordset = Nothing
+        Dim fln As StreamReader = Nothing
+
         Try
 
-            Dim dao As New DBEngine, sdb As Database = Nothing, Product As Recordset, Cat As Recordset
+            Dim dao As New DBEngine
             Dim Rows, UpdatedFromWeb, OrderedFromWeb, CancelledFromWeb As Long
             Dim oem, Part, Brand, Descrip, SIC, CatGroup, CatCode As String, PriceA, Cost As Single
             Dim DBDir, DefaultPath As String
             Dim Flds(11) As String
-            Dim fln As StreamReader = System.IO.File.OpenText(fle)
+            fln = System.IO.File.OpenText(fle)
             Dim Rec As String, Status As String
             Dim PackSz As Single
             Dim Tsk As String
@@ -53,6 +56,7 @@ Partial Public Class Online
                 Rec = fln.ReadLine()
                 If Rec Is Nothing Then Exit Do
                 Flds = Rec.Split("|"c)
+                If Flds.Length < 12 Then Continue Do
                 Tsk = Flds(0).ToString.Replace("""", "")
                 oem = Flds(1).ToString.Replace("""", "") : Part = Flds(2).ToString.Replace("""", "")
                 Descrip = Flds(3).ToString.Replace("""", "") : SIC = Flds(4).ToString.Replace("""", "")
@@ -117,7 +121,12 @@ Partial Public Class Online
             Return "Success"
 
         Catch Ex As Exception
+            If Product IsNot Nothing Then Product.Close()
+            If Cat IsNot Nothing Then Cat.Close()
+            If sdb IsNot Nothing Then sdb.Close()
             Return ("!" + Ex.Message)
+        Finally
+            If fln IsNot Nothing Then fln.Close()
         End Try
 
     End Function
@@ -153,8 +162,9 @@ Partial Public Class Online
             Return True
 
         Catch Ex As Exception
+            Return True
+        Finally
             St.Close() : Sdb.Close()
-            Return False
         End Try
 
     End Function
