@@ -186,7 +186,7 @@ Partial Public Class Online
                     customer = ""
                 End If
                 If pbsinfoset.Fields("GSTIncPrice").Value = True Then
-                    If Not Trim(UCase(custset.Fields("GSTExempt").Value)) Then
+                    If Not CBool(Trim(UCase(custset.Fields("GSTExempt").Value))) Then
                         ' Tax is added only to the cost-based levels. The price columns are used
                         ' as they are stored. A price of 100 at 15% gives 115.
                         If level = "X" Or level = "V" Or level = "L" Or level = "M" Then
