@@ -9,6 +9,7 @@ Partial Public Class [Online]
         Dim dbJW As New System.Data.DataSet
         Dim eng As DAO.DBEngine = New DAO.DBEngineClass
         Dim WH As String = ""
+        Dim ODB As DAO.Database = Nothing, ODBO As DAO.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -21,8 +22,8 @@ Partial Public Class [Online]
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim ODB As DAO.Database = eng.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim ODBO As DAO.Database = eng.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            ODB = eng.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+            ODBO = eng.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
             Dim sSQL As String
             If LCase(Mid(SrchSQL, 1, 4)) = "part" Then
                 sSQL = "Select Count (*) from Product Where " & SrchSQL
@@ -76,6 +77,11 @@ Partial Public Class [Online]
                 orstProd.Close()
                 ORSTINFO.Close()
                 OrstCust.Close()
+                orstPBSINFO.Close()
+                orstBUSINFO.Close()
+                rsProdCsgn.Close()
+                ODB.Close()
+                ODBO.Close()
                 GetProductPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
@@ -128,7 +134,7 @@ Partial Public Class [Online]
                 orstProd.MoveFirst()
                 Do While Not orstProd.EOF
                     RecsRet = RecsRet + 1
-                    If RecsRet > SearchRecords Then Exit Do
+                    If RecsRet > recs Then Exit Do
                     hdr(1) = fnPad(orstProd.Fields("Part").Value & "")
                     hdr(2) = fnPad(orstProd.Fields("Descr").Value & "")
                     hdr(3) = fnPad(orstProd.Fields("GrpCode").Value & "")
@@ -165,7 +171,7 @@ Partial Public Class [Online]
                         Else
                             sSQL = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(OrstCust.Fields("Custcode").Value & "") & "'"
                         End If
-                        sSQL = sSQL & " and ([Group]='" & CustSrch & "' or Part = '" & orstProd.Fields("Part").Value & "')"
+                        sSQL = sSQL & " and ([Group]='" & Replace(CustSrch, "'", "''") & "' or Part = '" & Replace(orstProd.Fields("Part").Value & "", "'", "''") & "')"
                         sSQL = sSQL & " ORDER BY CustCode " & PA & " , [Group] ASC, QtyPrice ASC"
                         ODBCust = ODB.OpenRecordset(sSQL)
                     End If
@@ -253,6 +259,7 @@ Partial Public Class [Online]
             End If
             Return result
         Catch e As Exception
+            CloseQuiet(ODB) : CloseQuiet(ODBO)
             Return "!" & e.Message
         End Try
     End Function
