@@ -83,7 +83,8 @@ Partial Public Class Online
             End If
             ProdCntRec = objProd.RecordCount
             If objCust.RecordCount = 0 Then
-                objProd.Close() : objINFO.Close() : objCust.Close()
+                objProd.Close() : objINFO.Close() : objCust.Close() : objPBSINFO.Close() : rsProdCsgn.Close()
+                dbVELVATIX.Close() : dbPBO.Close()
                 GetProductQtyPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
@@ -243,6 +244,8 @@ Partial Public Class Online
 
         Catch ex As Exception
             GetProductQtyPriceDX = "!" + ex.Message
+            CloseQuiet(objINFO) : CloseQuiet(objPBSINFO) : CloseQuiet(objCust) : CloseQuiet(rsProdCsgn)
+            CloseQuiet(objcustprice) : CloseQuiet(objProd) : CloseQuiet(dbVELVATIX) : CloseQuiet(dbPBO)
         End Try
     End Function
     Private Function f(ByVal s As String) As String
@@ -260,5 +263,19 @@ Partial Public Class Online
             fnPad = " "
         End If
     End Function
+    Private Sub CloseQuiet(ByVal rs As DAO.Recordset)
+        If rs Is Nothing Then Exit Sub
+        Try
+            rs.Close()
+        Catch
+        End Try
+    End Sub
+    Private Sub CloseQuiet(ByVal db As DAO.Database)
+        If db Is Nothing Then Exit Sub
+        Try
+            db.Close()
+        Catch
+        End Try
+    End Sub
 
 End Class
