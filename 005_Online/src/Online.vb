@@ -92,6 +92,7 @@ Partial Public Class Online
 
                         InStkQty = Val(prod.Fields("InStkQty").Value & "")
                         InWH = 0
+                        ItemCost = 0
 
                         If prod.Fields("ZeroStock").Value = False Then
                             prod.Fields("InstkVal").Value = Val(prod.Fields("InStkqty").Value & "") * Val(prod.Fields("AveCost").Value & "")
@@ -250,9 +251,9 @@ Partial Public Class Online
                         End If
 
                         PrevAveCost = Val(prod.Fields("AveCost").Value & "")
-                        ' Adjust is the stock less this quantity and PrevStk adds it back, so
-                        ' PrevStk equals the current InStkQty.
-                        Adjust = Val(prod.Fields("InStkQty").Value & "") - (TransQty * CsgQty)
+                        ' Adjust is the stock held before this quantity is booked in and PrevStk
+                        ' adds it, so PrevStk is the stock after booking in.
+                        Adjust = Val(prod.Fields("InStkQty").Value & "")
                         PrevStk = Adjust + TransQty * CsgQty
                         prevCost = Cost
 
@@ -265,8 +266,8 @@ Partial Public Class Online
                         Else
                             ' This is a weighted average of the stock already held and the
                             ' quantity booked in at the summed component cost. For example,
-                            ' InStkQty 10, TransQty 4, PrevAveCost 5 and Cost 8 give Adjust 6,
-                            ' PrevStk 10 and AveCost (6*5 + 4*8)/10 = 6.2.
+                            ' InStkQty 10, TransQty 4, PrevAveCost 5 and Cost 8 give Adjust 10,
+                            ' PrevStk 14 and AveCost (10*5 + 4*8)/14 = about 5.86.
                             prod.Fields("AveCost").Value = ((Adjust * PrevAveCost) + (TransQty * CsgQty * Cost)) / PrevStk
                         End If
                         prod.Fields("InstkVal").Value = Val(prod.Fields("InStkqty").Value & "") * Val(prod.Fields("AveCost").Value & "")
@@ -286,13 +287,13 @@ Partial Public Class Online
                             End If
                             PrevAveCostCsgn = Val(prodcsgn.Fields("AveCost").Value & "")
                             PrevStkCsgn = Val(prodcsgn.Fields("InStkQty").Value & "")
-                            PrevStkCsgnTotal = Adjust + TransQty * CsgQty
+                            PrevStkCsgnTotal = PrevStkCsgn + TransQty * CsgQty
                             ' The package is booked into this store's stock, while the components
                             ' above were taken out of it.
                             prodcsgn.Fields("InStkQty").Value = Val(prodcsgn.Fields("InStkQty").Value & "") + (TransQty * CsgQty)
                             prodcsgn.Fields("LastCost").Value = Cost
-                            ' PrevStkCsgnTotal equals PrevStk, the product-wide figure, while
-                            ' PrevStkCsgn is this store's own stock. The first tests keep the
+                            ' PrevStkCsgnTotal is this store's own stock PrevStkCsgn plus the
+                            ' quantity booked in. The first tests keep the
                             ' divisor at 1 or more before dividing.
                             If PrevAveCostCsgn = 0 Or PrevStkCsgn <= 1 Or PrevStkCsgnTotal < 1 Then
                                 prodcsgn.Fields("AveCost").Value = Cost
@@ -362,6 +363,7 @@ Partial Public Class Online
             csgngrh.Close()
             prodcsgn.Close()
             stkMove.Close()
+            kits.Close()
 
             Success = "Success"
 
@@ -370,8 +372,10 @@ Partial Public Class Online
             velvatix.Close()
             prod.Close()
             prodgrh.Close()
+            csgngrh.Close()
             prodcsgn.Close()
             stkMove.Close()
+            If kits IsNot Nothing Then kits.Close()
             ' Rows already saved by UpdateRec before the failure are not undone here.
             Success = "!" & ex.Message
         End Try
