@@ -111,6 +111,7 @@ Partial Public Class Online
                 End If
             Next i
             Dim oDb As DAO.Database = engine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            Try
             Dim iStart As Integer
             Dim iOrdBy As Integer
             iStart = InStr(LCase(SrchSQL), "from ")
@@ -120,13 +121,14 @@ Partial Public Class Online
             If iOrdBy > 0 Then
                 sSelStmt = "Select Count (*) " & Mid(SrchSQL, iStart, iOrdBy - iStart - 1)
             Else
-                sSelStmt = "Select Count (*) " & Mid(SrchSQL, iStart, 200)
+                sSelStmt = "Select Count (*) " & Mid(SrchSQL, iStart)
             End If
             Dim oRec As Recordset = oDb.OpenRecordset(sSelStmt)
             Dim sRecCount As String = 0
             If oRec.RecordCount > 0 Then
                 sRecCount = oRec.Fields(0).Value
             End If
+            oRec.Close()
             oRec = oDb.OpenRecordset(SrchSQL)
             If oRec.RecordCount > 0 Then
                 oRec.MoveFirst()
@@ -169,8 +171,10 @@ Partial Public Class Online
             sRetVal = String.Join("~|", keyVals)
             oRec.Close()
 
-            oDb.Close()
             Return sRetVal
+            Finally
+                oDb.Close()
+            End Try
         Catch ex As Exception
             Return "!" & ex.Message
         End Try
@@ -208,7 +212,12 @@ Partial Public Class Online
                 DBLocation = DBLocation & "\"
             End If
 
-            Dim constr As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write; "
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            Dim constr As String = csb.ConnectionString
 
 
             Dim cmd As String = SrchSQL
@@ -262,13 +271,20 @@ Partial Public Class Online
                 DBLocation = DBLocation & "\"
             End If
 
-            Dim constr As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";"
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            Dim constr As String = csb.ConnectionString
             Dim conn As New OleDb.OleDbConnection(constr)
             Dim sqlcmd As New OleDb.OleDbCommand(UpdateSQL, conn)
             conn.Open()
 
+            Try
             sqlcmd.ExecuteNonQuery()
-            conn.Close()
+            Finally
+                conn.Close()
+            End Try
             Return "Success"
         Catch ex As Exception
             Return "!" & ex.Message
@@ -306,7 +322,12 @@ Partial Public Class Online
                 DBLocation = DBLocation & "\"
             End If
 
-            Dim constr As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            Dim constr As String = csb.ConnectionString
 
             Dim conn As New OleDb.OleDbConnection(constr)
 
@@ -324,7 +345,7 @@ Partial Public Class Online
             conn.Close()
             For c = 0 To ds.Tables(0).Columns.Count - 1
                 For i = 0 To ds.Tables(0).Rows.Count - 1
-                    If IsDBNull(ds.Tables(0).Rows(i).Item(c)) Then ds.Tables(0).Rows(i).Item(c) = " "
+                    If IsDBNull(ds.Tables(0).Rows(i).Item(c)) AndAlso ds.Tables(0).Columns(c).DataType Is GetType(String) Then ds.Tables(0).Rows(i).Item(c) = " "
                 Next i
             Next c
             If RecCount > 0 Then
@@ -332,6 +353,7 @@ Partial Public Class Online
             End If
             conn.Close()
         Catch ex As Exception
+            ds.DataSetName = Mid(ex.Message, 1, 50)
             Return ds
         End Try
 
