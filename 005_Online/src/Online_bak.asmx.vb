@@ -101,7 +101,7 @@ Imports System.Data.SqlServerCe
                 fMode = FileMode.Append
             End If
 
-            fs = New FileStream(DBLocation + "\" + filename, fMode)
+            fs = New FileStream(DBLocation + "\" + Path.GetFileName(filename), fMode)
             Dim sw As New StreamWriter(fs)
 
             For j = 0 To dx1.GetUpperBound(0) - 1
@@ -180,6 +180,7 @@ Imports System.Data.SqlServerCe
                 RS.MoveFirst()
                 CompanyName = RS.Fields("Name").Value & ""
             End If
+            RS.Close()
 
             If k = 0 Then
                 RS = DBS.OpenRecordset(sql)
@@ -250,6 +251,18 @@ Imports System.Data.SqlServerCe
             Return ds.GetXml()
 
         Catch ex As Exception
+            Try
+                If RS IsNot Nothing Then RS.Close()
+            Catch
+            End Try
+            Try
+                If DBS IsNot Nothing Then DBS.Close()
+            Catch
+            End Try
+            Try
+                If DBO IsNot Nothing Then DBO.Close()
+            Catch
+            End Try
             Return "!" & ex.Message
         End Try
     End Function
@@ -309,7 +322,12 @@ Imports System.Data.SqlServerCe
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
 
-            CnStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db + ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+            Dim csb As New DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation + db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            CnStr = csb.ConnectionString
 
             CN = New OleDbConnection(CnStr)
             noRec = 0
@@ -393,10 +411,10 @@ Imports System.Data.SqlServerCe
             SrchSQL = SrchSQL.Replace("*'", "%'")
         End If
 
-        If InStr(SrchSQL, "top") > 0 And InStr(SrchSQL, "top (") = 0 Then
+        If InStr(SrchSQL, "select top ") > 0 And InStr(SrchSQL, "top (") = 0 Then
             Dim a1, a2, a3 As String
             Dim a4 As Integer
-            a4 = InStr(SrchSQL, "top ")
+            a4 = InStr(SrchSQL, "select top ") + 7
             a1 = Mid(SrchSQL, 1, a4 + 3)
             a2 = Trim(Mid(SrchSQL, a4 + 3, Len(SrchSQL)))
             a4 = InStr(a2, " ")
