@@ -39,6 +39,11 @@ Partial Public Class Online
 
         End If
 
+        Dim refDB As DAO.Database = Nothing
+        Dim velvatixDB As DAO.Database = Nothing
+        Dim sRs As DAO.Recordset = Nothing
+        Dim rRs As DAO.Recordset = Nothing
+
         Try
 
             If DBLocation = "." Then
@@ -58,8 +63,8 @@ Partial Public Class Online
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim refDB As DAO.Database = dbEng.OpenDatabase(DBLocation & "pbsref.mdb", False, True, ";pwd=" & dbPwd)
-            Dim velvatixDB As DAO.Database = dbEng.OpenDatabase(DBLocation & "velvatix.mdb", False, True, ";pwd=" & dbPwd)
+            refDB = dbEng.OpenDatabase(DBLocation & "pbsref.mdb", False, True, ";pwd=" & dbPwd)
+            velvatixDB = dbEng.OpenDatabase(DBLocation & "velvatix.mdb", False, True, ";pwd=" & dbPwd)
 
             'create return array
             '([Part] , oem, [Descr] , price1, price2, price3, price4, currcost, [BarCode] ,[PackSize] ,[PrefSupp] ,[GrpCode] ,[SubGroup],[Codefield],[InStkQty],[CustOrdQty],[BkOrdQty]
@@ -87,8 +92,6 @@ Partial Public Class Online
             retRecs(0) = String.Join("~_", retTag)
 
             'first get the product details
-            Dim sRs As DAO.Recordset
-            Dim rRs As DAO.Recordset
             Dim y As Integer = 0
             Dim rcdCount As Integer = 0
             sRs = velvatixDB.OpenRecordset(PartSQL)
@@ -169,7 +172,7 @@ Partial Public Class Online
 
             End If
 
-            If rcdCount > 100 Then
+            If rcdCount > 100 Or y >= MaxRecs Then
 
                 Dim cRs As DAO.Recordset
                 Dim frm1 As Integer = InStr(LCase(PartSQL), "from ")
@@ -178,7 +181,7 @@ Partial Public Class Online
                 If ordby1 > 0 Then
                     sqlCount = "Select Count (*) " & Mid(PartSQL, frm1, ordby1 - frm1 - 1)
                 Else
-                    sqlCount = "Select Count (*) " & Mid(PartSQL, frm1, 200)
+                    sqlCount = "Select Count (*) " & Mid(PartSQL, frm1)
                 End If
 
                 cRs = velvatixDB.OpenRecordset(sqlCount)
@@ -187,6 +190,7 @@ Partial Public Class Online
                 If cRs.RecordCount > 0 Then
                     rcdCount = cRs.Fields(0).Value
                 End If
+                cRs.Close()
 
                 'then count the ref part details
                 frm1 = InStr(LCase(RefSQL), "from ")
@@ -194,7 +198,7 @@ Partial Public Class Online
                 If ordby1 > 0 Then
                     sqlCount = "Select Count (*) " & Mid(RefSQL, frm1, ordby1 - frm1 - 1)
                 Else
-                    sqlCount = "Select Count (*) " & Mid(RefSQL, frm1, 200)
+                    sqlCount = "Select Count (*) " & Mid(RefSQL, frm1)
                 End If
 
                 cRs = refDB.OpenRecordset(sqlCount)
@@ -202,6 +206,7 @@ Partial Public Class Online
                 If cRs.RecordCount > 0 Then
                     rcdCount += cRs.Fields(0).Value
                 End If
+                cRs.Close()
 
 
             End If
@@ -213,9 +218,8 @@ Partial Public Class Online
                 retTag(0) = rcdCount
                 retRecs(1) = String.Join("~_", retTag)
 
-                ReDim Preserve retRecs(y)
-
             End If
+            ReDim Preserve retRecs(y)
 
             retVal = String.Join("~|", retRecs)
 
@@ -228,6 +232,13 @@ Partial Public Class Online
 
         Catch ex As Exception
             Dim retVal1 As String = "!" & ex.Message
+            Try
+                If sRs IsNot Nothing Then sRs.Close()
+                If rRs IsNot Nothing Then rRs.Close()
+                If refDB IsNot Nothing Then refDB.Close()
+                If velvatixDB IsNot Nothing Then velvatixDB.Close()
+            Catch
+            End Try
             GetPartAndRefDX = retVal1
         End Try
 
