@@ -10,7 +10,7 @@ Public Class PDARequest
             sql = Request.QueryString.Item(0)
             DBLoc = Request.QueryString.Item(1)
             db = Request.QueryString.Item(2)
-            area = Request.QueryString.Item(3)
+            If Request.QueryString.Count > 3 Then area = Request.QueryString.Item(3) Else area = ""
         Else
             sql = "Select top 20 UID,Part,BarCode,Descr,Location,InStkQty,STUpdated from Product where (Part Like '1090*' or BarCode = 'spp') Order By Part"
             DBLoc = "c:\pbsvb"
@@ -28,6 +28,7 @@ Public Class PDARequest
         Dim ResultString As String = ""
         Dim RetStr As String
         Dim fld As DAO.Field
+        Dim db1 As Database = Nothing, rs As Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory()
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
@@ -40,7 +41,6 @@ Public Class PDARequest
             SrchSQL = SrchSQL.Replace("`", "<")
 
             '*******************Replace filter with line count**********************
-            Dim db1 As Database, rs As Recordset
             db1 = DBE.OpenDatabase(DBLocation & db, , True, "")
 
             Dim pos1, pos2 As Integer
@@ -50,12 +50,13 @@ Public Class PDARequest
             If pos2 > 0 Then
                 sql2 = "Select Count (*) " & Mid(SrchSQL, pos1, pos2 - pos1 - 1)
             Else
-                sql2 = "Select Count (*) " & Mid(SrchSQL, pos1, 200)
+                sql2 = "Select Count (*) " & Mid(SrchSQL, pos1)
             End If
             rs = db1.OpenRecordset(sql2)
 
             Dim TotLines As String = 0
             If rs.RecordCount > 0 Then TotLines = rs(0).Value
+            rs.Close()
             rs = db1.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -136,6 +137,14 @@ Public Class PDARequest
         Catch ex As Exception
             Dim ErrorDetails As String = "!" & ex.Message
             RetStr = ErrorDetails
+            Try
+                If rs IsNot Nothing Then rs.Close()
+            Catch
+            End Try
+            Try
+                If db1 IsNot Nothing Then db1.Close()
+            Catch
+            End Try
         End Try
         Return RetStr
     End Function
@@ -173,12 +182,13 @@ Public Class PDARequest
             If pos2 > 0 Then
                 sql2 = "Select Count (*) " & Mid(SrchSQL, pos1, pos2 - pos1 - 1)
             Else
-                sql2 = "Select Count (*) " & Mid(SrchSQL, pos1, 200)
+                sql2 = "Select Count (*) " & Mid(SrchSQL, pos1)
             End If
             rs = PB.OpenRecordset(sql2)
 
             Dim TotLines As String = 0
             If rs.RecordCount > 0 Then TotLines = rs(0).Value
+            rs.Close()
             rs = PB.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -267,6 +277,10 @@ Public Class PDARequest
         Catch ex As Exception
             Dim ErrorDetails As String = "!" & ex.Message
             RetStr = ErrorDetails
+            Try
+                If PB IsNot Nothing Then PB.Close()
+            Catch
+            End Try
         End Try
         Return RetStr
     End Function
