@@ -5,7 +5,7 @@ Public Class PDAUpdate
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim dbName, dx, updRes As String
         Response.ContentType = "text/xml"
-        If Request.QueryString.Count > 4 Then
+        If Request.QueryString.Count > 6 Then
             dbName = Request.QueryString(0)
             dx = Request.QueryString(1)
             Dim code, descr, barcode, lcn, area As String
@@ -25,7 +25,7 @@ Public Class PDAUpdate
             barcode = "bc"
             lcn = "11"
             area = "NSW"
-            updRes = UpdateProdLcnDX(dbName, dx, code, descr, barcode, lcn, area)
+            updRes = "!Invalid parameters"
         End If
         Response.Write(updRes)
     End Sub
@@ -73,8 +73,7 @@ Public Class PDAUpdate
                 If LCase(hdrs(1)) = "uid" Then
                     rs.Seek("=", col(1))
                 Else
-                    UpdateUIDDX = "!Invalid UID"
-                    Exit Function
+                    Throw New Exception("Invalid UID")
                 End If
                 If Not rs.NoMatch Then
                     'edit record
@@ -150,6 +149,7 @@ Public Class PDAUpdate
         Dim OhdMargin As Integer
         Dim soh As Single
         Try
+            ws.BeginTrans()
             trnCount = -1
             endl = Chr(155)
             enquote = Chr(149)
@@ -173,11 +173,15 @@ Public Class PDAUpdate
 
             prodRS.Seek("=", prt)
             If Not prodRS.NoMatch Then
-                EditRec(prodRS)
+                If EditRec(prodRS) = False Then
+                    Throw New Exception("Locking Error-Edit" & prodRS.Name)
+                End If
                 If Trim(barcode) > "" Then prodRS.Fields("BarCode").Value = Trim(barcode)
                 If Trim(lcn) > "" Then prodRS.Fields("Location").Value = Trim(lcn)
                 If Trim(descr) > "" Then prodRS.Fields("Descr").Value = Trim(descr)
-                UpdateRec(prodRS)
+                If UpdateRec(prodRS) = False Then
+                    Throw New Exception("Locking Error-Update" & prodRS.Name)
+                End If
             End If
 
             For i = 1 To xCount
@@ -286,6 +290,7 @@ Public Class PDAUpdate
                 End If
             End If
 
+            ws.CommitTrans(0)
             prodRS.Close()
             csgnRS.Close()
             xLoc.Close()
@@ -293,6 +298,9 @@ Public Class PDAUpdate
             localDb.Close()
             UpdateProdLcnDX = "Success"
         Catch ex As Exception
+            If trnCount = -1 Then
+                ws.Rollback()
+            End If
             localDb.Close()
             UpdateProdLcnDX = "!" & ex.Message
         End Try
