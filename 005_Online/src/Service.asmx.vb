@@ -27,6 +27,10 @@ Partial Public Class CentralService
 
         Dim DB As DAO.DBEngine
         DB = New DAO.DBEngineClass
+        Dim DBE As DAO.Database = Nothing
+        Dim DBE2 As DAO.Database = Nothing
+        Dim T1 As DAO.Recordset = Nothing
+        Dim rs1 As DAO.Recordset = Nothing
         Try
 
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
@@ -39,18 +43,16 @@ Partial Public Class CentralService
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
             Dim CoName As String = ""
-            Dim DBE As DAO.Database
-            Dim DBE2 As DAO.Database
             DBE = DB.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
             DBE2 = DB.OpenDatabase(DBLocation & "\PBO.Mdb", , True, "")
-            Dim T1 As DAO.Recordset = DBE.OpenRecordset("Select Name from Info")
+            T1 = DBE.OpenRecordset("Select Name from Info")
 
             If T1.RecordCount > 0 Then
                 T1.MoveFirst()
                 CoName = T1.Fields("Name").Value & ""
             End If
+            T1.Close()
 
-            Dim rs1 As DAO.Recordset
             If PBO = 0 Then
                 rs1 = DBE.OpenRecordset(SrchSQL)
             Else
@@ -110,6 +112,13 @@ Partial Public Class CentralService
             Return MstrDs
         Catch ex As Exception
             Dim Note As String = ex.Message
+            CloseDao(rs1)
+            CloseDao(T1)
+            CloseDao(DBE2)
+            CloseDao(DBE)
+            MT.Columns.AddRange(New DataColumn() {DC1, DC2, DC3, DC4})
+            MT.Rows.Add(False, Note, SrchSQL, 0)
+            MstrDs.Tables.Add(MT)
             Return MstrDs
         End Try
     End Function
@@ -123,6 +132,10 @@ Partial Public Class CentralService
 
         Dim Message As String
         Dim Trans As Integer = 0
+        Dim DBE As DAO.Database = Nothing
+        Dim T1 As DAO.Recordset = Nothing
+        Dim T3 As DAO.Recordset = Nothing
+        Dim T4 As DAO.Recordset = Nothing
 
         Try
 
@@ -138,14 +151,13 @@ Partial Public Class CentralService
             Dim R2 As Integer
 
 
-            Dim DBE As DAO.Database
             DBE = DB.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, "")
 
-            Dim T1 As DAO.Recordset = DBE.OpenRecordset("Info")
+            T1 = DBE.OpenRecordset("Info")
 
-            Dim T3 As DAO.Recordset = DBE.OpenRecordset("Product")
+            T3 = DBE.OpenRecordset("Product")
             T3.Index = "Part"
-            Dim T4 As DAO.Recordset = DBE.OpenRecordset("ProdCsgn")
+            T4 = DBE.OpenRecordset("ProdCsgn")
             T4.Index = "Part"
 
             Dim UpdNo As String
@@ -237,6 +249,10 @@ Partial Public Class CentralService
 
         Catch ex As Exception
             If Trans = -1 Then DB.Rollback()
+            CloseDao(T1)
+            CloseDao(T3)
+            CloseDao(T4)
+            CloseDao(DBE)
             Message = "!" & ex.Message
             Return Message
 
@@ -253,6 +269,8 @@ Partial Public Class CentralService
 
         Dim Message As String
         Message = ""
+        Dim DBE As DAO.Database = Nothing
+        Dim rs1 As DAO.Recordset = Nothing
 
         Try
 
@@ -264,20 +282,19 @@ Partial Public Class CentralService
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim DBE As DAO.Database
             DBE = DB.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
 
-            Dim rs1 As DAO.Recordset
             Dim RecCount As Long = 0
             If GetRecordCount = True Then
 
                 Dim FromPos As Integer = InStr(LCase(SrchSQL), "from ")
                 Dim WherePos As Integer = InStr(LCase(SrchSQL), "order by")
                 Dim NewSrchSQL As String
-                If WherePos > 0 Then NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, WherePos - FromPos - 1) Else NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, 200)
+                If WherePos > 0 Then NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, WherePos - FromPos - 1) Else NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos)
 
                 rs1 = DBE.OpenRecordset(NewSrchSQL)
                 If rs1.RecordCount > 0 Then RecCount = Val(rs1.Fields(0).Value) Else 'Error NO RECORDS
+                rs1.Close()
             Else
                 RecCount = 0
             End If
@@ -334,6 +351,8 @@ Partial Public Class CentralService
             GetF11 = Message
         Catch ex As Exception
 
+            CloseDao(rs1)
+            CloseDao(DBE)
             Message = "!" & ex.Message
             GetF11 = Message
 
@@ -349,6 +368,8 @@ Partial Public Class CentralService
 
         Dim Message As String
         Message = ""
+        Dim DBE As DAO.Database = Nothing
+        Dim rs1 As DAO.Recordset = Nothing
 
         Try
 
@@ -360,20 +381,19 @@ Partial Public Class CentralService
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim DBE As DAO.Database
             DBE = DB.OpenDatabase(DBLocation & "\VELVATIX.Mdb", , True, "")
 
-            Dim rs1 As DAO.Recordset
             Dim RecCount As Long = 0
             If GetRecordCount = True Then
 
                 Dim FromPos As Integer = InStr(LCase(SrchSQL), "from ")
                 Dim WherePos As Integer = InStr(LCase(SrchSQL), "order by")
                 Dim NewSrchSQL As String
-                If WherePos > 0 Then NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, WherePos - FromPos - 1) Else NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, 200)
+                If WherePos > 0 Then NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos, WherePos - FromPos - 1) Else NewSrchSQL = "Select Count (*) " & Mid(SrchSQL, FromPos)
 
                 rs1 = DBE.OpenRecordset(NewSrchSQL)
                 If rs1.RecordCount > 0 Then RecCount = Val(rs1.Fields(0).Value) Else 'Error NO RECORDS
+                rs1.Close()
             Else
                 RecCount = 0
             End If
@@ -439,11 +459,20 @@ Partial Public Class CentralService
 
         Catch ex As Exception
 
+            CloseDao(rs1)
+            CloseDao(DBE)
             Message = "!" & ex.Message
             receivedx = Message
 
         End Try
 
     End Function
+
+    Private Sub CloseDao(ByVal Obj As Object)
+        Try
+            If Not Obj Is Nothing Then Obj.Close()
+        Catch
+        End Try
+    End Sub
 
 End Class
