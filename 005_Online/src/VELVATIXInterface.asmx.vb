@@ -121,7 +121,7 @@ Partial Public Class Online
             ' The first sale date is set only once, while the last sale date is overwritten by
             ' every sale.
             If Not IsDate(ms.Fields("FSaleDate").Value & "") Then
-                ms.Fields("FSaleDate").Value = ps.Fields("duedate")
+                ms.Fields("FSaleDate").Value = ps.Fields("duedate").Value
             End If
             ' The modified stamp comes from the system date in Info, not the clock.
             ms.Fields("LastModified").Value = info.Fields("VelvatixDate").Value
@@ -205,6 +205,7 @@ Partial Public Class Online
                 ps.Fields("InStkQty").Value = Val(ms.Fields("InStkQty").Value & "")
                 ps.Fields("WHQty").Value = whQty
                 pc.Close()
+                pc = Nothing
             End If
 
             ' The product is saved only after the consignment figures have set its stock fields.
@@ -286,6 +287,9 @@ Partial Public Class Online
             ms.Close()
             pg.Close()
             mw.Close()
+            If pc IsNot Nothing Then
+                pc.Close()
+            End If
             UpdateProductStats = "!" & ex.Message
         End Try
     End Function
