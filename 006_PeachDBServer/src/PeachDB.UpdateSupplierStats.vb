@@ -78,6 +78,9 @@ Partial Public Class PeachDB
             sgs.Close()
             Return "Success"
         Catch ex As Exception
+            CloseQuietly(pbsi)
+            CloseQuietly(ss)
+            CloseQuietly(sgs)
             Return "!" & ex.Message
         End Try
     End Function
