@@ -83,7 +83,7 @@ Partial Public Class PeachDB
             Product.Fields("LPurDate").Value = ps.Fields("duedate").Value
             ' The first purchase date is set only while the stored value is not a valid date.
             If Not IsDate(Product.Fields("FPurDate").Value & "") Then
-                Product.Fields("FPurDate").Value = ps.Fields("duedate")
+                Product.Fields("FPurDate").Value = ps.Fields("duedate").Value
             End If
             Product.Fields("LastModified").Value = Info.Fields("VelvatixDate").Value
             If CsgnYN = True Then
@@ -111,7 +111,7 @@ Partial Public Class PeachDB
                 ProdCsgn.Fields("LocalVal").Value = Val(ProdCsgn.Fields("LocalQty").Value & "") * Val(ProdCsgn.Fields("AveCost").Value & "")
                 ProdCsgn.Fields("LPurDate").Value = ps.Fields("duedate").Value
                 If Not IsDate((ProdCsgn.Fields("FPurDate").Value & "")) Then
-                    ProdCsgn.Fields("FPurDate").Value = ps.Fields("duedate")
+                    ProdCsgn.Fields("FPurDate").Value = ps.Fields("duedate").Value
                 End If
                 If UpdateRec(ProdCsgn) = False Then
                     Throw New System.Exception("Error-Update " & ProdCsgn.Name & "-" & errorMessage)
@@ -131,8 +131,8 @@ Partial Public Class PeachDB
                 dblCons = Val(ps.Fields("Supp").Value & "")
                 vdblCost = Val(ps.Fields("Price").Value & "")
                 dblAvgCost = Val(Product.Fields("AveCost").Value & "")
-                LastCsgnQty = Val(Product.Fields("InStkQty").Value & "") - dblCons
-                PrevQty = Val(Product.Fields("InStkQty").Value & "")
+                LastCsgnQty = Val(Product.Fields("InStkQty").Value & "")
+                PrevQty = LastCsgnQty + dblCons
                 ' A zero quantity leaves AveCost untouched. A negative quantity still goes through
                 ' the averaging.
                 If dblCons <> 0 Then
@@ -218,10 +218,24 @@ Partial Public Class PeachDB
             Exit Function
         Catch ex As Exception
             UpdateProductGIStats = "!" & ex.Message
+            CloseQuietly(ProdCsgn)
+            CloseQuietly(Info)
+            CloseQuietly(Product)
+            CloseQuietly(ProdGraph)
+            CloseQuietly(CsgnGrph)
             Exit Function
         End Try
 
     End Function
+
+    Private Sub CloseQuietly(ByVal rs As DAO.Recordset)
+        If rs Is Nothing Then Exit Sub
+        Try
+            rs.Close()
+        Catch
+            ' Already closed.
+        End Try
+    End Sub
 
 #End Region
 
