@@ -93,6 +93,10 @@ Partial Public Class PeachDB
             ' A leading "!" marks failure, and the rest of the text tells which step and table
             ' failed.
             UpdateStocktake = "!" & ex.Message
+            CloseQuietly(qcsgn)
+            CloseQuietly(pgrec)
+            CloseQuietly(pdrec)
+            CloseQuietly(rsInfo)
         End Try
     End Function
 
@@ -189,6 +193,10 @@ Partial Public Class PeachDB
             UpdateCSGN = "Success"
         Catch ex As Exception
             UpdateCSGN = "!" & ex.Message
+            CloseQuietly(qcsgn)
+            CloseQuietly(pgrec)
+            CloseQuietly(pdrec)
+            CloseQuietly(rsInfo)
         End Try
     End Function
 
