@@ -29,6 +29,7 @@ Partial Public Class PeachDB
         ' The first character is the level letter and characters 2 to 6 are the discount, so "B10"
         ' means Price2 less 10%.
         Disc = Val(Mid(PriceLvl, 2, 5))
+        If Mid(PriceLvl, 1, 2) = "CD" Then Disc = Val(Mid(PriceLvl, 3, 5))
         ' Price Level String & Numeric
         If Val(Mid(PriceLvl, 1, 1)) > 0 Then
             ' A level starting with a digit is a plain discount off Price1, so "15" gives 15%. It
@@ -69,7 +70,7 @@ Partial Public Class PeachDB
             ' Parent Use Retail Price
             If pbsinfoset.Fields("RefpriceB").Value = True And (Not Left(custset.Fields("PriceLvl").Value & "", 1) = "A") Then
                 ' Override
-                CRefPrice = CDbl(ps.Fields("Price2").Value & "")
+                CRefPrice = Val(ps.Fields("Price2").Value & "")
             End If
         Else
             CRefPrice = Retail
