@@ -24,16 +24,16 @@ Partial Public Class PeachDB
         Dim temp As String
         If IsDBNull(fld) Then fld = ""
         temp = Strings.Trim(fld)
-        ' Tests fld before trimming, so whitespace-only text comes back empty rather than as one
+        ' Tests the trimmed text, so whitespace-only text comes back as one
         ' space.
-        If fld = "" Then temp = " "
+        If temp = "" Then temp = " "
         Return temp
     End Function
 
     Public Function UpdateCustomerOrderDS(ByVal ds As DataSet, ByVal DBLocation As String) As String
 
         If File.Exists("c:\pbsvb\peachordertest4.xml") Then
-            Dim fs As StreamReader = File.OpenText("c:\pbsvb\peachordertest4.xml")
+            Using fs As StreamReader = File.OpenText("c:\pbsvb\peachordertest4.xml")
             Dim s As String
             s = fs.ReadToEnd()
             Dim dt As New DataTable()
@@ -42,7 +42,7 @@ Partial Public Class PeachDB
             ' Rows from the file are added to the caller's dataset before the update, so they are
             ' saved too.
             ds.ReadXml(myreader, XmlReadMode.InferSchema)
-            fs.Close()
+            End Using
         End If
 
 
