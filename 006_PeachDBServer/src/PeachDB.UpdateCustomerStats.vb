@@ -93,7 +93,7 @@ Partial Public Class PeachDB
 
             ' The first-sale date is set only once, while the field is still empty.
             If Trim(rsCustomer.Fields("FSale").Value & "") = "" Then
-                rsCustomer.Fields("Fsale").Value = ps.Fields("duedate")
+                rsCustomer.Fields("Fsale").Value = ps.Fields("duedate").Value
             End If
 
             ' This uses the date held on the current Info record, while the billing update below
