@@ -63,6 +63,17 @@ Public Class CustomerOrderTests
     End Sub
 
     <Fact>
+    Public Sub ResentOrderRewritesItsFile()
+        Using t As New TestDatabases
+            Seed(t)
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1") & "~|1~_P1~_ ~_Nut~_ORD~_1~_1~_ ~_ ~_4.00~_4.00~_ ", t.Folder))
+            ' Slip 41 sent again with one line of two: its file holds the heading and that line.
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1").Replace("~_~_PO7", "~_41~_PO7"), t.Folder))
+            Assert.Equal(2, File.ReadAllLines(Path.Combine(t.Folder, "POLData", "CO_41.txt")).Length)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingCustomerRollsBack()
         Using t As New TestDatabases
             Seed(t)

@@ -141,6 +141,14 @@ Public Class GenericQueriesTests
     End Sub
 
     <Fact>
+    Public Sub FieldsDxCountsALongQueryWithoutOrder()
+        Using t = Shop()
+            Dim sql As String = "Select Part, Descr from Product where Part = 'P1' or Part = 'P2'" & String.Concat(Enumerable.Repeat(" or Part = 'NONE'", 12))
+            Assert.StartsWith("2_Part_Descr|", New Online.CentralService().GetFieldsDX(sql, t.Folder, "VELVATIX.Mdb"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BangAnswers()
         Using t = Shop()
             Dim svc As New Online.Online
@@ -150,6 +158,13 @@ Public Class GenericQueriesTests
             ' No rows: GetDSX says so, the other dx methods answer an empty string.
             Assert.Equal("!Not Found...", svc.GetDSX("Select Part from Product where Part = 'Q'", t.Folder, "VELVATIX.Mdb"))
             Assert.Equal("", svc.GetPDX("Select Part from Product where Part = 'Q'", t.Folder, "VELVATIX.Mdb"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceCountsALongQueryWithoutOrderBy()
+        Using t = Shop()
+            Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
 End Class

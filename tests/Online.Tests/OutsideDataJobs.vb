@@ -78,6 +78,8 @@ Public Class OutsideDataJobs
                          "~|1~_WA-12~_Wiper~_BOSCH~_B1~_10.00~_5.00~_O1~_111~_REF~_1~_10.00~_9.00~_8.00~_7.50~_" &
                          "~|2~_WA12B~_Wiper blade~_BOSCH~_B3~_2.00~_1.00~_O3~_113~_NEW~_2~_2.00~_2.00~_2.00~_2.00~_",
                          New Online.Online().GetRefPartsSQLDX("wa-12", "", "bosch", t.Location, 10, "velvatix.sdf"))
+            ' An empty part finds every part of the brand.
+            Assert.Equal(4, New Online.Online().GetRefPartsSQLDX("", "", "bosch", t.Location, 10, "velvatix.sdf").Split({"~|"}, StringSplitOptions.None).Length)
         End Using
     End Sub
 

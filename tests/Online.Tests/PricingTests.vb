@@ -58,11 +58,51 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub NoRecordCountMeansTen()
+        Using t As New TestDatabases
+            Seed(t)
+            Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 0, "C1").Split({"~|"}, StringSplitOptions.None)
+            Assert.Equal("P1", rows(1).Split({"~_"}, StringSplitOptions.None)(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TaxInclusiveShopPricesAQuantityBreak()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE VELVATIXInfo SET GSTIncPrice = 1")
+            Dim qty As String = New Online.Online().GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 10, "C1", 10)
+            Assert.Equal("11.00", qty.Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)(8))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingCustomerAnswersBang()
         Using t As New TestDatabases
             Seed(t)
             Assert.Equal("!Customer Not Found...", New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C9"))
             Assert.Equal("! Customer Not Found...", New Online.Online().GetProductStatus("h~|0~_P1", "", "C9", t.Folder))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceZeroRecordsGivesTheDefaultPage()
+        Using t As New TestDatabases
+            Seed(t)
+            Dim svc As New Online.CentralService
+            Assert.StartsWith("1_P1_Nut_", svc.GetProductPriceDX("Product.Part = 'P1'", "", t.Folder, 0, "C1").Split("|"c)(1))
+            Assert.Equal(1, svc.GetProductPrice("Product.Part = 'P1'", "", t.Folder, 0, "C1").Tables(0).Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GroupFixedPriceDoesNotBeatACheaperGroupDiscount()
+        Using t As New TestDatabases
+            Seed(t)
+            ' Price2 less 20% is 12, below the group's fixed price of 14.
+            t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], Disc, QtyPrice) VALUES ('C1', 'G', 'B20', NULL)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], GrpPrice, QtyPrice) VALUES ('C1', 'G', 14, 0)")
+            Assert.Equal("12.00", New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
         End Using
     End Sub
 End Class

@@ -24,7 +24,7 @@ Public Class ProductImportTests
     Public Sub ImportProductsAddsAndUpdatesReferenceParts()
         Using t = RefDb()
             ' Task|OEM|Part|Desc|SIC|Brand|Status|Cost|PackSize|CatGroup|CatCode|PriceA; OEMs of 9 characters or less are skipped.
-            Dim f As String = Lines(t, "1|""OEM0000001""|P1|Brake pad|BRAK01|Bosch|N|10.5|4|BR|BRK|19.75",
+            Dim f As String = Lines(t, "1|""OEM0000001""|P1|Brake pad|BRAK01|Bosch|N|10.5|4|BR|BRK|19.75", "",
                                        "1|OEM0000002|.|.|ZZZZ|.|O|1|1|.|.|2",
                                        "1|123456789|P3|Short|BRAK|B|N|1|1|B|B|1")
             Dim db As String = t.PathOf("VELVATIXRef.Mdb")

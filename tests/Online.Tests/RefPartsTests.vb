@@ -66,6 +66,8 @@ Public Class RefPartsTests
             Assert.Equal("2_Part_Desc_Brand_Supplier_Price_Cost_OEM_BarCode_Status_|1_AB1_Brake pad_ STOCK _S1_20.00_10.00_O1_111_3_|2_AB1-R_Ref pad_BRB_M1_30.00_15.00___REF_",
                          svc.GetRefPartsDX("AB1", "", "BRB", t.Folder, 10))
             Assert.Equal("Part|1_Q_N_R_Q", svc.GetPartQty("Part|1_AB1_CD5_AB1-R_ALT7", "BRB", t.Folder))
+            ' AB, not ending in a digit, finds AB1 in stock after a part that ends in one.
+            Assert.Equal("Part|1_Q_Q", svc.GetPartQty("Part|1_AB1_AB", "BRB", t.Folder))
         End Using
     End Sub
 End Class

@@ -42,4 +42,13 @@ Public Class StoreLevelsTests
             Assert.Equal("", svc.GetF11("Select Part from ProdCsgn where Part = 'P2'", t.Folder, True))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CountOfALongQueryWithoutOrder()
+        Using t = Shop()
+            ' The count is taken over all of the text after From, however long.
+            Dim sql As String = "Select Part from ProdCsgn where Part = 'P1'" & String.Concat(Enumerable.Repeat(" or Part = 'NONE'", 15))
+            Assert.Equal("1~_~|P1~_", New Online.Online().GetF11(sql, t.Folder, True))
+        End Using
+    End Sub
 End Class

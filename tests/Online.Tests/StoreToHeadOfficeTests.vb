@@ -54,8 +54,8 @@ Public Class StoreToHeadOfficeTests
 
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_Price~_Nett~_DueDate" &
                 "~|1~_GI7~_1~_GI~_STAT~_P~_P1~_4~_8~_32~_2026-03-15", "StkTrans", "IDLine", 2))
-            ' (6 before * 5 + 4 received * 8) / 10
-            Assert.Equal("14.0|4.0|6.2|8|5.0|4.0|32", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||LastCost||'|'||AllocQty||'|'||PurQtyMtd||'|'||PurValMtd FROM Product"))
+            ' (10 before * 5 + 4 received * 8) / 14
+            Assert.Equal("14.0|4.0|5.8571|8|5.0|4.0|32", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||LastCost||'|'||AllocQty||'|'||PurQtyMtd||'|'||PurValMtd FROM Product"))
             Assert.Equal(10L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'ST1'"))
 
             ' A payment two months after the invoice's date comes off the sixty days balance.
@@ -115,6 +115,23 @@ Public Class StoreToHeadOfficeTests
     End Sub
 
     <Fact>
+    Public Sub KitMadeAgainAfterItsSaleIsCostedOnTheStockHeld()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET AutoKit = 1")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (SupressKitTrn) VALUES (0)")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET ZeroStock = 0")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, ZeroStock, InStkQty, AveCost) VALUES ('K1', 0, 10, 5)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty, AveCost) VALUES ('K1', 'ST1', 10, 5)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Kit (KitCode, KitPart, KitQty) VALUES ('K1', 'P1', 2)")
+            ' 4 of 10 kits at 5 are sold and 4 made again of 2 parts at 5: (6 * 5 + 4 * 10) / 10 in the item and the store.
+            Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_DueDate~_BatchNo" &
+                "~|1~_IE5~_1~_IE~_STAT~_P~_K1~_4~_2026-03-15~_4", "StkTrans", "IDLine", 2))
+            Assert.Equal("10|7|7", t.Scalar("VELVATIX.Mdb", "SELECT printf('%g|%g|%g', p.InStkQty, p.AveCost, c.AveCost) FROM Product p, ProdCsgn c WHERE p.Part = 'K1' AND c.Part = 'K1' AND c.Area = 'ST1'"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StoreOrderGoesToTheOrdersDatabaseOnANewPackingSlip()
         Using t As New TestDatabases
             Seed(t)
@@ -147,6 +164,10 @@ Public Class StoreToHeadOfficeTests
             Assert.Equal("Success", svc.UpdateVELVATIXData(ds, db))
             Assert.Equal("Hex nut|2.5", t.Scalar("VELVATIX.Mdb", "SELECT Descr||'|'||Price1 FROM Product WHERE UID = 1"))
             Assert.Equal(1L, t.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Product WHERE Descr = 'Pin' AND UID <> 99"))
+            ' A Null text clears the field.
+            table.Rows.Clear() : table.Rows.Add("1", DBNull.Value, "")
+            Assert.Equal("Success", svc.UpdateVELVATIXData(ds, db))
+            Assert.Equal(1L, t.Scalar("VELVATIX.Mdb", "SELECT Descr IS NULL FROM Product WHERE UID = 1"))
 
             Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "Price1", "12.5"))
             Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "ZeroStock", "true"))
@@ -202,9 +223,36 @@ Public Class StoreToHeadOfficeTests
             Assert.Equal("Success", svc.UpdateDX("RecordCount_Reference_InvNo_CustSupp_Amount_TrnDate_ApplyDate_Batch" &
                 "|1_SP4_INV3_S1_20_2026-03-20_2026-03-15_4", "InvPmt", "Reference", 2, "ST1", t.Folder))
             Assert.Equal("32|20|15|15", t.Scalar("VELVATIX.Mdb", "SELECT PurValMtd||'|'||PaidMtd||'|'||[Current]||'|'||Total FROM Supplier"))
-            Assert.Equal("13.0|6.0|6.2|4.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||PurQtyMtd FROM Product"))
+            Assert.Equal("13.0|6.0|5.8571|4.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||AveCost||'|'||PurQtyMtd FROM Product"))
             Assert.Equal("7.0|6.0", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(InStkQty, '|') FROM (SELECT InStkQty FROM ProdCsgn ORDER BY Area)"))
             Assert.Equal("20|15", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceNewCustomerTakesTheSaleNameAndAddress()
+        Using t As New TestDatabases
+            Seed(t)
+            Assert.Equal("Success", New Online.CentralService().UpdateDX("RecordCount_ID_TrnType_Source_CustCode_BillTo_Name_Address1_DueDate_SubTotal_Profit_Total_UnPaid" &
+                "|1_IE56_IE_STAT_C7_C7_Ann Lee_2 High St_2026-03-15_20_8_22_22", "Pbstrans", "ID", 1, "ST1", t.Folder))
+            Assert.Equal("Ann Lee|2 High St|ST1", t.Scalar("VELVATIX.Mdb", "SELECT Name||'|'||Address1||'|'||Area FROM Customer WHERE CustCode = 'C7'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceKitsBuiltAfterASaleAverageTheKitCost()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET AutoKit = 1")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (SupressKitTrn) VALUES (0)")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET ZeroStock = 0")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, ZeroStock, InStkQty, AveCost) VALUES ('K1', 0, 10, 20)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO ProdCsgn (Part, Area, InStkQty) VALUES ('K1', 'ST1', 10)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Kit (KitCode, KitPart, KitQty) VALUES ('K1', 'P1', 2)")
+            ' 2 kits sold are built again from 2 x P1 at 5: 8 left at 20 and 2 new at 10 average 18.
+            Assert.Equal("Success", New Online.CentralService().UpdateDX("RecordCount_ID_Lne_TrnType_Source_PartsLabour_Part_Supp_DueDate_BatchNo" &
+                "|1_IE5_1_IE_STAT_P_K1_2_2026-03-15_4", "StkTrans", "IDLine", 2, "ST1", t.Folder))
+            Assert.Equal("10.0|18", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||AveCost FROM Product WHERE Part = 'K1'"))
         End Using
     End Sub
 End Class

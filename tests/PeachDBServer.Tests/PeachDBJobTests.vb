@@ -226,4 +226,25 @@ Public Class PeachDBJobTests
             db.Close()
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RetailReferenceOfAPartWithoutPrice2()
+        Using dbs As TestDatabases = Shop()
+            dbs.Exec("VELVATIX.Mdb", "UPDATE Info SET PrntRetail = 1")
+            dbs.Exec("VELVATIX.Mdb", "UPDATE VELVATIXInfo SET RefpriceB = 1")
+            dbs.Exec("VELVATIX.Mdb", "UPDATE Product SET Price2 = NULL WHERE Part = 'P2'")
+            ' C1's group price for P2 (A20 on Price1 50) while the terms reference price has no Price2.
+            Assert.Equal("40.00", New PeachDB().GetProductStatusDS(Lookup({"", "P2", "1"}), "", "C1", dbs.Location).Tables(0).Rows(0)("Price"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CashOnDeliveryLevelTakesItsDiscount()
+        Using dbs As TestDatabases = Shop()
+            dbs.Exec("VELVATIX.Mdb", "UPDATE Customer SET PriceLvl = 'CD10' WHERE CustCode = 'C1'")
+            dbs.Exec("VELVATIX.Mdb", "UPDATE Product SET Price3 = 80 WHERE Part = 'P1'")
+            ' Level CD10: Price3 80 less 10%.
+            Assert.Equal("72.00", New PeachDB().GetProductStatusDS(Lookup({"", "P1", "1"}), "", "C1", dbs.Location).Tables(0).Rows(0)("Price"))
+        End Using
+    End Sub
 End Class

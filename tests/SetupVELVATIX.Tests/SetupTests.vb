@@ -58,10 +58,10 @@ Public Class SetupTests
             File.WriteAllText(Path.Combine(sInstall, sDll), "new " & sDll)
         Next
         File.WriteAllText(Path.Combine(sWebBin, "online.dll"), "old")
-        ' Mono finds the Shell'd "c:\progra~1\velvatix\SetTrust.Bat" only when that literal name exists too.
-        Process.Start(New ProcessStartInfo("ln", "-s ""c:/progra~1/velvatix/SetTrust.Bat"" ""c:\\progra~1\\velvatix\\SetTrust.Bat""") With {
+        ' Mono finds the Shell'd "\velvatix\SetTrust.Bat" only when that literal name exists too.
+        Process.Start(New ProcessStartInfo("ln", "-s ""c:/progra~1/velvatix/SetTrust.Bat"" ""\\velvatix\\SetTrust.Bat""") With {
             .UseShellExecute = False, .WorkingDirectory = sWork}).WaitForExit()
-        ' Program Files is "" on Mono, so the first install folder is \velvatix\.
+        ' Program Files is "" on Mono, so the install folder is \velvatix\.
         Process.Start("ln", "-sfn """ & sInstall & """ /velvatix").WaitForExit()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(sWork, "registry"))
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(sBase, "SetupVELVATIX.exe") & """") With {
@@ -96,11 +96,10 @@ Public Class SetupTests
             ' SetTrust.Bat runs on its own after the program has ended.
             Dim sLog = Path.Combine(sInstall, "SetTrust.log")
             Dim dLog = Now.AddSeconds(10)
-            Do Until (File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length = 2) OrElse Now > dLog
+            Do Until (File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length = 1) OrElse Now > dLog
                 Threading.Thread.Sleep(100)
             Loop
-            Assert.Equal({"http://www.vendorportal.example", LCase(Environment.MachineName)}.OrderBy(Function(s) s),
-                         File.ReadAllLines(sLog).OrderBy(Function(s) s))
+            Assert.Equal({"http://www.vendorportal.example"}, File.ReadAllLines(sLog))
             Assert.Equal(Today.ToString("dd/MMM/yyyy") & Environment.NewLine, File.ReadAllText(Path.Combine(sInstall, "NetSetup.velvatix")))
         Finally
             wm.Kill()
