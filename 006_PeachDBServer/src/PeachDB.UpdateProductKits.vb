@@ -102,6 +102,7 @@ Partial Public Class PeachDB
 
                         recQty = Val(rsProduct.Fields("InStkQty").Value & "")
                         whQty = 0
+                        ckcost = 0
 
                         ' ZeroStock parts keep their quantities and values unchanged. Their usage
                         ' history and stock movement below are still recorded.
@@ -263,9 +264,8 @@ Partial Public Class PeachDB
 
                         unitcost2 = Val(rsProduct.Fields("AveCost").Value & "")
                         ' The kit's stock has not been raised yet at this point, so oldqty is the
-                        ' current stock less the kits being built, and newqty is the current
-                        ' stock.
-                        oldqty = Val(rsProduct.Fields("InStkQty").Value & "") - kitsBuilt * useqty
+                        ' stock held, and newqty adds the kits being built.
+                        oldqty = Val(rsProduct.Fields("InStkQty").Value & "")
                         newqty = oldqty + kitsBuilt * useqty
                         rsProduct.Fields("LastCost").Value = cusecost
                         ' With no prior cost, or fewer than one unit either side, the average
@@ -294,7 +294,7 @@ Partial Public Class PeachDB
 
                             csgncost = Val(rsProdCsgn.Fields("AveCost").Value & "")
                             csgnqty = Val(rsProdCsgn.Fields("InStkQty").Value & "")
-                            newcsgnqty = oldqty + kitsBuilt * useqty
+                            newcsgnqty = csgnqty + kitsBuilt * useqty
                             rsProdCsgn.Fields("InStkQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") + kitsBuilt * useqty
                             rsProdCsgn.Fields("LastCost").Value = cusecost
                             ' Same fallback as the product average, applied to the store's
@@ -369,6 +369,8 @@ Partial Public Class PeachDB
             dbCsgnGrph.Close()
             rsProdCsgn.Close()
             dbstktrans.Close()
+            rsKit.Close()
+            qdf.Close()
 
             Return "Success"
 
@@ -379,8 +381,11 @@ Partial Public Class PeachDB
             dbpbsinfo.Close()
             rsProduct.Close()
             dbProdGrph.Close()
+            dbCsgnGrph.Close()
             rsProdCsgn.Close()
             dbstktrans.Close()
+            CloseQuietly(rsKit)
+            If qdf IsNot Nothing Then qdf.Close()
 
             ' Errors are returned as text starting with "!", so callers must test the result
             ' instead of catching an exception.
