@@ -38,8 +38,10 @@ Partial Public Class PeachDB
         ' then on "JN" plus the number. Single quotes are doubled so they stay inside the SQL
         ' literal.
         cs = "Select * from Pbstrans where id= '" & "IE" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
+        rsPbstrans.Close()
         rsPbstrans = pbsdb.OpenRecordset(cs)
         If rsPbstrans.RecordCount = 0 Then
+            rsPbstrans.Close()
             cs = "Select * from Pbstrans where id= '" & "JN" & Replace(ps.Fields("InvNo").Value & "", "'", "''") & "' and Billto='" & Replace(ps.Fields("CustSupp").Value & "", "'", "''") & "'"
             rsPbstrans = pbsdb.OpenRecordset(cs)
         End If
@@ -52,7 +54,7 @@ Partial Public Class PeachDB
                 Return ":No Matching Invoice:" & ps.Fields("InvNo").Value & " for Receipt"
             End If
             ' Only the current row of rsPbstrans is paid, even if several rows match.
-            EditRec(rsPbstrans)
+            If EditRec(rsPbstrans) = False Then Throw New System.Exception("Error-Edit " & rsPbstrans.Name & "-" & errorMessage)
             ' Appending "" turns a Null field into an empty string, which Val reads as 0.
             rsPbstrans.Fields("Paid").Value = Val(rsPbstrans.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             ' UnPaid is derived from the running Paid total. For example, Total 100 with Paid 40
@@ -60,7 +62,7 @@ Partial Public Class PeachDB
             ' negative.
             rsPbstrans.Fields("UnPaid").Value = Val(rsPbstrans.Fields("Total").Value & "") - Val(rsPbstrans.Fields("Paid").Value & "")
             rsPbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(rsPbstrans)
+            If UpdateRec(rsPbstrans) = False Then Throw New System.Exception("Error-Update " & rsPbstrans.Name & "-" & errorMessage)
             custCode = Trim((ps.Fields("CustSupp").Value & ""))
             ' When the customer is not found, a new row is created with this store's code and
             ' report code "PX", and the posting continues.
@@ -99,7 +101,7 @@ Partial Public Class PeachDB
             rsCustomer.Fields("Total").Value = Val(rsCustomer.Fields("Current").Value & "") + Val(rsCustomer.Fields("ThirtyDays").Value & "") + Val(rsCustomer.Fields("SixtyDays").Value & "") + Val(rsCustomer.Fields("NinetyDays").Value & "")
             rsCustomer.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
-            UpdateRec(rsCustomer)
+            If UpdateRec(rsCustomer) = False Then Throw New System.Exception("Error-Update " & rsCustomer.Name & "-" & errorMessage)
             y = Year(ps.Fields("TrnDate").Value & "")
             m = Month(ps.Fields("TrnDate").Value)
             ' Seeking with three values needs the CustCode index on CustGrph to cover code, year
@@ -170,11 +172,11 @@ Partial Public Class PeachDB
                 rsPbstrans.Close()
                 Return ":No Matching Invoice: " & ps.Fields("InvNo").Value & " for Supplier Payment "
             End If
-            EditRec(rsPbstrans)
+            If EditRec(rsPbstrans) = False Then Throw New System.Exception("Error-Edit " & rsPbstrans.Name & "-" & errorMessage)
             rsPbstrans.Fields("Paid").Value = Val(rsPbstrans.Fields("Paid").Value & "") + Val(ps.Fields("Amount").Value & "")
             rsPbstrans.Fields("UnPaid").Value = Val(rsPbstrans.Fields("Total").Value & "") - Val(rsPbstrans.Fields("Paid").Value & "")
             rsPbstrans.Fields("LastPaid").Value = ps.Fields("TrnDate").Value
-            UpdateRec(rsPbstrans)
+            If UpdateRec(rsPbstrans) = False Then Throw New System.Exception("Error-Update " & rsPbstrans.Name & "-" & errorMessage)
 
             suppCode = Trim((ps.Fields("CustSupp").Value & ""))
             rsSupplier.Seek("=", suppCode)
@@ -207,7 +209,7 @@ Partial Public Class PeachDB
             End If
             rsSupplier.Fields("Total").Value = Val(rsSupplier.Fields("Current").Value & "") + Val(rsSupplier.Fields("ThirtyDays").Value & "") + Val(rsSupplier.Fields("SixtyDays").Value & "") + Val(rsSupplier.Fields("NinetyDays").Value & "")
             rsSupplier.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
-            UpdateRec(rsSupplier)
+            If UpdateRec(rsSupplier) = False Then Throw New System.Exception("Error-Update " & rsSupplier.Name & "-" & errorMessage)
 
             y = Year(ps.Fields("trndate").Value & "")
             m = Month(ps.Fields("trndate").Value)
