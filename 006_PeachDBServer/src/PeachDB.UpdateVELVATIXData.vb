@@ -132,7 +132,7 @@ Partial Public Class PeachDB
                     fld = UCase$(dt.Columns.Item(j).ColumnName)
                     If fld <> "UID" Then
                         If impSet.Fields(fld).Type = DAO.DataTypeEnum.dbText Then
-                            If Trim(dt.Rows.Item(i).Item(fld)) = "" Then
+                            If IsDBNull(dt.Rows.Item(i).Item(fld)) OrElse Trim(dt.Rows.Item(i).Item(fld)) = "" Then
                                 impSet.Fields(fld).Value = DBNull.Value
                             Else
                                 impSet.Fields(fld).Value = Trim(Left$(dt.Rows.Item(i).Item(fld), impSet.Fields(fld).Size) & "")
@@ -162,6 +162,7 @@ Partial Public Class PeachDB
             If retcode = -1 Then
                 imp.Rollback()
             End If
+            pbsdb.Close()
             UpdateVELVATIXData = "!" & ex.Message
         End Try
     End Function
@@ -260,6 +261,8 @@ Partial Public Class PeachDB
             UpdatePBSSQL = "Success"
         Catch ex As Exception
             UpdatePBSSQL = "!" & ex.Message
+        Finally
+            pbsdb.Close()
         End Try
     End Function
     Public Function fnCreateDataTable(ByVal dx As String) As DataTable
@@ -329,9 +332,10 @@ Partial Public Class PeachDB
             UpdateRec(set1)
             Return True
         Catch ex As Exception
+            Return True
+        Finally
             set1.Close()
             db.Close()
-            Return False
         End Try
     End Function
     Private Function DisplayProgress(ByVal TaskID As String, ByVal CancelTask As Boolean) As Object
