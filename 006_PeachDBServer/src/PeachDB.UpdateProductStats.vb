@@ -74,7 +74,7 @@ Partial Public Class PeachDB
             ' first sale date is set only while it is not yet a date.
             prodrec.Fields("LSaleDate").Value = ps.Fields("duedate").Value
             If IsDate(prodrec.Fields("FSaleDate").Value & "") = False Then
-                prodrec.Fields("FSaleDate").Value = ps.Fields("duedate")
+                prodrec.Fields("FSaleDate").Value = ps.Fields("duedate").Value
             End If
             prodrec.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
@@ -187,6 +187,7 @@ Partial Public Class PeachDB
             prodrec.Close()
             ProdGrph.Close()
             CsgnStats.Close()
+            CloseQuietly(cs)
             ' Errors come back as "!" plus the message. Rows already saved by an earlier UpdateRec
             ' stay written, because nothing here rolls them back.
             ss = "!" & ex.Message
