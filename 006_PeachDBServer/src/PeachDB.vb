@@ -99,7 +99,9 @@ Partial Public Class PeachDB
 
 
             priceRs = velvatix.OpenRecordset(CustPriceSQL)
+            If Not priceRs.EOF Then priceRs.MoveLast()
             x = priceRs.RecordCount
+            If Not priceRs.EOF Then priceRs.MoveFirst()
             For i = 0 To ds.Tables(0).Rows.Count - 1
                 wsFind = False
                 barcode = Trim(ds.Tables(0).Rows(i).Item("Barcode"))
@@ -144,15 +146,16 @@ Partial Public Class PeachDB
                         orderBy = "ASC"
                         CustPriceSQL = "SELECT * FROM CustPrce " & _
                             "WHERE CustCode = '" & Trim(custRs.Fields("Custcode").Value & "") & "'"
-                        CustPriceSQL &= " and ([Group]='" & priceGroup & "' or " & _
-                             "Part = '" & prodRs.Fields("Part").Value & "')"
+                        CustPriceSQL &= " and ([Group]='" & Replace(priceGroup, "'", "''") & "' or " & _
+                             "Part = '" & Replace(prodRs.Fields("Part").Value & "", "'", "''") & "')"
                         If Trim(custRs.Fields("PriceAs").Value & "") > "" Then
                             If Trim(custRs.Fields("PriceAs").Value & "") > Trim(custRs.Fields("Custcode").Value & "") Then
                                 orderBy = "DESC"
                             Else
                                 orderBy = "ASC"
                             End If
-                            CustPriceSQL &= " or CustCode = '" & custRs.Fields("PriceAs").Value & "'"
+                            CustPriceSQL &= " or (CustCode = '" & custRs.Fields("PriceAs").Value & "'" & _
+                                " and ([Group]='" & Replace(priceGroup, "'", "''") & "' or Part = '" & Replace(prodRs.Fields("Part").Value & "", "'", "''") & "'))"
                         End If
                         CustPriceSQL &= " " & _
                             "ORDER BY CustCode " & orderBy & " , " & _
