@@ -94,11 +94,12 @@ Partial Public Class PeachDB
                         End If
 
                         ' A later Disc row overwrites earlier results unconditionally. A fixed
-                        ' group price wins only if nothing is set yet or it is lower.
+                        ' group price wins only if nothing is set yet or it is below the price
+                        ' the code set so far gives.
                         If Trim(custprceset.Fields("Group").Value & "") > "" And VB.Val(custprceset.Fields("GrpPrice").Value & "") > 0 And Trim(custprceset.Fields("Group").Value & "") = Group Then
 
                             If Trim(custprceset.Fields("SubGroup").Value & "") = "" Or Trim(custprceset.Fields("SubGroup").Value & "") = CSubG Then
-                                If tempdisc3 = 0 Or VB.Val(custprceset.Fields("GrpPrice").Value & "") < tempdisc3 Then
+                                If tempdisc3 = 0 Or VB.Val(custprceset.Fields("GrpPrice").Value & "") < DiscPrice(CDisc, tempdisc1, tempdisc3, ps) Then
                                     tempdisc3 = VB.Val(custprceset.Fields("GrpPrice").Value & "")
                                     CDisc = ""
                                     tempdisc1 = 0
@@ -322,6 +323,18 @@ Partial Public Class PeachDB
         CustomerDisc = Band
         'Price of Product Customer
         Return Cprice
+    End Function
+
+    Private Function DiscPrice(ByVal CDisc As String, ByVal tempdisc1 As Double, ByVal tempdisc3 As Double, ByVal ps As DAO.Recordset) As Double
+        ' Price a code gives as worked out after the loops; cost-plus codes keep the base price.
+        If CDisc = "X" Or CDisc = "V" Or CDisc = "L" Or CDisc = "M" Then Return tempdisc3
+        If CDisc = "A" Then tempdisc3 = VB.Val(ps.Fields("Price1").Value & "")
+        If CDisc = "B" Then tempdisc3 = VB.Val(ps.Fields("Price2").Value & "")
+        If CDisc = "C" Then tempdisc3 = VB.Val(ps.Fields("Price3").Value & "")
+        If CDisc = "D" Then tempdisc3 = VB.Val(ps.Fields("Price4").Value & "")
+        If CDisc = "E" Then tempdisc3 = VB.Val(ps.Fields("Price5").Value & "")
+        If CDisc = "F" Then tempdisc3 = VB.Val(ps.Fields("Price6").Value & "")
+        Return tempdisc3 * (100 - tempdisc1) / 100
     End Function
 #End Region
 
