@@ -162,6 +162,9 @@ Partial Public Class PeachDB
             dbeOptions.Close()
             Return dbsDataStruct
         Catch esEx
+            dbsDataStruct.DataSetName = "!" & Mid(esEx.Message, 1, 49)
+            If dbeInventory IsNot Nothing Then dbeInventory.Close()
+            If dbeOptions IsNot Nothing Then dbeOptions.Close()
             Return dbsDataStruct
         End Try
     End Function
@@ -322,6 +325,9 @@ Partial Public Class PeachDB
             dbeOptions.Close()
             Return dbsDataStruct
         Catch esEx
+            dbsDataStruct.DataSetName = "!" & Mid(esEx.Message, 1, 49)
+            If dbeInventory IsNot Nothing Then dbeInventory.Close()
+            If dbeOptions IsNot Nothing Then dbeOptions.Close()
             Return dbsDataStruct
         End Try
     End Function
