@@ -6,11 +6,10 @@ Imports System.IO
 
 Partial Public Class PeachDB
     Private Sub StoreOrder(ds As String, FleName As String)
-        Dim newStream As StreamWriter
         Try
-            newStream = New StreamWriter(FleName)
-            newStream.WriteLine(ds)
-            newStream.Close()
+            Using newStream As New StreamWriter(FleName)
+                newStream.WriteLine(ds)
+            End Using
         Catch
         End Try
     End Sub
