@@ -49,6 +49,8 @@ Public Class PeachDBJobTests
             Dim prices As DataSet = peach.GetProductPriceDS("Select Part, Descr, Price1 from Product Order By Part", "Prices", dbs.Location, "C1", 10)
             Assert.Equal("dsVELVATIX2", prices.DataSetName)
             Assert.Equal({90.0, 40.0}, {prices.Tables("Prices").Rows(0)("CustomerPrice"), prices.Tables("Prices").Rows(1)("CustomerPrice")})
+            ' A search that fails says why.
+            Assert.StartsWith("!", peach.GetProductPriceDS("Select Part from Product where NoSuchField = 1", "Prices", dbs.Location, "C1", 10).DataSetName)
         End Using
     End Sub
 
@@ -193,8 +195,11 @@ Public Class PeachDBJobTests
             ' UpdateVELVATIXData leaves an empty number as it was.
             Assert.Equal("Success", peach.UpdateVELVATIXData(Rows({"2", "P2", "Filter", ""}), v))
             Assert.Equal("Filter 50", dbs.Scalar("VELVATIX.Mdb", "SELECT printf('%s %g', Descr, Price1) FROM Product WHERE UID = 2"))
-            ' A failing row (text that is Null) rolls back the rows before it.
-            Assert.StartsWith("!", peach.UpdateVELVATIXData(Rows({"", "P4", "Four", "1"}, {"2", "P2", Nothing, ""}), v))
+            ' Text that is Null stores Null.
+            Assert.Equal("Success", peach.UpdateVELVATIXData(Rows({"2", "P2", Nothing, ""}), v))
+            Assert.Equal(1L, dbs.Scalar("VELVATIX.Mdb", "SELECT Descr IS NULL FROM Product WHERE UID = 2"))
+            ' A failing row (a price that is no number) rolls back the rows before it.
+            Assert.StartsWith("!", peach.UpdateVELVATIXData(Rows({"", "P4", "Four", "1"}, {"2", "P2", "Filter", "abc"}), v))
             Assert.Equal(0L, dbs.Scalar("VELVATIX.Mdb", "SELECT Count(*) FROM Product WHERE Part = 'P4'"))
 
             Assert.Equal("Success", peach.UpdatePBSSQL("Update Product set Descr = 'Pads' where Part = 'p1'", v))
@@ -235,6 +240,25 @@ Public Class PeachDBJobTests
             dbs.Exec("VELVATIX.Mdb", "UPDATE Product SET Price2 = NULL WHERE Part = 'P2'")
             ' C1's group price for P2 (A20 on Price1 50) while the terms reference price has no Price2.
             Assert.Equal("40.00", New PeachDB().GetProductStatusDS(Lookup({"", "P2", "1"}), "", "C1", dbs.Location).Tables(0).Rows(0)("Price"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GroupFixedPriceDoesNotBeatACheaperGroupDiscount()
+        Using dbs As TestDatabases = Shop()
+            ' C1's group G2: A20 on Price1 50 is 40, below the group's fixed price 45 and P2's promotion 42.
+            dbs.Exec("VELVATIX.Mdb", "UPDATE CustPrce SET GrpPrice = 45 WHERE [Group] = 'G2'")
+            Assert.Equal("40.00", New PeachDB().GetProductStatusDS(Lookup({"", "P2", "1"}), "", "C1", dbs.Location).Tables(0).Rows(0)("Price"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PartWithAQuoteForACustomerWithManyPriceRows()
+        Using dbs As TestDatabases = Shop()
+            ' Over 20 price rows: they are read per product; P2 renamed O'RING keeps its group price.
+            dbs.Exec("VELVATIX.Mdb", "WITH RECURSIVE n(k) AS (SELECT 1 UNION ALL SELECT k + 1 FROM n WHERE k < 21) INSERT INTO CustPrce (CustCode, Part, Price) SELECT 'C1', 'X' || k, 1 FROM n")
+            dbs.Exec("VELVATIX.Mdb", "UPDATE Product SET Part = 'O''RING' WHERE Part = 'P2'")
+            Assert.Equal("40.00", New PeachDB().GetProductStatusDS(Lookup({"", "O'RING", "1"}), "", "C1", dbs.Location).Tables(0).Rows(0)("Price"))
         End Using
     End Sub
 
