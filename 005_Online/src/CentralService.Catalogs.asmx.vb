@@ -33,7 +33,10 @@ Partial Public Class CentralService
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation + "\"
             End If
-            MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation + db
+            MyConnectString = csb.ConnectionString
             MyConnection = New OleDbConnection(MyConnectString)
             Dim Selcmd As String
             Selcmd = SrchSQL
@@ -41,6 +44,7 @@ Partial Public Class CentralService
             SelAdapter.Fill(ds, SrchTbl)
             Return ds
         Catch ex As Exception
+            ds.DataSetName = Mid(ex.Message, 1, 50)
             Return ds
         End Try
     End Function
@@ -89,7 +93,10 @@ Partial Public Class CentralService
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation + "\"
             End If
-            MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation + db
+            MyConnectString = csb.ConnectionString
             MyConnection = New OleDbConnection(MyConnectString)
             MyConnection.Open()
             Try
@@ -130,7 +137,10 @@ Partial Public Class CentralService
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation + "\"
             End If
-            MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db + ".mdb"
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation + db + ".mdb"
+            MyConnectString = csb.ConnectionString
             MyConnection = New OleDbConnection(MyConnectString)
             If CountSQL > "" Then
                 Dim CountDS As New DataSet
@@ -154,6 +164,7 @@ Partial Public Class CentralService
             End If
             Return ds
         Catch ex As Exception
+            ds.DataSetName = Mid(ex.Message, 1, 50)
             Return ds
         End Try
     End Function
@@ -206,7 +217,10 @@ Partial Public Class CentralService
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation + "\"
             End If
-            MyConnectString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation + db
+            MyConnectString = csb.ConnectionString
             MyConnection = New OleDbConnection(MyConnectString)
             Dim Selcmd As String
             Selcmd = SrchSQL
@@ -222,7 +236,8 @@ Partial Public Class CentralService
                     If Dir(DBLocation & db) > "" Then
                         Dim mdblite As OleDbConnection
                         Dim mdbstring As String
-                        mdbstring = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + db
+                        csb("Data Source") = DBLocation + db
+                        mdbstring = csb.ConnectionString
                         mdblite = New OleDbConnection(mdbstring)
                         RecsetMDB = "Select Make,Model from Items where Make=? and Model=?"
                         adCatMDB = New OleDbDataAdapter(RecsetMDB, mdblite)
