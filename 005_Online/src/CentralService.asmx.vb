@@ -190,7 +190,10 @@ Partial Public Class CentralService
 
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            CnStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("Data Source") = DBLocation & db
+            CnStr = csb.ConnectionString
 
             Dim cnx As OleDbConnection = New OleDbConnection(CnStr)
 
