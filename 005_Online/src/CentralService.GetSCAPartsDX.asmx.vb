@@ -113,7 +113,9 @@ Partial Public Class CentralService
                 Next
             End If
 
-            sCon1 = "Provider=Microsoft.JET.OLEDB.4.0;data source=" + DBLocation + "Pricing.mdb"
+            Dim csb1 As New System.Data.Common.DbConnectionStringBuilder With {.ConnectionString = "Provider=Microsoft.JET.OLEDB.4.0;"}
+            csb1("data source") = DBLocation + "Pricing.mdb"
+            sCon1 = csb1.ConnectionString
             mycon1 = New OleDbConnection(sCon1)
             sSQL = "Select Part,[Desc],Brand,Supplier,RefPrice,Price,SPCode,BarCode from Pricing "
             sSQL = sSQL & "where Part like ? and Brand = ? Order by Part"
