@@ -130,6 +130,11 @@ Partial Public Class CentralService
             UpdatePartList = Trim(Str(PartListNo))
         Catch ex As Exception
             If errflg = -1 Then DX1.Rollback()
+            CloseQuietly(rsBusInfo)
+            CloseQuietly(Info)
+            CloseQuietly(PartList)
+            CloseQuietly(dbVelvatix)
+            CloseQuietly(dbPbo)
             UpdatePartList = "!" & ex.Message
         End Try
     End Function
@@ -279,7 +284,7 @@ timeloop:
             pStr = pStr & " Order by Part"
             rset = dbVelvatix.OpenRecordset(pStr)
             If (rset.RecordCount > 0) Then
-                ch = Mid(Part, Len(Part), 1)
+                ch = Right(Part, 1)
                 If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 rset.MoveFirst()
                 Do While rset.EOF = False
@@ -313,7 +318,7 @@ endloop:
             pStr = pStr & " Order by Part"
             rset = dbVelvatix.OpenRecordset(pStr)
             If (rset.RecordCount > 0) Then
-                ch = Mid(Part, Len(Part), 1)
+                ch = Right(Part, 1)
                 If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 rset.MoveFirst()
                 Do While rset.EOF = False
@@ -337,11 +342,11 @@ endloop:
                 Loop
             End If
 endloop1:
-            pStr = "Select Part,Desc,Brand,MfgCode,PriceA,Cost,BarCode,OEM from RefPart "
+            pStr = "Select Part,[Desc],Brand,MfgCode,PriceA,Cost,BarCode,OEM from RefPart "
             pStr = pStr & "where Part like '" & Replace(Part, "'", "''") & "*' and Brand = '" & Replace(Brand, "'", "''") & "' Order by Part"
             refrset = RefDB.OpenRecordset(pStr)
             If (refrset.RecordCount > 0) Then
-                ch = Mid(Part, Len(Part), 1)
+                ch = Right(Part, 1)
                 If (ch >= "0" And ch <= "9") Then lastIsDigit = True
                 refrset.MoveFirst()
                 Do While refrset.EOF = False
