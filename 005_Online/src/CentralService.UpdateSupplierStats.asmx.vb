@@ -13,10 +13,10 @@ Partial Public Class CentralService
     Private Function UpdateSupplierStats(ByVal StoreCode As String, ByVal pbsdb As DAO.Database, ByVal ps As DAO.Recordset) As String
         'Called From CheckForwards()
         'Called From UpdateInvForwards()
+        Dim rsInfo As DAO.Recordset = Nothing
+        Dim rsSuppGrph As DAO.Recordset = Nothing
+        Dim rsSupplier As DAO.Recordset = Nothing
         Try
-            Dim rsInfo As DAO.Recordset
-            Dim rsSuppGrph As DAO.Recordset
-            Dim rsSupplier As DAO.Recordset
             Dim Mth As Integer
             Dim Yr As Integer
             Dim LSupp As String
@@ -92,6 +92,9 @@ Partial Public Class CentralService
 
             UpdateSupplierStats = "Success"
         Catch ex As Exception
+            CloseQuietly(rsInfo)
+            CloseQuietly(rsSupplier)
+            CloseQuietly(rsSuppGrph)
             UpdateSupplierStats = "!" & ex.Message
         End Try
 
