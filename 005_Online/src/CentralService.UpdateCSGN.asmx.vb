@@ -13,11 +13,12 @@ Partial Public Class CentralService
         Dim TmpCsgn As String = ""
         Dim LocalCsgn As Boolean
 
+        Dim rsInfo, rsProduct, rsProdGrph, rsProdCsgn As DAO.Recordset
         Try
-            Dim rsInfo As DAO.Recordset = pbsdb.OpenRecordset("Info")
-            Dim rsProduct As DAO.Recordset = pbsdb.OpenRecordset("Product")
+            rsInfo = pbsdb.OpenRecordset("Info")
+            rsProduct = pbsdb.OpenRecordset("Product")
             rsProduct.Index = "Part"
-            Dim rsProdGrph As DAO.Recordset = pbsdb.OpenRecordset("ProdGrph")
+            rsProdGrph = pbsdb.OpenRecordset("ProdGrph")
             rsProdGrph.Index = "Part"
             ' Consignment settings come from the current, first, Info record.
             If rsInfo.Fields("CsgnYN").Value = True Then   'Csgn Process 
@@ -52,7 +53,7 @@ Partial Public Class CentralService
             '*********Insert new part to file*******************
 
             If LocalCsgn = True Then
-                Dim rsProdCsgn As DAO.Recordset = pbsdb.OpenRecordset("ProdCsgn")
+                rsProdCsgn = pbsdb.OpenRecordset("ProdCsgn")
                 rsProdCsgn.Index = "Part"
                 'Update InStkQty/lessthe Customer SO Qty from Central:--->
                 rsProdCsgn.Seek("=", MyPartThisRec, StoreCode)
@@ -130,6 +131,10 @@ Partial Public Class CentralService
             rsProdGrph.Close()
             Return "Success"
         Catch ex As Exception
+            CloseQuietly(rsInfo)
+            CloseQuietly(rsProduct)
+            CloseQuietly(rsProdGrph)
+            CloseQuietly(rsProdCsgn)
             Return "!" + ex.Message
         End Try
     End Function
