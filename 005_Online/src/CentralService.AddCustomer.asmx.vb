@@ -145,9 +145,9 @@ Partial Public Class CentralService
                 Mid(xmlp, xx, 1) = "&"
             End If
         Next
+        Dim CDB As DAO.Database = Nothing
         Try
 
-            Dim CDB As DAO.Database
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             CDB = db.OpenDatabase(DBLocation + "\VELVATIX.Mdb", , False, "")
             Dim MstrTable As DAO.Recordset
@@ -180,6 +180,7 @@ Partial Public Class CentralService
                         If EditRec(MstrTable) = False Then Throw New Exception("Locking Error-Edit" + MstrTable.Name)
                     Else
                         db.Rollback()
+                        CDB.Close()
                         Return ("Error - No Matching UID - " & dataTable.Rows(i)("UID"))
                     End If
                 End If
@@ -238,6 +239,7 @@ Partial Public Class CentralService
             Return "Success"
         Catch ex As Exception
             If xTransActive = -1 Then db.Rollback()
+            CloseQuietly(CDB)
             Return ex.Message
         End Try
     End Function
