@@ -39,6 +39,8 @@ Public Class OutsideDataJobs
             Assert.Equal("2_Make_Model|2_FORD_FALCON XR|2_FORD_FOCUS", central.GetCDX("Select Make, Model from Items Order By Model", "", t.Location, "Ford.mdb"))
             Assert.Equal("1~_Make~_Model~|1~_FORD~_FOCUS", online.GetCDX("Select Top 1 Make, Model from Items Order By Model Desc", "", t.Location, "Ford.mdb"))
             Assert.StartsWith("!", online.UpdateCDX("Update Items Set Model = 'X'", t.Location, "Holden.mdb"))
+            ' A catalog that cannot be read names the error in the DataSet.
+            Assert.NotEqual("NewDataSet", central.GetCData("Select Make from Items", "", "Items", "Holden", t.Location).DataSetName)
         End Using
     End Sub
 

@@ -68,6 +68,8 @@ Public Class RefPartsTests
             Assert.Equal("Part|1_Q_N_R_Q", svc.GetPartQty("Part|1_AB1_CD5_AB1-R_ALT7", "BRB", t.Folder))
             ' AB, not ending in a digit, finds AB1 in stock after a part that ends in one.
             Assert.Equal("Part|1_Q_Q", svc.GetPartQty("Part|1_AB1_AB", "BRB", t.Folder))
+            ' An empty part lists every product and the brand's reference parts.
+            Assert.Equal(5, svc.GetRefPartsDX("", "", "BRB", t.Folder, 10).Split("|"c).Length)
         End Using
     End Sub
 End Class
