@@ -81,6 +81,10 @@ Partial Public Class CentralService
                 Rst.Close()
                 rsInfo.Close()
                 rsCustomer.Close()
+                rsVELVATIXInfo.Close()
+                rsProdCsgn.Close()
+                Db.Close()
+                DbO.Close()
                 RetMsg = "!Customer Not Found..."
                 Return RetMsg
             End If
@@ -116,7 +120,7 @@ Partial Public Class CentralService
                 Rst.MoveFirst()
                 Do While Rst.EOF = False
                     Pnt += 1
-                    If Pnt > SearchRecords Then Exit Do
+                    If Pnt > RecCnt Then Exit Do
                     Data(1) = fnPad(Rst.Fields("Part").Value & "")
                     Data(2) = fnPad(Rst.Fields("Descr").Value & "")
                     Data(3) = fnPad(Rst.Fields("GrpCode").Value & "")
@@ -146,13 +150,14 @@ Partial Public Class CentralService
                     Else
                         SQL = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(rsCustomer.Fields("Custcode").Value & "") & "'"
                     End If
-                    SQL = SQL & " and ([Group]='" & PriceLvl & "' or Part = '" & Rst.Fields("Part").Value & "')"
+                    SQL = SQL & " and ([Group]='" & Replace(PriceLvl, "'", "''") & "' or Part = '" & Replace(Rst.Fields("Part").Value & "", "'", "''") & "')"
                     SQL = SQL & " ORDER BY CustCode " & SortOrder & " , [Group] ASC, QtyPrice ASC"
                     rsCustPrce = Db.OpenRecordset(SQL)
 
                     Price = Val(Rst.Fields("Price1").Value & "")
                     Price = CalcPrice(rsCustomer.Fields("PriceLvl").Value & "", Price, rsInfo, Rst, rsCustomer, rsVELVATIXInfo, rsCustPrce)
                     Price = SpecPrice(rsCustomer.Fields("PriceLvl").Value & "", Price, rsInfo, Rst, rsCustomer, rsVELVATIXInfo, rsCustPrce, Qty)
+                    rsCustPrce.Close()
                     Data(8) = Format(Price, "#####0.00")
                     Data(9) = Format(Price, "#####0.00")
 
@@ -204,6 +209,8 @@ Partial Public Class CentralService
             RetMsg = Str2
             Return RetMsg
         Catch ex As Exception
+            CloseQuietly(Db)
+            CloseQuietly(DbO)
             RetMsg = "!" & ex.Message
             Return RetMsg
         End Try
