@@ -86,6 +86,9 @@ Partial Public Class CentralService
                 rs.Close()
                 infors.Close()
                 custrs.Close()
+                pbsinfo.Close()
+                dbVELVATIX.Close()
+                db.Close()
                 Return "!Customer Not Found..."
             End If
             rtrn = ""
@@ -95,7 +98,7 @@ Partial Public Class CentralService
                 rs.MoveFirst()
                 Do While Not rs.EOF
                     k = k + 1
-                    If k > SearchRecords Then
+                    If k > n Then
                         Exit Do
                     End If
                     rtrn = rtrn & IIf(k > 1, ",{", "{")
@@ -126,12 +129,13 @@ Partial Public Class CentralService
                     Else
                         strsql = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(custrs.Fields("Custcode").Value & "") & "'"
                     End If
-                    strsql = strsql & " and ([Group]='" & grp & "' or Part = '" & rs.Fields("Part").Value & "')"
+                    strsql = strsql & " and ([Group]='" & Replace(grp, "'", "''") & "' or Part = '" & Replace(rs.Fields("Part").Value & "", "'", "''") & "')"
                     strsql = strsql & " ORDER BY CustCode " & sortOrder & " , [Group] ASC, QtyPrice ASC"
                     rstEx = dbVELVATIX.OpenRecordset(strsql)
                     price = Val(rs.Fields("Price1").Value & "")
                     price = CalcPrice(custrs.Fields("PriceLvl").Value & "", price, infors, rs, custrs, pbsinfo, rstEx)
                     price = SpecPrice(custrs.Fields("PriceLvl").Value & "", price, infors, rs, custrs, pbsinfo, rstEx, 0)
+                    rstEx.Close()
                     rtrn = rtrn & dq("refprice") & vq(Format(Val(rs.Fields("Price1").Value & ""), "#####0.00")) & ","
                     rtrn = rtrn & dq("priceexgst") & vq(Format(price, "#####0.00")) & ","
                     rtrn = rtrn & dq("price") & vq(Format(price, "#####0.00")) & ","
@@ -158,6 +162,8 @@ Partial Public Class CentralService
             db.Close()
             Return rtrn
         Catch ex As Exception
+            CloseQuietly(dbVELVATIX)
+            CloseQuietly(db)
             Return "!" & ex.Message
         End Try
 
@@ -178,7 +184,7 @@ Partial Public Class CentralService
             fld = ""
         End If
         s = Trim(fld)
-        If fld = "" Then s = " "
+        If s = "" Then s = " "
         Return s
     End Function
 
