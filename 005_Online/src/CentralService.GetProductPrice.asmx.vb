@@ -131,7 +131,7 @@ Partial Public Class CentralService
                     Else    ' Default starts with current customer overrides
                         cSql = "SELECT * FROM CustPrce WHERE CustCode = '" & Trim(CustRs.Fields("Custcode").Value & "") & "'"
                     End If
-                    cSql = cSql & " and ([Group]='" & GprCode & "'" & " or Part = '" & crs.Fields("Part").Value & "')"
+                    cSql = cSql & " and ([Group]='" & Strings.Replace(GprCode, "'", "''") & "'" & " or Part = '" & Strings.Replace(crs.Fields("Part").Value & "", "'", "''") & "')"
                     cSql = cSql & " ORDER BY CustCode " & zOrder & " , [Group] ASC, QtyPrice ASC"
                     Dim PriceRs = PDatabase.OpenRecordset(cSql)
                     Dim PriceEx As Double = Val(crs.Fields("Price1").Value & "")        ' Sub Returns PriceEx and PriceInc
