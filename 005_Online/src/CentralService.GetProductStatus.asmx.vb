@@ -162,7 +162,7 @@ Partial Public Class CentralService
                         Else
                             AscDesc = "ASC"
                         End If
-                        sqlstr &= " or CustCode = '" & Replace(CustSet.Fields("PriceAs").Value & "", "'", "''") & "'"
+                        sqlstr &= " or (CustCode = '" & Replace(CustSet.Fields("PriceAs").Value & "", "'", "''") & "' and ([Group]='" & Replace(GroupName, "'", "''") & "' or Part = '" & Replace(PriceSet.Fields("Part").Value & "", "'", "''") & "'))"
                     End If
 
                     sqlstr &= " ORDER BY CustCode " & AscDesc & " , [Group] ASC, QtyPrice ASC"
@@ -231,6 +231,7 @@ Partial Public Class CentralService
         Cprice = 0
         PriceType = Mid(PriceLvl, 1, 1)
         GPPercent = Val(Mid(PriceLvl, 2, 5))
+        If Mid(PriceLvl, 1, 2) = "CD" Then GPPercent = Val(Mid(PriceLvl, 3, 5))
         If Val(Mid(PriceLvl, 1, 1)) > 0 Then '
             GPPercent = Val(Mid(PriceLvl, 1, 5))
         End If
