@@ -101,7 +101,7 @@ Partial Public Class CentralService
                 ' The first sale date is set only while it holds no valid date, so later
                 ' deliveries keep the earliest one.
                 If IsDate(rsProduct("FSaleDate") & "") = False Then
-                    rsProduct("FSaleDate") = ps("duedate")
+                    rsProduct("FSaleDate") = ps("duedate").Value
                 End If
                 rsProduct("LastModified") = .Fields("VelvatixDate").Value
                 If csgn = True Then
@@ -150,6 +150,7 @@ Partial Public Class CentralService
                     ps("InStkQty") = Val(rsProduct("InStkQty") & "")
                     ps("WHQty") = inStk
                     prodCsg.Close()
+                    prodCsg = Nothing
                 End If
                 ' One Update saves both the sales figures and the consignment stock set above.
                 If UpdateRec(rsProduct) = False Then
@@ -189,6 +190,7 @@ Partial Public Class CentralService
             info.Close()
             rsProduct.Close()
             rsProdGrph.Close()
+            If prodCsg IsNot Nothing Then prodCsg.Close()
             Return ("!" + ex.Message)
         End Try
     End Function
