@@ -64,7 +64,7 @@ Partial Public Class CentralService
             prod.Fields("LPurDate").Value = ps.Fields("duedate").Value
             ' FPurDate is set only while it holds no valid date, which keeps the first purchase
             ' date.
-            If IsDate(prod.Fields("FPurDate").Value & "") = False Then prod.Fields("FPurDate").Value = ps.Fields("duedate")
+            If IsDate(prod.Fields("FPurDate").Value & "") = False Then prod.Fields("FPurDate").Value = ps.Fields("duedate").Value
             prod.Fields("LastModified").Value = pbsinfo.Fields("VelvatixDate").Value
             ' Stock quantities, average cost and last cost change only when consignment is on.
             ' Otherwise only the purchase totals and dates are updated.
