@@ -90,6 +90,7 @@ Partial Public Class CentralService
                         If EditRec(prd) = False Then Throw New Exception("Locking Error-Edit" & prd.Name)
                         amt = Val("" & prd.Fields("InStkQty").Value)
                         WHQTy = 0
+                        cost = 0
                         If prd.Fields("ZeroStock").Value = False Then
                             prd.Fields("InstkVal").Value = Val("" & prd.Fields("InStkqty").Value) * Val("" & prd.Fields("AveCost").Value)
                             prd.Fields("UseQtyMtd").Value = Val("" & prd.Fields("UseQtyMtd").Value) + (KQ * KU * kq1)
