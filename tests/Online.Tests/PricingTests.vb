@@ -105,4 +105,37 @@ Public Class PricingTests
             Assert.Equal("12.00", New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CentralServiceQtyPriceAndJsonZeroRecordsGiveTheDefaultPage()
+        Using t As New TestDatabases
+            Seed(t)
+            Dim svc As New Online.CentralService
+            Assert.StartsWith("1_P1_Nut_", svc.GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 0, "C1", 1).Split("|"c)(1))
+            Assert.Contains("""part"":""P1""", svc.GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 0, "C1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceCashLevelTakesItsDiscountOffPrice3()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Customer SET PriceLvl = 'CD10'")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET Price3 = 10")
+            Assert.Equal("9.00", New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServicePricesAPartWithAnApostrophe()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET Part = 'O''RING'")
+            t.Exec("VELVATIX.Mdb", "UPDATE ProdSrch SET Part = 'O''RING'")
+            Dim svc As New Online.CentralService
+            Assert.StartsWith("1_O'RING_Nut_", svc.GetProductQtyPriceDX("Product.Part = 'O''RING'", "", t.Folder, 10, "C1", 1).Split("|"c)(1))
+            Assert.Contains("""price"":""13.50""", svc.GetProductPriceJX("Product.Part = 'O''RING'", "", t.Folder, 10, "C1"))
+            Assert.Equal("13.50", svc.GetProductPrice("Product.Part = 'O''RING'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
+        End Using
+    End Sub
 End Class

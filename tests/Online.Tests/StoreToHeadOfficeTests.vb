@@ -255,4 +255,20 @@ Public Class StoreToHeadOfficeTests
             Assert.Equal("10.0|18", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||AveCost FROM Product WHERE Part = 'K1'"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CentralServiceKitZeroStockPartMovesAtNoCost()
+        Using t As New TestDatabases
+            Seed(t)
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET AutoKit = 1")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO VELVATIXInfo (SupressKitTrn) VALUES (0)")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET ZeroStock = 0")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Product (Part, ZeroStock, AveCost) VALUES ('K1', 0, 20), ('P2', 1, 3)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO Kit (KitCode, KitPart, KitQty) VALUES ('K1', 'P1', 2), ('K1', 'P2', 1)")
+            ' P1 moves at 2 x 5; P2 is not held in stock, so its move carries no cost.
+            Assert.Equal("Success", New Online.CentralService().UpdateDX("RecordCount_ID_Lne_TrnType_Source_PartsLabour_Part_Supp_DueDate_BatchNo" &
+                "|1_IE5_1_IE_STAT_P_K1_1_2026-03-15_4", "StkTrans", "IDLine", 2, "ST1", t.Folder))
+            Assert.Equal("10|0", t.Scalar("VELVATIX.Mdb", "SELECT printf('%g|%g', (SELECT Cost FROM StkTrans WHERE TrnType = 'KM' AND Part = 'P1'), (SELECT Cost FROM StkTrans WHERE TrnType = 'KM' AND Part = 'P2'))"))
+        End Using
+    End Sub
 End Class
