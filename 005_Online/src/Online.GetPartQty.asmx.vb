@@ -144,6 +144,7 @@ Partial Public Class Online
             Next  ' next demand
 
             dx = String.Join("~|", s1)
+            dx = dx.Replace(groupSep, "~~")
 
             db2.Close()
             db1.Close()
@@ -151,6 +152,7 @@ Partial Public Class Online
             Return dx
 
         Catch ex As Exception
+            CloseQuiet(db2) : CloseQuiet(db1)
             Return "!" + ex.Message
         End Try
 
@@ -188,11 +190,12 @@ Partial Public Class Online
             If itm > 0 Then
                 s = "Select Count (*) " & Mid(SrchSQL, i, itm - i - 1)
             Else
-                s = "Select Count (*) " & Mid(SrchSQL, i, 200)
+                s = "Select Count (*) " & Mid(SrchSQL, i)
             End If
             rs = Dbase.OpenRecordset(s)
             s1 = 0
             If rs.RecordCount > 0 Then s1 = rs.Fields(0).Value
+            rs.Close()
             rs = Dbase.OpenRecordset(SrchSQL)
 
             If rs.RecordCount > 0 Then
@@ -272,6 +275,7 @@ Partial Public Class Online
 
             Return RtnSTR
         Catch ex As Exception
+            CloseQuiet(rs) : CloseQuiet(Dbase)
             Return "!" + ex.Message
         End Try
     End Function
