@@ -61,11 +61,13 @@ Partial Public Class [Online]
             If orderidx > 0 Then
                 strSQL = "Select Count (*) " + Mid(SrchSQL, fromidx, orderidx - fromidx - 1)
             Else
-                strSQL = "Select Count (*) " + Mid(SrchSQL, fromidx, 200)
+                strSQL = "Select Count (*) " + Mid(SrchSQL, fromidx)
             End If
             cnt1 = tmpds.OpenRecordset(strSQL)
             cntVal = 0
             If cnt1.RecordCount > 0 Then cntVal = cnt1.Fields(0).Value
+            cnt1.Close()
+            InfoRs.Close()
             InfoRs = tmpds.OpenRecordset(SrchSQL)
             If InfoRs.RecordCount > 0 Then
                 InfoRs.MoveFirst()
@@ -156,9 +158,11 @@ Partial Public Class [Online]
                 rslt = String.Join("~|", rslts)
             End If
             InfoRs.Close()
+            csgnrs.Close()
             tmpds.Close()
             GetLDX = rslt
         Catch LDX_Error As Exception
+            CloseQuiet(cnt1) : CloseQuiet(InfoRs) : CloseQuiet(CsgnRs) : CloseQuiet(tmpds)
             GetLDX = "!" & LDX_Error.Message
         End Try
     End Function
@@ -229,8 +233,9 @@ Partial Public Class [Online]
 
             sPACK = sFNAME & ".soi"
 
-            swFile = New FileStream("d:\expdata\" + sPACK, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            swFile = New FileStream("d:\expdata\" + sPACK, FileMode.Create, FileAccess.Write, FileShare.None)
             sr = New IO.StreamWriter(swFile)
+            Try
             headerLine = headerLine & "0" & fieldSep
             headerLine = headerLine & Trim(Str(lCnt)) & fieldSep
             headerLine = headerLine & sNOW & fieldSep
@@ -271,8 +276,10 @@ Partial Public Class [Online]
                 End If
             Next
             sr.Flush()
-            sr.Close()
-            swFile.Close()
+            Finally
+                sr.Close()
+                swFile.Close()
+            End Try
             UpdateCustomerOrderAsFile = PackSlipNo
         Catch SOPDC_Error As Exception
             UpdateCustomerOrderAsFile = "!" & SOPDC_Error.Message
