@@ -91,7 +91,7 @@ Partial Public Class Online
             rs = db.OpenRecordset(S)
 
             If rs.RecordCount > 0 Then
-                Ch = Mid(Part, Len(Part), 1)
+                Ch = Right(Part, 1)
                 If Ch >= "0" And Ch <= "9" Then Wild = True
                 rs.MoveFirst()
                 Do Until rs.EOF
@@ -139,7 +139,7 @@ Partial Public Class Online
             rs = db.OpenRecordset(S)
 
             If rs.RecordCount > 0 Then
-                Ch = Mid(Part, Len(Part), 1)
+                Ch = Right(Part, 1)
                 If Ch >= "0" And Ch <= "9" Then Wild = True
                 rs.MoveFirst()
                 Do Until rs.EOF
@@ -173,7 +173,7 @@ Partial Public Class Online
             End If
 
             'refparts
-            S = "Select Part,Desc,Brand,MfgCode,PriceA,PriceB,PriceC,PriceD,Cost,BarCode,OEM,Status,PackSize from RefPart "
+            S = "Select Part,[Desc],Brand,MfgCode,PriceA,PriceB,PriceC,PriceD,Cost,BarCode,OEM,Status,PackSize from RefPart "
             If Brand > "" Then
                 S = S & "where (Part like '" & Replace(Part, "'", "''") & "*' or CompressedPart like '" & PartAlpha & "*') and Brand = '" & Replace(Brand, "'", "''") & "' Order by Part"
             Else
@@ -182,7 +182,7 @@ Partial Public Class Online
             rs1 = db1.OpenRecordset(S)
 
             If rs1.RecordCount > 0 Then
-                Ch = Mid(Part, Len(Part), 1)
+                Ch = Right(Part, 1)
                 If Ch >= "0" And Ch <= "9" Then Wild = True
                 rs1.MoveFirst()
                 Do Until rs1.EOF
