@@ -197,9 +197,6 @@ Partial Public Class Online
             End If
 
 
-            oRs.Close()
-            oDb.Close()
-
             ' get the dataset into XML
             Return oDS.GetXml()
 
@@ -207,6 +204,11 @@ Partial Public Class Online
 
             Return "!" & ex.Message
 
+        Finally
+            If oRs IsNot Nothing Then oRs.Close()
+            If oRsInfo IsNot Nothing Then oRsInfo.Close()
+            If oRsProdLcn IsNot Nothing Then oRsProdLcn.Close()
+            If oDb IsNot Nothing Then oDb.Close()
         End Try
 
 
