@@ -54,7 +54,12 @@ Partial Public Class Online
                 If Mid(SrchSQL, i, 1) = "`" Then Mid(SrchSQL, i, 1) = "<"
             Next i
             If Not Right(DBLocation, 1) = "\" Then DBLocation = DBLocation & "\"
-            strADOConn = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+            Dim csb As New System.Data.Common.DbConnectionStringBuilder()
+            csb("Provider") = "Microsoft.JET.OLEDB.4.0"
+            csb("data source") = DBLocation & db
+            csb("Jet OLEDB:Database Password") = dbPwd
+            csb("Mode") = "Share Deny Write"
+            strADOConn = csb.ConnectionString
             connADO = New OleDb.OleDbConnection(strADOConn)
             daADO = New OleDb.OleDbDataAdapter(SrchSQL, connADO)
             daADO.Fill(ds, "Catalogs")
@@ -64,7 +69,8 @@ Partial Public Class Online
                 ds.Tables(0).Rows(i)("Lines") = 0
                 If InStr(db, "+") = 0 Then
                     If Dir(DBLocation & db) > "" Then
-                        strADOConn = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=" & dbPwd & ";Mode=Share Deny Write;"
+                        csb("data source") = DBLocation & db
+                        strADOConn = csb.ConnectionString
                         connADO = New OleDb.OleDbConnection(strADOConn)
                         SQL = "Select Make,Model from Items where Make=? and Model=?"
                         daADO = New OleDb.OleDbDataAdapter(SQL, connADO)
@@ -125,8 +131,11 @@ Partial Public Class Online
         cmdSQL.CommandText = sSQL
         cmdSQL.Parameters.AddWithValue("@CustCode", If(CustCode, ""))
         cmdSQL.Connection = conn
-        cmdSQL.ExecuteNonQuery()
-        conn.Close()
+        Try
+            cmdSQL.ExecuteNonQuery()
+        Finally
+            conn.Close()
+        End Try
         Return (-1)
     End Function
 
