@@ -95,14 +95,14 @@ Partial Public Class Online
 
         Next
 
-        x3 = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
-        x4 = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
-
-        rsInfo = x3.OpenRecordset("Info")
-        rs = x3.OpenRecordset(dxTable)
-        rs.Index = dxIndexName
-
         Try
+            x3 = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
+            x4 = ws.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
+
+            rsInfo = x3.OpenRecordset("Info")
+            rs = x3.OpenRecordset(dxTable)
+            rs.Index = dxIndexName
+
             ws.BeginTrans()
             commit = -1
 
@@ -390,10 +390,10 @@ Partial Public Class Online
             If commit = -1 Then
                 ws.Rollback()
             End If
-            rsInfo.Close()
-            rs.Close()
-            x4.Close()
-            x3.Close()
+            If rsInfo IsNot Nothing Then rsInfo.Close()
+            If rs IsNot Nothing Then rs.Close()
+            If x4 IsNot Nothing Then x4.Close()
+            If x3 IsNot Nothing Then x3.Close()
 
             UpdateDX = "!" & ex.Message
 
