@@ -52,7 +52,7 @@ Partial Public Class Online
         prodlcn.Index = "Part"
 
         Try
-
+            oDBEngine.BeginTrans()
             ErrFound = -1
 
             Dim groupSep As String = Chr(149), fieldSep As String = Chr(151), recordSep As String = Chr(155)
@@ -77,11 +77,11 @@ Partial Public Class Online
             Dim xbal As Single = 0
             rsProduct.Seek("=", prt)
             If rsProduct.NoMatch = False Then
-                EditRec(rsProduct)
+                If EditRec(rsProduct) = False Then Throw New Exception("Locking Error-Edit" & rsProduct.Name)
                 If Trim(barcode) > "" Then rsProduct.Fields("BarCode").Value = Trim(barcode)
                 If Trim(lcn) > "" Then rsProduct.Fields("Location").Value = Trim(lcn)
                 If Trim(descr) > "" Then rsProduct.Fields("Descr").Value = Trim(descr)
-                UpdateRec(rsProduct)
+                If UpdateRec(rsProduct) = False Then Throw New Exception("Locking Error-UpdateRec" & rsProduct.Name)
             Else
                 Throw New Exception("Part Not Found :" & prt)
             End If
@@ -115,12 +115,12 @@ Partial Public Class Online
                         prodlcn.Fields("Part").Value = prt
                         prodlcn.Fields("CsgnArea").Value = csgnArea
                     Else
-                        EditRec(prodlcn)
+                        If EditRec(prodlcn) = False Then Throw New Exception("Locking Error-Edit" & prodlcn.Name)
                     End If
                     prodlcn.Fields("Location").Value = dxlcn2
                     prodlcn.Fields("InstkQty").Value = dxstk2
                     If dxlcn2 <> dxLcn Or Val(dxQTY) <> Val(dxstk2) Then prodlcn.Fields("LastUpdated").Value = oInfo.Fields("VelvatixDate").Value
-                    UpdateRec(prodlcn)
+                    If UpdateRec(prodlcn) = False Then Throw New Exception("Locking Error-UpdateRec" & prodlcn.Name)
                 End If
             Next
 
@@ -150,7 +150,7 @@ Partial Public Class Online
                     If UpdateRec(prodcsgn2) = False Then Throw New Exception("Locking Error-UpdateRec" & prodcsgn2.Name)
                     rsProduct.Seek("=", prt)
                     If rsProduct.NoMatch = False Then
-                        EditRec(rsProduct)
+                        If EditRec(rsProduct) = False Then Throw New Exception("Locking Error-Edit" & rsProduct.Name)
                         rsProduct.Fields("InStkQty").Value = addCsgn(prt, oDB)
                         rsProduct.Fields("LocalQty").Value = Val(rsProduct.Fields("InStkqty").Value & "") - Val(rsProduct.Fields("CustOrdQty").Value & "") - Val(rsProduct.Fields("JCOrdQty").Value & "")
                         rsProduct.Fields("LocalVal").Value = Val(rsProduct.Fields("LocalQty").Value & "") * Val(rsProduct.Fields("AveCost").Value & "")
@@ -202,6 +202,7 @@ Partial Public Class Online
                 End If
             End If
 
+            oDBEngine.CommitTrans(0)
             rsProduct.Close()
             prodcsgn2.Close()
             prodlcn.Close()
@@ -213,6 +214,7 @@ Partial Public Class Online
 
         Catch ex As Exception
             If ErrFound = -1 Then
+                oDBEngine.Rollback()
             End If
             oDB.Close()
             rtn = "!" & ex.Message
