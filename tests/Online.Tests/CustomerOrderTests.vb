@@ -82,4 +82,26 @@ Public Class CustomerOrderTests
             Assert.Equal(0L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM VelvatixTrans"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ResentOrderRewritesItsExportFile()
+        ' The export folder d:\expdata is d:/expdata under the working folder here.
+        Dim soi As String = Path.Combine(Environment.CurrentDirectory, "d:", "expdata", "00000041.soi")
+        Directory.CreateDirectory(Path.GetDirectoryName(soi))
+        Dim ds As New DataSet
+        Dim h As DataTable = ds.Tables.Add("Pbstrans"), l As DataTable = ds.Tables.Add("Stktrans")
+        h.Columns.AddRange({New DataColumn("DueDate"), New DataColumn("CustCode"), New DataColumn("OrderNo"), New DataColumn("Courier"), New DataColumn("Email")})
+        h.Rows.Add("2026-03-15", "C1", "PO7", "", "")
+        l.Columns.AddRange({New DataColumn("Part"), New DataColumn("RefPart"), New DataColumn("Status"), New DataColumn("Ord", GetType(Double)), New DataColumn("Price", GetType(Double))})
+        l.Rows.Add("P1", "", "ORD", 3, 4) : l.Rows.Add("P2", "", "ORD", 1, 5)
+        Try
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderAsFile(ds, "", "41"))
+            ' Slip 41 sent again with one line of two: its file holds the heading and that line.
+            l.Rows.RemoveAt(1)
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderAsFile(ds, "", "41"))
+            Assert.Equal(2, File.ReadAllLines(soi).Length)
+        Finally
+            File.Delete(soi)
+        End Try
+    End Sub
 End Class

@@ -167,4 +167,13 @@ Public Class GenericQueriesTests
             Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub OnlineCountsALongQueryWithoutOrderBy()
+        Using t = Shop()
+            Dim sql As String = "Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null"
+            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetDX(sql, t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetLDX(sql, t.Folder, "VELVATIX.Mdb"))
+        End Using
+    End Sub
 End Class

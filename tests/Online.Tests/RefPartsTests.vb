@@ -72,4 +72,13 @@ Public Class RefPartsTests
             Assert.Equal(5, svc.GetRefPartsDX("", "", "BRB", t.Folder, 10).Split("|"c).Length)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EmptyPartListsEveryPart()
+        Using t As New TestDatabases
+            Seed(t)
+            ' AB1 and AB10, then the reference parts AB1-R, AB12 and CD5.
+            Assert.Equal(6, New Online.Online().GetRefPartsDX("", "", "", t.Folder, 10).Split({"~|"}, StringSplitOptions.None).Length)
+        End Using
+    End Sub
 End Class
