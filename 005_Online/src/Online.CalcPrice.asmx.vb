@@ -17,6 +17,7 @@ Partial Public Class Online
         ' Characters 2 to 6 are the percent, e.g. "B5" means 5% off Price2 and "X15" means 15%
         ' over cost.
         Dim pricep As Double = Val(Mid(PriceLvl, 2, 5))
+        If Mid(PriceLvl, 1, 2) = "CD" Then pricep = Val(Mid(PriceLvl, 3, 5))
 
         '--ps!price1 & "" is the field Value conver to "" if NULL
         Dim Price As Double, GSTPrice As Double
@@ -44,7 +45,7 @@ Partial Public Class Online
         If Infoset!PrntRetail = True Then  'Price Shows by Cash or Terms Priority
             CRefPrice = Val(ps!Price1 & "")                                             'Cash Price
             If pbsinfoset!RefpriceB = True And Left(custset!PriceLvl & "", 1) <> "A" Then    'Change to showing Terms Price if selected
-                CRefPrice = ps!Price2 & ""
+                CRefPrice = Val(ps!Price2 & "")
 
             End If
         Else
