@@ -82,6 +82,7 @@ Partial Public Class Online
             rsCustPrce = dbVelvatix.OpenRecordset(sqlCriteria)
 
             'Number of records
+            If Not rsCustPrce.EOF Then rsCustPrce.MoveLast()
             custPriceCount = rsCustPrce.RecordCount
 
             For iRow As Integer = 0 To ds.Tables(0).Rows.Count - 1
@@ -151,7 +152,8 @@ Partial Public Class Online
                             Else
                                 szOrder = "ASC"
                             End If
-                            sqlCriteria = sqlCriteria & " or CustCode = '" & Replace(rsCustomer.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            sqlCriteria = sqlCriteria & " or (CustCode = '" & Replace(rsCustomer.Fields("PriceAs").Value & "", "'", "''") & "'"
+                            sqlCriteria = sqlCriteria & " and ([Group]='" & Replace(szGrpCode, "'", "''") & "' or Part = '" & Replace(rsProduct.Fields("Part").Value & "", "'", "''") & "'))"
                         End If
 
                         sqlCriteria = sqlCriteria & " ORDER BY CustCode " & szOrder & " , [Group] ASC, QtyPrice ASC"
