@@ -128,6 +128,7 @@ Partial Public Class [Online]
             End If
             sSQL = sSQL & " ORDER BY CustCode " & PA & " , [Group] ASC, QtyPrice ASC"
             Dim ODBCust As DAO.Recordset = ODB.OpenRecordset(sSQL)
+            If Not ODBCust.EOF Then ODBCust.MoveLast()
             Dim custPriceCount As Integer = ODBCust.RecordCount
             Dim RecsRet As Integer = 0
             If orstProd.RecordCount > 0 Then
