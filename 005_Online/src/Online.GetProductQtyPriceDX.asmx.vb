@@ -133,6 +133,7 @@ Partial Public Class Online
             sQl = sQl & " ORDER BY CustCode " & SortGroup & " , [Group] ASC, QtyPrice ASC"
             objcustprice = dbVELVATIX.OpenRecordset(sQl)
 
+            If Not objcustprice.EOF Then objcustprice.MoveLast()
             custPriceCount = objcustprice.RecordCount
 
             MyRecord = 0
@@ -259,7 +260,7 @@ Partial Public Class Online
             fld = ""
         End If
         fnPad = Trim(fld)
-        If fld = "" Then
+        If fnPad = "" Then
             fnPad = " "
         End If
     End Function
