@@ -188,6 +188,8 @@ Partial Public Class Online
             PboDB.Close()
             Return ObjDataset
         Catch ex As Exception
+            ObjDataset.DataSetName = "!" & Mid(ex.Message, 1, 49)
+            CloseQuiet(db) : CloseQuiet(PboDB)
             Return ObjDataset
         End Try
 
@@ -346,6 +348,8 @@ Partial Public Class Online
             PboDB.Close()
             Return ObjDataset
         Catch ex As Exception
+            ObjDataset.DataSetName = "!" & Mid(ex.Message, 1, 49)
+            CloseQuiet(db) : CloseQuiet(PboDB)
             Return ObjDataset
         End Try
 
