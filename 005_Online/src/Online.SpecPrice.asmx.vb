@@ -97,7 +97,7 @@ Partial Public Class Online
                                 ' A group price replaces the running price only when nothing has
                                 ' set it yet or it is lower, so the cheapest matching group price
                                 ' wins.
-                                If CFPrice = 0 Or Val(custprceset.Fields("GrpPrice").Value & "") < CFPrice Then
+                                If CFPrice = 0 Or Val(custprceset.Fields("GrpPrice").Value & "") < DiscPrice(level, discamount, CFPrice, ps) Then
                                     CFPrice = Val(custprceset.Fields("GrpPrice").Value & "")
                                     level = ""
                                     discamount = 0
@@ -284,6 +284,13 @@ Partial Public Class Online
         CustomerDisc = customer
         Return Cprice
 
+    End Function
+
+    Private Function DiscPrice(ByVal level As String, ByVal discamount As Double, ByVal CFPrice As Double, ByVal ps As DAO.Recordset) As Double
+        ' Price the level and discount give as worked out after the loops; cost-plus levels keep the base price.
+        If level = "X" Or level = "V" Or level = "L" Or level = "M" Then Return CFPrice
+        If level <> "" And InStr("ABCDEF", level) > 0 Then CFPrice = Val(ps.Fields("Price" & InStr("ABCDEF", level)).Value & "")
+        Return CFPrice * (100 - discamount) / 100
     End Function
 
 End Class
