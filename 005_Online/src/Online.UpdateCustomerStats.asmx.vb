@@ -78,7 +78,7 @@ Partial Public Class Online
             pcust("LSale").Value = ps("duedate").Value
             ' The first sale date is only set while it is empty, so it keeps the earliest posting.
             If Trim(pcust("FSale").Value & "") = "" Then
-                pcust("Fsale").Value = ps("duedate")
+                pcust("Fsale").Value = ps("duedate").Value
             End If
             ' This takes the date from the current row of Info, while the balance update below
             ' stamps the clock time.
