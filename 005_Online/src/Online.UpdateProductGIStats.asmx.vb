@@ -86,7 +86,7 @@ Partial Public Class Online
 
             ' The first purchase date is set only once, while the date is missing or
             ' unparseable. Later receipts change only LPurDate.
-            If IsDate(Product.Fields("FPurDate").Value & "") = False Then Product.Fields("FPurDate").Value = ps.Fields("duedate")
+            If IsDate(Product.Fields("FPurDate").Value & "") = False Then Product.Fields("FPurDate").Value = ps.Fields("duedate").Value
 
             Product.Fields("LastModified").Value = rsInfo.Fields("VelvatixDate").Value
 
@@ -117,7 +117,7 @@ Partial Public Class Online
                 Csgn.Fields("LocalVal").Value = Val(Csgn.Fields("LocalQty").Value & "") * Val(Csgn.Fields("AveCost").Value & "")
 
                 Csgn.Fields("LPurDate").Value = ps.Fields("duedate").Value
-                If IsDate(Csgn.Fields("FPurDate").Value & "") = False Then Csgn.Fields("FPurDate").Value = ps.Fields("duedate")
+                If IsDate(Csgn.Fields("FPurDate").Value & "") = False Then Csgn.Fields("FPurDate").Value = ps.Fields("duedate").Value
                 If UpdateRec(Csgn) = False Then
                     Throw New Exception("Error-Update " & Csgn.Name & "-" & errorMessage)
                 End If
