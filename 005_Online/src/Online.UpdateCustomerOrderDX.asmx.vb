@@ -153,7 +153,7 @@ Partial Public Class Online
 
     <WebMethod()> Public Function UpdateCustomerOrderDS(ByVal ds As DataSet, ByVal DBLocation As String) As String
         If File.Exists("c:\pbsvb\peachordertest4.xml") Then
-            Dim fs1 As StreamReader = File.OpenText("c:\pbsvb\peachordertest4.xml")
+            Using fs1 As StreamReader = File.OpenText("c:\pbsvb\peachordertest4.xml")
             Dim x1 As String
             Dim dt1 As New DataTable
             x1 = fs1.ReadToEnd
@@ -161,7 +161,7 @@ Partial Public Class Online
 
             ds.ReadXml(reader, XmlReadMode.InferSchema)
 
-            fs1.Close()
+            End Using
         End If
         Return UpdateCustomerOrder(ds, DBLocation)
     End Function
