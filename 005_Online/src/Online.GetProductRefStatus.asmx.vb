@@ -173,6 +173,7 @@ Partial Public Class Online
             Next
 
             dx = String.Join("~|", CLineArray)
+            dx = dx.Replace(ChrDelim1, "~~")
 
             GetProductRefStatus = dx
 
