@@ -117,12 +117,36 @@ Public Class PricingTests
     End Sub
 
     <Fact>
+    Public Sub OnlineGroupFixedPriceDoesNotBeatACheaperGroupDiscount()
+        Using t As New TestDatabases
+            Seed(t)
+            ' Price2 less 20% is 12, below the group's fixed price of 14.
+            t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], Disc, QtyPrice) VALUES ('C1', 'G', 'B20', NULL)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], GrpPrice, QtyPrice) VALUES ('C1', 'G', 14, 0)")
+            Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C1").Split({"~|"}, StringSplitOptions.None)
+            Assert.Equal("12.00", rows(1).Split({"~_"}, StringSplitOptions.None)(8))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CentralServiceCashLevelTakesItsDiscountOffPrice3()
         Using t As New TestDatabases
             Seed(t)
             t.Exec("VELVATIX.Mdb", "UPDATE Customer SET PriceLvl = 'CD10'")
             t.Exec("VELVATIX.Mdb", "UPDATE Product SET Price3 = 10")
             Assert.Equal("9.00", New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnlineCashOnDeliveryLevelTakesItsDiscount()
+        Using t As New TestDatabases
+            Seed(t)
+            ' Level CD10: Price3 80 less 10%.
+            t.Exec("VELVATIX.Mdb", "UPDATE Customer SET PriceLvl = 'CD10'")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET Price3 = 80")
+            Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C1").Split({"~|"}, StringSplitOptions.None)
+            Assert.Equal("72.00", rows(1).Split({"~_"}, StringSplitOptions.None)(8))
         End Using
     End Sub
 
@@ -136,6 +160,20 @@ Public Class PricingTests
             Assert.StartsWith("1_O'RING_Nut_", svc.GetProductQtyPriceDX("Product.Part = 'O''RING'", "", t.Folder, 10, "C1", 1).Split("|"c)(1))
             Assert.Contains("""price"":""13.50""", svc.GetProductPriceJX("Product.Part = 'O''RING'", "", t.Folder, 10, "C1"))
             Assert.Equal("13.50", svc.GetProductPrice("Product.Part = 'O''RING'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnlineRetailReferenceOfAPartWithoutPrice2()
+        Using t As New TestDatabases
+            Seed(t)
+            ' Level 10 is Price1 20 less 10%, while the terms reference price has no Price2.
+            t.Exec("VELVATIX.Mdb", "UPDATE Info SET PrntRetail = 1")
+            t.Exec("VELVATIX.Mdb", "UPDATE VELVATIXInfo SET RefpriceB = 1")
+            t.Exec("VELVATIX.Mdb", "UPDATE Customer SET PriceLvl = '10'")
+            t.Exec("VELVATIX.Mdb", "UPDATE Product SET Price2 = NULL")
+            Dim rows() As String = New Online.Online().GetProductPriceDX("Part Like 'P1*'", "", t.Folder, 10, "C1").Split({"~|"}, StringSplitOptions.None)
+            Assert.Equal("18.00", rows(1).Split({"~_"}, StringSplitOptions.None)(8))
         End Using
     End Sub
 End Class
