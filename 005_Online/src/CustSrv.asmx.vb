@@ -21,6 +21,8 @@ Partial Public Class Online
             DBLocation = "c:\pbsvb"
             db = "velvatix.mdb"
         End If
+        Dim VELVATIX As Database = Nothing
+        Dim rset As Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -35,7 +37,7 @@ Partial Public Class Online
             If Not Right(DBLocation, 1) = "\" Then DBLocation = DBLocation & "\"
             SrchSQL = SrchSQL.Replace("^", "&")
             SrchSQL = SrchSQL.Replace("`", "<")
-            Dim VELVATIX As Database = DX.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            VELVATIX = DX.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim RecCount As Long = 0
             Dim xsqlStart As Integer = InStr(LCase(SrchSQL), "from ")
             Dim xOrderByStart As Integer = InStr(LCase(SrchSQL), "order by")
@@ -44,13 +46,14 @@ Partial Public Class Online
             If xOrderByStart > 0 Then
                 SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart, xOrderByStart - xsqlStart - 1)
             Else
-                SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart, 200)
+                SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart)
             End If
-            Dim rset As Recordset = VELVATIX.OpenRecordset(SCsql)
+            rset = VELVATIX.OpenRecordset(SCsql)
             If rset.RecordCount > 0 Then
                 RecCount = rset.Fields(0).Value
             End If
             If RecCount > 0 Then
+                rset.Close()
                 rset = VELVATIX.OpenRecordset(SrchSQL)
                 rset.MoveFirst()
                 rset.MoveLast(0)
@@ -97,6 +100,8 @@ Partial Public Class Online
             VELVATIX.Close()
             Return strData
         Catch ex As Exception
+            CloseQuiet(rset)
+            CloseQuiet(VELVATIX)
             Dim msg As String = "!" & ex.Message
             Return msg
         End Try
@@ -107,6 +112,8 @@ Partial Public Class Online
 
         Dim DX As New DBEngineClass
         Dim strData As String = ""
+        Dim VELVATIX As Database = Nothing
+        Dim rset As Recordset = Nothing
 
         Try
 
@@ -127,7 +134,7 @@ Partial Public Class Online
                 If Mid(SrchSQL, pos, 1) = "^" Then Mid(SrchSQL, pos, 1) = "&"
                 If Mid(SrchSQL, pos, 1) = "`" Then Mid(SrchSQL, pos, 1) = "<"
             Next
-            Dim VELVATIX As Database = DX.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            VELVATIX = DX.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim xsqlStart As Integer = InStr(LCase(SrchSQL), "from ")
             Dim xOrderByStart As Integer = InStr(LCase(SrchSQL), "order by")
             Dim SCsql As String
@@ -135,14 +142,15 @@ Partial Public Class Online
             If xOrderByStart > 0 Then
                 SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart, xOrderByStart - xsqlStart - 1)
             Else
-                SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart, 200)
+                SCsql = "Select Count (*) " & Mid(SrchSQL, xsqlStart)
             End If
             Dim rSetCnt As Recordset = VELVATIX.OpenRecordset(SCsql)
             Dim RecCount As String = 0
             If rSetCnt.RecordCount > 0 Then
                 RecCount = rSetCnt.Fields(0).Value
             End If
-            Dim rset As Recordset = VELVATIX.OpenRecordset(SrchSQL)
+            rSetCnt.Close()
+            rset = VELVATIX.OpenRecordset(SrchSQL)
             If rset.RecordCount > 0 Then
                 rset.MoveFirst()
                 rset.MoveLast(0)
@@ -239,6 +247,8 @@ Partial Public Class Online
             VELVATIX.Close()
             Return strData
         Catch ex As Exception
+            CloseQuiet(rset)
+            CloseQuiet(VELVATIX)
             Dim msg As String = "!" & ex.Message
             Return msg
         End Try
@@ -259,7 +269,9 @@ Partial Public Class Online
         Dim ServerRecordCount As New DataColumn("Records", GetType(System.Int32))
         Dim Company As String
         Dim X As Integer
-        Dim Rec As Recordset
+        Dim Rec As Recordset = Nothing
+        Dim VELVATIX As Database = Nothing
+        Dim PBO_CX As Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -273,8 +285,8 @@ Partial Public Class Online
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             Company = ""
-            Dim VELVATIX As Database = DX.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim PBO_CX As Database = DX.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            VELVATIX = DX.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, True, ";pwd=" & dbPwd)
+            PBO_CX = DX.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
 
             'get company name
             Rec = VELVATIX.OpenRecordset("Select Name from Info")
@@ -282,6 +294,7 @@ Partial Public Class Online
                 Rec.MoveFirst()
                 Company = Rec.Fields("Name").Value & ""
             End If
+            Rec.Close()
             If PBO = 0 Then
                 Rec = VELVATIX.OpenRecordset(SrchSQL)
             Else
@@ -348,6 +361,12 @@ Partial Public Class Online
             Return DS
         Catch ex As Exception
             Dim msg As String = ex.Message
+            CloseQuiet(Rec)
+            CloseQuiet(VELVATIX)
+            CloseQuiet(PBO_CX)
+            tbl.Columns.AddRange(New DataColumn() {ServerMessage, ServerNote, ServerSQL, ServerRecordCount})
+            tbl.Rows.Add(False, msg, SrchSQL, 0)
+            DS.Tables.Add(tbl)
             Return DS
         End Try
     End Function
