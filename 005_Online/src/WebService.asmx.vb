@@ -15,15 +15,15 @@ Partial Public Class Online
         Dim rsProdCsgn As DAO.Recordset
         Dim storeLocation As String = ""
         Dim csgnYN As Boolean
+        Dim rsInfo As DAO.Recordset = Nothing
+        Dim rsProduct As DAO.Recordset = Nothing
+        Dim prodGrph As DAO.Recordset = Nothing
 
         Try
-            Dim rsInfo As DAO.Recordset
             rsInfo = pbsdb.OpenRecordset("Info")
 
-            Dim rsProduct As DAO.Recordset
             rsProduct = pbsdb.OpenRecordset("Product")
             rsProduct.Index = "Part" 'Product
-            Dim prodGrph As DAO.Recordset
             prodGrph = pbsdb.OpenRecordset("ProdGrph")
             prodGrph.Index = "Part"
 
@@ -106,6 +106,10 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
+            CloseQuiet(rsProdCsgn)
+            CloseQuiet(rsInfo)
+            CloseQuiet(rsProduct)
+            CloseQuiet(prodGrph)
             ' Failures are returned, not thrown. Callers must test the result for a leading "!".
             Return "!" & ex.Message
         End Try
@@ -123,15 +127,15 @@ Partial Public Class Online
         Dim rsProdCsgn As DAO.Recordset
         Dim storeLocation As String = ""
         Dim csgnYN As Boolean
+        Dim rsInfo As DAO.Recordset = Nothing
+        Dim rsProduct As DAO.Recordset = Nothing
+        Dim prodGrph As DAO.Recordset = Nothing
 
         Try
-            Dim rsInfo As DAO.Recordset
             rsInfo = pbsdb.OpenRecordset("Info")
 
-            Dim rsProduct As DAO.Recordset
             rsProduct = pbsdb.OpenRecordset("Product")
             rsProduct.Index = "Part" 'Product
-            Dim prodGrph As DAO.Recordset
             prodGrph = pbsdb.OpenRecordset("ProdGrph")
             prodGrph.Index = "Part"
 
@@ -214,6 +218,10 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
+            CloseQuiet(rsProdCsgn)
+            CloseQuiet(rsInfo)
+            CloseQuiet(rsProduct)
+            CloseQuiet(prodGrph)
             Return "!" & ex.Message
         End Try
 
