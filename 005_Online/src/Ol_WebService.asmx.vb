@@ -66,6 +66,7 @@ Partial Public Class Online
                         If EditRec(ProdRS) = False Then Throw New Exception("Error-Edit " & ProdRS.Name & "-" & errorMessage)
                     Else
                         ws.Rollback()
+                        sysdb.Close()
                         outStr = "Error - No Matching UID - " & tb.Rows(k).Item("UID")
                         GoTo procesend
                     End If
@@ -113,7 +114,7 @@ Partial Public Class Online
                         Else
                             ProdcsgnBin.Fields("Location").Value = " "
                         End If
-                        UpdateRec(ProdcsgnBin)
+                        If UpdateRec(ProdcsgnBin) = False Then Throw New Exception("Error-Update " & ProdcsgnBin.Name & "-" & errorMessage)
                         ProdRS.fields("InStkQty").Value = addCsgn(ProdRS.fields("Part").Value, sysdb)
                     Else
                         WHInstkQty = Val(ProdRS.Fields("InStkQty").Value & "")
@@ -169,6 +170,7 @@ Partial Public Class Online
             outStr = "Success"
         Catch ex As Exception
             If Ind = -1 Then ws.Rollback()
+            If sysdb IsNot Nothing Then sysdb.Close()
             outStr = ex.Message
         End Try
 
