@@ -162,18 +162,29 @@ Public Class GenericQueriesTests
     End Sub
 
     <Fact>
-    Public Sub CentralServiceCountsALongQueryWithoutOrderBy()
+    Public Sub OnlineCountsALongQueryWithoutOrderBy()
         Using t = Shop()
-            Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
+            Dim sql As String = "Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null"
+            Assert.Equal("RecordCount~_Part~|1~_10~|1~_P2", New Online.Online().GetDSX(sql, t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("1~_Part~_PicYN~|1~_P2~_N", New Online.Online().GetPDX(sql, t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetDX(sql, t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetLDX(sql, t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub OnlineCountsALongQueryWithoutOrderBy()
+    Public Sub OnlineDataSetQueryReportsItsError()
         Using t = Shop()
-            Dim sql As String = "Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null"
-            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetDX(sql, t.Folder, "VELVATIX.Mdb"))
-            Assert.Equal("1~_Part~|1~_P2", New Online.Online().GetLDX(sql, t.Folder, "VELVATIX.Mdb"))
+            Dim r = New Online.Online().GetVELVATIXData("Select Part from NoTable", "Product", t.Folder, 0, 1).Tables("ServerMessage").Rows(0)
+            Assert.Equal(False, r("Success"))
+            Assert.Equal("Select Part from NoTable", r("SQL"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CentralServiceCountsALongQueryWithoutOrderBy()
+        Using t = Shop()
+            Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
 End Class
