@@ -143,21 +143,11 @@ Partial Public Class CentralService
             ss.Close()
             Return SList
         Catch ex As Exception
-            CloseDao(rs, ss)
+            CloseQuietly(rs) : CloseQuietly(ss)
             Return "!" & ex.Message
         End Try
     End Function
 
-    Private Sub CloseDao(ByVal rs As DAO.Recordset, ByVal ss As DAO.Database)
-        Try
-            If rs IsNot Nothing Then rs.Close()
-        Catch
-        End Try
-        Try
-            If ss IsNot Nothing Then ss.Close()
-        Catch
-        End Try
-    End Sub
 
     <WebMethod()> _
     Public Function GetPDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
@@ -296,7 +286,7 @@ Partial Public Class CentralService
             ss.Close()
             Return SList
         Catch ex As Exception
-            CloseDao(rs, ss)
+            CloseQuietly(rs) : CloseQuietly(ss)
             Return "!" & ex.Message
         End Try
     End Function

@@ -287,15 +287,9 @@ Partial Public Class CentralService
             Return dx
 
         Catch ex As Exception
-            CloseDaoDatabase(dbpbs)
-            CloseDaoDatabase(dbpbsref)
+            CloseQuietly(dbpbs)
+            CloseQuietly(dbpbsref)
             Return "!" & ex.Message
         End Try
     End Function
-    Private Sub CloseDaoDatabase(ByVal db As DAO.Database)
-        Try
-            If db IsNot Nothing Then db.Close()
-        Catch
-        End Try
-    End Sub
 End Class

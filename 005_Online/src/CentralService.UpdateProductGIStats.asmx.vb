@@ -148,7 +148,7 @@ Partial Public Class CentralService
             pbsinfo.Close() : prod.Close() : ProdGrph.Close()
             UpdateProductGIStats = "Success"
         Catch ex As Exception
-            CloseRecordsets(pbsinfo, prod, prodCsgn, ProdGrph)
+            CloseQuietly(pbsinfo) : CloseQuietly(prod) : CloseQuietly(prodCsgn) : CloseQuietly(ProdGrph)
             ' Failures come back as "!" plus the message instead of being thrown. Rows already
             ' saved before the failure stay saved.
             Return "!" & ex.Message
@@ -226,20 +226,9 @@ Partial Public Class CentralService
             pbsinfo.Close() : prod.Close() : ProdGrph.Close()
             UpdateStocktake = "Success"
         Catch ex As Exception
-            CloseRecordsets(pbsinfo, prod, prodCsgn, ProdGrph)
+            CloseQuietly(pbsinfo) : CloseQuietly(prod) : CloseQuietly(prodCsgn) : CloseQuietly(ProdGrph)
             Return "!" & ex.Message
         End Try
     End Function
-
-    Private Sub CloseRecordsets(ByVal ParamArray rsList() As Recordset)
-        For Each rs As Recordset In rsList
-            If rs IsNot Nothing Then
-                Try
-                    rs.Close()
-                Catch
-                End Try
-            End If
-        Next
-    End Sub
 
 End Class

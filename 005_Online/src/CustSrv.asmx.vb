@@ -100,8 +100,8 @@ Partial Public Class Online
             VELVATIX.Close()
             Return strData
         Catch ex As Exception
-            CloseQuiet(rset)
-            CloseQuiet(VELVATIX)
+            CloseQuietly(rset)
+            CloseQuietly(VELVATIX)
             Dim msg As String = "!" & ex.Message
             Return msg
         End Try
@@ -247,8 +247,8 @@ Partial Public Class Online
             VELVATIX.Close()
             Return strData
         Catch ex As Exception
-            CloseQuiet(rset)
-            CloseQuiet(VELVATIX)
+            CloseQuietly(rset)
+            CloseQuietly(VELVATIX)
             Dim msg As String = "!" & ex.Message
             Return msg
         End Try
@@ -361,9 +361,9 @@ Partial Public Class Online
             Return DS
         Catch ex As Exception
             Dim msg As String = ex.Message
-            CloseQuiet(Rec)
-            CloseQuiet(VELVATIX)
-            CloseQuiet(PBO_CX)
+            CloseQuietly(Rec)
+            CloseQuietly(VELVATIX)
+            CloseQuietly(PBO_CX)
             tbl.Columns.AddRange(New DataColumn() {ServerMessage, ServerNote, ServerSQL, ServerRecordCount})
             tbl.Rows.Add(False, msg, SrchSQL, 0)
             DS.Tables.Add(tbl)

@@ -162,7 +162,7 @@ Partial Public Class [Online]
             tmpds.Close()
             GetLDX = rslt
         Catch LDX_Error As Exception
-            CloseQuiet(cnt1) : CloseQuiet(InfoRs) : CloseQuiet(CsgnRs) : CloseQuiet(tmpds)
+            CloseQuietly(cnt1) : CloseQuietly(InfoRs) : CloseQuietly(CsgnRs) : CloseQuietly(tmpds)
             GetLDX = "!" & LDX_Error.Message
         End Try
     End Function

@@ -152,7 +152,7 @@ Partial Public Class Online
             Return dx
 
         Catch ex As Exception
-            CloseQuiet(db2) : CloseQuiet(db1)
+            CloseQuietly(db2) : CloseQuietly(db1)
             Return "!" + ex.Message
         End Try
 
@@ -275,7 +275,7 @@ Partial Public Class Online
 
             Return RtnSTR
         Catch ex As Exception
-            CloseQuiet(rs) : CloseQuiet(Dbase)
+            CloseQuietly(rs) : CloseQuietly(Dbase)
             Return "!" + ex.Message
         End Try
     End Function

@@ -189,7 +189,7 @@ Partial Public Class Online
             Return ObjDataset
         Catch ex As Exception
             ObjDataset.DataSetName = "!" & Mid(ex.Message, 1, 49)
-            CloseQuiet(db) : CloseQuiet(PboDB)
+            CloseQuietly(db) : CloseQuietly(PboDB)
             Return ObjDataset
         End Try
 
@@ -349,7 +349,7 @@ Partial Public Class Online
             Return ObjDataset
         Catch ex As Exception
             ObjDataset.DataSetName = "!" & Mid(ex.Message, 1, 49)
-            CloseQuiet(db) : CloseQuiet(PboDB)
+            CloseQuietly(db) : CloseQuietly(PboDB)
             Return ObjDataset
         End Try
 

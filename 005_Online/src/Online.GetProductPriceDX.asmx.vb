@@ -260,7 +260,7 @@ Partial Public Class [Online]
             End If
             Return result
         Catch e As Exception
-            CloseQuiet(ODB) : CloseQuiet(ODBO)
+            CloseQuietly(ODB) : CloseQuietly(ODBO)
             Return "!" & e.Message
         End Try
     End Function

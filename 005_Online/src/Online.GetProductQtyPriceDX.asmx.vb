@@ -245,8 +245,8 @@ Partial Public Class Online
 
         Catch ex As Exception
             GetProductQtyPriceDX = "!" + ex.Message
-            CloseQuiet(objINFO) : CloseQuiet(objPBSINFO) : CloseQuiet(objCust) : CloseQuiet(rsProdCsgn)
-            CloseQuiet(objcustprice) : CloseQuiet(objProd) : CloseQuiet(dbVELVATIX) : CloseQuiet(dbPBO)
+            CloseQuietly(objINFO) : CloseQuietly(objPBSINFO) : CloseQuietly(objCust) : CloseQuietly(rsProdCsgn)
+            CloseQuietly(objcustprice) : CloseQuietly(objProd) : CloseQuietly(dbVELVATIX) : CloseQuietly(dbPBO)
         End Try
     End Function
     Private Function f(ByVal s As String) As String
@@ -264,14 +264,14 @@ Partial Public Class Online
             fnPad = " "
         End If
     End Function
-    Private Sub CloseQuiet(ByVal rs As DAO.Recordset)
+    Private Sub CloseQuietly(ByVal rs As DAO.Recordset)
         If rs Is Nothing Then Exit Sub
         Try
             rs.Close()
         Catch
         End Try
     End Sub
-    Private Sub CloseQuiet(ByVal db As DAO.Database)
+    Private Sub CloseQuietly(ByVal db As DAO.Database)
         If db Is Nothing Then Exit Sub
         Try
             db.Close()

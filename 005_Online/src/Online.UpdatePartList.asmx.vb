@@ -145,28 +145,14 @@ Partial Public Class Online
           Return Trim(Str(partListNo))
       Catch ex As Exception
           If txx = -1 Then ws.Rollback()
-          CloseRec(rsBusInfo)
-          CloseRec(rsInfo)
-          CloseRec(rsPartList)
-          CloseDb(dbVelvatix)
-          CloseDb(dbPbo)
+          CloseQuietly(rsBusInfo)
+          CloseQuietly(rsInfo)
+          CloseQuietly(rsPartList)
+          CloseQuietly(dbVelvatix)
+          CloseQuietly(dbPbo)
           Return "!" & ex.Message
       End Try
   End Function
-
-  Private Sub CloseRec(ByVal r As DAO.Recordset)
-    Try
-      If r IsNot Nothing Then r.Close()
-    Catch
-    End Try
-  End Sub
-
-  Private Sub CloseDb(ByVal d As DAO.Database)
-    Try
-      If d IsNot Nothing Then d.Close()
-    Catch
-    End Try
-  End Sub
 
   Private Function UpdateRec(ByVal tbl As DAO.Recordset) As Object
       Dim cnt As Integer = 0

@@ -112,10 +112,10 @@ Partial Public Class CentralService
             Return MstrDs
         Catch ex As Exception
             Dim Note As String = ex.Message
-            CloseDao(rs1)
-            CloseDao(T1)
-            CloseDao(DBE2)
-            CloseDao(DBE)
+            CloseQuietly(rs1)
+            CloseQuietly(T1)
+            CloseQuietly(DBE2)
+            CloseQuietly(DBE)
             MT.Columns.AddRange(New DataColumn() {DC1, DC2, DC3, DC4})
             MT.Rows.Add(False, Note, SrchSQL, 0)
             MstrDs.Tables.Add(MT)
@@ -249,10 +249,10 @@ Partial Public Class CentralService
 
         Catch ex As Exception
             If Trans = -1 Then DB.Rollback()
-            CloseDao(T1)
-            CloseDao(T3)
-            CloseDao(T4)
-            CloseDao(DBE)
+            CloseQuietly(T1)
+            CloseQuietly(T3)
+            CloseQuietly(T4)
+            CloseQuietly(DBE)
             Message = "!" & ex.Message
             Return Message
 
@@ -351,8 +351,8 @@ Partial Public Class CentralService
             GetF11 = Message
         Catch ex As Exception
 
-            CloseDao(rs1)
-            CloseDao(DBE)
+            CloseQuietly(rs1)
+            CloseQuietly(DBE)
             Message = "!" & ex.Message
             GetF11 = Message
 
@@ -459,20 +459,13 @@ Partial Public Class CentralService
 
         Catch ex As Exception
 
-            CloseDao(rs1)
-            CloseDao(DBE)
+            CloseQuietly(rs1)
+            CloseQuietly(DBE)
             Message = "!" & ex.Message
             receivedx = Message
 
         End Try
 
     End Function
-
-    Private Sub CloseDao(ByVal Obj As Object)
-        Try
-            If Not Obj Is Nothing Then Obj.Close()
-        Catch
-        End Try
-    End Sub
 
 End Class

@@ -106,10 +106,10 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
-            CloseQuiet(rsProdCsgn)
-            CloseQuiet(rsInfo)
-            CloseQuiet(rsProduct)
-            CloseQuiet(prodGrph)
+            CloseQuietly(rsProdCsgn)
+            CloseQuietly(rsInfo)
+            CloseQuietly(rsProduct)
+            CloseQuietly(prodGrph)
             ' Failures are returned, not thrown. Callers must test the result for a leading "!".
             Return "!" & ex.Message
         End Try
@@ -218,10 +218,10 @@ Partial Public Class Online
             Return "Success"
 
         Catch ex As Exception
-            CloseQuiet(rsProdCsgn)
-            CloseQuiet(rsInfo)
-            CloseQuiet(rsProduct)
-            CloseQuiet(prodGrph)
+            CloseQuietly(rsProdCsgn)
+            CloseQuietly(rsInfo)
+            CloseQuietly(rsProduct)
+            CloseQuietly(prodGrph)
             Return "!" & ex.Message
         End Try
 
