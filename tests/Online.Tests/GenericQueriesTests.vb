@@ -141,10 +141,11 @@ Public Class GenericQueriesTests
     End Sub
 
     <Fact>
-    Public Sub FieldsDxCountsALongQueryWithoutOrder()
+    Public Sub CentralServiceCountsALongQueryWithoutOrderBy()
         Using t = Shop()
             Dim sql As String = "Select Part, Descr from Product where Part = 'P1' or Part = 'P2'" & String.Concat(Enumerable.Repeat(" or Part = 'NONE'", 12))
             Assert.StartsWith("2_Part_Descr|", New Online.CentralService().GetFieldsDX(sql, t.Folder, "VELVATIX.Mdb"))
+            Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
 
@@ -178,13 +179,6 @@ Public Class GenericQueriesTests
             Dim r = New Online.Online().GetVELVATIXData("Select Part from NoTable", "Product", t.Folder, 0, 1).Tables("ServerMessage").Rows(0)
             Assert.Equal(False, r("Success"))
             Assert.Equal("Select Part from NoTable", r("SQL"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CentralServiceCountsALongQueryWithoutOrderBy()
-        Using t = Shop()
-            Assert.Equal("1_Part|1_P2", New Online.CentralService().GetDX("Select Part from Product where Part = '" & New String("x"c, 200) & "' or Descr Is Null", t.Folder, "VELVATIX.Mdb"))
         End Using
     End Sub
 End Class

@@ -92,6 +92,8 @@ Public Class PricingTests
             Dim svc As New Online.CentralService
             Assert.StartsWith("1_P1_Nut_", svc.GetProductPriceDX("Product.Part = 'P1'", "", t.Folder, 0, "C1").Split("|"c)(1))
             Assert.Equal(1, svc.GetProductPrice("Product.Part = 'P1'", "", t.Folder, 0, "C1").Tables(0).Rows.Count)
+            Assert.StartsWith("1_P1_Nut_", svc.GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 0, "C1", 1).Split("|"c)(1))
+            Assert.Contains("""part"":""P1""", svc.GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 0, "C1"))
         End Using
     End Sub
 
@@ -103,16 +105,6 @@ Public Class PricingTests
             t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], Disc, QtyPrice) VALUES ('C1', 'G', 'B20', NULL)")
             t.Exec("VELVATIX.Mdb", "INSERT INTO CustPrce (CustCode, [Group], GrpPrice, QtyPrice) VALUES ('C1', 'G', 14, 0)")
             Assert.Equal("12.00", New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)("PriceExGST"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CentralServiceQtyPriceAndJsonZeroRecordsGiveTheDefaultPage()
-        Using t As New TestDatabases
-            Seed(t)
-            Dim svc As New Online.CentralService
-            Assert.StartsWith("1_P1_Nut_", svc.GetProductQtyPriceDX("Product.Part = 'P1'", "", t.Folder, 0, "C1", 1).Split("|"c)(1))
-            Assert.Contains("""part"":""P1""", svc.GetProductPriceJX("Product.Part = 'P1'", "", t.Folder, 0, "C1"))
         End Using
     End Sub
 
