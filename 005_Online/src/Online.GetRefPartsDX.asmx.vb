@@ -136,6 +136,7 @@ Partial Public Class Online
 
             If FromPart > "" Then S = S & " and Part>'" & Replace(FromPart, "'", "''") & "'"
             S = S & " Order by Part"
+            rs.Close()
             rs = db.OpenRecordset(S)
 
             If rs.RecordCount > 0 Then
@@ -230,6 +231,7 @@ Partial Public Class Online
             db.Close()
 
         Catch ex As Exception
+            CloseQuietly(db1) : CloseQuietly(db)
             Return "!" & ex.Message
         End Try
 
