@@ -37,6 +37,7 @@ Partial Public Class Online
 
         dx = Replace(dx, "^", "&")
 
+        Try
         oDB = oDBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
         oInfo = oDB.OpenRecordset("Info")
         rsVELVATIXInfo = oDB.OpenRecordset("VELVATIXInfo")
@@ -51,7 +52,6 @@ Partial Public Class Online
         prodcsgn2.Index = "Part"
         prodlcn.Index = "Part"
 
-        Try
             oDBEngine.BeginTrans()
             ErrFound = -1
 
@@ -216,7 +216,7 @@ Partial Public Class Online
             If ErrFound = -1 Then
                 oDBEngine.Rollback()
             End If
-            oDB.Close()
+            CloseQuietly(oDB)
             rtn = "!" & ex.Message
 
         End Try
