@@ -239,6 +239,7 @@ Partial Public Class Online
             If WHArea > "" Then
                 ObjRstCsgn = db.OpenRecordset("Select * from CsgnArea where Area = '" & Replace(WHArea, "'", "''") & "'")
                 If ObjRstCsgn.RecordCount = 0 Then
+                    db.Close() : PboDB.Close()
                     TableName = "InvalidArea"
                     ObjDataset = New DataSet(TableName)
                     Return ObjDataset
@@ -247,6 +248,7 @@ Partial Public Class Online
             End If
 
             If ObjRstInfo.Fields("CsgnYN").Value = True And WHArea = "" Then
+                db.Close() : PboDB.Close()
                 TableName = "SelectArea"
                 ObjDataset = New DataSet(TableName)
                 Return ObjDataset
