@@ -234,12 +234,14 @@ Partial Public Class PeachDB
             If WHArea > "" Then
                 rsArea = dbeInventory.OpenRecordset("Select * from CsgnArea where Area = '" & Replace(WHArea, "'", "''") & "'")
                 If rsArea.RecordCount = 0 Then
+                    dbeInventory.Close() : dbeOptions.Close()
                     dbsDataStruct = New DataSet("InvalidArea")
                     GetPDAStocktake = dbsDataStruct
                     Exit Function
                 End If
             End If
             If dbePeachOpts.Fields("CsgnYN").Value = True And WHArea = "" Then
+                dbeInventory.Close() : dbeOptions.Close()
                 dbsDataStruct = New DataSet("SelectArea")
                 GetPDAStocktake = dbsDataStruct
                 Exit Function
