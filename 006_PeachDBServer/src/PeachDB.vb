@@ -11,10 +11,9 @@ Partial Public Class PeachDB
 
     End Sub
     Public Function GetProductStatusDS(ByVal ds As DataSet, ByVal WHArea As String, ByVal CustCode As String, ByVal DBLocation As String) As DataSet
+        Dim velvatix As Database = Nothing, pbo As Database = Nothing
         Try
             Dim dbo As DBEngine = New DBEngineClass()
-            Dim velvatix As Database
-            Dim pbo As Database
             Dim velvatixRs As Recordset
             Dim velvatixInfoRs As Recordset
             Dim custRs As Recordset
@@ -202,6 +201,8 @@ Partial Public Class PeachDB
             Return ds
         Catch e As Exception
             ds.DataSetName = "!" & Mid(e.Message, 1, 49)
+            If velvatix IsNot Nothing Then velvatix.Close()
+            If pbo IsNot Nothing Then pbo.Close()
             Return ds
         End Try
     End Function
