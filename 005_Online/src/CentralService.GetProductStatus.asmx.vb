@@ -22,11 +22,11 @@ Partial Public Class CentralService
         Const FDivCol = 2
         Const FDescrCol = 3
         Const InStkCol = 4
-        Const BkOrdCol = 5
+        Const OrderQtyCol = 5
         Const GrpCol = 6
         Const Price1Col = 7
         Const AlpCol = 8
-        Const MakeCol = 9
+        Const PriceCol = 9
         Const Price2Col = 10
         Const PrefCol = 11
         Const QtyCol = 12
@@ -171,7 +171,7 @@ Partial Public Class CentralService
 
                     Dim UsePL As Integer
 
-                    UsePL = Val(values(BkOrdCol))
+                    UsePL = Val(values(OrderQtyCol))
 
                     Dim daPrice As Double
                     daPrice = Val(PriceSet.Fields("Price1").Value & "")
@@ -179,7 +179,7 @@ Partial Public Class CentralService
                     daPrice = CalcPrice(CustSet.Fields("PriceLvl").Value & "", daPrice, infoset, PriceSet, CustSet, PBSinfoset, CustPrceSet)
 
                     daPrice = SpecPrice(CustSet.Fields("PriceLvl").Value & "", daPrice, infoset, PriceSet, CustSet, PBSinfoset, CustPrceSet, UsePL)
-                    values(MakeCol) = Format(daPrice, "#####0.00")
+                    values(PriceCol) = Format(daPrice, "#####0.00")
 
                     values(InStkCol) = Format(Val(PriceSet.Fields("InStkQty").Value & ""), "#####0") ' Writing available stock
                     If CsgnYN = True And Stkcsgn > "" Then
