@@ -58,7 +58,6 @@ Partial Public Class CentralService
                 cnt = rs.Fields(0).Value
             End If
             rs.Close()
-            rs = Nothing
             rs = ss.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -148,7 +147,6 @@ Partial Public Class CentralService
         End Try
     End Function
 
-
     <WebMethod()> _
     Public Function GetPDX(ByVal SrchSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim ws As New DAO.DBEngine
@@ -193,7 +191,6 @@ Partial Public Class CentralService
                 cnt = rs.Fields(0).Value
             End If
             rs.Close()
-            rs = Nothing
             rs = ss.OpenRecordset(SrchSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()

@@ -150,7 +150,6 @@ Partial Public Class CentralService
                     ps("InStkQty") = Val(rsProduct("InStkQty") & "")
                     ps("WHQty") = inStk
                     prodCsg.Close()
-                    prodCsg = Nothing
                 End If
                 ' One Update saves both the sales figures and the consignment stock set above.
                 If UpdateRec(rsProduct) = False Then
@@ -190,7 +189,7 @@ Partial Public Class CentralService
             info.Close()
             rsProduct.Close()
             rsProdGrph.Close()
-            If prodCsg IsNot Nothing Then prodCsg.Close()
+            CloseQuietly(prodCsg)
             Return ("!" + ex.Message)
         End Try
     End Function

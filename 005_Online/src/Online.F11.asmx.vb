@@ -101,13 +101,10 @@ Partial Public Class Online
 
         Catch ex As Exception
             If tr = -1 Then DBEng1.Rollback()
-            Try
-                If rsInfo IsNot Nothing Then rsInfo.Close()
-                If rsProduct IsNot Nothing Then rsProduct.Close()
-                If rStk IsNot Nothing Then rStk.Close()
-                If DB1 IsNot Nothing Then DB1.Close()
-            Catch
-            End Try
+            CloseQuietly(rsInfo)
+            CloseQuietly(rsProduct)
+            CloseQuietly(rStk)
+            CloseQuietly(DB1)
             UpdateF11 = "!" + ex.Message
         End Try
 
@@ -149,7 +146,7 @@ Partial Public Class Online
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
-                rst1.Close() : rst1 = Nothing
+                rst1.Close()
             Else : RowCount = 0
             End If
 
@@ -192,11 +189,8 @@ Partial Public Class Online
             GetF11 = RetStr
 
         Catch ex As Exception
-            Try
-                If rst1 IsNot Nothing Then rst1.Close()
-                If DB1 IsNot Nothing Then DB1.Close()
-            Catch
-            End Try
+            CloseQuietly(rst1)
+            CloseQuietly(DB1)
             GetF11 = "!" + ex.Message
         End Try
     End Function
@@ -237,7 +231,7 @@ Partial Public Class Online
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
-                rst1.Close() : rst1 = Nothing
+                rst1.Close()
             Else : RowCount = 0
             End If
             rst1 = DB1.OpenRecordset(SrchSQL)
@@ -285,11 +279,8 @@ Partial Public Class Online
             rst1.Close() : DB1.Close()
             receivedx = RetStr
         Catch ex As Exception
-            Try
-                If rst1 IsNot Nothing Then rst1.Close()
-                If DB1 IsNot Nothing Then DB1.Close()
-            Catch
-            End Try
+            CloseQuietly(rst1)
+            CloseQuietly(DB1)
             receivedx = "!" + ex.Message
         End Try
     End Function
@@ -329,7 +320,7 @@ Partial Public Class Online
                 If rst1.RecordCount > 0 Then
                     RowCount = Val(rst1.Fields(0).Value)
                 End If
-                rst1.Close() : rst1 = Nothing
+                rst1.Close()
             Else : RowCount = 0
             End If
 
@@ -378,11 +369,8 @@ Partial Public Class Online
             rst1.Close() : DB1.Close()
             receiverefdx = RetStr
         Catch ex As Exception
-            Try
-                If rst1 IsNot Nothing Then rst1.Close()
-                If DB1 IsNot Nothing Then DB1.Close()
-            Catch
-            End Try
+            CloseQuietly(rst1)
+            CloseQuietly(DB1)
             receiverefdx = "!" + ex.Message
         End Try
     End Function

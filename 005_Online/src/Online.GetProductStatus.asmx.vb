@@ -227,14 +227,8 @@ Partial Public Class Online
             dbConn.Close()
             Return dx
         Catch ex As Exception
-            Try
-                If ConnDB IsNot Nothing Then ConnDB.Close()
-            Catch
-            End Try
-            Try
-                If dbConn IsNot Nothing Then dbConn.Close()
-            Catch
-            End Try
+            CloseQuietly(ConnDB)
+            CloseQuietly(dbConn)
             Return "! " + ex.Message
         End Try
 

@@ -169,7 +169,6 @@ Partial Public Class Online
                 ' The receipt line is updated with the resulting stock figures.
                 ps.Fields("WHQty").Value = LocalQty
                 Csgn.Close()
-                Csgn = Nothing
             End If
 
             If UpdateRec(Product) = False Then
@@ -238,7 +237,7 @@ Partial Public Class Online
             If Not Product Is Nothing Then Product.Close()
             If Not ProdGrph Is Nothing Then ProdGrph.Close()
             If Not CsgnGrph Is Nothing Then CsgnGrph.Close()
-            If Not Csgn Is Nothing Then Csgn.Close()
+            CloseQuietly(Csgn)
         End Try
         Return hRet
     End Function

@@ -251,18 +251,9 @@ Imports System.Data.SqlServerCe
             Return ds.GetXml()
 
         Catch ex As Exception
-            Try
-                If RS IsNot Nothing Then RS.Close()
-            Catch
-            End Try
-            Try
-                If DBS IsNot Nothing Then DBS.Close()
-            Catch
-            End Try
-            Try
-                If DBO IsNot Nothing Then DBO.Close()
-            Catch
-            End Try
+            CloseQuietly(RS)
+            CloseQuietly(DBS)
+            CloseQuietly(DBO)
             Return "!" & ex.Message
         End Try
     End Function

@@ -232,13 +232,10 @@ Partial Public Class Online
 
         Catch ex As Exception
             Dim retVal1 As String = "!" & ex.Message
-            Try
-                If sRs IsNot Nothing Then sRs.Close()
-                If rRs IsNot Nothing Then rRs.Close()
-                If refDB IsNot Nothing Then refDB.Close()
-                If velvatixDB IsNot Nothing Then velvatixDB.Close()
-            Catch
-            End Try
+            CloseQuietly(sRs)
+            CloseQuietly(rRs)
+            CloseQuietly(refDB)
+            CloseQuietly(velvatixDB)
             GetPartAndRefDX = retVal1
         End Try
 

@@ -205,7 +205,6 @@ Partial Public Class Online
                 ps.Fields("InStkQty").Value = Val(ms.Fields("InStkQty").Value & "")
                 ps.Fields("WHQty").Value = whQty
                 pc.Close()
-                pc = Nothing
             End If
 
             ' The product is saved only after the consignment figures have set its stock fields.
@@ -287,9 +286,7 @@ Partial Public Class Online
             ms.Close()
             pg.Close()
             mw.Close()
-            If pc IsNot Nothing Then
-                pc.Close()
-            End If
+            CloseQuietly(pc)
             UpdateProductStats = "!" & ex.Message
         End Try
     End Function
