@@ -54,6 +54,10 @@ Public Class PdaStocktakeTests
             Assert.Equal("8|B3", t.Scalar("VELVATIX.Mdb", "SELECT printf('%g|%s', InStkQty, Location) FROM ProdCsgn WHERE Area = 'NSW'"))
             Assert.Equal(12.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM Product")))
             Assert.Equal("ST|2|8", t.Scalar("VELVATIX.Mdb", "SELECT printf('%s|%g|%g', TrnType, Supp, WHQty) FROM StkTrans"))
+
+            ' A location without a backslash, as the other methods take it: .tmp.peachdbX is \tmp\peachdbX.
+            Assert.Equal("Success", svc.UpdatePDAStocktake("{r}{p}{UID}5{/UID}{Part}P1{/Part}{Location}B3{/Location}{InStkQty}9{/InStkQty}{/p}{/r}", ".tmp." & Path.GetFileName(t.Folder), "NSW", False))
+            Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
         End Using
     End Sub
 
