@@ -195,6 +195,10 @@ Partial Public Class Online
         DBLocation = DBLocation.Replace("/", "\")
       End If
       If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
+        If InStr(DBLocation, ".") = 0 Then DBLocation = "\" & DBLocation
+        For i = 1 To Len(DBLocation)
+          If Mid(DBLocation, i, 1) = "." Then Mid(DBLocation, i, 1) = "\"
+        Next
       End If
       If DBLocation = "" Then DBLocation = "c:\pbsvb"
       stkDb = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)

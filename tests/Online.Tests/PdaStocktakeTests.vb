@@ -88,8 +88,8 @@ Public Class PdaStocktakeTests
             Assert.Equal(5.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'NSW'")))
             Assert.Equal(9.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM Product")))
 
-            ' A count of bin B9 lands in the warehouse's bins and is read back for that bin.
-            Assert.Equal("Success", svc.UpdateLocationStocktake("<r><p><UID>5</UID><Part>P1</Part><InStkQty>7</InStkQty></p></r>", "Product", t.Folder, "B9"))
+            ' A count of bin B9 lands in the warehouse's bins and is read back for that bin; the count is sent with the dotted location.
+            Assert.Equal("Success", svc.UpdateLocationStocktake("<r><p><UID>5</UID><Part>P1</Part><InStkQty>7</InStkQty></p></r>", "Product", ".tmp." & Path.GetFileName(t.Folder), "B9"))
             Assert.Equal(7.0, CDbl(t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdLcn WHERE CsgnArea = 'WH' AND Location = 'B9'")))
             Dim xml As String = svc.GetLocationStocktake("Select Part, InStkQty from Product", "Product", t.Folder, "B9", 10)
             Assert.Contains("<Part>P1</Part><InStkQty>7</InStkQty>", xml.Replace(vbCr, "").Replace(vbLf, "").Replace(" ", ""))
