@@ -36,9 +36,7 @@ Partial Public Class Online
 
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
                 If InStr(DBLocation, ".") = 0 Then DBLocation = "\" & DBLocation
-                For i = 1 To Len(DBLocation)
-                    If Mid(DBLocation, i, 1) = "." Then Mid(DBLocation, i, 1) = "\"
-                Next
+                DBLocation = strReplaceAll(DBLocation, ".", "\")
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"

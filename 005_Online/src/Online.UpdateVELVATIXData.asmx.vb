@@ -196,9 +196,7 @@ Partial Public Class Online
       End If
       If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
         If InStr(DBLocation, ".") = 0 Then DBLocation = "\" & DBLocation
-        For i = 1 To Len(DBLocation)
-          If Mid(DBLocation, i, 1) = "." Then Mid(DBLocation, i, 1) = "\"
-        Next
+        DBLocation = strReplaceAll(DBLocation, ".", "\")
       End If
       If DBLocation = "" Then DBLocation = "c:\pbsvb"
       stkDb = ws.OpenDatabase(DBLocation & "\VELVATIX.Mdb", False, False, ";pwd=" & dbPwd)
