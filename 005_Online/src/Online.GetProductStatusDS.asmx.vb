@@ -111,8 +111,8 @@ Partial Public Class Online
                         'PartCode
                         rsProduct.Index = "Part"
                         rsProduct.Seek("=", PartCode)
+                        If Not rsProduct.NoMatch Then bFound = True
                     End If
-                    If Not rsProduct.NoMatch Then bFound = True
                 End If
 
                 'Get info

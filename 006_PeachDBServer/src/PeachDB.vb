@@ -120,8 +120,8 @@ Partial Public Class PeachDB
                     If part > "" Then
                         prodRs.Index = "Part"
                         prodRs.Seek("=", part)
+                        If prodRs.NoMatch = False Then wsFind = True
                     End If
-                    If prodRs.NoMatch = False Then wsFind = True
                 End If
 
                 If wsFind = False Then

@@ -37,11 +37,13 @@ Public Class PricingTests
                 lines.Columns.Add(c)
             Next
             lines.Rows.Add("9300", "", "10")
+            lines.Rows.Add("", "", "1")
             lines.Rows.Add("", "P9", "1")
             Dim status As New DataSet
             status.Tables.Add(lines)
             lines = New Online.Online().GetProductStatusDS(status, "", "C1", t.Folder).Tables(0)
-            Assert.Equal({"P1", "11.00", "7", "Not Found"}, {lines.Rows(0)("Part"), lines.Rows(0)("Price"), lines.Rows(0)("Available"), lines.Rows(1)("Description")})
+            ' A line with neither bar code nor part is not the line found before it.
+            Assert.Equal({"P1", "11.00", "7", "Not Found", "Not Found"}, {lines.Rows(0)("Part"), lines.Rows(0)("Price"), lines.Rows(0)("Available"), lines.Rows(1)("Description"), lines.Rows(2)("Description")})
             Dim row As DataRow = New Online.CentralService().GetProductPrice("Product.Part = 'P1'", "", t.Folder, 10, "C1").Tables(0).Rows(0)
             Assert.Equal({"P1", "R1", "13.50", "7"}, {row("Part"), row("RefPart"), row("PriceExGST"), row("Available")})
 

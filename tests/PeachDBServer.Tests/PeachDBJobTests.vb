@@ -36,7 +36,7 @@ Public Class PeachDBJobTests
     Public Sub CustomerPricingAndStock()
         Using dbs As TestDatabases = Shop()
             Dim peach As New PeachDB()
-            Dim ds As DataSet = peach.GetProductStatusDS(Lookup({"", "P1", "12"}, {"", "P2", "1"}, {"9300001", "", "1"}, {"", "NOPE", "1"}), "", "C1", dbs.Location)
+            Dim ds As DataSet = peach.GetProductStatusDS(Lookup({"", "P1", "12"}, {"", "P2", "1"}, {"9300001", "", "1"}, {"", "", "1"}, {"", "NOPE", "1"}), "", "C1", dbs.Location)
             Dim t As DataTable = ds.Tables(0)
             ' Quantity break reached: fixed part price, warehouse MAIN's stock less what customers hold.
             Assert.Equal({"Brake pad", "70.00", "100.00", "0", "20", "15"}, {t.Rows(0)("Description"), t.Rows(0)("Price"), t.Rows(0)("RefPrice"), t.Rows(0)("Disc"), t.Rows(0)("InStkQty"), t.Rows(0)("Available")})
@@ -44,7 +44,8 @@ Public Class PeachDBJobTests
             Assert.Equal({"40.00", "20", "0", "0"}, {t.Rows(1)("Price"), t.Rows(1)("Disc"), t.Rows(1)("InStkQty"), t.Rows(1)("Available")})
             ' Found by bar code, below the break: level B's Price2.
             Assert.Equal({"P1", "90.00", ""}, {t.Rows(2)("Part"), t.Rows(2)("Price"), t.Rows(2)("Disc")})
-            Assert.Equal("Not Found", t.Rows(3)("Description"))
+            ' A line with neither bar code nor part is not the line found before it.
+            Assert.Equal({"Not Found", "Not Found"}, {t.Rows(3)("Description"), t.Rows(4)("Description")})
 
             Dim prices As DataSet = peach.GetProductPriceDS("Select Part, Descr, Price1 from Product Order By Part", "Prices", dbs.Location, "C1", 10)
             Assert.Equal("dsVELVATIX2", prices.DataSetName)
