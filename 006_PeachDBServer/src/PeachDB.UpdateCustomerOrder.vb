@@ -362,7 +362,8 @@ Partial Public Class PeachDB
                     If Trim(dt.Rows(i).Item("Disc") & "") > "0" Then stktrans("Disc").Value = Trim(dt.Rows(i).Item("Disc") & "")
 
                     ' Tax is still Gstrate when saletax is added above. The F rate set further
-                    ' down only reaches this line's SalesTax and the freight tax.
+                    ' down only reaches this line's SalesTax and, on the first counted line, the
+                    ' freight tax.
                     Dim Tax As Single = Gstrate
 
 
@@ -484,7 +485,10 @@ Partial Public Class PeachDB
                     totcost = totcost + linetotals
                     stktrans.Fields.Item("PartsLabour").Value = "P"
                     profit = profit + Val(stktrans.Fields("Profit").Value & "")
-                    If pbsinfo.Fields("GSTIncPrice").Value = False Then saletax = saletax + (freight * Tax / 100) Else saletax = saletax + (freight / ((100 + Tax) / 100)) * Tax / 100
+                    ' The freight's tax is added once, with the first counted line.
+                    If unitsSold = 1 Then
+                        If pbsinfo.Fields("GSTIncPrice").Value = False Then saletax = saletax + (freight * Tax / 100) Else saletax = saletax + (freight / ((100 + Tax) / 100)) * Tax / 100
+                    End If
                     ' Total is recomputed on every counted line, so the header gets the value from
                     ' the last counted line.
                     Total = sales + saletax + freight

@@ -123,6 +123,12 @@ Public Class PeachDBJobTests
             Assert.Equal("C1 101 P1 3 210", dbs.Scalar("Online.Mdb", "SELECT group_concat(printf('%s %s %s %g %g', CustCode, PackSlip, Part, Ord, Nett)) FROM Orders"))
             Assert.Equal("P1 3 70 3 70 P1 item*", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s %g %g %g %g %s', Part, QtyOrdered, PriceOrdered, QtySupplied, PriceSupplied, Description)) FROM COInv"))
             Assert.True(File.Exists(Path.Combine(dbs.Folder, "Store", "C1.XCO")))
+
+            ' The freight's tax is counted once, however many lines the order has.
+            Dim freighted As DataSet = Order("C1", "", {"0", "P1", "1", "70"}, {"0", "P2", "1", "40"})
+            freighted.Tables(0).Rows(0)("Freight") = "10"
+            Assert.Equal("102", New PeachDB().UpdateCustomerOrderDS(freighted, dbs.Location))
+            Assert.Equal("110 12 132", dbs.Scalar("PBO.Mdb", "SELECT printf('%g %g %g', SubTotal, GST, Total) FROM VelvatixTrans WHERE ID = 'CO102'"))
         End Using
     End Sub
 
