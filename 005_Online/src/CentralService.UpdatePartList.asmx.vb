@@ -274,10 +274,11 @@ timeloop:
             RecCnt = 0
             tmppart = ""
             For i = 1 To Len(Part)
-                If (Mid(Part, i, 1) >= "0" And Mid(Part, i, 1) <= "Z") Then
+                If (UCase(Mid(Part, i, 1)) >= "0" And UCase(Mid(Part, i, 1)) <= "Z") Then
                     tmppart = tmppart & Mid(Part, i, 1)
                 End If
             Next
+            If tmppart = "" Then tmppart = Replace(Part, "'", "''")
             pStr = "Select Part,Descr,PrefSupp,Price1,LastCost,BarCode,OEM,InStkQty from Product "
             pStr = pStr & "where (Part like '" & Replace(Part, "'", "''") & "*' or Part like '" & tmppart & "*')"
             If (FromPart > "") Then pStr = pStr & " and Part>'" & Replace(FromPart, "'", "''") & "'"

@@ -82,6 +82,7 @@ Partial Public Class Online
                     PartAlpha = PartAlpha & Mid(Part, i, 1)
                 End If
             Next i
+            If PartAlpha = "" Then PartAlpha = Replace(Part, "'", "''")
 
 
             S = "Select Part,Descr,PrefSupp,Price1,Price2,Price3,Price4,Codefield,LastCost,BarCode,OEM,InStkQty,PackSize from Product "

@@ -70,6 +70,9 @@ Public Class RefPartsTests
             Assert.Equal("Part|1_Q_Q", svc.GetPartQty("Part|1_AB1_AB", "BRB", t.Folder))
             ' An empty part lists every product and the brand's reference parts.
             Assert.Equal(5, svc.GetRefPartsDX("", "", "BRB", t.Folder, 10).Split("|"c).Length)
+            ' A part in lower case finds its own matches; punctuation alone finds none.
+            Assert.Equal("1_Part_Desc_Brand_Supplier_Price_Cost_OEM_BarCode_Status_|1_CD5_Clip_AUT_AUTBRA_2.00_1.00___REF_", svc.GetRefPartsDX("cd", "", "AUT", t.Folder, 10))
+            Assert.Equal(1, svc.GetRefPartsDX("-", "", "BRB", t.Folder, 10).Split("|"c).Length)
         End Using
     End Sub
 
@@ -79,6 +82,8 @@ Public Class RefPartsTests
             Seed(t)
             ' AB1 and AB10, then the reference parts AB1-R, AB12 and CD5.
             Assert.Equal(6, New Online.Online().GetRefPartsDX("", "", "", t.Folder, 10).Split({"~|"}, StringSplitOptions.None).Length)
+            ' Punctuation alone is not an empty part: it finds none.
+            Assert.Equal(1, New Online.Online().GetRefPartsDX("-", "", "", t.Folder, 10).Split({"~|"}, StringSplitOptions.None).Length)
         End Using
     End Sub
 End Class
