@@ -126,7 +126,7 @@ Partial Public Class CentralService
                     ' 0, so it can go negative.
                     prodCsg("InStkQty") = Val(prodCsg("InStkQty") & "") - Val(ps("Supp") & "")
                     prodCsg("SalQtyMtd") = Val(prodCsg("SalQtyMtd") & "") + Val(ps("Supp") & "")
-                    prodCsg("SalValMtd") = Val(prodCsg("SalValMtd") & "") + Val(ps("Nett") & "")
+                    prodCsg("SalValMtd") = Val(prodCsg("SalValMtd") & "") + (Val(ps("Nett") & "") - Val(ps("SalesTax") & ""))
                     prodCsg("PftValMtd") = Val(prodCsg("PftValMtd") & "") + Val(ps("Profit") & "")
 
                     ' Saved before the next Seek moves the recordset, which in DAO would drop the

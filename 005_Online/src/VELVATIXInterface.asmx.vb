@@ -149,13 +149,12 @@ Partial Public Class Online
                 ' from 0.
                 pc.Fields("InStkQty").Value = Val(pc.Fields("InStkQty").Value & "") - Val(ps.Fields("Supp").Value & "")
                 pc.Fields("SalQtyMtd").Value = Val(pc.Fields("SalQtyMtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                ' Store sales value adds Nett as it stands, while the product and history totals
-                ' subtract SalesTax first.
-                pc.Fields("SalValMtd").Value = Val(pc.Fields("SalValMtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                ' Store sales value, as the product and history totals, subtracts SalesTax first.
+                pc.Fields("SalValMtd").Value = Val(pc.Fields("SalValMtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
 
                 pc.Fields("PftValMtd").Value = Val(pc.Fields("PftValMtd").Value & "") + Val(ps.Fields("Profit").Value & "")
                 pc.Fields("SalQtyYtd").Value = Val(pc.Fields("SalQtyYtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                pc.Fields("SalValYtd").Value = Val(pc.Fields("SalValYtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                pc.Fields("SalValYtd").Value = Val(pc.Fields("SalValYtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
                 pc.Fields("PftValYtd").Value = Val(pc.Fields("PftValYtd").Value & "") + Val(ps.Fields("Profit").Value & "")
 
                 ' Product costs are copied only when the store has no cost yet, so an existing

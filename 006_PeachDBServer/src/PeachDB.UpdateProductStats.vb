@@ -94,10 +94,10 @@ Partial Public Class PeachDB
                 ' InStkQty negative.
                 cs.Fields("InStkQty").Value = Val(cs.Fields("InStkQty").Value & "") - Val(ps.Fields("Supp").Value & "")
                 cs.Fields("SalQtyMtd").Value = Val(cs.Fields("SalQtyMtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                cs.Fields("SalValMtd").Value = Val(cs.Fields("SalValMtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                cs.Fields("SalValMtd").Value = Val(cs.Fields("SalValMtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
                 cs.Fields("PftValMtd").Value = Val(cs.Fields("PftValMtd").Value & "") + Val(ps.Fields("Profit").Value & "")
                 cs.Fields("SalQtyYtd").Value = Val(cs.Fields("SalQtyYtd").Value & "") + Val(ps.Fields("Supp").Value & "")
-                cs.Fields("SalValYtd").Value = Val(cs.Fields("SalValYtd").Value & "") + Val(ps.Fields("Nett").Value & "")
+                cs.Fields("SalValYtd").Value = Val(cs.Fields("SalValYtd").Value & "") + (Val(ps.Fields("Nett").Value & "") - Val(ps.Fields("SalesTax").Value & ""))
                 cs.Fields("PftValYtd").Value = Val(cs.Fields("PftValYtd").Value & "") + Val(ps.Fields("Profit").Value & "")
                 ' Costs are copied from the product only while the area row has none. This lets a
                 ' new area row value its stock straight away. Example: AveCost 4 and InStkQty 10

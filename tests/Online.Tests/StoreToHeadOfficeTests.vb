@@ -28,7 +28,8 @@ Public Class StoreToHeadOfficeTests
             Assert.Equal("Success", Dx(t, "RecordCount~_ID~_Lne~_TrnType~_Source~_PartsLabour~_Part~_Supp~_Nett~_SalesTax~_Profit~_DueDate" &
                 "~|1~_IE55~_1~_IE~_STAT~_P~_P1~_2~_22~_2~_8~_2026-03-15", "StkTrans", "IDLine", 2))
             Assert.Equal("8.0|4.0|2.0|20|8", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||LocalQty||'|'||SalQtyMtd||'|'||SalValMtd||'|'||PftValMtd FROM Product"))
-            Assert.Equal(4L, t.Scalar("VELVATIX.Mdb", "SELECT InStkQty FROM ProdCsgn WHERE Area = 'ST1'"))
+            ' The store's sales value, as the product's, is without the sales tax.
+            Assert.Equal("4.0|20", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||SalValMtd FROM ProdCsgn WHERE Area = 'ST1'"))
             Assert.Equal("8.0|4.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||WHQty FROM StkTrans WHERE ID = 'IE55'"))
             Assert.Equal("2.0|20|8", t.Scalar("VELVATIX.Mdb", "SELECT SalesQty||'|'||SalesVal||'|'||ProfitVal FROM ProdGrph WHERE Part = 'P1' AND Year = 2026 AND Month = 3"))
             Assert.Equal(2L, t.Scalar("VELVATIX.Mdb", "SELECT SalesQty FROM CsgnGrph WHERE Area = 'ST1' AND Year = 2026 AND Month = 3"))
@@ -201,6 +202,7 @@ Public Class StoreToHeadOfficeTests
                 "|1_CR9_55_C1_12_2026-03-20_2026-03-15_3", "InvPmt", "Reference", 2, "ST1", t.Folder))
             Assert.Equal("20|12|10", t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd||'|'||RecMtd||'|'||[Current] FROM Customer"))
             Assert.Equal("8.0|2.0", t.Scalar("VELVATIX.Mdb", "SELECT InStkQty||'|'||SalQtyMtd FROM Product"))
+            Assert.Equal("20", t.Scalar("VELVATIX.Mdb", "SELECT SalValMtd||'' FROM ProdCsgn WHERE Area = 'ST1'"))
             Assert.Equal("12|10", t.Scalar("VELVATIX.Mdb", "SELECT Paid||'|'||UnPaid FROM Pbstrans WHERE ID = 'IE55'"))
 
             Assert.Equal("Success", svc.UpdateUID("1", "VELVATIX.Mdb", "Product", t.Folder, "Price1", "12.5"))
