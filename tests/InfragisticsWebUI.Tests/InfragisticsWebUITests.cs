@@ -217,6 +217,14 @@ namespace InfragisticsWebUI.Tests
 			((IStateManager)reloadedButton).LoadViewState(CalendarLayoutTests.RoundTrip(((IStateManager)button).SaveViewState()));
 			Assert.Equal("up.gif", reloadedButton.ImageUrl1);
 			Assert.Equal(Color.Red, reloadedButton.HoverStyle.BackColor);
+			// A style made before tracking starts keeps the changes made after it.
+			DropButton styled = new DropButton();
+			var style = styled.Style;
+			((IStateManager)styled).TrackViewState();
+			style.BackColor = Color.Green;
+			DropButton reloadedStyled = new DropButton();
+			((IStateManager)reloadedStyled).LoadViewState(CalendarLayoutTests.RoundTrip(((IStateManager)styled).SaveViewState()));
+			Assert.Equal(Color.Green, reloadedStyled.Style.BackColor);
 			Assert.Equal("(Has Data)", reloadedButton.ToString());
 			reloadedButton.Reset();
 			Assert.Equal("", reloadedButton.ToString());

@@ -376,14 +376,12 @@ namespace Infragistics.WebUI.WebDropDown
             this.isTrackingViewState = true;
 
             if (this.viewState != null)
-            {
                 ((IStateManager)this.viewState).TrackViewState();
 
-                if (this.style != null)
-                    ((IStateManager)this.Style).TrackViewState();
-                if (this.hoverStyle != null)
-                    ((IStateManager)this.HoverStyle).TrackViewState();
-            }
+            if (this.style != null)
+                ((IStateManager)this.Style).TrackViewState();
+            if (this.hoverStyle != null)
+                ((IStateManager)this.HoverStyle).TrackViewState();
         }
         #endregion
     }
