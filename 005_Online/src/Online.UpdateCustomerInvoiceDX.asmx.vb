@@ -515,7 +515,13 @@ Partial Public Class Online
                         If orderTranRec.NoMatch = True Then
                             AddNewRec(rsCOInv)
                         Else
-                            EditRec(rsCOInv)
+                            ' The slip's customer invoice row for this part; without one a row is added.
+                            Dim coinvQd As DAO.QueryDef = db.CreateQueryDef("", "PARAMETERS pPackSlip Text ( 255 ), pPart Text ( 255 ); SELECT * FROM COInv WHERE PackSlip = pPackSlip AND Part = pPart")
+                            coinvQd.Parameters("pPackSlip").Value = OneDT.Rows(0)("PackSlip")
+                            coinvQd.Parameters("pPart").Value = Trim(TwoDT.Rows(RowIdx)("Part"))
+                            rsCOInv.Close()
+                            rsCOInv = coinvQd.OpenRecordset()
+                            If rsCOInv.EOF Then AddNewRec(rsCOInv) Else EditRec(rsCOInv)
                         End If
                         ' Update the customer invoice file with the latest info
                         If OneDT.Rows(0)("CustCode") > "" Then rsCOInv.Fields("CustCode").Value = OneDT.Rows(0)("CustCode")
@@ -527,14 +533,14 @@ Partial Public Class Online
                         If TwoDT.Rows(RowIdx)("Description") > "" Then rsCOInv.Fields("Description").Value = Left(Trim(TwoDT.Rows(RowIdx)("Description")) & "*", rsCOInv.Fields("Description").Size)
                         If TwoDT.Rows(RowIdx)("RefPart") > "" Then rsCOInv.Fields("CustomerPart").Value = TwoDT.Rows(RowIdx)("RefPart")
                         If IsDate(DueDate) Then rsCOInv.Fields("DateOrdered").Value = DueDate
-                        rsCOInv.Fields("QtyOrdered").Value = Val(orderTranRec.Fields("Ord").Value & "")
+                        rsCOInv.Fields("QtyOrdered").Value = Val(If(orderTranRec.NoMatch, TwoDT.Rows(RowIdx)("Ord"), orderTranRec.Fields("Ord").Value) & "")
                         rsCOInv.Fields("QtySupplied").Value = Val(TwoDT.Rows(RowIdx)("Supp") & "")
-                        rsCOInv.Fields("PriceOrdered").Value = Val(orderTranRec.Fields("Price").Value & "")
+                        rsCOInv.Fields("PriceOrdered").Value = Val(If(orderTranRec.NoMatch, TwoDT.Rows(RowIdx)("Price"), orderTranRec.Fields("Price").Value) & "")
                         rsCOInv.Fields("PriceSupplied").Value = Val(TwoDT.Rows(RowIdx)("Price") & "")
                         rsCOInv.Fields("Lne").Value = RowIdx
                         UpdateRec(rsCOInv)
                         Product.Seek("=", Part)
-                        If Product.NoMatch = False Then
+                        If Product.NoMatch = False And orderTranRec.NoMatch = False Then
                             LQty = Val(TwoDT.Rows(RowIdx)("Supp"))
                             If rsCustomer.Fields("BkOrd").Value = False Or InfoRecordSet.Fields("BOSystem").Value = True Then LQty = Val(orderTranRec.Fields("Ord").Value & "")
                             If LQty < 0 Then LQty = 0

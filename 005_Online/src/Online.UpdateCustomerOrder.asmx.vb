@@ -421,7 +421,13 @@ Partial Public Class Online
                         If tbd.NoMatch = True Then
                             AddNewRec(dbi)
                         Else
-                            EditRec(dbi)
+                            ' The slip's customer invoice row for this part; without one a row is added.
+                            Dim coinvQd As DAO.QueryDef = dbDat.CreateQueryDef("", "PARAMETERS pPackSlip Text ( 255 ), pPart Text ( 255 ); SELECT * FROM COInv WHERE PackSlip = pPackSlip AND Part = pPart")
+                            coinvQd.Parameters("pPackSlip").Value = VelvatixDs.Rows(0).Item("PackSlip")
+                            coinvQd.Parameters("pPart").Value = Trim(TranDs.Rows(X).Item("Part"))
+                            dbi.Close()
+                            dbi = coinvQd.OpenRecordset()
+                            If dbi.EOF Then AddNewRec(dbi) Else EditRec(dbi)
                         End If
                     Else
                         AddNewRec(dbi)

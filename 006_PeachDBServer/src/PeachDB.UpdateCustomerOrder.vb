@@ -534,7 +534,13 @@ Partial Public Class PeachDB
                         If pbostktrans.NoMatch Then
                             AddNewRec(Invoice)
                         Else
-                            EditRec(Invoice)
+                            ' The slip's customer invoice row for this part; without one a row is added.
+                            Dim invoiceQd As QueryDef = pbsdb.CreateQueryDef("", "PARAMETERS pPackSlip Text ( 255 ), pPart Text ( 255 ); SELECT * FROM COInv WHERE PackSlip = pPackSlip AND Part = pPart")
+                            invoiceQd.Parameters("pPackSlip").Value = pbstransDT.Rows(0).Item("PackSlip")
+                            invoiceQd.Parameters("pPart").Value = Trim(dt.Rows(i).Item("Part"))
+                            Invoice.Close()
+                            Invoice = invoiceQd.OpenRecordset()
+                            If Invoice.EOF Then AddNewRec(Invoice) Else EditRec(Invoice)
                         End If
                     Else
                         AddNewRec(Invoice)

@@ -50,11 +50,17 @@ Public Class CustomerInvoiceTests
             Seed(t)
             ' The order that the packing slip was printed from, in PBO.Mdb and the customer invoice file.
             t.Exec("PBO.Mdb", "INSERT INTO StkTrans (UID, ID, Part, Ord, Supp, Price) VALUES (5, 'CO9', 'P1', 3, 3, 10)")
-            t.Exec("VELVATIX.Mdb", "INSERT INTO COInv (CustCode, PackSlip, Part, QtyOrdered) VALUES ('C1', '9', 'P1', 3)")
+            t.Exec("VELVATIX.Mdb", "INSERT INTO COInv (CustCode, PackSlip, Part, QtyOrdered) VALUES ('C2', '7', 'P1', 1), ('C1', '9', 'P1', 3)")
             Assert.Equal("101", New Online.Online().UpdateCustomerInvoiceDX(Invoice("C1", "9", "5"), t.Folder))
             Assert.Equal(0L, t.Scalar("PBO.Mdb", "SELECT Count(*) FROM StkTrans"))
             Assert.Equal("0.0|8.0", t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty||'|'||LocalQty FROM Product"))
-            Assert.Equal("101|3.0|2.0|10", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNumber||'|'||QtyOrdered||'|'||QtySupplied||'|'||PriceOrdered FROM COInv"))
+            ' Slip 9's row is completed; slip 7's is left as it was.
+            Assert.Equal("C2|1.0|,C1|3.0|101", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(CustCode||'|'||QtyOrdered||'|'||IFNULL(InvoiceNumber, '')) FROM COInv"))
+            Assert.Equal("101|3.0|2.0|10", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNumber||'|'||QtyOrdered||'|'||QtySupplied||'|'||PriceOrdered FROM COInv WHERE PackSlip = '9'"))
+            ' A line that is no longer on the order gets a row of its own and releases no order quantity.
+            Assert.Equal("102", New Online.Online().UpdateCustomerInvoiceDX(Invoice("C1", "9", "77"), t.Folder))
+            Assert.Equal("102|3.0|2.0|10", t.Scalar("VELVATIX.Mdb", "SELECT InvoiceNumber||'|'||QtyOrdered||'|'||QtySupplied||'|'||PriceOrdered FROM COInv WHERE InvoiceNumber = '102'"))
+            Assert.Equal("0.0|6.0", t.Scalar("VELVATIX.Mdb", "SELECT CustOrdQty||'|'||InStkQty FROM Product"))
         End Using
     End Sub
 

@@ -68,8 +68,11 @@ Public Class CustomerOrderTests
             Seed(t)
             Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1") & "~|1~_P1~_ ~_Nut~_ORD~_1~_1~_ ~_ ~_4.00~_4.00~_ ", t.Folder))
             ' Slip 41 sent again with one line of two: its file holds the heading and that line.
-            Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1").Replace("~_~_PO7", "~_41~_PO7"), t.Folder))
+            Dim uid As String = CStr(t.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'CO41' AND Supp = 3"))
+            Assert.Equal("41", New Online.Online().UpdateCustomerOrderDX(Order("C1").Replace("~_~_PO7", "~_41~_PO7").Replace("12.00~_ ", "12.00~_" & uid), t.Folder))
             Assert.Equal(2, File.ReadAllLines(Path.Combine(t.Folder, "POLData", "CO_41.txt")).Length)
+            ' The first sending's invoice rows stay and slip 41 gets its own row for the line.
+            Assert.Equal("-3,-1,41-3", t.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s-%g', PackSlip, QtyOrdered)) FROM COInv"))
         End Using
     End Sub
 

@@ -159,6 +159,10 @@ Public Class PeachDBJobTests
             Assert.Equal("P1 5", dbs.Scalar("PBO.Mdb", "SELECT group_concat(printf('%s %g', Part, Supp)) FROM StkTrans WHERE ID = 'CO101'"))
             Assert.Equal("10 0", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%g', CustOrdQty), ' ') FROM Product ORDER BY Part"))
             Assert.Equal("1 350 41", dbs.Scalar("PBO.Mdb", "SELECT printf('%d %g %g', Count(*), SubTotal, BatchNo) FROM VelvatixTrans"))
+            ' The first sending's invoice rows stay; slip 101's row for P1 is added, then kept up to date.
+            uid = CStr(dbs.Scalar("PBO.Mdb", "SELECT UID FROM StkTrans WHERE ID = 'CO101'"))
+            Assert.Equal("101", peach.UpdateCustomerOrderDS(Order("C1", "101", {uid, "P1", "6", "70"}), dbs.Location))
+            Assert.Equal("-P1-3,-P2-1,101-P1-6", dbs.Scalar("VELVATIX.Mdb", "SELECT group_concat(printf('%s-%s-%g', PackSlip, Part, QtyOrdered)) FROM COInv"))
             Assert.Equal("Error - No Matching Packing Slip UID - 999", peach.UpdateCustomerOrderDS(Order("C1", "101", {"999", "P1", "1", "70"}), dbs.Location))
         End Using
     End Sub
