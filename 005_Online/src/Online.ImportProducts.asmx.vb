@@ -137,7 +137,7 @@ Partial Public Class Online
 
         Sdb = dao.OpenDatabase(AppDomain.CurrentDomain.BaseDirectory & "Progress.mdb", False, False, ";pwd=" & dbPwd)
         St = Sdb.OpenRecordset("Status") : St.Index = "TaskID"
-        St.Seek("=", "FileUpdate")
+        St.Seek("=", TaskID)
 
         Try
             If St.NoMatch = False Then                                  ' If task already in progress file

@@ -314,7 +314,7 @@ Partial Public Class PeachDB
         db = prog.OpenDatabase(System.AppDomain.CurrentDomain.BaseDirectory & "Progress.mdb", False, False, ";pwd=DB_PASSWORD_PLACEHOLDER;")
         set1 = db.OpenRecordset("Status")
         set1.Index = "TaskID"
-        set1.Seek("=", "FileUpdate")
+        set1.Seek("=", TaskID)
         Try
             If Not set1.NoMatch Then
                 If LCase(set1.Fields("ProgressCount").Value & "") = -1 Then
